@@ -1,0 +1,3 @@
+Imports dalnoNex.DBM
+Namespace Global.dalnoNex.IDAO
+End Namespace
