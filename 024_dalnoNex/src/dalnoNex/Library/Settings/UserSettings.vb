@@ -48,7 +48,8 @@ Partial Public Class UserSettings
                     bAdd = True
                 End If
 
-                xTableSetting.ColumnSettingValue(table, column) = value
+                If Not xTableSetting.TableViewSettings.ContainsKey(table) Then xTableSetting.TableViewSettings.Add(table, New TableViewSetting(table))
+                xTableSetting.TableViewSettings(table)(column) = value
 
                 ' The new user is added only after the assignment succeeds, so a failed set leaves
                 ' no empty entry.
