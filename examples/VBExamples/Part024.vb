@@ -29,6 +29,9 @@ Public Class Part024
         Console.WriteLine("Feature start: code {0}", agent.StartFeature(cGUID.GetGUID()))
         agent.EndFeature()
         agent.StopDesktopLicense()
+        Dim events As New CEventManager
+        AddHandler events.ccLogon, Sub() Console.WriteLine("Desktop client: user signed in")
+        Console.WriteLine("Desktop client events: listening (no user signs in here)")
 
         ' 24b: directory look-ups.
         Dim directory As New CActiveDirectory
@@ -37,7 +40,7 @@ Public Class Part024
             Console.WriteLine("Directory {0}: '{1}'", name, directory.UserProperty(name))
         Next
 
-        ' 24c: this library's file version; 24g: a GUID.
+        ' 24c: this library's file version (permissions: below, on the text file); 24g: a GUID.
         Dim major, minor, build, privatePart As Int16
         Dim library As String = GetType(CFileVersion).Assembly.Location
         Call New CFileVersion().FileVersionCOM(library, major, minor, build, privatePart)
@@ -81,6 +84,7 @@ Public Class Part024
         plain.Write("")
         plain.Write("BH2")
         plain.Close()
+        Call New CFilePermissions().SetPermissionsEveryoneFullControl(plainFile)
         Dim utf8File As String = IO.Path.Combine(folder, "utf8.txt")
         Dim utf8 As New CTextFileUTF8
         utf8.Create(utf8File)
