@@ -68,7 +68,7 @@ namespace belleLiaArcGISToolbar
 
         public belleLia()
         {                       
-	        m_belleLia = (gINTX.clsBelleliaActiveX)Activator.CreateInstance(Type.GetTypeFromCLSID(new Guid("64E1882E-90DA-4E8D-AB46-F6679582E535")));
+	        m_belleLia = (gINTX.clsBelleliaActiveX)Activator.CreateInstance(typeof(gINTX.clsBelleliaActiveX)); // CLSID 64E1882E-90DA-4E8D-AB46-F6679582E535: no COM here
 	        m_Instance = this;
         }
         		

@@ -10,6 +10,7 @@ using Zaldarix.welrodex;
 
 namespace BackEnd.Tests
 {
+    [Collection("WinForms")] // forms on two test threads at once crash libgdiplus (pango)
     public class WelrodexTests
     {
         /// <summary>Plays the user on this thread: fills the login form and presses OK, closes message boxes.</summary>
