@@ -38,15 +38,15 @@ namespace Examples
                 Console.WriteLine("getAccount() = " + welrodex.getAccount() + "; getLogin() = " + welrodex.getLogin());
 
                 welrodex.logout();
-                Console.WriteLine("logout() done; getStatus() = " + welrodex.getStatus());
+                Report("logout()", welrodex);
 
                 // The ping runs on the session's clock once logged in; the refused login starts no
                 // clock, so the example calls the ping behind it.
                 typeof(Welrodex).GetMethod("requestPing", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(welrodex, null);
-                Console.WriteLine("ping done; getStatus() = " + welrodex.getStatus());
+                Report("ping", welrodex);
 
                 welrodex.submitToken(token);
-                Console.WriteLine("submitToken() done; getStatus() = " + welrodex.getStatus());
+                Report("submitToken()", welrodex);
 
                 welrodex.reset();
                 Console.WriteLine("reset() done; getAccount() = '" + welrodex.getAccount() + "', getLogin() = '" + welrodex.getLogin() + "'");
@@ -59,6 +59,11 @@ namespace Examples
                 }
             }
             return 0;
+        }
+
+        static void Report(string call, Welrodex welrodex)
+        {
+            Console.WriteLine(call + " done; getStatus() = " + welrodex.getStatus() + "; getLoginError() = " + welrodex.getLoginError() + "; getMessage() = " + welrodex.getMessage());
         }
 
         /// <summary>
