@@ -236,7 +236,7 @@ namespace Bentley.SQLECPlugin
                 classMap = session.SQLPersistenceProvider.SchemaMap.ClassMaps[ECClassMap.ClassFullName (ecClass)];
             // A class with no map, or whose map was never created in the database, has no table to
             // count, so it reports zero rather than failing.
-            if (null == classMap || States.NotCreated == classMap.State)
+            if (null == classMap || States.Inactive == classMap.State)
                 return 0;
 
             return session.SQLPersistenceProvider.InstancesCount (null, ECClassMap.ClassFullName (ecClass));
@@ -512,7 +512,7 @@ namespace Bentley.SQLECPlugin
             if (session.SQLPersistenceProvider.SchemaMap.ClassMaps.ContainsMap (ECClassMap.ClassFullName (ecClass)))
                 map = session.SQLPersistenceProvider.SchemaMap.ClassMaps[ECClassMap.ClassFullName (ecClass)];
 
-            if (null == map || States.NotCreated == map.State)
+            if (null == map || States.Inactive == map.State)
                 return;
 
             ECClassMap sourceMap = null, targetMap = null;

@@ -59,7 +59,7 @@ namespace Bentley.SQLECPlugin
                 // Non-polymorphic: only the class itself counts, and only when its map state is
                 // Mapped; otherwise an empty array is returned, never null.
                 ECClassMap cm = _schemaMap.ClassMaps[ECClassMap.ClassFullName(baseClass)];
-                if ((cm != null) && (cm.State == States.Mapped))
+                if ((cm != null) && (cm.State == States.Active))
                 {
                     return new IECClass[] { baseClass};
                 }
@@ -90,7 +90,7 @@ namespace Bentley.SQLECPlugin
             else
             {
                 ECClassMap cm = _schemaMap.ClassMaps[ECClassMap.ClassFullName(relationshipClass)];
-                if ((cm != null) && (cm.State == States.Mapped))
+                if ((cm != null) && (cm.State == States.Active))
                 {
                     return new IECRelationshipClass[] { relationshipClass };
                 }
@@ -185,7 +185,7 @@ namespace Bentley.SQLECPlugin
             ArrayList ret = new ArrayList(classes.Count + 1);
 
             ECClassMap rootClassMap = _schemaMap.ClassMaps[ECClassMap.ClassFullName(baseClass)];
-            if ((rootClassMap != null) && (rootClassMap.State == States.Mapped))
+            if ((rootClassMap != null) && (rootClassMap.State == States.Active))
             {
                 // The base class comes first when mapped, so callers taking index 0 prefer it over
                 // its subclasses.
@@ -201,7 +201,7 @@ namespace Bentley.SQLECPlugin
                 {
                     ECClassMap classNameMap = _schemaMap.ClassMaps[ECClassMap.ClassFullName(lClass)];
 
-                    if ((classNameMap != null) && (classNameMap.State == States.Mapped))
+                    if ((classNameMap != null) && (classNameMap.State == States.Active))
                     {
                         // The check stops duplicate entries when the derived list repeats a class.
                         if (!ret.Contains(lClass))

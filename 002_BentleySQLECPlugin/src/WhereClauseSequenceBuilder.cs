@@ -154,35 +154,35 @@ namespace Bentley.SQLECPlugin
                 {
                 case RelationalOperator.EqualTo:
                     {
-                    return ValueComparisonOperation.EqualTo;
+                    return ValueComparisonOperation.EQUAL;
                     }
                 case RelationalOperator.In:
                     {
-                    return ValueComparisonOperation.In;
+                    return ValueComparisonOperation.ANY_OF;
                     }  
                 case RelationalOperator.Equal:
                     {
-                    return ValueComparisonOperation.Equal;
+                    return ValueComparisonOperation.EQUAL;
                     }
                 case RelationalOperator.NotEqual:
                     {
-                    return ValueComparisonOperation.NotEqual;
+                    return ValueComparisonOperation.NOT_EQUAL;
                     }     
                 case RelationalOperator.GreaterThan:
                     {
-                    return ValueComparisonOperation.GreaterThan;
+                    return ValueComparisonOperation.GREATER_THAN;
                     }        
                 case RelationalOperator.LessThan:
                     {
-                    return ValueComparisonOperation.LessThan;
+                    return ValueComparisonOperation.LESS_THAN;
                     }       
                 case RelationalOperator.GreaterThanEqualTo:
                     {
-                    return ValueComparisonOperation.GreaterThanEqualTo;
+                    return ValueComparisonOperation.GREATER_OR_EQUAL_TO;
                     }
                 case RelationalOperator.LessThanEqualTo:
                     {
-                    return ValueComparisonOperation.LessThanEqualTo;
+                    return ValueComparisonOperation.LESS_OR_EQUAL_TO;
                     }
                 default:
                     {

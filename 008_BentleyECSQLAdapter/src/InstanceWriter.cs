@@ -231,7 +231,7 @@ namespace Bentley.EC.SQLAdapter
             {
                 // Read-only and unmapped properties, and properties absent from the instance, are
                 // left out, so their columns only get values from elsewhere or not at all.
-                if (propertyMap.State == States.Mapped && 
+                if (propertyMap.State == States.Active && 
                     !propertyMap.IsReadOnly &&
                     sqlInstance.Properties.ContainsKey(propertyMap.ECPropertyName))
                             AddValueIfMapped(propertyMap.ECPropertyName, sqlInstance.Properties[propertyMap.ECPropertyName], 

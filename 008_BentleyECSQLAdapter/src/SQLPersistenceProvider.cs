@@ -828,7 +828,7 @@ namespace Bentley.EC.SQLAdapter
 			}
 			// Several IDs are ORed through EQ_ANY. A single ID becomes plain equality.
 			return BuildWhereForProperty(classMap.ECClassName, "InstanceID", (MultiFieldMap)classMap.Instance.ID,
-                ValueComparisonOperation.EQ_ANY /* OR */, translatedInstanceIDs);
+                ValueComparisonOperation.ANY_OF /* OR */, translatedInstanceIDs);
 		}
 
 		/// <summary>
@@ -885,7 +885,7 @@ namespace Bentley.EC.SQLAdapter
 							ECPropertyMap propertyMap = classMap.PropertyMaps[pmrt.PropertyName];
 							// A property whose mapping is switched off cannot be used in a
 							// condition.
-							if (propertyMap.State == States.Off)
+							if (propertyMap.State == States.Inactive)
 								throw new SQLPersistenceProviderException(
 									String.Format(CultureInfo.InvariantCulture, errorMessageTemplate + LocalizedStrings.TheMappingOfThe1PropertyIsNotActive, wts, pmrt.PropertyName, classMap.ECClassName));
 
@@ -945,10 +945,10 @@ namespace Bentley.EC.SQLAdapter
 			// as EQ "7".
 			if (1 == values.Count)
 			{
-				if (op == ValueComparisonOperation.EQ_ANY)
-					op = ValueComparisonOperation.EQ;
-				if (op == ValueComparisonOperation.NEQ_ANY)
-					op = ValueComparisonOperation.NEQ;
+				if (op == ValueComparisonOperation.ANY_OF)
+					op = ValueComparisonOperation.EQUAL;
+				if (op == ValueComparisonOperation.NONE_OF)
+					op = ValueComparisonOperation.NOT_EQUAL;
 			}
 
 			if (map.Columns.Count == 1)
@@ -961,8 +961,8 @@ namespace Bentley.EC.SQLAdapter
 			// inequality, because each value is split into per-column values and the column
 			// conditions are joined together. Ordering operators have no meaning across a column
 			// tuple.
-			if (ValueComparisonOperation.EQ_ANY != op && ValueComparisonOperation.NEQ_ANY != op
-				   && ValueComparisonOperation.EQ != op && ValueComparisonOperation.NEQ != op)
+			if (ValueComparisonOperation.ANY_OF != op && ValueComparisonOperation.NONE_OF != op
+				   && ValueComparisonOperation.EQUAL != op && ValueComparisonOperation.NOT_EQUAL != op)
 				throw new SQLStatementBuilderException(
 					String.Format(CultureInfo.InvariantCulture, LocalizedStrings.RelationalOperator0IsNotSupportedForMultiFieldMappingsPropertyName1, op, propertyName));
 
@@ -985,7 +985,7 @@ namespace Bentley.EC.SQLAdapter
 		/// </summary>
 		/// <example>
 		/// Calling
-		///     builder.BuildWhereForOneColumn(your pk value column map, ValueComparisonOperation.EQ, "56")
+		///     builder.BuildWhereForOneColumn(your pk value column map, ValueComparisonOperation.EQUAL, "56")
 		/// Returns a TokenSequence equal to something like
 		///     COLUMN_NAME = '56'
 		/// </example>
@@ -995,7 +995,7 @@ namespace Bentley.EC.SQLAdapter
 
 			// Comparing against more than one value is only allowed for the list operators. For
 			// example, EQ with values ["1", "2"] throws.
-			if (values.Count > 1 && ValueComparisonOperation.EQ_ANY != op && ValueComparisonOperation.NEQ_ANY != op)
+			if (values.Count > 1 && ValueComparisonOperation.ANY_OF != op && ValueComparisonOperation.NONE_OF != op)
 				throw new SQLStatementBuilderException(
 					String.Format(CultureInfo.InvariantCulture, LocalizedStrings.Operator0IsNotApplicableToCompareWithMoreThanOneValue, op));
 
@@ -1004,7 +1004,7 @@ namespace Bentley.EC.SQLAdapter
 
 			// A list operator writes the whole values list. Any other operator writes only the
 			// first value.
-			if (ValueComparisonOperation.EQ_ANY != op && ValueComparisonOperation.NEQ_ANY != op)
+			if (ValueComparisonOperation.ANY_OF != op && ValueComparisonOperation.NONE_OF != op)
 				tokenSequence.AppendValue(values[0]);
 			else
 				tokenSequence.AppendValues(values.GetEnumerator());
@@ -1073,7 +1073,7 @@ namespace Bentley.EC.SQLAdapter
 			sourceIDs.AddRange(sourceInstanceIDs);
 			// Several source IDs are matched as a list and one ID is matched by plain equality.
 			// BuildWhereForProperty collapses a single-element list the same way.
-			ValueComparisonOperation op = (sourceIDs.Count > 1) ? ValueComparisonOperation.EQ_ANY : ValueComparisonOperation.EQ;
+			ValueComparisonOperation op = (sourceIDs.Count > 1) ? ValueComparisonOperation.ANY_OF : ValueComparisonOperation.EQUAL;
 
 			// The key map is processed under the relationship class name with the property name
 			// "SourceKey". A multi-column key therefore needs a column processor for that name.
