@@ -1,0 +1,222 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using Bentley.EC.DBStructure;
+using Bentley.EC.SchemaMapping;
+using Bentley.ECObjects.Schema;
+using Xunit;
+
+namespace BackEnd.Tests
+{
+    /// <summary>007: one class, so the tests that point ECSCHEMA_PATH at their own folder run one after another.</summary>
+    public class SchemaMappingTests : IDisposable
+    {
+        private readonly string m_folder = Path.Combine(Path.GetTempPath(), "SchemaMappingTests" + Guid.NewGuid().ToString("N"));
+
+        public SchemaMappingTests()
+        {
+            Directory.CreateDirectory(m_folder);
+            Environment.SetEnvironmentVariable("ECSCHEMA_PATH", m_folder);
+            // The manager keeps the mappings of its last scan; this rescan forgets the other tests' folders.
+            MappingManager.Instance.GetMappedSchemas();
+        }
+
+        public void Dispose()
+        {
+            Environment.SetEnvironmentVariable("ECSCHEMA_PATH", null);
+            Directory.Delete(m_folder, true);
+        }
+
+        /// <summary>CUSTOMER(ID pk, NAME), ORDERS(ORDER_NO, CUSTOMER_ID, AMOUNT) without a primary key, ORDERS.CUSTOMER_ID -> CUSTOMER.ID.</summary>
+        private static DatabaseCollection Structure()
+        {
+            DatabaseCollection databases = new DatabaseCollection();
+            Database database = databases.Add("SHOP");
+            Table customer = database.Tables.Add("CUSTOMER");
+            customer.Columns.Add("ID").Type.DbTypeStr = "Int32";
+            customer.Columns.Add("NAME").Type.DbTypeStr = "String";
+            customer.CreatePrimaryKey("PK_CUSTOMER");
+            customer.PrimaryKey.Columns.Add(customer.Columns["ID"]);
+            Table orders = database.Tables.Add("ORDERS");
+            orders.Columns.Add("ORDER_NO").Type.DbTypeStr = "Int64";
+            orders.Columns.Add("CUSTOMER_ID").Type.DbTypeStr = "Int32";
+            orders.Columns.Add("AMOUNT").Type.DbTypeStr = "Decimal";
+            ForeignKey fk = orders.ForeignKeys.Add("ORDERS_CUSTOMER", "CUSTOMER");
+            fk.Columns.Add(orders.Columns["CUSTOMER_ID"]);
+            fk.ParentColumns.Add(customer.Columns["ID"]);
+            return databases;
+        }
+
+        private static string ToXml(ECSchemaMap map)
+        {
+            StringWriter text = new StringWriter();
+            using (System.Xml.XmlWriter writer = System.Xml.XmlWriter.Create(text))
+            {
+                writer.WriteStartElement("ECSchemaMap");
+                map.WriteXml(writer);
+                writer.WriteEndElement();
+            }
+            return text.ToString();
+        }
+
+        [Fact]
+        public void GeneratorMakesClassesPropertiesIdsAndRelationshipsFromTheStructure()
+        {
+            DBSchemaGenerator generator = new DBSchemaGenerator(Structure(), "Shop");
+            IECSchema schema = generator.Schema;
+            Assert.Equal("Shop.01.00", schema.FullName);
+            Assert.Equal("long", schema["ORDERS"]["ORDER_NO"].Type.Name);
+            Assert.Equal("double", schema["ORDERS"]["AMOUNT"].Type.Name);
+            IECRelationshipClass relationship = (IECRelationshipClass)schema["ORDERS_CUSTOMER"];
+            Assert.Same(schema["CUSTOMER"], relationship.Source.Classes[0]);
+            Assert.Same(schema["ORDERS"], relationship.Target.Classes[0]);
+
+            ECSchemaMap map = generator.SchemaMap;
+            Assert.Equal("CUSTOMER.ID", map.ClassMaps["Shop.01.00:CUSTOMER"].Instance.ID[0].FullName);
+            // Without a primary key, the first column whose name ends in ID is the instance ID.
+            Assert.Equal("ORDERS.CUSTOMER_ID", map.ClassMaps["Shop.01.00:ORDERS"].Instance.ID[0].FullName);
+            ECRelationshipMap relationshipMap = map.ClassMaps.GetRelationship("Shop.01.00:ORDERS_CUSTOMER");
+            Assert.Equal("CUSTOMER.ID", relationshipMap.SourceKey[0].FullName);
+            Assert.Equal("ORDERS.CUSTOMER_ID", relationshipMap.TargetKey[0].FullName);
+            Assert.Throws<Exception>(() => new DBSchemaGenerator(Structure(), "1 bad name"));
+        }
+
+        [Fact]
+        public void MappingIsSavedListedLoadedEqualAndRemoved()
+        {
+            DatabaseCollection structure = Structure();
+            DBSchemaGenerator generator = new DBSchemaGenerator(structure, "Shop");
+            generator.SaveSchemaByDefaultPath();
+            generator.SaveMappingByDefaultPath();
+            Assert.True(File.Exists(Path.Combine(m_folder, "Shop.01.00.ecschema.xml")));
+
+            MappingManager manager = MappingManager.Instance;
+            string name = "Shop.01.00_SampleApplication.01.00";
+            Assert.Equal(new[] { name }, ToArray(manager.GetMappings("Shop.01.00", "SampleApplication")));
+            Assert.Contains("Shop.01.00", ToArray(manager.GetMappedSchemas()));
+            Assert.Throws<Exception>(() => manager.CreateMapping("Shop.01.00", "SampleApplication", "1.0"));
+
+            ECSchemaMap loaded;
+            DatabaseCollection loadedStructure = new DatabaseCollection();
+            manager.LoadMapping(name, out loaded, loadedStructure);
+            Assert.Equal(ToXml(generator.SchemaMap), ToXml(loaded));
+            Assert.Equal(new[] { "CUSTOMER", "ORDERS" }, loadedStructure["SHOP"].Tables.Names.ToArray());
+
+            string verMajor, verMinor;
+            manager.GetRecommendedMappingVersions("Shop.01.00", "SampleApplication", out verMajor, out verMinor);
+            Assert.Equal("1.1", verMajor + "." + verMinor);
+
+            manager.RemoveMapping(name);
+            Assert.Empty(manager.GetMappings("Shop.01.00", "SampleApplication"));
+            Assert.Throws<Exception>(() => manager.LoadMapping(name, out loaded, new DatabaseCollection()));
+        }
+
+        [Fact]
+        public void CustomFolderMappingsAreFoundAndCheckedAgainstTheirFileName()
+        {
+            DBSchemaGenerator generator = new DBSchemaGenerator(Structure(), "Shop");
+            string custom = Path.Combine(m_folder, "custom");
+            Environment.SetEnvironmentVariable("ECSCHEMA_PATH", custom);
+            Directory.CreateDirectory(custom);
+            generator.SaveSchemaByDefaultPath();
+            Environment.SetEnvironmentVariable("ECSCHEMA_PATH", m_folder);
+            MappingManager manager = MappingManager.Instance;
+            manager.SaveMappingAs(generator.SchemaMap, generator.Database, custom);
+            Assert.Empty(manager.GetMappings("Shop.01.00", "SampleApplication"));
+
+            manager.AddCustomMappingPath(custom);
+            try
+            {
+                Assert.Equal(new[] { "SampleApplication" }, ToArray(manager.GetMappedTargetApplications("Shop.01.00")));
+                ECSchemaMap loaded;
+                DatabaseCollection structure;
+                manager.LoadMappingFromFile(Path.Combine(custom, "Shop.01.00_SampleApplication.01.00.mapping.xml"), out loaded, out structure);
+                Assert.Equal(3, loaded.ClassMaps.Count);
+
+                // A file whose name tells another schema than the one inside is refused.
+                string renamed = Path.Combine(custom, "Other.01.00_SampleApplication.01.00.mapping.xml");
+                File.Copy(Path.Combine(custom, "Shop.01.00_SampleApplication.01.00.mapping.xml"), renamed);
+                Assert.Throws<Exception>(() => manager.LoadMappingFromFile(renamed, out loaded, out structure));
+            }
+            finally
+            {
+                manager.RemoveCustomMappingPath(custom);
+            }
+        }
+
+        [Fact]
+        public void ValidatorReportsMissingDatabaseTableAndColumn()
+        {
+            DatabaseCollection structure = Structure();
+            ECSchemaMap map = new DBSchemaGenerator(structure, "Shop").SchemaMap;
+            Assert.Empty(new MappingValidator(structure, map).ValidateMapping());
+
+            structure["SHOP"].Tables["ORDERS"].Columns.Remove("AMOUNT");
+            List<ValidationResult> column = new MappingValidator(structure, map).ValidateClassMap(map.ClassMaps["Shop.01.00:ORDERS"]);
+            Assert.Equal(ErrorLevel.Column, Assert.Single(column).Level);
+            Assert.Equal("AMOUNT", column[0].ColumnName);
+            Assert.IsType<ECPropertyMap>(column[0].BrokenObject);
+
+            structure["SHOP"].Tables.Remove("CUSTOMER");
+            Dictionary<string, List<ValidationResult>> errors = new MappingValidator(structure, map).ValidateMapping();
+            Assert.Equal(ErrorLevel.Table, errors["Shop.01.00:CUSTOMER"][0].Level);
+            Assert.False(errors.ContainsKey("Shop.01.00:ORDERS_CUSTOMER"));
+
+            map.ClassMaps["Shop.01.00:ORDERS"].DatabaseName = "GONE";
+            ValidationResult database = Assert.Single(new MappingValidator(structure, map).ValidateClassMap(map.ClassMaps["Shop.01.00:ORDERS"]));
+            Assert.Equal(ErrorLevel.Database, database.Level);
+        }
+
+        [Fact]
+        public void ActualizerDeactivatesBrokenMapsAndFixerRepairsRenames()
+        {
+            DatabaseCollection structure = Structure();
+            ECSchemaMap map = new DBSchemaGenerator(structure, "Shop").SchemaMap;
+            structure["SHOP"].Tables["ORDERS"].Columns.Remove("AMOUNT");
+            structure["SHOP"].Tables.Remove("CUSTOMER");
+            List<string> deactivated = new List<string>();
+            MappingActualizer actualizer = new MappingActualizer(structure, map);
+            actualizer.OnDeactivateClassMapping += c => deactivated.Add(c.ECClassName);
+            actualizer.OnDeactivatePropertyMapping += (c, p) => deactivated.Add(c.ECClassName + "." + p.ECPropertyName);
+            actualizer.DeactivateInvalidMappings();
+            deactivated.Sort();
+            Assert.Equal(new[] { "CUSTOMER", "ORDERS.AMOUNT" }, deactivated.ToArray());
+            Assert.Equal(States.Active, map.ClassMaps["Shop.01.00:ORDERS"].State);
+
+            DatabaseCollection renamed = Structure();
+            ECSchemaMap renamedMap = new DBSchemaGenerator(renamed, "Shop").SchemaMap;
+            renamed["SHOP"].Tables["ORDERS"].Name = "ORDER_LINES";
+            renamed["SHOP"].Tables["CUSTOMER"].Columns["NAME"].Name = "FULL_NAME";
+            Assert.NotEmpty(new MappingValidator(renamed, renamedMap).ValidateMapping());
+            MappingFixer fixer = new MappingFixer(renamed, renamedMap);
+            fixer.FixTableName("SHOP", "ORDERS", "ORDER_LINES");
+            fixer.FixColumnName("SHOP", "CUSTOMER", "NAME", "FULL_NAME");
+            Assert.Empty(new MappingValidator(renamed, renamedMap).ValidateMapping());
+        }
+
+        [Fact]
+        public void PickerListsTheMappingsOfTheSelectedSchema()
+        {
+            DBSchemaGenerator generator = new DBSchemaGenerator(Structure(), "Shop");
+            generator.SaveSchemaByDefaultPath();
+            generator.SaveMappingByDefaultPath();
+            using (System.Windows.Forms.Form dialog = new System.Windows.Forms.Form())
+            {
+                OpenMappingControl picker = new OpenMappingControl();
+                dialog.Controls.Add(picker);
+                dialog.Show();
+                picker.SelectedSchemaName = "Shop.01.00";
+                Assert.Equal("SampleApplication", picker.SelectedTargetApplication);
+                Assert.Equal(new[] { "Shop.01.00_SampleApplication.01.00" }, ToArray(picker.AvailableMappings));
+                Assert.Equal("Shop.01.00_SampleApplication.01.00", picker.SelectedMapping);
+            }
+        }
+
+        private static string[] ToArray(System.Collections.Specialized.StringCollection strings)
+        {
+            string[] array = new string[strings.Count];
+            strings.CopyTo(array, 0);
+            return array;
+        }
+    }
+}
