@@ -1,0 +1,34 @@
+// Stand-in ADO.NET provider for job 6b: opens a real SQLite file through Mono.Data.Sqlite and answers
+// the schema collections (Tables, Columns, Indexes, PrimaryKeys, ForeignKeys, Views) in the OLE DB
+// shape that DBSchemaProvider's generic path reads, from SQLite's own catalog. Registered by name in
+// the <system.data><DbProviderFactories> section of the program's app.config.
+using System.Data.Common;
+using Mono.Data.Sqlite;
+
+namespace OleDbSchemaSqlite
+{
+    public sealed class OleDbSchemaSqliteFactory : DbProviderFactory
+    {
+        public static readonly OleDbSchemaSqliteFactory Instance = new OleDbSchemaSqliteFactory();
+
+        public override DbConnection CreateConnection()
+        {
+            return new OleDbSchemaSqliteConnection();
+        }
+
+        public override DbConnectionStringBuilder CreateConnectionStringBuilder()
+        {
+            return new SqliteConnectionStringBuilder();
+        }
+
+        public override DbCommand CreateCommand()
+        {
+            return new SqliteCommand();
+        }
+
+        public override DbParameter CreateParameter()
+        {
+            return new SqliteParameter();
+        }
+    }
+}
