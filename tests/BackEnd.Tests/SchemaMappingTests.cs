@@ -168,20 +168,33 @@ namespace BackEnd.Tests
         }
 
         [Fact]
-        public void ActualizerDeactivatesBrokenMapsAndFixerRepairsRenames()
+        public void ActualizerFollowsTheLiveDatabaseAndFixerRepairsRenames()
         {
-            DatabaseCollection structure = Structure();
+            // 7c: a mapping generated from a live SQLite database, whose table then loses a column.
+            string file = Path.Combine(m_folder, "shop.sqlite");
+            string connectionString = "Data Source=" + file + ";Provider Name=SQLite (OLE DB schema stand-in)";
+            Execute(file, "create table CUSTOMER (ID integer primary key, NAME text, CITY text)");
+            DatabaseCollection structure = new DatabaseCollection();
+            Database live = structure.Add("SHOP");
+            new DBSchemaProvider(connectionString).LoadDatabase(live, true);
+            live.ConnectionString = connectionString;
             ECSchemaMap map = new DBSchemaGenerator(structure, "Shop").SchemaMap;
-            structure["SHOP"].Tables["ORDERS"].Columns.Remove("AMOUNT");
-            structure["SHOP"].Tables.Remove("CUSTOMER");
-            List<string> deactivated = new List<string>();
+            Execute(file, "alter table CUSTOMER drop column CITY");
+
             MappingActualizer actualizer = new MappingActualizer(structure, map);
+            actualizer.RefreshDatabaseStructure((classMap, table, pattern) => new[] { table });
+            Assert.Equal(new[] { "ID", "NAME" }, live.Tables["CUSTOMER"].Columns.Names.ToArray());
+            List<string> deactivated = new List<string>();
             actualizer.OnDeactivateClassMapping += c => deactivated.Add(c.ECClassName);
             actualizer.OnDeactivatePropertyMapping += (c, p) => deactivated.Add(c.ECClassName + "." + p.ECPropertyName);
             actualizer.DeactivateInvalidMappings();
-            deactivated.Sort();
-            Assert.Equal(new[] { "CUSTOMER", "ORDERS.AMOUNT" }, deactivated.ToArray());
-            Assert.Equal(States.Active, map.ClassMaps["Shop.01.00:ORDERS"].State);
+            Assert.Equal(new[] { "CUSTOMER.CITY" }, deactivated.ToArray());
+            Assert.Equal(States.Active, map.ClassMaps["Shop.01.00:CUSTOMER"].State);
+
+            Execute(file, "drop table CUSTOMER");
+            actualizer.RefreshDatabaseStructure((classMap, table, pattern) => new[] { table });
+            actualizer.DeactivateInvalidMappings();
+            Assert.Equal(States.Inactive, map.ClassMaps["Shop.01.00:CUSTOMER"].State);
 
             DatabaseCollection renamed = Structure();
             ECSchemaMap renamedMap = new DBSchemaGenerator(renamed, "Shop").SchemaMap;
@@ -209,6 +222,15 @@ namespace BackEnd.Tests
                 Assert.Equal("SampleApplication", picker.SelectedTargetApplication);
                 Assert.Equal(new[] { "Shop.01.00_SampleApplication.01.00" }, ToArray(picker.AvailableMappings));
                 Assert.Equal("Shop.01.00_SampleApplication.01.00", picker.SelectedMapping);
+            }
+        }
+
+        private static void Execute(string file, string sql)
+        {
+            using (Mono.Data.Sqlite.SqliteConnection connection = new Mono.Data.Sqlite.SqliteConnection("Data Source=" + file))
+            {
+                connection.Open();
+                new Mono.Data.Sqlite.SqliteCommand(sql, connection).ExecuteNonQuery();
             }
         }
 
