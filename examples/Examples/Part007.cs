@@ -5,10 +5,11 @@ using System.Windows.Forms;
 using Bentley.EC.DBStructure;
 using Bentley.EC.SchemaMapping;
 using Bentley.ECObjects.Schema;
+using Mono.Data.Sqlite;
 
 namespace Examples
 {
-    /// <summary>007: generates an EC schema and its mapping from a database structure into the last folder of
+    /// <summary>007: generates an EC schema and its mapping from the structure of a SQLite database into the last folder of
     /// ECSCHEMA_PATH (a temporary folder when unset), lists and loads it through MappingManager, validates it,
     /// and with "show" opens the mapping picker (OpenMappingControl) on a form.</summary>
     public static class Part007
@@ -21,10 +22,12 @@ namespace Examples
                 schemaPath = Path.Combine(Path.GetTempPath(), "Part007");
                 Environment.SetEnvironmentVariable("ECSCHEMA_PATH", schemaPath);
             }
-            Directory.CreateDirectory(schemaPath.Substring(schemaPath.LastIndexOf(';') + 1));
+            string folder = schemaPath.Substring(schemaPath.LastIndexOf(';') + 1);
+            Directory.CreateDirectory(folder);
             Console.WriteLine("ECSCHEMA_PATH={0}", schemaPath);
 
-            DBSchemaGenerator generator = new DBSchemaGenerator(DemoStructure(), "Demo");
+            string file = Array.Find(args, a => a != "show");
+            DBSchemaGenerator generator = new DBSchemaGenerator(LoadStructure(file, folder), "Demo");
             foreach (IECClass ecClass in generator.Schema.GetClasses())
                 Console.WriteLine("{0} {1}: {2}", ecClass is IECRelationshipClass ? "relationship" : "class", ecClass.Name,
                     string.Join(", ", new List<IECProperty>(ecClass).ConvertAll(p => p.Name + ":" + p.Type.Name)));
@@ -32,8 +35,10 @@ namespace Examples
             generator.SaveMappingByDefaultPath();
             Bentley.ECObjects.ECObjects.AddSchemaLocater(new Bentley.ECObjects.XML.SchemaFileLocater());
             IECSchema readBack = Bentley.ECObjects.ECObjects.LocateSchema("Demo.01.00", Bentley.ECObjects.SchemaMatchType.Identical, null, null);
-            Console.WriteLine("schema read back: {0} classes, relationship {1} -> {2}", readBack.GetClasses().Length,
-                ((IECRelationshipClass)readBack["ORDERS_CUSTOMER"]).Source.Classes[0].Name, ((IECRelationshipClass)readBack["ORDERS_CUSTOMER"]).Target.Classes[0].Name);
+            foreach (IECClass ecClass in readBack.GetClasses())
+                Console.WriteLine("schema read back: {0} {1}", ecClass.Name, ecClass is IECRelationshipClass
+                    ? ((IECRelationshipClass)ecClass).Source.Classes[0].Name + " -> " + ((IECRelationshipClass)ecClass).Target.Classes[0].Name
+                    : new List<IECProperty>(ecClass).Count + " properties");
 
             MappingManager manager = MappingManager.Instance;
             foreach (string schema in manager.GetMappedSchemas())
@@ -66,27 +71,28 @@ namespace Examples
             return errors.Count == 0 ? 0 : 1;
         }
 
-        /// <summary>CUSTOMER(ID, NAME, CITY) and ORDERS(ID, CUSTOMER_ID, AMOUNT, ORDERED) with ORDERS.CUSTOMER_ID -> CUSTOMER.ID.</summary>
-        private static DatabaseCollection DemoStructure()
+        /// <summary>Loads the structure of the SQLite database file through 006's DBSchemaProvider; without a file,
+        /// first makes one with CUSTOMER(ID, NAME, CITY) and ORDERS(ID, CUSTOMER_ID, AMOUNT, ORDERED) -> CUSTOMER.</summary>
+        private static DatabaseCollection LoadStructure(string file, string folder)
         {
+            if (file == null)
+            {
+                file = Path.Combine(folder, "demo.sqlite");
+                File.Delete(file);
+                using (SqliteConnection connection = new SqliteConnection("Data Source=" + file))
+                {
+                    connection.Open();
+                    new SqliteCommand("create table CUSTOMER (ID integer primary key, NAME varchar(60), CITY varchar(40));" +
+                        "create table ORDERS (ID integer primary key, CUSTOMER_ID integer references CUSTOMER (ID), AMOUNT double, ORDERED datetime)",
+                        connection).ExecuteNonQuery();
+                }
+            }
+            Console.WriteLine("database structure from {0}", file);
             DatabaseCollection databases = new DatabaseCollection();
             Database database = databases.Add("DEMO");
-            Table customer = database.Tables.Add("CUSTOMER");
-            AddColumns(customer, "ID", "Int32", "NAME", "String", "CITY", "String");
-            Table orders = database.Tables.Add("ORDERS");
-            AddColumns(orders, "ID", "Int32", "CUSTOMER_ID", "Int32", "AMOUNT", "Double", "ORDERED", "DateTime");
-            ForeignKey fk = orders.ForeignKeys.Add("ORDERS_CUSTOMER", "CUSTOMER");
-            fk.Columns.Add(orders.Columns["CUSTOMER_ID"]);
-            fk.ParentColumns.Add(customer.Columns["ID"]);
+            database.ConnectionString = "Data Source=" + file + ";Provider Name=SQLite (OLE DB schema stand-in)";
+            new DBSchemaProvider(database.ConnectionString).LoadDatabase(database, true);
             return databases;
-        }
-
-        private static void AddColumns(Table table, params string[] namesAndTypes)
-        {
-            for (int i = 0; i < namesAndTypes.Length; i += 2)
-                table.Columns.Add(namesAndTypes[i]).Type.DbTypeStr = namesAndTypes[i + 1];
-            table.CreatePrimaryKey("PK_" + table.Name);
-            table.PrimaryKey.Columns.Add(table.Columns["ID"]);
         }
 
         private static string ToXml(ECSchemaMap map)
