@@ -4,6 +4,7 @@ using System.Globalization;
 using System.Runtime.Serialization;
 using System.Text;
 using Bentley.EC.DBStructure;
+using Bentley.EC.Persistence.Query;
 
 namespace Bentley.EC.SchemaMapping.SQLBuilder
     {
@@ -35,6 +36,10 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
     /// <summary>Rewrites the WHERE clause of a SELECT or COUNT before it is turned into SQL.</summary>
     [CLSCompliant (false)]
     public delegate TokenSequence ModifyTokenSequence (ECClassMap classMap, TokenSequence whereTokenSequence);
+
+    /// <summary>Turns a where criterion that the query layer does not know into tokens (the host's own criteria).</summary>
+    [CLSCompliant (false)]
+    public delegate TokenSequence ModifyWhereClause (WhereCriterion whereCriterion, ECQuery ecQuery);
 
     /// <summary>Thrown when a statement cannot be built from a class map and the tokens given.</summary>
     [Serializable]
