@@ -94,7 +94,8 @@ namespace BackEnd.Tests
             string name = "Shop.01.00_SampleApplication.01.00";
             Assert.Equal(new[] { name }, ToArray(manager.GetMappings("Shop.01.00", "SampleApplication")));
             Assert.Contains("Shop.01.00", ToArray(manager.GetMappedSchemas()));
-            Assert.Throws<Exception>(() => manager.CreateMapping("Shop.01.00", "SampleApplication", "1.0"));
+            Exception duplicate = Assert.Throws<Exception>(() => manager.CreateMapping("Shop.01.00", "SampleApplication", "1.0"));
+            Assert.Equal("Mapping with the name \"" + name + "\" already exists.", duplicate.Message);
 
             ECSchemaMap loaded;
             DatabaseCollection loadedStructure = new DatabaseCollection();
