@@ -51,7 +51,9 @@ namespace Bentley.EC.DBStructure.Controls
                     return;
                 if (value.Table != null)
                 {
-                    namedObjectEditControl.ValidationCollection = value is PrimaryKey ? (NamedObjectCollection)value.Table.PrimaryKeys : value.Table.Indexes;
+                    // A new primary key replaces the table's one under the same name, so only index
+                    // names are checked against their siblings.
+                    namedObjectEditControl.ValidationCollection = value is PrimaryKey ? null : value.Table.Indexes;
                     columnsList.AddTable(value.Table);
                     foreach (Column column in value.Columns)
                         columnsList.SetCheckState(column, true);
