@@ -98,15 +98,12 @@ namespace Bentley.Connect.Client.Installer.Extensions
             LogMessage(LogLevel.Standard, "Launch Actions \n{0}", sb.ToString());
 
             // only launch the post install app block when install or repair or upgrade or modify. Otherwise do not
-            if (action == WixInstallBA.WixInstallBA.SetupModel.PlannedAction ||
-                action == LaunchAction.Install || // install
+            if (action == LaunchAction.Install || // install
                 action == LaunchAction.Modify || // modify
                 action == LaunchAction.Repair || // repair
                 action == LaunchAction.UpdateReplace || // upgrade
                 action == LaunchAction.UpdateReplaceEmbedded)
             {
-                // The first condition compares the planned action with itself, so this branch is
-                // always taken and the else branch never runs.
                 LogMessage(LogLevel.Standard, "Action sufficient to launch post install apps. Calling launch method...");
                 LaunchPostInstallApplication();
             }
