@@ -88,7 +88,7 @@ namespace Bentley.EC.DBStructure
 
         /// <summary>
         /// The provider named by the hint; without a hint, the one whose keys the string uses
-        /// (Provider: OLE DB, Driver or Dsn: ODBC), else the first one listed.
+        /// (Provider: OLE DB, Driver or Dsn: ODBC, else SqlClient), else the first one listed.
         /// </summary>
         public string DetermineProviderName(string connectionString)
         {
@@ -101,16 +101,18 @@ namespace Bentley.EC.DBStructure
                     throw new ArgumentException(string.Format(LocalizedStrings.Provider0IsNotAvailable, value));
                 return value.ToString();
             }
-            string invariant = null;
+            string invariant = "System.Data.SqlClient";
             if (builder.ContainsKey("Provider"))
                 invariant = "System.Data.OleDb";
             else if (builder.ContainsKey("Driver") || builder.ContainsKey("Dsn"))
                 invariant = "System.Data.Odbc";
             foreach (KeyValuePair<string, DbProviderFactory> pair in AvailableProviderFactories)
             {
-                if (invariant == null || pair.Value.GetType().Namespace == invariant)
+                if (pair.Value.GetType().Namespace == invariant)
                     return pair.Key;
             }
+            foreach (string name in AvailableProviderFactories.Keys)
+                return name;
             throw new ArgumentException(string.Format(LocalizedStrings.Provider0IsNotAvailable, invariant));
         }
 
