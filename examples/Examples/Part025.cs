@@ -122,8 +122,11 @@ namespace Examples
                 {
                     foreach (ToolStripItem item in menu.DropDownItems)
                     {
-                        ToolStripComboBox combo = item as ToolStripComboBox;
-                        Console.WriteLine("reader menu: {0}{1}", item.Text, combo != null ? string.Join("; ", combo.Items.Cast<object>()) : "");
+                        string text = item is ToolStripComboBox ? string.Join("; ", ((ToolStripComboBox)item).Items.Cast<object>()) : item.Text;
+                        if (text.Length > 0)
+                        {
+                            Console.WriteLine("reader menu: " + text);
+                        }
                     }
                     menu.ShowDropDown();
                     opened = menu;
