@@ -41,9 +41,6 @@ namespace Bentley.RSS
     /// </summary>
     public class OpmlHead
     {
-        [XmlElement("title")]
-        public string Title;
-
         [XmlElement("dateModified")]
         public DateTime ModifiedTime;
     }

@@ -11,9 +11,6 @@ namespace Bentley.RSS
     [XmlRoot("rss")]
     public class RSSXML
     {
-        [XmlAttribute("version")]
-        public string Version = "2.0";
-
         [XmlElement("channel")]
         public RSSChannel Channel;
     }
@@ -23,10 +20,6 @@ namespace Bentley.RSS
     /// </summary>
     public class RSSChannel
     {
-        public string title;
-        public string link;
-        public string description;
-
         [XmlElement("item")]
         public List<RSSItem> Items = new List<RSSItem>();
     }
