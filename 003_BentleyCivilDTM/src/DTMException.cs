@@ -46,5 +46,18 @@ namespace Bentley.Civil.DTM
             get { return m_errorNumber; }
         }
 
+        /// <summary>
+        /// Throws a DTMException with the terrain engine's last error when a native call returned a
+        /// status other than 0.
+        /// </summary>
+        /// <param name="errorStatus">Status returned by the native call</param>
+        internal static void CheckForErrorStatus(int errorStatus)
+        {
+            if (errorStatus != 0)
+            {
+                throw ThrowingPolicy.Apply(new DTMException(errorStatus, NativeDTMInterop.DTMGetLastErrorNumber(), NativeDTMInterop.DTMGetLastErrorMessage()));
+            }
+        }
+
     }
 }
