@@ -20,8 +20,7 @@ namespace Bentley.Civil.LandXml.Unmanaged
 		/// </summary>
 		/// <param name="hResult"></param>
 		/// <returns></returns>
-		[DllImport(@"norvarenDTMLandXml.2.0.dll", EntryPoint = "GeopakComCW_IsFailure")]
-		internal extern static uint Failed (int hResult);
+		internal static uint Failed (int hResult) { return LandXmlNative.Exports.IsFailure(hResult); }
 		/// <summary>
 		/// Check the HRESULT and throw exception accordingly
 		/// </summary>
@@ -49,8 +48,7 @@ namespace Bentley.Civil.LandXml.Unmanaged
 		/// <param name="version"></param>
 		/// <param name="isMetric"></param>
 		/// <returns></returns>
-		[DllImport(@"norvarenDTMLandXml.2.0.dll", EntryPoint = "_DTM_exportLandXmlFile")]
-		internal extern static int do_exportDtmToFile(
+		internal static int do_exportDtmToFile(
 			IntPtr	self,
 			[MarshalAs(UnmanagedType.LPWStr)]
 			string	dtmName,
@@ -64,29 +62,27 @@ namespace Bentley.Civil.LandXml.Unmanaged
 			string	version,
 			bool	isMetric,
 		out Int32 errorId
-			);
+			) { return LandXmlNative.Exports.ExportLandXmlFile(self, dtmName, fileName, projectName, projectDescr, version, isMetric, out errorId); }
 
 		/// <summary>
 		/// Browse the surfaces of a landxml file, calling the handler for each of them
 		/// </summary>
-		[DllImport(@"norvarenDTMLandXml.2.0.dll", EntryPoint = "_LANDXML_browseSurface")]
-		internal extern static int do_browseSurfaces(
+		internal static int do_browseSurfaces(
 			string	fileName,
 			USurfaceBrowsing	hdlP,
 			out Int32 errorId
-			);
+			) { return LandXmlNative.Exports.BrowseSurface(fileName, (p, n) => hdlP(p, n), out errorId); }
 
 		/// <summary>
 		/// Browse the surfaces of a landxml file, asking the import handler
 		/// whether each surface should be imported
 		/// </summary>
-		[DllImport(@"norvarenDTMLandXml.2.0.dll", EntryPoint = "_LANDXML_browseSurfaceImport")]
-		internal extern static int do_browseSurfacesImport(
+		internal static int do_browseSurfacesImport(
 			string	fileName,
 			USurfaceBrowsing	hdlP,
 			USurfaceBrowsingImport	hdlImportP,
 			out Int32 errorId
-			);
+			) { return LandXmlNative.Exports.BrowseSurfaceImport(fileName, (p, n) => hdlP(p, n), n => hdlImportP(n), out errorId); }
 
 		internal static void ExportDtmToFile(DTM.DTM exportedDtm,string fileName, 
 			string projectName, string projectDescr, string version, bool isMetric)
