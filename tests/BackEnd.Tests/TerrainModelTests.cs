@@ -1,0 +1,166 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using Bentley.Civil.DTM;
+using Bentley.Geometry;
+using Xunit;
+
+namespace BackEnd.Tests
+{
+    public class TerrainModelTests
+    {
+        /// <summary>A 10 x 10 square with its centre raised: four triangles around the centre.</summary>
+        internal static DTM Square()
+        {
+            DTM dtm = new DTM();
+            dtm.AddPoints(new[] { new DPoint3d(0, 0, 1), new DPoint3d(10, 0, 2), new DPoint3d(10, 10, 3), new DPoint3d(0, 10, 4), new DPoint3d(5, 5, 9) });
+            return dtm;
+        }
+
+        static List<DPoint3d[]> Triangles(DTM dtm)
+        {
+            List<DPoint3d[]> triangles = new List<DPoint3d[]>();
+            dtm.BrowseTriangles(new TrianglesBrowsingCriteria(), (type, points, arg) => { triangles.Add(points); return true; }, null);
+            return triangles;
+        }
+
+        internal static string WriteFile(string name, params string[] lines)
+        {
+            string path = Path.Combine(Path.GetTempPath(), "backend-tests-" + name);
+            File.WriteAllLines(path, lines);
+            return path;
+        }
+
+        [Fact]
+        public void PointsAndFeaturesTriangulateWithCounts()
+        {
+            DTM dtm = Square();
+            dtm.AddLinearFeature(new[] { new DPoint3d(0, 0, 1), new DPoint3d(10, 10, 3) }, DTMFeatureType.Breakline);
+            dtm.AddPointFeature(new DPoint3d(8, 2, 5), 7);
+            Assert.False(dtm.CheckTriangulation());
+            Assert.Equal(8, dtm.VerticesCount);
+
+            Assert.True(dtm.Triangulate().Success);
+            dtm.CheckIsTriangulated();
+            Assert.True(dtm.CheckTriangulation());
+            Assert.Equal(6, dtm.VerticesCount);
+            Assert.Equal(6, dtm.TrianglesCount);
+            Assert.Equal(11, dtm.LinesCount);
+            Assert.Equal(2, dtm.FeaturesCount);
+            Assert.Equal(1, dtm.BreakLinesCount);
+            // The breakline from (0,0) to (10,10) passes the centre (5,5), so no triangle crosses it.
+            Assert.DoesNotContain(Triangles(dtm), t => (t[0].x - t[0].y) * (t[1].x - t[1].y) < 0 || (t[1].x - t[1].y) * (t[2].x - t[2].y) < 0 || (t[0].x - t[0].y) * (t[2].x - t[2].y) < 0);
+        }
+
+        [Fact]
+        public void VoidCutsItsTrianglesOut()
+        {
+            DTM dtm = Square();
+            dtm.AddLinearFeature(new[] { new DPoint3d(4, 4, 0), new DPoint3d(6, 4, 0), new DPoint3d(6, 6, 0), new DPoint3d(4, 6, 0) }, DTMFeatureType.Void);
+            dtm.Triangulate();
+            Assert.Equal(1, dtm.VoidsCount);
+            Assert.DoesNotContain(Triangles(dtm), t => Math.Abs((t[0].x + t[1].x + t[2].x) / 3 - 5) < 1 && Math.Abs((t[0].y + t[1].y + t[2].y) / 3 - 5) < 1);
+        }
+
+        [Fact]
+        public void TooFewPointsDoNotTriangulate()
+        {
+            DTM dtm = new DTM();
+            dtm.AddPoints(new[] { new DPoint3d(0, 0, 0), new DPoint3d(1, 0, 0) });
+            DTMException error = Assert.Throws<DTMException>(() => dtm.Triangulate());
+            Assert.Contains("Too few points", error.Message);
+            Assert.Throws<DTMException>(() => dtm.CheckIsTriangulated());
+
+            dtm.AddPoint(new DPoint3d(2, 0, 0));
+            Assert.Throws<DTMException>(() => dtm.Triangulate());
+        }
+
+        [Fact]
+        public void XyzFileImports()
+        {
+            string file = WriteFile("import.xyz", "0 0 100", "10,0,101", "", "10\t10\t102", "0;10;103;extra");
+            DTM dtm = DTM.ImportFromXyzFile(file);
+            Assert.Equal(4, dtm.VerticesCount);
+            dtm.Triangulate();
+            Assert.Equal(2, dtm.TrianglesCount);
+        }
+
+        [Fact]
+        public void MalformedOrMissingXyzFileThrows()
+        {
+            string file = WriteFile("malformed.xyz", "0 0 100", "10 0", "10 10 102");
+            DTMException error = Assert.Throws<DTMException>(() => DTM.ImportFromXyzFile(file));
+            Assert.Contains("line 2", error.Message);
+            Assert.Throws<DTMException>(() => DTM.ImportFromXyzFile(file + ".missing"));
+        }
+
+        [Fact]
+        public void DeleteFeatureRemoveHullAndPurge()
+        {
+            DTM dtm = Square();
+            DTMFeatureId breakline = dtm.AddLinearFeature(new[] { new DPoint3d(0, 0, 1), new DPoint3d(10, 10, 3) }, DTMFeatureType.Breakline);
+            dtm.AddLinearFeature(new[] { new DPoint3d(1, 1, 0), new DPoint3d(9, 1, 0), new DPoint3d(9, 9, 0), new DPoint3d(1, 9, 0) }, DTMFeatureType.Hull);
+            dtm.Triangulate();
+            Assert.DoesNotContain(Triangles(dtm), t => Array.Exists(t, p => p.x == 0 && p.y == 0));
+
+            dtm.DeleteFeatureById(breakline);
+            Assert.Equal(1, dtm.FeaturesCount);
+            Assert.Equal(0, dtm.BreakLinesCount);
+            Assert.Throws<DTMException>(() => dtm.DeleteFeatureById(breakline));
+            dtm.PurgeDTM(DTMPurgeFlags.RemoveDeletedFeatures);
+
+            dtm.RemoveHull();
+            Assert.Equal(0, dtm.FeaturesCount);
+            dtm.Triangulate();
+            Assert.Equal(5, dtm.VerticesCount);
+            Assert.Equal(4, dtm.TrianglesCount);
+            Assert.Contains(Triangles(dtm), t => Array.Exists(t, p => p.x == 0 && p.y == 0));
+        }
+
+        [Fact]
+        public void RemoveNonFeatureHullLinesKeepsFeatureEdges()
+        {
+            DTM dtm = Square();
+            dtm.AddLinearFeature(new[] { new DPoint3d(0, 0, 1), new DPoint3d(10, 0, 2) }, DTMFeatureType.Breakline);
+            dtm.Triangulate();
+            dtm.RemoveNoneFeatureHullLines();
+            Assert.Equal(1, dtm.TrianglesCount);
+            Assert.Contains(Triangles(dtm), t => t[0].y == 0 && t[1].y == 0 || t[1].y == 0 && t[2].y == 0 || t[0].y == 0 && t[2].y == 0);
+        }
+
+        [Fact]
+        public void OffsetAndUnitsChangeEveryPoint()
+        {
+            DTM dtm = Square();
+            dtm.Triangulate();
+            dtm.OffsetDeltaElevation(1);
+            dtm.ConvertUnits(2, 10);
+            List<DPoint3d[]> triangles = Triangles(dtm);
+            Assert.Contains(triangles, t => Array.Exists(t, p => p.x == 10 && p.y == 10 && p.z == 100));
+            Assert.Contains(triangles, t => Array.Exists(t, p => p.x == 20 && p.y == 20 && p.z == 40));
+            Assert.Throws<DTMException>(() => dtm.ConvertUnits(0, 1));
+        }
+
+        [Fact]
+        public void MergeNeedsTriangulatedModelsAppendDoesNot()
+        {
+            DTM dtm = Square();
+            DTM other = new DTM();
+            other.AddPoints(new[] { new DPoint3d(20, 0, 0), new DPoint3d(30, 0, 0), new DPoint3d(25, 10, 0) });
+            Assert.Throws<DTMException>(() => dtm.Merge(other));
+            dtm.Triangulate();
+            Assert.Throws<DTMException>(() => dtm.Merge(other));
+            Assert.Throws<ArgumentNullException>(() => dtm.Merge(null));
+
+            other.Triangulate();
+            dtm.Merge(other);
+            Assert.True(dtm.CheckTriangulation());
+            Assert.Equal(8, dtm.VerticesCount);
+
+            dtm.Append(other);
+            Assert.False(dtm.CheckTriangulation());
+            dtm.Triangulate();
+            Assert.Equal(8, dtm.VerticesCount);
+        }
+    }
+}
