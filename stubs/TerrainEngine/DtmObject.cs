@@ -235,14 +235,32 @@ namespace TerrainEngine
                 constraints.Add(factory.CreateLineString(coordinates));
             }
 
+            // Points closer than the point tolerance (looked up in cells of that size) count once.
             Dictionary<Tuple<double, double>, int> index = new Dictionary<Tuple<double, double>, int>();
+            Dictionary<Tuple<long, long>, List<int>> cells = new Dictionary<Tuple<long, long>, List<int>>();
             List<_dPoint3d> vertices = new List<_dPoint3d>();
             foreach (Coordinate c in sites)
             {
-                Tuple<double, double> key = Tuple.Create(c.X, c.Y);
-                if (!index.ContainsKey(key) && !vertices.Any(v => Math.Abs(v.x - c.X) <= PointTolerance && Math.Abs(v.y - c.Y) <= PointTolerance))
+                long cx = (long)Math.Floor(c.X / PointTolerance), cy = (long)Math.Floor(c.Y / PointTolerance);
+                bool near = false;
+                for (long i = cx - 1; i <= cx + 1 && !near; i++)
                 {
-                    index[key] = vertices.Count;
+                    for (long j = cy - 1; j <= cy + 1 && !near; j++)
+                    {
+                        List<int> cell;
+                        near = cells.TryGetValue(Tuple.Create(i, j), out cell)
+                            && cell.Any(v => Math.Abs(vertices[v].x - c.X) <= PointTolerance && Math.Abs(vertices[v].y - c.Y) <= PointTolerance);
+                    }
+                }
+                if (!near)
+                {
+                    Tuple<long, long> key = Tuple.Create(cx, cy);
+                    if (!cells.ContainsKey(key))
+                    {
+                        cells[key] = new List<int>();
+                    }
+                    cells[key].Add(vertices.Count);
+                    index[Tuple.Create(c.X, c.Y)] = vertices.Count;
                     vertices.Add(new _dPoint3d { x = c.X, y = c.Y, z = c.Z });
                 }
             }
@@ -268,6 +286,8 @@ namespace TerrainEngine
                 triangles = builder.GetTriangles(factory);
             }
 
+            Dictionary<int, List<Polygon>> areas = LiveFeatures.Where(f => f.IsArea && !f.HasError)
+                .GroupBy(f => f.Type).ToDictionary(g => g.Key, g => g.Select(f => Area(factory, f)).ToList());
             List<int[]> faces = new List<int[]>();
             for (int i = 0; i < triangles.NumGeometries; i++)
             {
@@ -287,7 +307,7 @@ namespace TerrainEngine
                 {
                     int swap = face[1]; face[1] = face[2]; face[2] = swap;
                 }
-                if (!IsCutOut(factory, Centroid(vertices, face)))
+                if (!IsCutOut(factory, areas, Centroid(vertices, face)))
                 {
                     faces.Add(face);
                 }
@@ -340,13 +360,12 @@ namespace TerrainEngine
             return false;
         }
 
-        bool IsCutOut(GeometryFactory factory, Coordinate centroid)
+        /// <summary>Outside the hull (when there is one), or inside a void or hole and not on an island in it.</summary>
+        static bool IsCutOut(GeometryFactory factory, Dictionary<int, List<Polygon>> areas, Coordinate centroid)
         {
             Point point = factory.CreatePoint(centroid);
-            Func<int, bool> inside = type => LiveFeatures.Where(f => f.Type == type && !f.HasError)
-                .Any(f => Area(factory, f).Contains(point));
-            bool hasHull = LiveFeatures.Any(f => f.Type == Hull && !f.HasError);
-            return (hasHull && !inside(Hull)) || ((inside(Void) || inside(Hole)) && !inside(Island));
+            Func<int, bool> inside = type => areas.ContainsKey(type) && areas[type].Any(a => a.Contains(point));
+            return (areas.ContainsKey(Hull) && !inside(Hull)) || ((inside(Void) || inside(Hole)) && !inside(Island));
         }
 
         static Polygon Area(GeometryFactory factory, DtmFeature feature)
