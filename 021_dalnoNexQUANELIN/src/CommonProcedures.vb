@@ -445,7 +445,7 @@ Friend Module CommonProcedures
         vasGridData = Nothing    ' Important code line
 
         With goBelleliaRulesData
-            vasGridData = Microsoft.VisualBasic.Compatibility.VB6.Support.CopyArray(.GridData.DataArray)
+            vasGridData = .GridData.DataArray.Clone()
             ' The array is indexed (column, row), so this is the highest row index. The loop below
             ' reads rows from 1.
             vlFieldCount = UBound(vasGridData, 2)
@@ -523,7 +523,7 @@ Friend Module CommonProcedures
             End If
             ' The edits above were made on a copy of the grid, so writing it back is what makes
             ' the POINT and PROJECT grid stamps take effect. Without this line they are lost.
-            .GridData.DataArray = Microsoft.VisualBasic.Compatibility.VB6.Support.CopyArray(vasGridData)
+            .GridData.DataArray = vasGridData.Clone()
         End With
 
     End Sub

@@ -209,7 +209,7 @@ TryExit:
                     If Not RequiredColumns Is Nothing Then
                         For Each sFieldname In RequiredColumns
                             If Not ProjectFieldExistsFnB(sTableName, sFieldname) Then
-                                myArray.Add("Table '" & dalnoNex.CommonProcedures.GetTableCaption(sTableName) & _
+                                myArray.Add("Table '" & CommonProcedures.GetTableCaption(sTableName) & _
                                             "' is missing column " & sFieldname)
                                 bIsValid = False
                             End If
@@ -224,8 +224,8 @@ TryExit:
 
             If bIsValid = False Then
                 ' ErrorMessage is set whether or not the dialog is suppressed.
-                dalnoNex.CommonProcedures.goBelleliaRulesData.ErrorMessage = "Project failed QUANELIN validation."
-                If dalnoNex.CommonProcedures.Settings.SuppressMessageBox Then
+                CommonProcedures.goBelleliaRulesData.ErrorMessage = "Project failed QUANELIN validation."
+                If CommonProcedures.Settings.SuppressMessageBox Then
                     'message has already been added to listbox
                 Else
                     fmMessages = New Dialogs.frmMessages

@@ -1,0 +1,185 @@
+Imports Microsoft.Office.Interop.Access.Dao
+Imports MathNet.Numerics.Distributions
+
+''' <summary>
+''' Builds one COUT row per contaminant, location, group, chemical group, test type and unit: the
+''' Grubbs test of the group's highest result, on the results (method Normal) or, when Shapiro-Wilk
+''' rejects normality, on their logs (method Lognormal). The outcome is Yes above the critical value
+''' at the level of significance, Maybe above the one at twice that level, No otherwise.
+''' </summary>
+Friend Class Outlier
+
+    Friend Const s_Table_COUT As String = "COUT"
+    Friend Const s_Method As String = "Method"
+    Friend Const s_SampleSize As String = "SampleSize"
+    Friend Const s_Mean As String = "Mean"
+    Friend Const s_StdDev As String = "StdDev"
+    Friend Const s_Maximum As String = "Maximum"
+    ''' <summary>Grubbs statistic of the maximum, and its critical values at the level and at twice the level.</summary>
+    Friend Const s_T As String = "T"
+    Friend Const s_TCrit As String = "TCrit"
+    Friend Const s_TCritMaybe As String = "TCritMaybe"
+    Friend Const s_Outlier As String = "Outlier"
+
+    Friend Const METHOD_NORMAL As String = "Normal"
+    Friend Const METHOD_LOGNORMAL As String = "Lognormal"
+
+    Friend Shared _Required_Columns() As String = {"ItemKey", "CLEA_LOCA", "CLEA_GPBY", "CLEA_CHGP", "CLEA_TTYP", "CNMT_UNIT",
+                                                   s_Method, s_SampleSize, s_Mean, s_StdDev, s_Maximum, s_T, s_TCrit, s_TCritMaybe, s_Outlier, "Remark"}
+
+    Private Shared Function SqlText(ByVal pvsValue As String) As String
+        Return Replace(pvsValue, "'", "''")
+    End Function
+
+    Private Shared Function KeySQL(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
+                                   ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
+                                   ByVal pvsType As String, ByVal pvsUnits As String) As String
+        Return " WHERE ItemKey = '" & SqlText(pvsContaminant) & "' AND CLEA_LOCA = '" & SqlText(pvsLocation) &
+            "' AND CLEA_GPBY = '" & SqlText(pvsGroupBy) & "' AND CLEA_CHGP = '" & SqlText(pvsChemGroup) &
+            "' AND CLEA_TTYP = '" & SqlText(pvsType) & "' AND CNMT_UNIT = '" & SqlText(pvsUnits) & "'" &
+            IIf(pvbIsProPlus, " AND belleLiaProjectID = " & pviProjectID.ToString, "")
+    End Function
+
+    ''' <summary>Removes every COUT row.</summary>
+    Friend Shared Sub ClearTable()
+        Try
+            goBelleliaRulesData.CurrentProject.Execute("DELETE * FROM " & s_Table_COUT, RecordsetOptionEnum.dbSeeChanges)
+        Catch ex As Exception
+            Throw New Exception("Error in Outlier.ClearTable:" & ex.Message)
+        End Try
+    End Sub
+
+    ''' <summary>Grubbs' one-sided critical value for the largest of n values at level alpha.</summary>
+    Friend Shared Function GrubbsCritical(ByVal n As Integer, ByVal alpha As Double) As Double
+        Dim t As Double = StudentT.InvCDF(0, 1, n - 2, 1 - alpha / n)
+        Return (n - 1) / Math.Sqrt(n) * Math.Sqrt(t * t / (n - 2 + t * t))
+    End Function
+
+    ''' <summary>
+    ''' Tests each group's maximum and writes COUT. A single step (pvbKeepRows) updates the rows of
+    ''' earlier steps in place; a full run starts from an empty table.
+    ''' </summary>
+    Friend Shared Sub Populate(ByVal pvbKeepRows As Boolean)
+        Dim rs As Recordset = Nothing
+        Try
+            If Not pvbKeepRows Then ClearTable()
+            rs = goBelleliaRulesData.CurrentProject.OpenRecordset(Analysis.CnmtStatsSQL(), RecordsetTypeEnum.dbOpenSnapshot)
+            Do While Not rs.EOF
+                Dim liProjectID As Integer = IIf(IsProPlusDatabase, rs.Fields("belleLiaProjectID").Value, 0)
+                Dim lsContaminant As String = "" & rs.Fields("ItemKey").Value.ToString
+                Dim lsLocation As String = "" & rs.Fields("HOLE_LOCA").Value.ToString
+                Dim lsGroupBy As String = "" & rs.Fields("CLEA_GPBY").Value.ToString
+                Dim lsChemGroup As String = "" & rs.Fields("AGSCH_Group").Value.ToString
+                Dim lsType As String = "" & rs.Fields("CNMT_TTYP").Value.ToString
+                Dim lsUnits As String = "" & rs.Fields("CNMT_UNIT").Value.ToString
+                Dim adX As Double() = Analysis.LoadX(IsProPlusDatabase, liProjectID, lsContaminant, lsLocation, lsGroupBy, lsChemGroup, lsType, lsUnits)
+                Dim lsMethod As String = METHOD_NORMAL
+                If adX.Length >= 3 And adX.Length <= 50 AndAlso Analysis.ShapiroWilk(adX) <= Analysis.dPP05V(adX.Length) Then
+                    lsMethod = METHOD_LOGNORMAL
+                    adX = Analysis.LoadLogX(IsProPlusDatabase, liProjectID, lsContaminant, lsLocation, lsGroupBy, lsChemGroup, lsType, lsUnits)
+                End If
+                Dim n As Integer = adX.Length
+                Dim ldMean As Double = Analysis.Mean(adX)
+                Dim ldStdDev As Double = Analysis.StandardDeviation(adX, ldMean)
+                Dim ldMax As Double = IIf(n > 0, adX.Max(), 0)
+                Dim ldT As Double = 0, ldCrit As Double = 0, ldCritMaybe As Double = 0
+                Dim lsOutlier As String = "No"
+                Dim lsRemark As String = ""
+                If n < 3 Then
+                    lsRemark = "Outlier test not run, n < 3."
+                ElseIf ldStdDev = 0 Then
+                    lsRemark = "Standard Deviation = zero"
+                Else
+                    ldT = (ldMax - ldMean) / ldStdDev
+                    ldCrit = GrubbsCritical(n, Settings.LevelOfSignificancePercent)
+                    ldCritMaybe = GrubbsCritical(n, 2 * Settings.LevelOfSignificancePercent)
+                    If ldT > ldCrit Then
+                        lsOutlier = "Yes"
+                    ElseIf ldT > ldCritMaybe Then
+                        lsOutlier = "Maybe"
+                    End If
+                End If
+                Dim lsKey As String = KeySQL(IsProPlusDatabase, liProjectID, lsContaminant, lsLocation, lsGroupBy, lsChemGroup, lsType, lsUnits)
+                goBelleliaRulesData.CurrentProject.Execute("DELETE * FROM " & s_Table_COUT & lsKey, RecordsetOptionEnum.dbSeeChanges)
+                goBelleliaRulesData.CurrentProject.Execute("INSERT INTO " & s_Table_COUT & " (" & IIf(IsProPlusDatabase, "belleLiaProjectID,", "") &
+                    "ItemKey,CLEA_LOCA,CLEA_GPBY,CLEA_CHGP,CLEA_TTYP,CNMT_UNIT," & String.Join(",", _Required_Columns.Skip(6)) & ") VALUES (" &
+                    IIf(IsProPlusDatabase, liProjectID.ToString & ",", "") & "'" & SqlText(lsContaminant) & "','" & SqlText(lsLocation) & "','" &
+                    SqlText(lsGroupBy) & "','" & SqlText(lsChemGroup) & "','" & SqlText(lsType) & "','" & SqlText(lsUnits) & "','" & lsMethod & "'," &
+                    n.ToString & "," & ldMean.ToString & "," & ldStdDev.ToString & "," & ldMax.ToString & "," & ldT.ToString & "," &
+                    ldCrit.ToString & "," & ldCritMaybe.ToString & ",'" & lsOutlier & "','" & SqlText(lsRemark) & "')", RecordsetOptionEnum.dbSeeChanges)
+                rs.MoveNext()
+            Loop
+        Catch ex As Exception
+            MessageBox.Show("Error in Outlier.Populate: " & ex.Message, "belleLia Contaminated Land Tool", MessageBoxButtons.OK, MessageBoxIcon.Error)
+        Finally
+            RecordsetClose(rs)
+        End Try
+    End Sub
+
+    ''' <summary>The method the group's outlier test used; Normal when the group has no COUT row.</summary>
+    Friend Shared Function OutlierMethod(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
+                                         ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
+                                         ByVal pvsType As String, ByVal pvsUnits As String) As String
+        Dim lsMethod As String = METHOD_NORMAL
+        Dim rs As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset("SELECT " & s_Method & " FROM " & s_Table_COUT &
+            KeySQL(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsChemGroup, pvsType, pvsUnits), RecordsetTypeEnum.dbOpenSnapshot)
+        If Not rs.EOF AndAlso Not IsDBNull(rs.Fields(0).Value) Then lsMethod = rs.Fields(0).Value.ToString
+        RecordsetClose(rs)
+        Return lsMethod
+    End Function
+
+    ''' <summary>
+    ''' The group's test: its statistic, the critical values at the level and at twice the level, and
+    ''' the outcome (Yes, Maybe, No; empty when the group has no COUT row).
+    ''' </summary>
+    Friend Shared Sub GetValues(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
+                                ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
+                                ByVal pvsType As String, ByVal pvsUnits As String,
+                                ByRef prdT As Double, ByRef prdTCrit As Double, ByRef prdTCritMaybe As Double, ByRef prsOutlier As String)
+        prdT = 0 : prdTCrit = 0 : prdTCritMaybe = 0 : prsOutlier = ""
+        Dim rs As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset("SELECT " & s_T & "," & s_TCrit & "," & s_TCritMaybe & "," & s_Outlier &
+            " FROM " & s_Table_COUT & KeySQL(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsChemGroup, pvsType, pvsUnits), RecordsetTypeEnum.dbOpenSnapshot)
+        If Not rs.EOF Then
+            prdT = CDbl(rs.Fields(s_T).Value)
+            prdTCrit = CDbl(rs.Fields(s_TCrit).Value)
+            prdTCritMaybe = CDbl(rs.Fields(s_TCritMaybe).Value)
+            prsOutlier = "" & rs.Fields(s_Outlier).Value.ToString
+        End If
+        RecordsetClose(rs)
+    End Sub
+
+    ''' <summary>Counts the group's results (excluded ones included) that meet the condition.</summary>
+    Private Shared Function GroupCount(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
+                                       ByVal pvsLocation As String, ByVal pvsGroupBy As String,
+                                       ByVal pvsType As String, ByVal pvsUnits As String, ByVal pvsCondition As String) As Integer
+        Dim rs As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset("SELECT COUNT(*) FROM (" &
+            Analysis.GroupSQL(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsType, pvsUnits, True) &
+            ") WHERE " & pvsCondition, RecordsetTypeEnum.dbOpenSnapshot)
+        GroupCount = CInt(rs.Fields(0).Value)
+        RecordsetClose(rs)
+    End Function
+
+    ''' <summary>Results of the group marked as outliers (Yes or Maybe).</summary>
+    Friend Shared Function OutlierCount(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
+                                        ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
+                                        ByVal pvsType As String, ByVal pvsUnits As String) As Integer
+        Return GroupCount(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsType, pvsUnits,
+                          "(CNMT_OUTR = 'Yes' OR CNMT_OUTR = 'Maybe')")
+    End Function
+
+    ''' <summary>Results of the group marked as outliers and excluded.</summary>
+    Friend Shared Function ExcludedOutlierCount(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
+                                                ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
+                                                ByVal pvsType As String, ByVal pvsUnits As String) As Integer
+        Return GroupCount(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsType, pvsUnits,
+                          "CNMT_EXOUT <> 0 AND (CNMT_OUTR = 'Yes' OR CNMT_OUTR = 'Maybe')")
+    End Function
+
+    ''' <summary>Results of the group excluded as outliers, whatever their mark now.</summary>
+    Friend Shared Function ExcludedCount(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
+                                         ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
+                                         ByVal pvsType As String, ByVal pvsUnits As String) As Integer
+        Return GroupCount(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsType, pvsUnits, "CNMT_EXOUT <> 0")
+    End Function
+
+End Class
