@@ -14,7 +14,7 @@ namespace Bentley.ECExchangeApplication.Controls
     // with the /str option, or rebuild your VS project.
     [global::System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "2.0.0.0")]
     [global::System.Diagnostics.DebuggerNonUserCodeAttribute()]
-    internal class LocalizedStrings
+    internal partial class LocalizedStrings
     {
         /// <summary>
         /// Built on the first read of ResourceManager and kept for the life of the process; every

@@ -113,15 +113,15 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             // Deleted 1, All 5.
             foreach (DiffNode node in SelectedNode.Nodes)
                 {
-                if ((node.Status & DiffStatus.Added) > 0)
+                if ((node.Status & DiffNodeStatus.Added) > 0)
                     {
                     countNew++;
                     }
-                else if ((node.Status & DiffStatus.Modified) > 0)
+                else if ((node.Status & DiffNodeStatus.Modified) > 0)
                     {
                     countModified++;
                     }
-                else if ((node.Status & DiffStatus.Missing) > 0)
+                else if ((node.Status & DiffNodeStatus.Missing) > 0)
                     {
                     countDeleted++;
                     }

@@ -673,7 +673,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
                         // IgnoreRules takes every key the validation saw, DeselectRelationships
                         // drops the hanging relationship keys, and any other resolution keeps the
                         // selection unchanged.
-                        if (HangingRelationshipErrorResolution.IgnoreRules == form.HangingRelationshipErrorResolution)
+                        if (HangingRelationshipErrorResolution.IgnoreErrors == form.HangingRelationshipErrorResolution)
                             checkedKeys = hangingRelationshipsValidationResults.GetAllKeys();
                         else if (HangingRelationshipErrorResolution.DeselectRelationships == form.HangingRelationshipErrorResolution)
                             checkedKeys = hangingRelationshipsValidationResults.GetWithoutHangingRelationshipKeys();
@@ -706,7 +706,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
                     form.ValidationResults = relationshipStrengthValidationResults;
                     if (DialogResult.OK == form.ShowDialog())
                         {
-                        if (RelationshipStrengthErrorResolution.IgnoreRules == form.Resolution)
+                        if (ErrorResolution.AcceptSelection == form.Resolution)
                             checkedKeys = relationshipStrengthValidationResults.GetAllKeys();
                         // Otherwise, keep checkedKeys as they are.
                         }
@@ -749,7 +749,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
                     form.ValidationResults = externValidationResults;
                     if (DialogResult.OK == form.ShowDialog())
                         {
-                        if (ExternValidationErrorResolution.IgnoreRules == form.Resolution)
+                        if (ErrorResolution.AcceptSelection == form.Resolution)
                             checkedKeys = externValidationResults.GetAllKeys();
                         // Otherwise, keep checkedKeys as they are.
                         }

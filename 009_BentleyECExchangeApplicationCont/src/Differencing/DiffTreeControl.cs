@@ -1,11 +1,11 @@
 using System;
 using System.Windows.Forms;
-using Bentley.ECExchange.DataSource;
+
 using Bentley.Globalization;
 using System.Collections.Generic;
 using Bentley.ECObjects.Instance;
 using System.Drawing;
-using Bentley.ECExchange.Diff;
+using Bentley.ECExchange.Differencing;
 
 
 namespace Bentley.ECExchangeApplication.Controls.Differencing
@@ -100,7 +100,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
 					// Hierarchy mode is refused for ObjectSets sources; RefreshTree falls back to
 					// Groups for them first.
 					if (value == DiffNavigationMode.Hierarchy && _manager.DataSource != null &&
-						_manager.DataSource is Bentley.ECExchange.DataSource.ObjectSets)
+						_manager.DataSource is DataSource.ObjectSets)
 						throw new Exception(LocalizedStrings.CannotTurnHierarcicalNavigationMode);
 
 					// Setting the index raises SelectedIndexChanged, which rebuilds the tree
@@ -134,7 +134,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
 			get 
 			{
 				return (this._manager != null && this._manager.DataSource != null &&
-						!(this._manager.DataSource is ECExchange.DataSource.ObjectSets));
+						!(this._manager.DataSource is DataSource.ObjectSets));
 			}
 		}
 
@@ -349,7 +349,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
 			DiffNode diffNode = (DiffNode)treeNode.Tag;
 			// Subnode and subtree check commands are enabled only when the node status carries
 			// NoBranchChanged.
-			this.miCheckSubnodes.Enabled = (diffNode.Status & DiffStatus.NoBranchChanged) > 0;
+			this.miCheckSubnodes.Enabled = (diffNode.Status & DiffNodeStatus.NoBranchChanged) > 0;
 			this.miUncheckSubnodes.Enabled = this.miCheckSubnodes.Enabled;
 			this.miCheckSubTree.Enabled = this.miCheckSubnodes.Enabled;
 			this.miUncheckSubTree.Enabled = this.miCheckSubTree.Enabled;
@@ -511,8 +511,8 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
 			foreach (TreeNode node in this.treeView.Nodes)
 			{
 				DiffNode diffNode = (DiffNode)node.Tag;
-				if ((diffNode.Status & (DiffStatus.ConnectionChanged |
-					DiffStatus.LeftOnly | DiffStatus.RightOnly | DiffStatus.PropertyChanged)) > 0)
+				if ((diffNode.Status & (DiffNodeStatus.ConnectionChanged |
+					DiffNodeStatus.LeftOnly | DiffNodeStatus.RightOnly | DiffNodeStatus.PropertyChanged)) > 0)
 				{
 					enableCheckAll = true;
 					break;
@@ -1303,7 +1303,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
 					this._nodeMap.Remove(child);
 					// Only branches whose status carries NoBranchChanged are walked further; map
 					// entries are added only for nodes that have differences.
-					if ((child.Status & DiffStatus.NoBranchChanged) > 0)
+					if ((child.Status & DiffNodeStatus.NoBranchChanged) > 0)
 						RemoveAllChildNodesFromMap(child);
 				}
 			}

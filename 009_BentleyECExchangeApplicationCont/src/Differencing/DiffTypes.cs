@@ -27,6 +27,16 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
         New = 4,
         Deleted = 8,
         Indefinite = 16,
+        None = Equal,
+        Changed = Modified,
+        Inserted = New,
+        Added = New,
+        LeftOnly = New,
+        Missing = Deleted,
+        RightOnly = Deleted,
+        PropertyChanged = Modified,
+        NoBranchChanged = DifferentByChild,
+        ConnectionChanged = DifferentByChild,
         }
 
     /// <summary>
@@ -69,6 +79,8 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
         {
         SourceLeftTargetRight = 0,
         TargetLeftSourceRight = 1,
+        NewOnLeftInitialOnRight = SourceLeftTargetRight,
+        ValueRegardingTargetIsShown = SourceLeftTargetRight,
         }
 
     /// <summary>

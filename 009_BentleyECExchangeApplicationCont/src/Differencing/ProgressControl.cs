@@ -149,7 +149,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             {
             // Unhooking here stops the DiffControl from raising events into a disposed control. It
             // happens before the base dispose.
-            using (new UIUtilities.WaitCursor ())
+            using (new WaitCursor ())
                 {
                 if (_diffControl != null)
                     {

@@ -44,7 +44,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             {
             // With SourceLeft the source (new) column is moved to display position 0, so it
             // appears on the left.
-            if (_manager.Options.ValuesOrientation == DiffOrientation.SourceLeft)
+            if (_manager.Options.ValuesOrientation == ValuesOrientation.SourceLeftTargetRight)
                 {
                 colInitValue.DisplayIndex = 1;
                 colNewValue.DisplayIndex = 0;

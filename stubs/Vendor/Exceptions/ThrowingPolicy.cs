@@ -9,5 +9,10 @@ namespace Bentley.Exceptions
         {
             return exception;
         }
+
+        public static T Apply<T>(T exception) where T : Exception
+        {
+            return exception;
+        }
     }
 }

@@ -250,6 +250,11 @@ namespace Bentley.ECObjects.Schema
             name = sb.ToString();
         }
 
+        public static bool IsValidAlphaNumericChar(char c)
+        {
+            return IsValidChar(c);
+        }
+
         private static bool IsValidChar(char c)
         {
             return c < 128 && (char.IsLetterOrDigit(c) || c == '_');

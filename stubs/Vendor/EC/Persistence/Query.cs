@@ -3,7 +3,7 @@
 namespace Bentley.EC.Persistence.Query
 {
     /// <summary>A query over the classes of a repository.</summary>
-    public class ECQuery
+    public partial class ECQuery
     {
     }
 
