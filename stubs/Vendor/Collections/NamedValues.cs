@@ -1,0 +1,78 @@
+// Stand-in for the maker's Bentley.Collections library: named values kept beside an object (its
+// extended data), created on first write so that an object with none holds no dictionary.
+using System.Collections.Generic;
+
+namespace Bentley.Collections
+{
+    /// <summary>Writes named values.</summary>
+    public interface IAddAndSetNamedValues<T>
+    {
+        T this[string name] { set; }
+        void Add(string name, T value);
+    }
+
+    /// <summary>Reads and removes named values.</summary>
+    public interface IReadAndRemoveNamedValues<T>
+    {
+        T this[string name] { get; }
+        bool ContainsKey(string name);
+        ICollection<string> Keys { get; }
+        bool Remove(string name);
+    }
+
+    /// <summary>An object that carries extended data.</summary>
+    public interface IExtendable
+    {
+        IAddAndSetNamedValues<object> ExtendedDataValueSetter { get; }
+        IReadAndRemoveNamedValues<object> ExtendedData { get; }
+    }
+
+    /// <summary>Named values; the static accessors hand out a view that creates the dictionary only when written.</summary>
+    public class OptimizedDictionary<T> : Dictionary<string, T>, IReadAndRemoveNamedValues<T>
+    {
+        private static readonly OptimizedDictionary<T> s_empty = new OptimizedDictionary<T>();
+
+        ICollection<string> IReadAndRemoveNamedValues<T>.Keys
+        {
+            get { return Keys; }
+        }
+
+        private sealed class Setter : IAddAndSetNamedValues<T>
+        {
+            private readonly OptimizedDictionary<T> m_values;
+
+            public Setter(OptimizedDictionary<T> values)
+            {
+                m_values = values;
+            }
+
+            public T this[string name]
+            {
+                set { m_values[name] = value; }
+            }
+
+            public void Add(string name, T value)
+            {
+                m_values.Add(name, value);
+            }
+        }
+
+        public static IAddAndSetNamedValues<T> GetToAddAndSetNamedValues(ref OptimizedDictionary<T> values)
+        {
+            if (values == null)
+                values = new OptimizedDictionary<T>();
+            return new Setter(values);
+        }
+
+        /// <summary>The values to read; an empty, shared view while none was written.</summary>
+        public static IReadAndRemoveNamedValues<T> GetToReadAndRemoveNamedValues(OptimizedDictionary<T> values)
+        {
+            if (values == null)
+            {
+                s_empty.Clear();
+                return s_empty;
+            }
+            return values;
+        }
+    }
+}
