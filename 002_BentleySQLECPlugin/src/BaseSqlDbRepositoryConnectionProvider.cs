@@ -337,7 +337,7 @@ namespace Bentley.SQLECPlugin
             {
             // The first lookup uses only the locaters already registered. A SchemaFileLocater is
             // added only on a miss, and then the lookup is retried.
-            IECSchema schema = ECObjects.ECObjects.LocateSchema (schemaFullName, SchemaMatchType.Identical, null, null);
+            IECSchema schema = ECObjects.ECObjects.LocateSchema (schemaFullName, ECObjects.SchemaMatchType.Identical, null, null);
 
             if (schema == null)
                 {
@@ -345,7 +345,7 @@ namespace Bentley.SQLECPlugin
                 // failures keep accumulating locaters.
                 ECObjects.ECObjects.AddSchemaLocater (new SchemaFileLocater ());
 
-                schema = ECObjects.ECObjects.LocateSchema (schemaFullName, SchemaMatchType.Identical, null, null);
+                schema = ECObjects.ECObjects.LocateSchema (schemaFullName, ECObjects.SchemaMatchType.Identical, null, null);
                 }
 
             return schema;

@@ -165,6 +165,26 @@ namespace Bentley.SQLECPlugin
             }
         }
 
+        /// <summary>
+        /// True when the class or one of the classes derived from it is selectable through the provider.
+        /// </summary>
+        public static bool IsSelectablePolymorphically(IECClass ecClass, ECSchemaAnalyzer schemaAnalyzer,
+            Bentley.EC.Plugin.PersistenceProvider provider, Bentley.ECSystem.Repository.RepositoryConnection connection,
+            Bentley.ECSystem.IExtendedParameters extendedParameters)
+        {
+            List<IECClass> classes = schemaAnalyzer.GetClassDescriptor(ecClass.Schema.Name, ecClass.Name).GetDerivedClasses();
+            classes.Insert(0, ecClass);
+            string[] assertions = { Bentley.EC.Persistence.PersistenceServicePolicy.PolicyAssertionNames.Selectable };
+            foreach (IECClass lClass in classes)
+            {
+                var policy = new Bentley.EC.Persistence.PersistenceServicePolicy();
+                provider.GetClassPolicy(policy, connection, lClass, assertions, extendedParameters);
+                if (null != policy.Selectable && policy.Selectable.Value)
+                    return true;
+            }
+            return false;
+        }
+
         #region Protected Methods
 
         /// <summary>

@@ -68,7 +68,7 @@ namespace Bentley.SQLECPlugin
                 {
                 foreach (SQLInstance sqlInstance in reader)
                     {
-                    IECInstance rootInstance = m_sqlInstanceConverter.FromSQLInstance (sqlInstance);
+                    IECInstance rootInstance = (IECInstance)m_sqlInstanceConverter.FromSQLInstance (sqlInstance);
 
                     // Field selection is applied per instance as it is read, before it is cached.
                     SelectCriteriaManager.ApplySelectClause (rootInstance, m_ecQuery.SelectClause);
@@ -251,7 +251,7 @@ namespace Bentley.SQLECPlugin
                 {
                 foreach (SQLInstance sqlInstance in reader)
                     {
-                    IECInstance relatedInstance = m_sqlInstanceConverter.FromSQLInstance(sqlInstance);
+                    IECInstance relatedInstance = (IECInstance)m_sqlInstanceConverter.FromSQLInstance(sqlInstance);
 
                     SelectCriteriaManager.ApplySelectClause (relatedInstance, riSelectCriteria);
 

@@ -460,12 +460,12 @@ namespace Bentley.SQLECPlugin
             string propValString = "";
             try
             {
-                if (Standards.GlobalIdSpecification.ExistsOn(ecInstance.ClassDefinition))
+                if (ECObjects.Standards.GlobalIdSpecification.ExistsOn(ecInstance.ClassDefinition))
                 {
                     string propName = "";
                     IECPropertyValue propVal = null;
 
-                    propName = Standards.GlobalIdSpecification.Get(ecInstance.ClassDefinition).PropertyName;
+                    propName = ECObjects.Standards.GlobalIdSpecification.Get(ecInstance.ClassDefinition).PropertyName;
                     if (!string.IsNullOrEmpty(propName))
                     {
                         propVal = ecInstance.FindPropertyValue(propName, false, false, false);

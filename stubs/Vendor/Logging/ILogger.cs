@@ -4,5 +4,6 @@ namespace Bentley.Logging
     public interface ILogger
     {
         void error(string message);
+        void debug(string message);
     }
 }

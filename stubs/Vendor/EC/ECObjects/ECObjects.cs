@@ -17,27 +17,28 @@ namespace Bentley.ECObjects
 
     public static class ECObjects
     {
-        private sealed class PrimitiveType : IECType
+        private sealed class PrimitiveType : IECPrimitiveType
         {
-            public PrimitiveType(string name) { Name = name; }
+            public PrimitiveType(string name, Type nativeType) { Name = name; NativeCLRType = nativeType; }
             public string Name { get; private set; }
+            public Type NativeCLRType { get; private set; }
             public override string ToString() { return Name; }
         }
 
         private static readonly Dictionary<string, IECType> s_types = new Dictionary<string, IECType>();
         private static readonly List<IECSchemaLocater> s_locaters = new List<IECSchemaLocater>();
 
-        public static readonly IECType StringType = Primitive("string");
-        public static readonly IECType DoubleType = Primitive("double");
-        public static readonly IECType IntegerType = Primitive("int");
-        public static readonly IECType LongType = Primitive("long");
-        public static readonly IECType DateTimeType = Primitive("dateTime");
-        public static readonly IECType BooleanType = Primitive("boolean");
-        public static readonly IECType BinaryType = Primitive("binary");
+        public static readonly IECType StringType = Primitive("string", typeof(string));
+        public static readonly IECType DoubleType = Primitive("double", typeof(double));
+        public static readonly IECType IntegerType = Primitive("int", typeof(int));
+        public static readonly IECType LongType = Primitive("long", typeof(long));
+        public static readonly IECType DateTimeType = Primitive("dateTime", typeof(DateTime));
+        public static readonly IECType BooleanType = Primitive("boolean", typeof(bool));
+        public static readonly IECType BinaryType = Primitive("binary", typeof(byte[]));
 
-        private static IECType Primitive(string name)
+        private static IECType Primitive(string name, Type nativeType)
         {
-            IECType type = new PrimitiveType(name);
+            IECType type = new PrimitiveType(name, nativeType);
             s_types.Add(name, type);
             return type;
         }

@@ -28,6 +28,16 @@ namespace Bentley.ECObjects.Schema
         IECSchema Schema { get; }
         /// <summary>The property of that name, or null.</summary>
         IECProperty this[string propertyName] { get; }
+        /// <summary>True for the class itself and for a class derived from the given one.</summary>
+        bool Is(IECClass ecClass);
+        /// <summary>A new, empty instance of the class (a relationship instance for a relationship class).</summary>
+        Bentley.ECObjects.Instance.IECInstance CreateInstance();
+    }
+
+    /// <summary>A primitive type and the CLR type its values are held as.</summary>
+    public interface IECPrimitiveType : IECType
+    {
+        Type NativeCLRType { get; }
     }
 
     public interface IECSchema
@@ -51,11 +61,29 @@ namespace Bentley.ECObjects.Schema
 
     public enum RelatedInstanceDirection { Forward, Backward }
 
+    /// <summary>How many instances one end may relate to; int.MaxValue for "many".</summary>
+    public interface IECRelationshipCardinality
+    {
+        int LowerLimit { get; }
+        int UpperLimit { get; }
+    }
+
+    /// <summary>A class that a relationship end names.</summary>
+    public interface IECRelationshipConstraintClass
+    {
+        IECClass Class { get; }
+    }
+
     /// <summary>One end (source or target) of a relationship class.</summary>
     public interface IECRelationshipConstraint
     {
         IECClass[] Classes { get; }
         void AddClass(IECClass ecClass);
+        IECRelationshipConstraintClass[] GetClasses();
+        int GetClassCount();
+        /// <summary>True when classes derived from the named ones take part too.</summary>
+        bool IsPolymorphic { get; }
+        IECRelationshipCardinality Cardinality { get; }
     }
 
     public interface IECRelationshipClass : IECClass
@@ -98,6 +126,24 @@ namespace Bentley.ECObjects.Schema
             get { return m_properties.Find(p => p.Name == propertyName); }
         }
 
+        /// <summary>The classes this one derives from.</summary>
+        public List<IECClass> BaseClasses { get; } = new List<IECClass>();
+
+        public bool Is(IECClass ecClass)
+        {
+            if (ECClassHelper.AreEqual(this, ecClass))
+                return true;
+            foreach (IECClass baseClass in BaseClasses)
+                if (baseClass.Is(ecClass))
+                    return true;
+            return false;
+        }
+
+        public virtual Bentley.ECObjects.Instance.IECInstance CreateInstance()
+        {
+            return new Bentley.ECObjects.Instance.ECInstance(this);
+        }
+
         public void Add(IECProperty property)
         {
             if (this[property.Name] != null)
@@ -121,9 +167,40 @@ namespace Bentley.ECObjects.Schema
         }
     }
 
+    public class ECRelationshipCardinality : IECRelationshipCardinality
+    {
+        public ECRelationshipCardinality(int lowerLimit, int upperLimit)
+        {
+            LowerLimit = lowerLimit;
+            UpperLimit = upperLimit;
+        }
+
+        public int LowerLimit { get; private set; }
+        public int UpperLimit { get; private set; }
+    }
+
     public class ECRelationshipConstraint : IECRelationshipConstraint
     {
+        private sealed class ConstraintClass : IECRelationshipConstraintClass
+        {
+            public ConstraintClass(IECClass ecClass) { Class = ecClass; }
+            public IECClass Class { get; private set; }
+        }
+
         private readonly List<IECClass> m_classes = new List<IECClass>();
+
+        public bool IsPolymorphic { get; set; } = true;
+        public IECRelationshipCardinality Cardinality { get; set; } = new ECRelationshipCardinality(0, int.MaxValue);
+
+        public IECRelationshipConstraintClass[] GetClasses()
+        {
+            return m_classes.ConvertAll(c => (IECRelationshipConstraintClass)new ConstraintClass(c)).ToArray();
+        }
+
+        public int GetClassCount()
+        {
+            return m_classes.Count;
+        }
 
         public IECClass[] Classes
         {
@@ -150,6 +227,11 @@ namespace Bentley.ECObjects.Schema
         public RelatedInstanceDirection StrengthDirection { get; set; }
         public IECRelationshipConstraint Source { get { return m_source; } }
         public IECRelationshipConstraint Target { get { return m_target; } }
+
+        public override Bentley.ECObjects.Instance.IECInstance CreateInstance()
+        {
+            return new Bentley.ECObjects.Instance.ECRelationshipInstance(this);
+        }
     }
 
     public class ECSchema : IECSchema
@@ -212,6 +294,32 @@ namespace Bentley.ECObjects.Schema
         public override string ToString()
         {
             return FullName;
+        }
+    }
+
+    /// <summary>Compares classes by schema and name (two loads of one schema give equal classes).</summary>
+    public static class ECClassHelper
+    {
+        public static bool AreEqual(IECClass a, IECClass b)
+        {
+            if (ReferenceEquals(a, b))
+                return true;
+            if (a == null || b == null || a.Name != b.Name)
+                return false;
+            return (a.Schema == null ? null : a.Schema.FullName) == (b.Schema == null ? null : b.Schema.FullName);
+        }
+    }
+
+    public class ECClassComparer : IEqualityComparer<IECClass>
+    {
+        public bool Equals(IECClass x, IECClass y)
+        {
+            return ECClassHelper.AreEqual(x, y);
+        }
+
+        public int GetHashCode(IECClass obj)
+        {
+            return obj == null ? 0 : obj.Name.GetHashCode();
         }
     }
 
