@@ -88,7 +88,7 @@ namespace Bentley.ECExchangeApplication.Controls
             public RelatedInstanceSelectCriteria EntryPoint { get; private set; }
             public override string ToString ()
                 {
-                RelatedInstanceSpecifier s = EntryPoint.RelatedClassSpecifier;
+                QueryRelatedClassSpecifier s = EntryPoint.RelatedClassSpecifier;
                 return s.RelationshipClass.Name + " (" + s.RelatedDirection + ") " + s.RelatedClass.Name;
                 }
             }

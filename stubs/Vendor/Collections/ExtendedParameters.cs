@@ -4,24 +4,15 @@ using System.Collections.Generic;
 
 namespace Bentley.Collections
     {
-    public interface IAddAndSetNamedValues<T>
-        {
-        void SetValue (string name, T value);
-        bool TryGetValue (string name, out T value);
-        }
-
     public interface IExtendedParameters : IAddAndSetNamedValues<object>
         {
         }
 
-    public class ExtendedParameters : IExtendedParameters
+    public class ExtendedParameters : OptimizedDictionary<object>, IExtendedParameters
         {
-        private readonly Dictionary<string, object> m_values = new Dictionary<string, object> ();
-
         public static IExtendedParameters Create () { return new ExtendedParameters (); }
 
-        public void SetValue (string name, object value) { m_values[name] = value; }
-        public bool TryGetValue (string name, out object value) { return m_values.TryGetValue (name, out value); }
+        object IAddAndSetNamedValues<object>.this[string name] { set { this[name] = value; } }
         }
 
     /// <summary>Reads and writes the value named after TAccessor in a named-value bag.</summary>
@@ -31,15 +22,15 @@ namespace Bentley.Collections
 
         public static void SetIn (IAddAndSetNamedValues<object> container, TValue value)
             {
-            container.SetValue (Name, value);
+            container[Name] = value;
             }
 
-        public static bool TryGetFrom (IAddAndSetNamedValues<object> container, out TValue value)
+        public static bool TryGetFrom (object container, out TValue value)
             {
-            object stored;
-            if (null != container && container.TryGetValue (Name, out stored) && stored is TValue)
+            IReadAndRemoveNamedValues<object> values = container as IReadAndRemoveNamedValues<object>;
+            if (null != values && values.ContainsKey (Name) && values[Name] is TValue)
                 {
-                value = (TValue)stored;
+                value = (TValue)values[Name];
                 return true;
                 }
             value = default (TValue);

@@ -296,23 +296,33 @@ namespace Bentley.ECExchange.Configuration
         {
         public ECPluginInfo (string id) { ID = id; }
         public string ID { get; private set; }
-        private Bentley.ECSystem.Repository.ECPlugin Plugin { get { return Bentley.ECSystem.Repository.ECPluginRegistry.Find (ID); } }
-        public bool IsRegistered { get { return null != Plugin; } }
-        public bool IsAvailable { get { return null != Plugin && Plugin.IsAvailable; } }
-        public string Label { get { return null == Plugin ? ID : Plugin.Label; } }
-        public ConnectionFormatInfo GetConnectionFormat () { return null == Plugin ? null : Plugin.ConnectionFormat; }
+        private static RepositoryConnectionService Service { get { return RepositoryConnectionServiceFactory.GetService (); } }
+        public bool IsRegistered { get { return Service.IsProviderRegistered (ID); } }
+        public bool IsAvailable { get { return IsRegistered; } }
+        public string Label { get { return Service.GetECPluginIdentifier (null, ID).DisplayName; } }
+        public ConnectionFormatInfo GetConnectionFormat () { return Service.GetConnectionFormat (null, ID, true, null); }
         }
 
+    /// <summary>The registered plug-ins, as sources and as targets of an exchange.</summary>
     public class ExchangePluginRegistry
         {
         /// <summary>The registered plug-in with that id; null when none is.</summary>
         public ECPluginInfo this[string id]
             {
-            get { return null == Bentley.ECSystem.Repository.ECPluginRegistry.Find (id) ? null : new ECPluginInfo (id); }
+            get { return RepositoryConnectionServiceFactory.GetService ().IsProviderRegistered (id) ? new ECPluginInfo (id) : null; }
             }
 
-        public List<string> SourceIDs { get { return Bentley.ECSystem.Repository.ECPluginRegistry.Plugins.Where (p => p.CanBeSource).Select (p => p.ID).ToList (); } }
-        public List<string> TargetIDs { get { return Bentley.ECSystem.Repository.ECPluginRegistry.Plugins.Where (p => p.CanBeTarget).Select (p => p.ID).ToList (); } }
+        private static List<string> Registered
+            {
+            get
+                {
+                MemoryECPlugin.EnsureRegistered ();
+                return Bentley.EC.Plugin.ECPluginRegistry.RegisteredIDs.ToList ();
+                }
+            }
+
+        public List<string> SourceIDs { get { return Registered; } }
+        public List<string> TargetIDs { get { return Registered; } }
         }
 
     /// <summary>Which plug-ins may exchange with which: any registered source with any registered target.</summary>

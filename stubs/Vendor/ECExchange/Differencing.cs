@@ -70,7 +70,7 @@ namespace Bentley.ECExchange.Differencing
         public string GetHashValue (IECInstance instance)
             {
             List<string> parts = new List<string> { instance.ClassDefinition.Name };
-            foreach (IECPropertyValue value in instance.Values.OrderBy (v => v.AccessString, StringComparer.Ordinal))
+            foreach (IECPropertyValue value in ((IEnumerable<IECPropertyValue>)instance).OrderBy (v => v.AccessString, StringComparer.Ordinal))
                 {
                 if (null != IgnoredProperties && IgnoredProperties.Contains (value.AccessString))
                     continue;
@@ -219,24 +219,6 @@ namespace Bentley.ECExchange.Differencing
             }
         }
 
-    public enum ChangeSetEnumeratorFlags { None = 0 }
-
-    /// <summary>The instances to write into the target and those to delete from it.</summary>
-    public class ChangeSet : IChangeSet
-        {
-        private readonly List<IECInstance> m_write = new List<IECInstance> ();
-        private readonly List<IECInstance> m_delete = new List<IECInstance> ();
-
-        internal void Write (IECInstance instance) { m_write.Add (instance); }
-        internal void Delete (IECInstance instance) { m_delete.Add (instance); }
-
-        public IEnumerable<IECInstance> InsertedOrUpdated { get { return m_write; } }
-        public IEnumerable<IECInstance> Deleted { get { return m_delete; } }
-        public int Count { get { return m_write.Count + m_delete.Count; } }
-
-        public IEnumerable<IECInstance> GetEnumerable (ChangeSetEnumeratorFlags flags) { return m_write.Concat (m_delete); }
-        }
-
     /// <summary>The chosen instances grouped by the operation that writes each into the target.</summary>
     public class CommitSequences : IDisposable
         {
@@ -346,11 +328,13 @@ namespace Bentley.ECExchange.Differencing
                 switch (m_comparer.GetStatus (key))
                     {
                     case DiffStatus.New:
+                        changeSet.Add (pair.Source, ChangeSetElementState.ToBeInserted);
+                        break;
                     case DiffStatus.Modified:
-                        changeSet.Write (pair.Source);
+                        changeSet.Add (pair.Source, ChangeSetElementState.ToBeUpdated);
                         break;
                     case DiffStatus.Deleted:
-                        changeSet.Delete (pair.Target);
+                        changeSet.Add (pair.Target, ChangeSetElementState.ToBeDeleted);
                         break;
                     }
                 }
@@ -451,7 +435,7 @@ namespace Bentley.ECExchange.Differencing
             foreach (ECKey key in keys)
                 {
                 DiffStatus status = m_comparer.GetStatus (key);
-                bool inSource = null == sourceConnection || sourceConnection.Repository.Instances.ContainsKey (key);
+                bool inSource = null == sourceConnection || null != m_comparer.SourceSet.GetInstance (key);
                 if (inSource && status != DiffStatus.Deleted)
                     nonDeletedKeys.Add (key);
                 if (inSource || status == DiffStatus.Deleted)
@@ -484,27 +468,6 @@ namespace Bentley.ECExchange.Differencing
             foreach (IECInstance instance in instances)
                 foreach (IInstanceTransformer transformer in Transformers)
                     transformer.Transform (instance);
-            }
-        }
-
-    /// <summary>The properties whose values differ between two instances.</summary>
-    public static class ECInstanceDifferences
-        {
-        public class DifferenceList : List<string>
-            {
-            public bool Includes (string propertyName) { return Contains (propertyName); }
-            }
-
-        public static DifferenceList GetInstanceDifferences (IECInstance source, IECInstance target)
-            {
-            DifferenceList list = new DifferenceList ();
-            foreach (string name in source.Values.Concat (target.Values).Select (v => v.AccessString).Distinct ())
-                {
-                IECPropertyValue s = source.FindPropertyValue (name, false, false, false), t = target.FindPropertyValue (name, false, false, false);
-                if ((null == s ? null : s.StringValue) != (null == t ? null : t.StringValue))
-                    list.Add (name);
-                }
-            return list;
             }
         }
 

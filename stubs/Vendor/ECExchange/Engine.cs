@@ -112,7 +112,7 @@ namespace Bentley.ECExchange
             {
             IExtendedParameters context = ExtendedParameters.Create ();
             QueryDeserializationSchemaContext.SetIn (context, PersistenceServiceFactory.GetService ().GetSchemaContext (connection));
-            List<IECInstance> instances = PersistenceServiceFactory.GetService ().ExecuteQuery (connection, query.GetECQuery (context), -1).ToList ();
+            List<IECInstance> instances = PersistenceServiceFactory.GetService ().ExecuteQuery (connection, query.GetECQuery (context), -1).ElementsInAllPages.ToList ();
             if (!query.IsRelated || depth > 16)
                 return instances;
             Query parent = Definition.Queries[query.RelatedToQuery];
@@ -153,7 +153,7 @@ namespace Bentley.ECExchange
                 List<IECInstance> selected = new List<IECInstance> ();
                 foreach (Query query in Definition.Queries)
                     {
-                    foreach (IECInstance instance in QuerySourceRepository (query.Name, true))
+                    foreach (IECInstance instance in QuerySourceRepository (query.Name, true).ElementsInAllPages)
                         if (!selected.Contains (instance))
                             selected.Add (instance);
                     }
@@ -163,7 +163,7 @@ namespace Bentley.ECExchange
                     .Where (r => set.Contains (r.Source) && set.Contains (r.Target)).Cast<IECInstance> ().ToList ();
                 List<IECInstance> all = selected.Where (i => !(i is IECRelationshipInstance)).Concat (relationships).ToList ();
                 Raise (ExchangeStep.PreCommit, 30, null);
-                Operation operation = Definition.Options.EnforceInsert ? (Operation)new InsertOperation (false) : new InsertOrUpdateOperation (false);
+                ECOperation operation = Definition.Options.EnforceInsert ? (ECOperation)new InsertOperation (false) : new InsertOrUpdateOperation (false);
                 BatchExecutionController<IECInstance> controller = new BatchExecutionController<IECInstance> (true);
                 int done = 0;
                 controller.ExecutionResultAvailable += delegate (object sender, ExecutionResultAvailableEventArgs<IECInstance> args)
@@ -180,7 +180,7 @@ namespace Bentley.ECExchange
                     Raise (ExchangeStep.PreCommit, 30 + 60 * done / Math.Max (1, all.Count), args.Result.Item.InstanceId);
                     };
                 controller.ContinuingBatch += delegate (object sender, ContinuingBatchEventArgs args) { args.Cancel = m_abort; };
-                PersistenceServiceFactory.GetService ().ExecuteOperations (TargetConnection, all, Definition.Name, OperationSequenceHelper.CreateSequence (operation),
+                PersistenceServiceFactory.GetService ().ExecuteOperations (TargetConnection, new PageableContainer<IECInstance> (TargetConnection, all.Count, -1, all), Definition.Name, OperationSequenceHelper.CreateSequence (operation),
                                                                            0, WriteModifiers.None, controller, null);
                 result.Aborted = m_abort;
                 Raise (ExchangeStep.PostCommit, 95, null);
@@ -250,12 +250,14 @@ namespace Bentley.ECExchange
                           : (target ? RepositoryPairPolicyAssertionSupport.OnlyTarget : RepositoryPairPolicyAssertionSupport.None);
             }
 
-        public IECSchema GetSourceSchema (string name) { return m_engine.SourceConnection.Repository.FindSchema (name); }
-        public IECSchema GetTargetSchema (string name) { return m_engine.TargetConnection.Repository.FindSchema (name); }
+        private static SchemaContext Schemas (RepositoryConnection connection) { return (SchemaContext)PersistenceServiceFactory.GetService ().GetSchemaContext (connection); }
+
+        public IECSchema GetSourceSchema (string name) { return Schemas (m_engine.SourceConnection).FindSchema (name); }
+        public IECSchema GetTargetSchema (string name) { return Schemas (m_engine.TargetConnection).FindSchema (name); }
 
         public string[] GetCommonSchemaNames ()
             {
-            return m_engine.SourceConnection.Repository.Schemas.Select (s => s.Name).Where (n => null != GetTargetSchema (n)).ToArray ();
+            return Schemas (m_engine.SourceConnection).Schemas.Select (s => s.Name).Where (n => null != GetTargetSchema (n)).ToArray ();
             }
 
         public string[] GetCommonClassNames (string schemaName)

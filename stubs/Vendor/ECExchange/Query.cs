@@ -108,7 +108,7 @@ namespace Bentley.ECExchange
 
         public void AddRelationship (string relatedToQuery, RelatedInstanceSelectCriteria entryPoint)
             {
-            RelatedInstanceSpecifier specifier = entryPoint.RelatedClassSpecifier;
+            QueryRelatedClassSpecifier specifier = entryPoint.RelatedClassSpecifier;
             AddRelationship (relatedToQuery, specifier.RelationshipClass.Name, null == specifier.RelationshipClass.Schema ? null : specifier.RelationshipClass.Schema.Name,
                              specifier.RelatedDirection, specifier.RelatedClass.Name, -1);
             }
@@ -161,10 +161,7 @@ namespace Bentley.ECExchange
 
         private static RelatedInstanceSelectCriteria EntryPoint (IECRelationshipClass relationship, IECClass related, RelatedInstanceDirection direction)
             {
-            return new RelatedInstanceSelectCriteria
-                {
-                RelatedClassSpecifier = new RelatedInstanceSpecifier { RelationshipClass = relationship, RelatedClass = related, RelatedDirection = direction }
-                };
+            return new RelatedInstanceSelectCriteria (new QueryRelatedClassSpecifier (relationship, direction, related), false);
             }
 
         public List<Query> GetChildQueries () { return GetChildQueries (false); }

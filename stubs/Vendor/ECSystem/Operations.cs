@@ -1,37 +1,27 @@
-// Stand-in for the maker's batch-execution contract (Bentley.ECSystem.Operations): the controller
-// that a caller hands to a batch of writes to hear each result and to stop the batch.
+// Stand-in for the maker's batch-execution contract (Bentley.ECSystem.Operations), beside the
+// operations and batch controller of EC/System/ECSystem.cs and EC/Persistence/Persistence.cs: the
+// members 009 calls (the controller asks whether a batch goes on; each result's item, success and
+// extended data), the original-id accessor, and the configuration root.
 using System;
+using System.Collections.Generic;
 using Bentley.Collections;
 
 namespace Bentley.ECSystem.Operations
     {
     public class OriginalInstanceIdAccessor : NamedValueAccessor<OriginalInstanceIdAccessor, string> { }
 
-    public class ExecutionError
+    public partial class ExecutionError
         {
-        public ExecutionError (Exception exception) { InnerException = exception; }
-        public Exception InnerException { get; private set; }
-        public string ErrorMessage { get { return InnerException.Message; } }
+        public Exception InnerException { get { return Exception; } }
+        public string ErrorMessage { get { return Exception.Message; } }
         }
 
-    public class ExecutionResult<T>
+    public partial class ExecutionResult<T>
         {
-        public ExecutionResult (T item, ExecutionError error)
-            {
-            Item = item;
-            Error = error;
-            ExtendedData = ExtendedParameters.Create ();
-            }
-        public T Item { get; private set; }
-        public ExecutionError Error { get; private set; }
-        public bool IsSuccess { get { return null == Error; } }
-        public IExtendedParameters ExtendedData { get; private set; }
-        }
-
-    public class ExecutionResultAvailableEventArgs<T> : EventArgs
-        {
-        public ExecutionResultAvailableEventArgs (ExecutionResult<T> result) { Result = result; }
-        public ExecutionResult<T> Result { get; private set; }
+        private OptimizedDictionary<object> m_extendedData;
+        public bool IsSuccess { get { return Succeeded; } }
+        public T Item { get { return Instance; } }
+        public IReadAndRemoveNamedValues<object> ExtendedData { get { return OptimizedDictionary<object>.GetToReadAndRemoveNamedValues (m_extendedData); } }
         }
 
     public class ContinuingBatchEventArgs : EventArgs
@@ -39,28 +29,42 @@ namespace Bentley.ECSystem.Operations
         public bool Cancel { get; set; }
         }
 
-    public class BatchExecutionController<T>
+    public partial class BatchExecutionController<T>
         {
-        public BatchExecutionController (bool reportEachResult) { ReportEachResult = reportEachResult; }
+        public BatchExecutionController () { }
+        public BatchExecutionController (bool reportEachResult) { }
 
-        public bool ReportEachResult { get; private set; }
-        public event EventHandler<ExecutionResultAvailableEventArgs<T>> ExecutionResultAvailable;
         public event EventHandler<ContinuingBatchEventArgs> ContinuingBatch;
 
-        /// <summary>Asks the listeners whether the batch goes on.</summary>
+        /// <summary>Asks the listeners whether the batch goes on; false once canceled.</summary>
         public bool Continue ()
             {
             ContinuingBatchEventArgs args = new ContinuingBatchEventArgs ();
             if (null != ContinuingBatch)
                 ContinuingBatch (this, args);
-            return !args.Cancel;
+            if (args.Cancel)
+                Cancel ();
+            try
+                {
+                ThrowIfCanceled ();
+                return true;
+                }
+            catch (OperationCanceledException)
+                {
+                return false;
+                }
             }
+        }
 
-        public void Report (ExecutionResult<T> result)
-            {
-            if (null != ExecutionResultAvailable)
-                ExecutionResultAvailable (this, new ExecutionResultAvailableEventArgs<T> (result));
-            }
+    public partial class InsertOperation { public InsertOperation () { } public InsertOperation (bool failIfMissing) { } }
+    public partial class UpdateOperation { public UpdateOperation () { } public UpdateOperation (bool failIfMissing) { } }
+    public partial class DeleteOperation { public DeleteOperation () { } public DeleteOperation (bool failIfMissing) { } }
+    public partial class InsertOrUpdateOperation { public InsertOrUpdateOperation () { } public InsertOrUpdateOperation (bool failIfMissing) { } }
+
+    /// <summary>Drops the file behind a file-backed instance.</summary>
+    public class RemoveBackingFileOperation : ECOperation
+        {
+        public RemoveBackingFileOperation (bool failIfMissing) { }
         }
     }
 
@@ -68,6 +72,14 @@ namespace Bentley.EC.Persistence.Operations
     {
     /// <summary>The source connection of a commit, kept in its extended parameters.</summary>
     public class SourceRepositoryConnectionAccessor : NamedValueAccessor<SourceRepositoryConnectionAccessor, Bentley.ECSystem.Repository.RepositoryConnection> { }
+
+    public static class OperationSequenceHelper
+        {
+        public static IList<Bentley.ECSystem.Operations.ECOperation> CreateSequence (params Bentley.ECSystem.Operations.ECOperation[] operations)
+            {
+            return new List<Bentley.ECSystem.Operations.ECOperation> (operations);
+            }
+        }
     }
 
 namespace Bentley.ECSystem.Configuration

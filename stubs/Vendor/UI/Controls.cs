@@ -160,7 +160,7 @@ namespace Bentley.EC.Controls
             {
             Text = "Query";
             Size = new Size (360, 420);
-            IEnumerable<IECClass> classes = allowedClasses ?? connection.Repository.Schemas.SelectMany (s => s.GetClasses ()).Where (c => !(c is IECRelationshipClass));
+            IEnumerable<IECClass> classes = allowedClasses ?? ((Bentley.EC.Persistence.SchemaContext)Bentley.EC.Persistence.PersistenceServiceFactory.GetService ().GetSchemaContext (connection)).Schemas.SelectMany (s => s.GetClasses ()).Where (c => !(c is IECRelationshipClass));
             foreach (IECClass ecClass in classes)
                 m_classes.Items.Add (new ClassItem (ecClass), null != initialQuery && initialQuery.Classes.Any (c => c.Name == ecClass.Name));
             m_classes.SetBounds (10, 10, 320, 290);
@@ -226,7 +226,7 @@ namespace Bentley.EC.Controls
                     ConnectionFormatFieldInfo field = format.Fields[ii];
                     Label label = new Label { Text = field.DisplayName };
                     label.SetBounds (10, 12 + 30 * ii, 110, 20);
-                    string value = null == connectionInfo ? null : connectionInfo.GetValue (field.ID);
+                    string value = null == connectionInfo ? null : connectionInfo.GetFieldValue (field.ID);
                     TextBox box = new TextBox { Text = value ?? (field.ID == "Location" ? location : ""), UseSystemPasswordChar = field.Masked };
                     box.SetBounds (125, 10 + 30 * ii, 230, 20);
                     form.Controls.Add (label);
@@ -247,7 +247,7 @@ namespace Bentley.EC.Controls
                     {
                     Fields = format.Fields.Select ((f, i) => new ConnectionFieldInfo (f.ID, boxes[i].Text)).ToArray ()
                     };
-                return service.Open (Session, new RepositoryIdentifier (ecPluginID, entered.GetValue ("Location") ?? location, null, "", ""), entered, null);
+                return service.Open (Session, new RepositoryIdentifier (ecPluginID, entered.GetFieldValue ("Location") ?? location, null, "", ""), entered, null);
                 }
             }
 
@@ -257,10 +257,5 @@ namespace Bentley.EC.Controls
 
 namespace Bentley.EC.Controls.Diff
     {
-    public class ProcessedInstanceTracker
-        {
-        private readonly HashSet<IECInstance> m_processed = new HashSet<IECInstance> ();
-        public bool IsProcessed (IECInstance instance) { return m_processed.Contains (instance); }
-        public void MarkProcessed (IECInstance instance) { m_processed.Add (instance); }
-        }
+    internal static class NsMarker { }
     }

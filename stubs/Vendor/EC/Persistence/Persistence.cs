@@ -1,450 +1,411 @@
-// Stand-in for the maker's EC persistence services (Bentley.EC.Persistence, .Query, .Operations):
-// queries over the classes of an open repository (ECRepository of the system stand-in), their
-// results as pageable containers, the policies a repository answers with, and the operations
-// (insert, update, delete, insert-or-update) and change sets that write instances into it.
+// Stand-in for the maker's EC persistence framework (Bentley.EC.Persistence and .Operations): query
+// results as pageable containers, change sets, instance change events, policies, batch execution with
+// per-record results, and the persistence service that hands a connection's calls to its plug-in.
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.Linq;
-using System.Xml;
-using Bentley.Collections;
 using Bentley.EC.Persistence.Operations;
 using Bentley.EC.Persistence.Query;
+using Bentley.EC.Plugin;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
+using Bentley.ECSystem;
 using Bentley.ECSystem.Operations;
 using Bentley.ECSystem.Repository;
 
-namespace Bentley.EC.Persistence.Query
-    {
-    public class SearchClass
-        {
-        public SearchClass (IECClass ecClass, bool isPolymorphic) { Class = ecClass; IsPolymorphic = isPolymorphic; }
-        public IECClass Class { get; set; }
-        public bool IsPolymorphic { get; set; }
-        }
-
-    public class RelatedInstanceSpecifier
-        {
-        public IECRelationshipClass RelationshipClass { get; set; }
-        public IECClass RelatedClass { get; set; }
-        public RelatedInstanceDirection RelatedDirection { get; set; }
-        public bool IsRelatedPolyMorphic { get; set; }
-        }
-
-    public class RelatedInstanceSelectCriteria
-        {
-        public RelatedInstanceSelectCriteria () { SelectedRelatedInstances = new List<RelatedInstanceSelectCriteria> (); }
-        public RelatedInstanceSpecifier RelatedClassSpecifier { get; set; }
-        public List<RelatedInstanceSelectCriteria> SelectedRelatedInstances { get; private set; }
-        }
-
-    public class SelectCriteria
-        {
-        public SelectCriteria () { SelectedRelatedInstances = new List<RelatedInstanceSelectCriteria> (); }
-        public List<RelatedInstanceSelectCriteria> SelectedRelatedInstances { get; private set; }
-        }
-
-    public partial class ECQuery
-        {
-        private readonly List<SearchClass> m_searchClasses = new List<SearchClass> ();
-        private readonly SelectCriteria m_select = new SelectCriteria ();
-
-        public ECQuery () { }
-
-        public ECQuery (params IECClass[] classes)
-            {
-            foreach (IECClass ecClass in classes)
-                m_searchClasses.Add (new SearchClass (ecClass, false));
-            }
-
-        public List<SearchClass> SearchClasses { get { return m_searchClasses; } }
-        public IEnumerable<IECClass> Classes { get { return m_searchClasses.Select (s => s.Class); } }
-        public SelectCriteria SelectClause { get { return m_select; } }
-
-        /// <summary>Writes the query as XML: its search classes (schema, class, polymorphic).</summary>
-        public void WriteXml (XmlWriter writer, IExtendedParameters parameters)
-            {
-            writer.WriteStartElement ("ECQuery");
-            foreach (SearchClass searchClass in m_searchClasses)
-                {
-                writer.WriteStartElement ("SearchClass");
-                writer.WriteAttributeString ("schema", null == searchClass.Class.Schema ? "" : searchClass.Class.Schema.Name);
-                writer.WriteAttributeString ("class", searchClass.Class.Name);
-                writer.WriteAttributeString ("polymorphic", searchClass.IsPolymorphic ? "true" : "false");
-                writer.WriteEndElement ();
-                }
-            writer.WriteEndElement ();
-            }
-        }
-
-    public static class QueryHelper
-        {
-        public static ECQuery CreateQuery (IECSchema schema, bool polymorphic, params string[] classNames)
-            {
-            ECQuery query = new ECQuery ();
-            foreach (string name in classNames)
-                {
-                IECClass ecClass = schema[name];
-                if (null == ecClass)
-                    throw new ArgumentException ("Class '" + name + "' is not in schema " + schema.Name);
-                query.SearchClasses.Add (new SearchClass (ecClass, polymorphic));
-                }
-            return query;
-            }
-        }
-    }
-
 namespace Bentley.EC.Persistence
-    {
+{
+    public class LoadModifiers { }
+
+    /// <summary>What a write carries beside the instances (their files, the query folders).</summary>
     [Flags]
     public enum WriteModifiers { None = 0, Files = 1, RetainQueryFolders = 2 }
 
-    /// <summary>Whether a repository supports one capability.</summary>
-    public class PolicyAssertion
+    /// <summary>Instances read page by page from a data supplier; read once, then kept.</summary>
+    public partial class PageableContainer<T> : IDisposable
+    {
+        private readonly IPageableContainerDataSupplier<T> m_supplier;
+        private List<T> m_elements;
+
+        public PageableContainer(IPageableContainerDataSupplier<T> supplier)
         {
-        public PolicyAssertion (bool supported) { Supported = supported; }
-        public bool Supported { get; set; }
+            m_supplier = supplier;
         }
 
-    public class PersistenceServicePolicy
+        public IEnumerable<T> ElementsInAllPages
         {
-        public static class PolicyAssertionNames
+            get
             {
+                if (m_elements == null)
+                    m_elements = new List<T>(m_supplier.Items);
+                return m_elements;
+            }
+        }
+
+        public void Dispose()
+        {
+            m_supplier.Dispose();
+        }
+    }
+
+    /// <summary>The instances a query gave on a connection.</summary>
+    public class QueryResults : PageableContainer<IECInstance>
+    {
+        public QueryResults(RepositoryConnection connection, int totalCount, int pageSize, IPageableContainerDataSupplier<IECInstance> supplier, ECQuery query)
+            : base(supplier)
+        {
+            Connection = connection;
+            TotalCount = totalCount;
+            Query = query;
+        }
+
+        public RepositoryConnection Connection { get; private set; }
+        public int TotalCount { get; private set; }
+        public ECQuery Query { get; private set; }
+    }
+
+    public enum ChangeSetElementState { Added, Changed, Deleted, ToBeInserted, ToBeUpdated, ToBeDeleted }
+
+    public enum ChangeClassification { Unspecified }
+
+    /// <summary>Instances to commit, each with what is to happen to it.</summary>
+    public partial class ChangeSet : IEnumerable<IECInstance>
+    {
+        private readonly List<IECInstance> m_instances = new List<IECInstance>();
+        private readonly Dictionary<IECInstance, ChangeSetElementState> m_states = new Dictionary<IECInstance, ChangeSetElementState>();
+
+        public void Add(IECInstance instance, ChangeSetElementState state)
+        {
+            if (!m_states.ContainsKey(instance))
+                m_instances.Add(instance);
+            m_states[instance] = state;
+        }
+
+        public ChangeSetElementState GetState(IECInstance instance)
+        {
+            return m_states[instance];
+        }
+
+        public IEnumerator<IECInstance> GetEnumerator()
+        {
+            return m_instances.GetEnumerator();
+        }
+
+        IEnumerator IEnumerable.GetEnumerator()
+        {
+            return GetEnumerator();
+        }
+    }
+
+    public class InstanceChangePreviewEventArguments : EventArgs
+    {
+        public InstanceChangePreviewEventArguments(IECInstance instance, ChangeSetElementState state)
+        {
+            Instance = instance;
+            State = state;
+        }
+
+        public IECInstance Instance { get; private set; }
+        public ChangeSetElementState State { get; private set; }
+        /// <summary>Set by a listener to keep the change out of the change events.</summary>
+        public bool ExcludeFromChangeManagementConsideration { get; set; }
+    }
+
+    public class InstanceChangeEventArguments : EventArgs
+    {
+        public InstanceChangeEventArguments(IECInstance oldInstance, IECInstance newInstance, ChangeSetElementState state, IList<PropertyValueDifference> differences)
+        {
+            OldInstance = oldInstance;
+            NewInstance = newInstance;
+            State = state;
+            Differences = differences;
+        }
+
+        public IECInstance OldInstance { get; private set; }
+        public IECInstance NewInstance { get; private set; }
+        public ChangeSetElementState State { get; private set; }
+        public IList<PropertyValueDifference> Differences { get; private set; }
+    }
+
+    /// <summary>
+    /// Raises the instance change events to the listeners of the framework. Changed events are held
+    /// while triggering is suppressed and raised by TriggerInstanceChangedEvent.
+    /// </summary>
+    public class ChangeEventManager
+    {
+        public static event EventHandler<InstanceChangePreviewEventArguments> InstanceChangePreview;
+        public static event EventHandler<InstanceChangeEventArguments> InstanceChanging;
+        public static event EventHandler<InstanceChangeEventArguments> InstanceChanged;
+
+        private readonly List<InstanceChangeEventArguments> m_pending = new List<InstanceChangeEventArguments>();
+
+        internal static bool HasPreviewListener { get { return InstanceChangePreview != null; } }
+        internal static bool HasChangingListener { get { return InstanceChanging != null; } }
+        internal static bool HasChangedListener { get { return InstanceChanged != null; } }
+
+        public bool SuppressEventTrigger { get; set; }
+
+        public InstanceChangePreviewEventArguments OnInstanceChangePreview(IECInstance instance, ChangeSetElementState state)
+        {
+            InstanceChangePreviewEventArguments args = new InstanceChangePreviewEventArguments(instance, state);
+            EventHandler<InstanceChangePreviewEventArguments> handler = InstanceChangePreview;
+            if (handler != null)
+                handler(this, args);
+            return args;
+        }
+
+        public InstanceChangePreviewEventArguments OnRelationshipChangePreview(IECRelationshipInstance instance, ChangeSetElementState state)
+        {
+            return OnInstanceChangePreview(instance, state);
+        }
+
+        public void OnInstanceChanging(IECInstance oldInstance, IECInstance newInstance, ChangeSetElementState state)
+        {
+            EventHandler<InstanceChangeEventArguments> handler = InstanceChanging;
+            if (handler != null)
+                handler(this, new InstanceChangeEventArguments(oldInstance, newInstance, state, null));
+        }
+
+        public void OnRelationshipChanging(IECRelationshipInstance oldInstance, IECRelationshipInstance newInstance, ChangeSetElementState state)
+        {
+            OnInstanceChanging(oldInstance, newInstance, state);
+        }
+
+        public void OnInstanceChanged(IECInstance instance, IList<PropertyValueDifference> differences, ChangeSetElementState state)
+        {
+            Changed(new InstanceChangeEventArguments(null, instance, state, differences));
+        }
+
+        public void OnRelationshipChanged(IECRelationshipInstance instance, ChangeSetElementState state)
+        {
+            Changed(new InstanceChangeEventArguments(null, instance, state, null));
+        }
+
+        public void OnRelationshipChanged(IECRelationshipInstance oldInstance, IECRelationshipInstance newInstance)
+        {
+            Changed(new InstanceChangeEventArguments(oldInstance, newInstance, ChangeSetElementState.ToBeUpdated, null));
+        }
+
+        private void Changed(InstanceChangeEventArguments args)
+        {
+            m_pending.Add(args);
+            if (!SuppressEventTrigger)
+                TriggerInstanceChangedEvent(ChangeClassification.Unspecified);
+        }
+
+        public void TriggerInstanceChangedEvent(ChangeClassification classification)
+        {
+            InstanceChangeEventArguments[] pending = m_pending.ToArray();
+            m_pending.Clear();
+            EventHandler<InstanceChangeEventArguments> handler = InstanceChanged;
+            if (handler != null)
+                foreach (InstanceChangeEventArguments args in pending)
+                    handler(this, args);
+        }
+    }
+
+    /// <summary>The change events of one commit on a connection.</summary>
+    public class InstanceChangeEventContext : IDisposable
+    {
+        public InstanceChangeEventContext(RepositoryConnection connection)
+        {
+            Connection = connection;
+            ChangeEventManager = new ChangeEventManager();
+        }
+
+        public RepositoryConnection Connection { get; private set; }
+        public ChangeEventManager ChangeEventManager { get; private set; }
+        public bool HaveAtLeastOneChangePreviewListener { get { return ChangeEventManager.HasPreviewListener; } }
+        public bool HaveAtLeastOneChangingListener { get { return ChangeEventManager.HasChangingListener; } }
+        public bool HaveAtLeastOneChangedListener { get { return ChangeEventManager.HasChangedListener; } }
+
+        public void Dispose()
+        {
+        }
+    }
+
+    public class InstanceChangeEventsPolicyAssertion : PolicyAssertion
+    {
+        public InstanceChangeEventsPolicyAssertion(bool value) : base(value) { }
+
+        public bool SupportsInstancesInEvents { get; set; }
+        public bool SupportsInstanceChangePreviewEvents { get; set; }
+        public bool SupportsInstanceChangingEvents { get; set; }
+        public bool GeneratesPropertyValueDifferences { get; set; }
+        public bool PerformsRelationshipModificationAsDeleteFollowedByAdd { get; set; }
+        public bool SupportsDependencyEvents { get; set; }
+        public bool SupportsResourceChangeEvents { get; set; }
+        public bool SupportsUndoRedoEvents { get; set; }
+    }
+
+    /// <summary>What a plug-in supports for a repository, a class or an instance.</summary>
+    public partial class PersistenceServicePolicy
+    {
+        public static class PolicyAssertionNames
+        {
             public const string Selectable = "Selectable";
             public const string SelectablePolymorphically = "SelectablePolymorphically";
-            public const string Insertable = "Insertable";
             public const string Updateable = "Updateable";
+            public const string Insertable = "Insertable";
             public const string Deleteable = "Deleteable";
-            public const string FileBackable = "FileBackable";
-            public const string FolderBackable = "FolderBackable";
-            }
-
-        public PersistenceServicePolicy () : this (false) { }
-
-        public PersistenceServicePolicy (bool supported)
-            {
-            Selectable = new PolicyAssertion (supported);
-            SelectablePolymorphically = new PolicyAssertion (supported);
-            Insertable = new PolicyAssertion (supported);
-            Updateable = new PolicyAssertion (supported);
-            Deleteable = new PolicyAssertion (supported);
-            FileBackable = new PolicyAssertion (false);
-            FolderBackable = new PolicyAssertion (false);
-            }
+            public const string SupportsMaxResults = "SupportsMaxResults";
+            public const string SupportsInstanceChangeEvents = "SupportsInstanceChangeEvents";
+        }
 
         public PolicyAssertion Selectable { get; set; }
         public PolicyAssertion SelectablePolymorphically { get; set; }
-        public PolicyAssertion Insertable { get; set; }
         public PolicyAssertion Updateable { get; set; }
+        public PolicyAssertion Insertable { get; set; }
         public PolicyAssertion Deleteable { get; set; }
-        public PolicyAssertion FileBackable { get; set; }
-        public PolicyAssertion FolderBackable { get; set; }
+        public PolicyAssertion SupportsMaxResults { get; set; }
+        public InstanceChangeEventsPolicyAssertion SupportsInstanceChangeEvents { get; set; }
+    }
 
-        public PolicyAssertion this[string assertionName]
-            {
-            get { return (PolicyAssertion)GetType ().GetProperty (assertionName).GetValue (this, null); }
-            }
-        }
+    [Serializable]
+    public class SchemaNotSupportedException : Exception
+    {
+        public SchemaNotSupportedException() : base("The class is not supported by the repository's schema mapping.") { }
+    }
 
-    public static class ECPolicy
+    /// <summary>Hands the persistence calls on a connection to the persistence provider of its plug-in.</summary>
+    public partial class PersistenceService
+    {
+        private static PersistenceProvider ProviderOf(RepositoryConnection connection)
         {
-        public static List<string> GetAllPolicyAssertionNames<T> ()
-            {
-            Type names = typeof (T).GetNestedType ("PolicyAssertionNames");
-            return null == names ? new List<string> () : names.GetFields ().Select (f => (string)f.GetValue (null)).ToList ();
-            }
+            return ECPluginRegistry.GetPersistenceProvider(connection.RepositoryIdentifier.ECPluginID);
         }
 
-    /// <summary>Supplies the elements of a pageable container.</summary>
-    public interface IPageableContainerDataSupplier<T> : IEnumerable<T> { }
-
-    /// <summary>The elements of several suppliers, one after the other.</summary>
-    public class AggregateForwardCursorDataSupplier<T> : IPageableContainerDataSupplier<T>
+        /// <summary>The context the connection's schemas are read in: its provider, or null for an unknown plug-in.</summary>
+        public object GetSchemaContext(RepositoryConnection connection)
         {
-        private readonly IEnumerable<IPageableContainerDataSupplier<T>> m_suppliers;
-        public AggregateForwardCursorDataSupplier (IEnumerable<IPageableContainerDataSupplier<T>> suppliers) { m_suppliers = suppliers; }
-        public IEnumerator<T> GetEnumerator () { return m_suppliers.SelectMany (s => s).GetEnumerator (); }
-        IEnumerator IEnumerable.GetEnumerator () { return GetEnumerator (); }
+            return ProviderOf(connection) == null ? null : new SchemaContext(connection, ProviderOf(connection));
         }
 
-    public static class EnumerableAdapter
+        public IECSchema GetSchema(RepositoryConnection connection, string schemaFullName)
         {
-        public static IEnumerable<TTo> Create<TTo, TFrom> (IEnumerable<TFrom> source) where TFrom : TTo { return source.Cast<TTo> (); }
+            return ProviderOf(connection).GetSchema(connection, schemaFullName);
         }
 
-    /// <summary>The results of a query, handed out page by page (here: all held at once).</summary>
-    public class PageableContainer<T> : IDisposable, IPageableContainerDataSupplier<T>
+        public QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query)
         {
-        private List<T> m_elements;
-
-        public PageableContainer (IEnumerable<T> elements) { m_elements = new List<T> (elements); }
-
-        public PageableContainer (RepositoryConnection connection, int count, int pageSize, IEnumerable<T> elements)
-            : this (elements)
-            {
-            Connection = connection;
-            }
-
-        public RepositoryConnection Connection { get; private set; }
-        public int Count { get { return m_elements.Count; } }
-        public IEnumerable<T> ElementsInAllPages { get { return m_elements; } }
-        public bool IsDisposed { get; private set; }
-
-        public void Dispose () { IsDisposed = true; }
-        public IEnumerator<T> GetEnumerator () { return m_elements.GetEnumerator (); }
-        IEnumerator IEnumerable.GetEnumerator () { return GetEnumerator (); }
+            return ProviderOf(connection).ExecuteQuery(connection, query, -1, new LoadModifiers(), null);
         }
 
-    /// <summary>The classes of the schemas of a repository, for reading queries written against it.</summary>
-    public class SchemaContext
+        public void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, BatchExecutionController<IECInstance> controller)
         {
-        public SchemaContext (IEnumerable<IECSchema> schemas) { Schemas = new List<IECSchema> (schemas); }
-        public List<IECSchema> Schemas { get; private set; }
-
-        public IECClass FindClass (string schemaName, string className)
-            {
-            IECSchema schema = Schemas.FirstOrDefault (s => s.Name == schemaName) ?? Schemas.FirstOrDefault ();
-            return null == schema ? null : schema[className];
-            }
+            ProviderOf(connection).CommitChangeSet(connection, changeSet, null, new WriteModifiers(), null, null, controller, null);
         }
 
-    public class PersistenceService
+        public void ExecuteOperation(RepositoryConnection connection, PageableContainer<IECInstance> container, ECOperation operation, BatchExecutionController<IECInstance> controller)
         {
-        public PageableContainer<IECInstance> ExecuteQuery (RepositoryConnection connection, ECQuery query, int maxResults)
-            {
-            List<IECInstance> results = new List<IECInstance> ();
-            foreach (SearchClass searchClass in query.SearchClasses)
-                results.AddRange (connection.Repository.GetInstances (searchClass.Class, searchClass.IsPolymorphic));
-            if (maxResults > 0 && results.Count > maxResults)
-                results.RemoveRange (maxResults, results.Count - maxResults);
-            return new PageableContainer<IECInstance> (connection, results.Count, -1, results);
-            }
-
-        public SchemaContext GetSchemaContext (RepositoryConnection connection)
-            {
-            return new SchemaContext (connection.Repository.Schemas);
-            }
-
-        public PersistenceServicePolicy GetProviderPolicy (string ecPluginID, IExtendedParameters parameters)
-            {
-            return new PersistenceServicePolicy (null != ECPluginRegistry.Find (ecPluginID));
-            }
-
-        public PersistenceServicePolicy GetRepositoryPolicy (RepositoryIdentifier identifier, IExtendedParameters parameters)
-            {
-            return GetProviderPolicy (identifier.ECPluginID, parameters);
-            }
-
-        public PersistenceServicePolicy GetRepositoryConnectionPolicy (RepositoryConnection connection, IExtendedParameters parameters)
-            {
-            return new PersistenceServicePolicy (null != connection && connection.IsOpen);
-            }
-
-        public PersistenceServicePolicy GetClassPolicy (RepositoryConnection connection, IECClass ecClass, IExtendedParameters parameters)
-            {
-            return new PersistenceServicePolicy (null != connection && null != connection.Repository.FindSchema (null == ecClass.Schema ? null : ecClass.Schema.Name));
-            }
-
-        /// <summary>Runs the operation sequence on each instance, reporting each result to the controller.</summary>
-        public void ExecuteOperations (RepositoryConnection connection, IEnumerable<IECInstance> instances, string comment, OperationSequence sequence,
-                                       int flags, WriteModifiers modifiers, BatchExecutionController<IECInstance> controller, IExtendedParameters parameters)
-            {
-            foreach (IECInstance instance in instances.ToList ())
-                {
-                if (null != controller && !controller.Continue ())
-                    break;
-                ExecutionResult<IECInstance> result;
-                try
-                    {
-                    IECInstance written = instance;
-                    foreach (Operation operation in sequence.Operations)
-                        written = operation.Execute (connection.Repository, instance);
-                    result = new ExecutionResult<IECInstance> (written, null);
-                    }
-                catch (Exception e)
-                    {
-                    result = new ExecutionResult<IECInstance> (instance, new ExecutionError (e));
-                    }
-                if (null != controller)
-                    controller.Report (result);
-                }
-            }
-
-        /// <summary>Writes a change set: inserts and updates, then deletes.</summary>
-        public void CommitChangeSet (RepositoryConnection connection, IChangeSet changeSet, string comment, WriteModifiers modifiers,
-                                     object arg1, object arg2, BatchExecutionController<IECInstance> controller, IExtendedParameters parameters)
-            {
-            ExecuteOperations (connection, changeSet.InsertedOrUpdated, comment, OperationSequenceHelper.CreateSequence (new InsertOrUpdateOperation (false)), 0, modifiers, controller, parameters);
-            ExecuteOperations (connection, changeSet.Deleted, comment, OperationSequenceHelper.CreateSequence (new DeleteOperation (false)), 0, modifiers, controller, parameters);
-            }
+            ProviderOf(connection).ExecuteOperations(connection, container, null, new List<ECOperation> { operation }, new LoadModifiers(), new WriteModifiers(), controller, null);
         }
+    }
 
     public static class PersistenceServiceFactory
-        {
-        private static readonly PersistenceService s_service = new PersistenceService ();
-        public static PersistenceService GetService () { return s_service; }
-        }
+    {
+        private static readonly PersistenceService s_service = new PersistenceService();
 
-    /// <summary>Instances to write and to delete.</summary>
-    public interface IChangeSet
+        public static PersistenceService GetService()
         {
-        IEnumerable<IECInstance> InsertedOrUpdated { get; }
-        IEnumerable<IECInstance> Deleted { get; }
+            return s_service;
         }
     }
+}
+
+namespace Bentley.ECSystem.Operations
+{
+    public partial class ExecutionError
+    {
+        public ExecutionError(int errorCode, Exception exception)
+        {
+            ErrorCode = errorCode;
+            Exception = exception;
+        }
+
+        public int ErrorCode { get; private set; }
+        public Exception Exception { get; private set; }
+    }
+
+    /// <summary>The result of one record of a batch: its operations, the instance, and the error if it failed.</summary>
+    public partial class ExecutionResult<T>
+    {
+        public ExecutionResult(IList<ECOperation> operations, T instance, string ecPluginId) : this(operations, instance, null, ecPluginId) { }
+
+        public ExecutionResult(IList<ECOperation> operations, T instance, ExecutionError error, string ecPluginId)
+        {
+            Operations = operations;
+            Instance = instance;
+            Error = error;
+            ECPluginID = ecPluginId;
+        }
+
+        public IList<ECOperation> Operations { get; private set; }
+        public T Instance { get; private set; }
+        public ExecutionError Error { get; private set; }
+        public string ECPluginID { get; private set; }
+        public bool Succeeded { get { return Error == null; } }
+    }
+
+    /// <summary>Lets the caller of a batch receive each record's result and cancel the rest.</summary>
+    public partial class BatchExecutionController<T>
+    {
+        private bool m_canceled;
+
+        public event EventHandler<ExecutionResultAvailableEventArgs<T>> ExecutionResultAvailable;
+
+        public void Cancel()
+        {
+            m_canceled = true;
+        }
+
+        public void ThrowIfCanceled()
+        {
+            if (m_canceled)
+                throw new OperationCanceledException();
+        }
+
+        public void RaiseExecutionResultAvailable(ExecutionResult<T> result)
+        {
+            EventHandler<ExecutionResultAvailableEventArgs<T>> handler = ExecutionResultAvailable;
+            if (handler != null)
+                handler(this, new ExecutionResultAvailableEventArgs<T>(result));
+        }
+    }
+
+    public class ExecutionResultAvailableEventArgs<T> : EventArgs
+    {
+        public ExecutionResultAvailableEventArgs(ExecutionResult<T> result)
+        {
+            Result = result;
+        }
+
+        public ExecutionResult<T> Result { get; private set; }
+    }
+
+}
 
 namespace Bentley.EC.Persistence.Operations
+{
+    [Serializable]
+    public class OperationNotSupportedException : Exception
     {
-    public abstract class Operation
+        public OperationNotSupportedException(string message, IList<ECOperation> operations, int index) : base(message)
         {
-        protected Operation (bool failIfMissing) { FailIfMissing = failIfMissing; }
-        public bool FailIfMissing { get; private set; }
-
-        protected static ECKey KeyOf (IECInstance instance) { return new ECKey (instance); }
-
-        /// <summary>Writes the instance into the repository (a copy, related to the repository's own instances).</summary>
-        internal abstract IECInstance Execute (ECRepository repository, IECInstance instance);
-
-        protected static IECInstance Copy (ECRepository repository, IECInstance instance)
-            {
-            IECClass ecClass = null;
-            IECSchema schema = repository.FindSchema (null == instance.ClassDefinition.Schema ? null : instance.ClassDefinition.Schema.Name);
-            if (null != schema)
-                ecClass = schema[instance.ClassDefinition.Name];
-            if (null == ecClass)
-                throw new InvalidOperationException ("Class " + instance.ClassDefinition.Name + " is not in the target repository.");
-            IECInstance copy;
-            IECRelationshipInstance relationship = instance as IECRelationshipInstance;
-            if (null != relationship)
-                {
-                IECInstance source = Find (repository, relationship.Source);
-                IECInstance target = Find (repository, relationship.Target);
-                if (null == source || null == target)
-                    throw new InvalidOperationException ("The related instances of " + instance.InstanceId + " are not in the target repository.");
-                copy = new ECRelationshipInstance ((IECRelationshipClass)ecClass, source, target);
-                }
-            else
-                copy = new ECInstance (ecClass);
-            copy.InstanceId = instance.InstanceId;
-            foreach (IECPropertyValue value in instance.Values)
-                {
-                IECPropertyValue targetValue = copy.FindPropertyValue (value.AccessString, true, false, false);
-                if (null != targetValue)
-                    targetValue.NativeValue = value.NativeValue;
-                }
-            return copy;
-            }
-
-        private static IECInstance Find (ECRepository repository, IECInstance instance)
-            {
-            IECInstance found;
-            return null != instance && repository.Instances.TryGetValue (KeyOf (instance), out found) ? found : null;
-            }
-
-        protected static void Remove (ECRepository repository, IECInstance instance)
-            {
-            IECInstance existing;
-            if (!repository.Instances.TryGetValue (KeyOf (instance), out existing))
-                return;
-            foreach (IECRelationshipInstance relationship in existing.GetRelationshipInstances ().ToList ())
-                {
-                if (relationship == existing)
-                    continue;
-                repository.Instances.Remove (KeyOf (relationship));
-                if (null != relationship.Source) relationship.Source.GetRelationshipInstances ().Remove (relationship);
-                if (null != relationship.Target) relationship.Target.GetRelationshipInstances ().Remove (relationship);
-                }
-            IECRelationshipInstance self = existing as IECRelationshipInstance;
-            if (null != self)
-                {
-                if (null != self.Source) self.Source.GetRelationshipInstances ().Remove (self);
-                if (null != self.Target) self.Target.GetRelationshipInstances ().Remove (self);
-                }
-            repository.Instances.Remove (KeyOf (existing));
-            }
-
-        protected static IECInstance Write (ECRepository repository, IECInstance instance)
-            {
-            IECInstance copy = Copy (repository, instance);
-            IECInstance existing;
-            if (repository.Instances.TryGetValue (KeyOf (copy), out existing))
-                {
-                foreach (IECRelationshipInstance relationship in existing.GetRelationshipInstances ())
-                    if (!(copy is IECRelationshipInstance) && !copy.GetRelationshipInstances ().Contains (relationship))
-                        {
-                        copy.GetRelationshipInstances ().Add (relationship);
-                        if (relationship.Source == existing) relationship.Source = copy;
-                        if (relationship.Target == existing) relationship.Target = copy;
-                        }
-                if (copy is IECRelationshipInstance)
-                    Remove (repository, existing);
-                }
-            repository.Put (copy);
-            return copy;
-            }
-
-        protected static bool Exists (ECRepository repository, IECInstance instance)
-            {
-            return repository.Instances.ContainsKey (KeyOf (instance));
-            }
+            Operations = operations;
         }
 
-    public class InsertOperation : Operation
-        {
-        public InsertOperation (bool failIfMissing) : base (failIfMissing) { }
-        internal override IECInstance Execute (ECRepository repository, IECInstance instance)
-            {
-            if (Exists (repository, instance))
-                throw new InvalidOperationException ("Instance " + instance.InstanceId + " already exists.");
-            return Write (repository, instance);
-            }
-        }
-
-    public class UpdateOperation : Operation
-        {
-        public UpdateOperation (bool failIfMissing) : base (failIfMissing) { }
-        internal override IECInstance Execute (ECRepository repository, IECInstance instance)
-            {
-            if (!Exists (repository, instance))
-                throw new InvalidOperationException ("Instance " + instance.InstanceId + " does not exist.");
-            return Write (repository, instance);
-            }
-        }
-
-    public class InsertOrUpdateOperation : Operation
-        {
-        public InsertOrUpdateOperation (bool failIfMissing) : base (failIfMissing) { }
-        internal override IECInstance Execute (ECRepository repository, IECInstance instance) { return Write (repository, instance); }
-        }
-
-    public class DeleteOperation : Operation
-        {
-        public DeleteOperation (bool failIfMissing) : base (failIfMissing) { }
-        internal override IECInstance Execute (ECRepository repository, IECInstance instance)
-            {
-            if (FailIfMissing && !Exists (repository, instance))
-                throw new InvalidOperationException ("Instance " + instance.InstanceId + " does not exist.");
-            Remove (repository, instance);
-            return instance;
-            }
-        }
-
-    /// <summary>Drops the file behind a file-backed instance; the in-memory repositories back no files.</summary>
-    public class RemoveBackingFileOperation : Operation
-        {
-        public RemoveBackingFileOperation (bool failIfMissing) : base (failIfMissing) { }
-        internal override IECInstance Execute (ECRepository repository, IECInstance instance) { return instance; }
-        }
-
-    public class OperationSequence
-        {
-        public OperationSequence (IEnumerable<Operation> operations) { Operations = new List<Operation> (operations); }
-        public List<Operation> Operations { get; private set; }
-        }
-
-    public static class OperationSequenceHelper
-        {
-        public static OperationSequence CreateSequence (params Operation[] operations) { return new OperationSequence (operations); }
-        }
+        public IList<ECOperation> Operations { get; private set; }
     }
+}
+
+namespace Bentley.EC.Persistence.Operations
+{
+    /// <summary>The operations a change set's records are committed with.</summary>
+    public static class PersistenceOperation
+    {
+        public static readonly ECOperation Insert = new InsertOperation();
+        public static readonly ECOperation Update = new UpdateOperation();
+        public static readonly ECOperation Delete = new DeleteOperation();
+    }
+}
