@@ -104,6 +104,7 @@ namespace Bentley.ECExchange.Differencing
         {
         private readonly Dictionary<ECKey, IECInstance> m_instances = new Dictionary<ECKey, IECInstance> ();
         private HashedObjectSet m_relationships;
+        private bool m_holdsRelationships;
 
         public HashedObjectSet () { Hasher = new InstanceHasher (); }
 
@@ -123,14 +124,14 @@ namespace Bentley.ECExchange.Differencing
             get
                 {
                 if (null == m_relationships)
-                    m_relationships = new HashedObjectSet { Hasher = Hasher, Connection = Connection };
+                    m_relationships = new HashedObjectSet { Hasher = Hasher, Connection = Connection, m_holdsRelationships = true };
                 return m_relationships;
                 }
             }
 
         public void Add (IECInstance instance)
             {
-            if (instance is IECRelationshipInstance && this != m_relationships)
+            if (instance is IECRelationshipInstance && !m_holdsRelationships)
                 Relationships.Add (instance);
             else
                 m_instances[new ECKey (instance)] = instance;
@@ -151,7 +152,7 @@ namespace Bentley.ECExchange.Differencing
             IECInstance instance;
             if (m_instances.TryGetValue (key, out instance))
                 return instance;
-            return null != m_relationships && this != m_relationships ? m_relationships.GetInstance (key) : null;
+            return null != m_relationships ? m_relationships.GetInstance (key) : null;
             }
 
         public void Clear ()
