@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.IO;
 using Bentley.Collections;
 using Bentley.ECSystem.Session;
+using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 using Bentley.EC.Plugin;
 using Bentley.Exceptions;

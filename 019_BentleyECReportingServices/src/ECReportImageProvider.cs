@@ -11,6 +11,7 @@ using Bentley.EC.Presentation.Image;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Session;
+using Bentley.Collections;
 using Bentley.Exceptions;
 using Bentley.General;
 using Bentley.ECObjects.Schema;

@@ -170,7 +170,7 @@ namespace Bentley.EC.ReportingServices
                 return null;
 
             // The connection must be open; any other state raises ClosedRepositoryException.
-            if (connectionProvider.GetState(connection,null) != RepositoryConnectionState.Connected)
+            if (connectionProvider.GetState(connection,null) != ConnectionState.Open)
                 throw Bentley.Exceptions.ThrowingPolicy.Apply(new Bentley.ECSystem.Repository.ClosedRepositoryException(connection.Session, connection.RepositoryIdentifier));
 
             List<NavNode> rootNodes = new List<NavNode>();
@@ -207,7 +207,7 @@ namespace Bentley.EC.ReportingServices
             if (!ECReportConnectionProvider.SupportsConnection(connection))
                 return null;
 
-            if (connectionProvider.GetState(connection,null) != RepositoryConnectionState.Connected)
+            if (connectionProvider.GetState(connection,null) != ConnectionState.Open)
                 throw Bentley.Exceptions.ThrowingPolicy.Apply(new Bentley.ECSystem.Repository.ClosedRepositoryException(connection.Session, connection.RepositoryIdentifier));
 
             // Nodes from other type systems belong to other providers, so null is returned rather
@@ -247,7 +247,7 @@ namespace Bentley.EC.ReportingServices
             if (!ECReportConnectionProvider.SupportsConnection(connection))
                 return null;
 
-            if (connectionProvider.GetState(connection,null) != RepositoryConnectionState.Connected)
+            if (connectionProvider.GetState(connection,null) != ConnectionState.Open)
                 throw Bentley.Exceptions.ThrowingPolicy.Apply(new Bentley.ECSystem.Repository.ClosedRepositoryException(connection.Session, connection.RepositoryIdentifier));
 
             // Keys without an instance id cannot be resolved, so null is returned instead of
@@ -295,7 +295,7 @@ namespace Bentley.EC.ReportingServices
             if (!ECReportConnectionProvider.SupportsConnection(connection))
                 return null;
 
-            if (connectionProvider.GetState(connection,null) != RepositoryConnectionState.Connected)
+            if (connectionProvider.GetState(connection,null) != ConnectionState.Open)
                 throw Bentley.Exceptions.ThrowingPolicy.Apply(new Bentley.ECSystem.Repository.ClosedRepositoryException(connection.Session, connection.RepositoryIdentifier));
 
             string className;
@@ -355,7 +355,7 @@ namespace Bentley.EC.ReportingServices
             if (!ECReportConnectionProvider.SupportsConnection(connection))
                 return null;
 
-            if (connectionProvider.GetState(connection,null) != RepositoryConnectionState.Connected)
+            if (connectionProvider.GetState(connection,null) != ConnectionState.Open)
                 throw Bentley.Exceptions.ThrowingPolicy.Apply(new Bentley.ECSystem.Repository.ClosedRepositoryException(connection.Session, connection.RepositoryIdentifier));
 
             Bentley.ECSystem.ECTypedKey ecTypedKey = navNode.Key;
@@ -406,7 +406,7 @@ namespace Bentley.EC.ReportingServices
             if (!ECReportConnectionProvider.SupportsConnection(connection))
                 return null;
 
-            if (connectionProvider.GetState(connection,null) != RepositoryConnectionState.Connected)
+            if (connectionProvider.GetState(connection,null) != ConnectionState.Open)
                 throw Bentley.Exceptions.ThrowingPolicy.Apply(new Bentley.ECSystem.Repository.ClosedRepositoryException(connection.Session, connection.RepositoryIdentifier));
 
             NavNode parentNode = null;

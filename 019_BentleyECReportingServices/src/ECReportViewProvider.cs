@@ -54,7 +54,7 @@ namespace Bentley.EC.ReportingServices
             }
 
             // If the connection is closed, there is no way to return a view.
-            if (ConnectionProviderState.Open != connectionProvider.GetState(connection, null))
+            if (ConnectionState.Open != connectionProvider.GetState(connection, null))
             {
                 throw ThrowingPolicy.Apply(new ClosedRepositoryException(connection.Session, connection.RepositoryIdentifier));
             }

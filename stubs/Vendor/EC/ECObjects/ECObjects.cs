@@ -7,7 +7,7 @@ using Bentley.ECObjects.Schema;
 
 namespace Bentley.ECObjects
 {
-    public enum SchemaMatchType { Identical }
+    public enum SchemaMatchType { Identical, LatestReadCompatible }
 
     /// <summary>Finds a schema by name and version; ECObjects asks each registered locater in turn.</summary>
     public interface IECSchemaLocater
@@ -53,6 +53,13 @@ namespace Bentley.ECObjects
         {
             lock (s_locaters)
                 s_locaters.Add(locater);
+        }
+
+        /// <summary>The registered locaters of that type.</summary>
+        public static IList<IECSchemaLocater> FindSchemaLocater(Type locaterType)
+        {
+            lock (s_locaters)
+                return s_locaters.FindAll(l => l.GetType() == locaterType);
         }
 
         /// <summary>Finds "Name.MM.mm" through the registered locaters; null when none has it.</summary>

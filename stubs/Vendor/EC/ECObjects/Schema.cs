@@ -17,15 +17,18 @@ namespace Bentley.ECObjects.Schema
     {
         string Name { get; }
         IECType Type { get; }
-        string DisplayLabel { get; }
+        string DisplayLabel { get; set; }
         string Description { get; }
     }
 
     public interface IECClass : IEnumerable<IECProperty>
     {
         string Name { get; }
-        string DisplayLabel { get; }
+        string DisplayLabel { get; set; }
         IECSchema Schema { get; }
+        IECClass[] BaseClasses { get; }
+        void AddBaseClass(IECClass baseClass);
+        void Add(IECProperty property);
         /// <summary>The property of that name, or null.</summary>
         IECProperty this[string propertyName] { get; }
     }
@@ -52,8 +55,12 @@ namespace Bentley.ECObjects.Schema
     public enum RelatedInstanceDirection { Forward, Backward }
 
     /// <summary>One end (source or target) of a relationship class.</summary>
+    public enum RelationshipCardinality { ZeroOne, ZeroMany, OneOne, OneMany }
+
     public interface IECRelationshipConstraint
     {
+        RelationshipCardinality Cardinality { get; set; }
+        bool IsPolymorphic { get; set; }
         IECClass[] Classes { get; }
         void AddClass(IECClass ecClass);
     }
@@ -66,7 +73,7 @@ namespace Bentley.ECObjects.Schema
         IECRelationshipConstraint Target { get; }
     }
 
-    public class ECProperty : IECProperty
+    public class ECProperty : IECProperty, IECCustomAttributeContainer
     {
         public ECProperty(string name, IECType type)
         {
@@ -78,15 +85,39 @@ namespace Bentley.ECObjects.Schema
         public IECType Type { get; private set; }
         public string DisplayLabel { get; set; }
         public string Description { get; set; }
+
+        public void SetCustomAttribute(Bentley.ECObjects.Instance.IECInstance attribute)
+        {
+            ECClassExtensions.AddCustomAttribute(this, attribute);
+        }
     }
 
-    public class ECClass : IECClass
+    public class ECClass : IECClass, IECCustomAttributeContainer
     {
         private readonly List<IECProperty> m_properties = new List<IECProperty>();
+
+        private readonly List<IECClass> m_baseClasses = new List<IECClass>();
 
         public ECClass(string name)
         {
             Name = name;
+        }
+
+        public ECClass(string name, bool isStruct) : this(name)
+        {
+        }
+
+        public IECClass[] BaseClasses { get { return m_baseClasses.ToArray(); } }
+
+        public void SetCustomAttribute(Bentley.ECObjects.Instance.IECInstance attribute)
+        {
+            ECClassExtensions.AddCustomAttribute(this, attribute);
+        }
+
+        public void AddBaseClass(IECClass baseClass)
+        {
+            if (!m_baseClasses.Contains(baseClass))
+                m_baseClasses.Add(baseClass);
         }
 
         public string Name { get; private set; }
@@ -124,6 +155,9 @@ namespace Bentley.ECObjects.Schema
     public class ECRelationshipConstraint : IECRelationshipConstraint
     {
         private readonly List<IECClass> m_classes = new List<IECClass>();
+
+        public RelationshipCardinality Cardinality { get; set; }
+        public bool IsPolymorphic { get; set; }
 
         public IECClass[] Classes
         {
@@ -196,11 +230,12 @@ namespace Bentley.ECObjects.Schema
             return m_references.ToArray();
         }
 
-        public void AddClass(ECClass ecClass)
+        public void AddClass(IECClass ecClass)
         {
             if (this[ecClass.Name] != null)
                 throw new ArgumentException(string.Format(CultureInfo.InvariantCulture, "Schema {0} already has a class {1}.", FullName, ecClass.Name));
-            ecClass.Schema = this;
+            if (ecClass is ECClass)
+                ((ECClass)ecClass).Schema = this;
             m_classes.Add(ecClass);
         }
 

@@ -3,12 +3,12 @@
 namespace Bentley.EC.Persistence.Query
 {
     /// <summary>A query over the classes of a repository.</summary>
-    public class ECQuery
+    public partial class ECQuery
     {
     }
 
     /// <summary>One criterion of a query's where clause (an expression, or a group of criteria).</summary>
-    public abstract class WhereCriterion
+    public abstract partial class WhereCriterion
     {
     }
 }

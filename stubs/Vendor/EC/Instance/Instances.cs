@@ -1,0 +1,385 @@
+// Stand-in for the maker's EC framework (Bentley.ECObjects.Instance and Bentley.ECObjects.XML):
+// instances and relationship instances of the in-memory classes, their property values and
+// change events, cloning, and the instances written as XML and read back.
+using System;
+using System.Collections;
+using System.Collections.Generic;
+using System.Runtime.CompilerServices;
+using System.Xml;
+using Bentley.ECObjects.Schema;
+
+namespace Bentley.ECObjects.Instance
+{
+    /// <summary>Names an instance: its schema (or type system), class and id.</summary>
+    public class ECKey
+    {
+        public ECKey(string schemaName, string className, string instanceId)
+        {
+            SchemaName = schemaName;
+            ClassName = className;
+            InstanceId = instanceId;
+        }
+
+        public string SchemaName { get; private set; }
+        public string ClassName { get; private set; }
+        public string InstanceId { get; private set; }
+    }
+
+    public class ECObjectsException : Exception
+    {
+        public ECObjectsException(string message) : base(message) { }
+    }
+
+    public interface IECPropertyValue
+    {
+        IECProperty Property { get; }
+        IECInstance Instance { get; }
+        string AccessString { get; }
+        bool IsNull { get; }
+        bool IsArray { get; }
+        string StringValue { get; set; }
+        object NativeValue { get; set; }
+    }
+
+    public class ECPropertyValueChangedEventArgs : EventArgs
+    {
+        public ECPropertyValueChangedEventArgs(IECPropertyValue propertyValue)
+        {
+            PropertyValue = propertyValue;
+        }
+
+        public IECPropertyValue PropertyValue { get; private set; }
+    }
+
+    public delegate void ECPropertyValueChangedHandler(object sender, ECPropertyValueChangedEventArgs args);
+
+    public interface IECInstance : IEnumerable<IECPropertyValue>
+    {
+        string InstanceId { get; set; }
+        IECClass ClassDefinition { get; }
+        /// <summary>The value of the class's property of that name, or null when the class has none.</summary>
+        IECPropertyValue this[string propertyName] { get; }
+        IECPropertyValue GetPropertyValue(string propertyName);
+        IECPropertyValue FindPropertyValue(string accessString, bool includeNulls, bool includeStructs, bool includeArrays);
+        IECRelationshipInstanceCollection GetRelationshipInstances();
+        event ECPropertyValueChangedHandler ECPropertyValueChanged;
+        IECInstance Clone();
+        /// <summary>Raises ECPropertyValueChanged, as an editor does after it sets a value.</summary>
+        void OnECPropertyValueChanged(IECPropertyValue value);
+    }
+
+    public interface IECRelationshipInstance : IECInstance
+    {
+        IECInstance Source { get; set; }
+        IECInstance Target { get; set; }
+    }
+
+    /// <summary>The relationship instances of an instance (its owner).</summary>
+    public interface IECRelationshipInstanceCollection : ICollection<IECRelationshipInstance>
+    {
+        IECInstance Owner { get; }
+    }
+
+    internal class ECRelationshipInstanceCollection : List<IECRelationshipInstance>, IECRelationshipInstanceCollection
+    {
+        public ECRelationshipInstanceCollection(IECInstance owner) { Owner = owner; }
+        public IECInstance Owner { get; private set; }
+    }
+
+    public class ECInstanceList : List<IECInstance>
+    {
+    }
+
+    internal class ECPropertyValue : IECPropertyValue
+    {
+        private readonly ECInstance m_instance;
+
+        public ECPropertyValue(ECInstance instance, IECProperty property)
+        {
+            m_instance = instance;
+            Property = property;
+        }
+
+        public IECProperty Property { get; private set; }
+        public IECInstance Instance { get { return m_instance; } }
+        public string AccessString { get { return Property.Name; } }
+        public bool IsArray { get { return false; } }
+        public bool IsNull { get { return NativeValue == null; } }
+
+        public object NativeValue
+        {
+            get { object value; return m_instance.Values.TryGetValue(Property.Name, out value) ? value : null; }
+            set { m_instance.Values[Property.Name] = value; }
+        }
+
+        public string StringValue
+        {
+            get { object value = NativeValue; return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
+            set { NativeValue = value; }
+        }
+
+        public override string ToString() { return StringValue; }
+    }
+
+    public class ECInstance : IECInstance, ICloneable
+    {
+        internal readonly Dictionary<string, object> Values = new Dictionary<string, object>();
+        private ECRelationshipInstanceCollection m_relationships;
+
+        public ECInstance(IECClass ecClass)
+        {
+            ClassDefinition = ecClass;
+        }
+
+        public string InstanceId { get; set; }
+        public IECClass ClassDefinition { get; private set; }
+        public event ECPropertyValueChangedHandler ECPropertyValueChanged;
+
+        public IECPropertyValue this[string propertyName]
+        {
+            get { return GetPropertyValue(propertyName); }
+        }
+
+        public IECPropertyValue GetPropertyValue(string propertyName)
+        {
+            IECProperty property = ClassDefinition[propertyName];
+            return property == null ? null : new ECPropertyValue(this, property);
+        }
+
+        public IECPropertyValue FindPropertyValue(string accessString, bool includeNulls, bool includeStructs, bool includeArrays)
+        {
+            IECPropertyValue value = GetPropertyValue(accessString);
+            return value == null || (value.IsNull && !includeNulls) ? null : value;
+        }
+
+        public IECRelationshipInstanceCollection GetRelationshipInstances()
+        {
+            if (m_relationships == null)
+                m_relationships = new ECRelationshipInstanceCollection(this);
+            return m_relationships;
+        }
+
+        /// <summary>Raises ECPropertyValueChanged, as an editor does after it sets a value.</summary>
+        public void OnECPropertyValueChanged(IECPropertyValue value)
+        {
+            if (ECPropertyValueChanged != null)
+                ECPropertyValueChanged(this, new ECPropertyValueChangedEventArgs(value));
+        }
+
+        public IEnumerator<IECPropertyValue> GetEnumerator()
+        {
+            foreach (IECProperty property in ClassDefinition.AllProperties())
+                yield return new ECPropertyValue(this, property);
+        }
+
+        IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
+
+        /// <summary>A copy with the same id and values, and no event handlers or relationships.</summary>
+        public virtual IECInstance Clone()
+        {
+            ECInstance copy = (ECInstance)ClassDefinition.CreateInstance();
+            copy.InstanceId = InstanceId;
+            foreach (KeyValuePair<string, object> pair in Values)
+                copy.Values[pair.Key] = pair.Value;
+            IECRelationshipInstance relationship = this as IECRelationshipInstance;
+            if (relationship != null)
+            {
+                ((IECRelationshipInstance)copy).Source = relationship.Source;
+                ((IECRelationshipInstance)copy).Target = relationship.Target;
+            }
+            return copy;
+        }
+
+        object ICloneable.Clone() { return Clone(); }
+
+        public override string ToString() { return ClassDefinition.Name + ":" + InstanceId; }
+    }
+
+    public class ECRelationshipInstance : ECInstance, IECRelationshipInstance
+    {
+        public ECRelationshipInstance(IECRelationshipClass relationshipClass) : base(relationshipClass) { }
+
+        public IECInstance Source { get; set; }
+        public IECInstance Target { get; set; }
+    }
+}
+
+namespace Bentley.ECObjects.Schema
+{
+    using Bentley.ECObjects.Instance;
+
+    public interface IECCustomAttributeContainer
+    {
+        void SetCustomAttribute(IECInstance attribute);
+    }
+
+    /// <summary>The class members of the stand-in kept beside the classes: base classes, custom attributes, instances.</summary>
+    public static class ECClassExtensions
+    {
+        private static readonly ConditionalWeakTable<object, List<object>> s_attributes = new ConditionalWeakTable<object, List<object>>();
+
+        public static IECInstance CreateInstance(this IECClass ecClass)
+        {
+            IECRelationshipClass relationshipClass = ecClass as IECRelationshipClass;
+            return relationshipClass != null ? new ECRelationshipInstance(relationshipClass) : new ECInstance(ecClass);
+        }
+
+        /// <summary>True for the class itself and for any class that derives from it.</summary>
+        public static bool Is(this IECClass ecClass, IECClass other)
+        {
+            if (ecClass == null || other == null)
+                return false;
+            if (ecClass == other || (ecClass.Name == other.Name && ecClass.Schema == other.Schema))
+                return true;
+            foreach (IECClass baseClass in ecClass.BaseClasses)
+                if (baseClass.Is(other))
+                    return true;
+            return false;
+        }
+
+        /// <summary>The class's own properties, then those of its base classes not hidden by one of its own.</summary>
+        public static IEnumerable<IECProperty> AllProperties(this IECClass ecClass)
+        {
+            List<string> seen = new List<string>();
+            foreach (IECProperty property in ecClass)
+            {
+                seen.Add(property.Name);
+                yield return property;
+            }
+            foreach (IECClass baseClass in ecClass.BaseClasses)
+                foreach (IECProperty property in baseClass.AllProperties())
+                    if (!seen.Contains(property.Name))
+                    {
+                        seen.Add(property.Name);
+                        yield return property;
+                    }
+        }
+
+        public static void SetCustomAttribute(this IECProperty property, IECInstance attribute)
+        {
+            AddCustomAttribute(property, attribute);
+        }
+
+        internal static void AddCustomAttribute(object container, IECInstance attribute)
+        {
+            s_attributes.GetOrCreateValue(container).Add(attribute);
+        }
+
+        /// <summary>The custom attribute of that class set on the property, or null.</summary>
+        public static IECInstance GetCustomAttribute(this IECProperty property, string className)
+        {
+            List<object> attributes;
+            if (s_attributes.TryGetValue(property, out attributes))
+                foreach (IECInstance attribute in attributes)
+                    if (attribute.ClassDefinition.Name == className)
+                        return attribute;
+            return null;
+        }
+
+        public static void TrimToSize(this IECSchema schema)
+        {
+        }
+    }
+}
+
+namespace Bentley.ECObjects.XML
+{
+    using System.IO;
+    using Bentley.ECObjects.Instance;
+
+    /// <summary>
+    /// Writes an instance as an element named after its class, with its id and its non-null values;
+    /// a relationship also names the class and id of its source and target.
+    /// </summary>
+    public class ECInstanceXmlWriter
+    {
+        public void Serialize(XmlWriter writer, IECInstance instance)
+        {
+            writer.WriteStartElement(instance.ClassDefinition.Name);
+            writer.WriteAttributeString("instanceID", instance.InstanceId ?? "");
+            IECRelationshipInstance relationship = instance as IECRelationshipInstance;
+            if (relationship != null)
+            {
+                WriteEnd(writer, "source", relationship.Source);
+                WriteEnd(writer, "target", relationship.Target);
+            }
+            foreach (IECPropertyValue value in instance)
+                if (!value.IsNull)
+                    writer.WriteElementString(value.Property.Name, value.StringValue);
+            writer.WriteEndElement();
+        }
+
+        private static void WriteEnd(XmlWriter writer, string end, IECInstance instance)
+        {
+            if (instance == null)
+                return;
+            writer.WriteAttributeString(end + "Class", instance.ClassDefinition.Name);
+            writer.WriteAttributeString(end + "InstanceID", instance.InstanceId ?? "");
+        }
+    }
+
+    /// <summary>Reads one instance written by ECInstanceXmlWriter against the schema; relationship ends come back as instances holding only their class and id.</summary>
+    public class ECInstanceXmlStringReader
+    {
+        private readonly IECSchema m_schema;
+        private readonly string m_xml;
+
+        public ECInstanceXmlStringReader(IECSchema schema, string xml)
+        {
+            m_schema = schema;
+            m_xml = xml;
+        }
+
+        public IECInstance Deserialize()
+        {
+            XmlDocument document = new XmlDocument();
+            document.XmlResolver = null;
+            document.LoadXml(m_xml);
+            XmlElement element = document.DocumentElement;
+            IECClass ecClass = m_schema[element.LocalName];
+            if (ecClass == null)
+                throw new ECObjectsException("Class " + element.LocalName + " is not in schema " + m_schema.FullName);
+            IECInstance instance = ecClass.CreateInstance();
+            instance.InstanceId = element.GetAttribute("instanceID");
+            IECRelationshipInstance relationship = instance as IECRelationshipInstance;
+            if (relationship != null)
+            {
+                relationship.Source = ReadEnd(element, "source");
+                relationship.Target = ReadEnd(element, "target");
+            }
+            foreach (XmlNode node in element.ChildNodes)
+            {
+                IECPropertyValue value = node is XmlElement ? instance[node.LocalName] : null;
+                if (value != null)
+                    value.StringValue = node.InnerText;
+            }
+            return instance;
+        }
+
+        private IECInstance ReadEnd(XmlElement element, string end)
+        {
+            IECClass ecClass = m_schema[element.GetAttribute(end + "Class")];
+            if (ecClass == null)
+                return null;
+            IECInstance instance = ecClass.CreateInstance();
+            instance.InstanceId = element.GetAttribute(end + "InstanceID");
+            return instance;
+        }
+    }
+}
+
+namespace Bentley.ECObjects.ECObjectsException
+{
+    public class SchemaNotFound : Bentley.ECObjects.Instance.ECObjectsException
+    {
+        public SchemaNotFound(string schemaName) : base("Schema not found: " + schemaName) { }
+    }
+}
+
+namespace Bentley.Serialization
+{
+    public class XmlFormatError : Exception
+    {
+        public XmlFormatError(string message) : base(message) { }
+    }
+}
