@@ -175,9 +175,12 @@ namespace Bentley.ECSystem.Repository
             ConnectionId = connectionId;
         }
 
+        private readonly NamedValues m_extendedData = new NamedValues();
+
         public ECSession Session { get; private set; }
         public RepositoryIdentifier RepositoryIdentifier { get; private set; }
         public ConnectionInfo ConnectionInfo { get; private set; }
+        public NamedValues ExtendedData { get { return m_extendedData; } }
         public string ConnectionId { get; private set; }
     }
 

@@ -33,6 +33,42 @@ namespace Bentley.UI.Controls.WinForms
     }
 }
 
+namespace Bentley.UI.Controls.WinForms
+{
+    /// <summary>A small window that tells the user to wait while work runs on the UI thread.</summary>
+    public static class WaitForm
+    {
+        private static Form s_form;
+
+        public static void ShowForm(string caption, string message)
+        {
+            CloseForm();
+            s_form = new Form();
+            s_form.Text = caption;
+            s_form.FormBorderStyle = FormBorderStyle.FixedDialog;
+            s_form.StartPosition = FormStartPosition.CenterScreen;
+            s_form.ClientSize = new Size(320, 60);
+            Label label = new Label();
+            label.Text = message;
+            label.Dock = DockStyle.Fill;
+            label.TextAlign = ContentAlignment.MiddleCenter;
+            s_form.Controls.Add(label);
+            s_form.Show();
+            s_form.Refresh();
+        }
+
+        public static void CloseForm()
+        {
+            if (s_form != null)
+            {
+                s_form.Close();
+                s_form.Dispose();
+                s_form = null;
+            }
+        }
+    }
+}
+
 namespace Bentley.General.Switchboard
 {
     public static class StandardFileLocations
@@ -69,6 +105,17 @@ namespace Bentley.Exceptions
 {
     public static class HandlingPolicy
     {
+        public static class Names
+        {
+            public const string LastChance = "LastChance";
+        }
+
+        /// <summary>Logs an exception caught under the named policy.</summary>
+        public static void Apply(string context, Exception exception, string policyName)
+        {
+            System.Diagnostics.Trace.TraceWarning(context + " (" + policyName + "): " + exception);
+        }
+
         /// <summary>Logs an exception that the caller has caught and handles itself.</summary>
         public static void Apply(Exception exception)
         {

@@ -142,8 +142,10 @@ namespace Bentley.ECObjects.Instance
 
         public IECPropertyValue GetPropertyValue(string propertyName)
         {
-            IECProperty property = ClassDefinition[propertyName];
-            return property == null ? null : new ECPropertyValue(this, property);
+            foreach (IECProperty property in ClassDefinition.AllProperties())
+                if (property.Name == propertyName)
+                    return new ECPropertyValue(this, property);
+            return null;
         }
 
         public IECPropertyValue FindPropertyValue(string accessString, bool includeNulls, bool includeStructs, bool includeArrays)
@@ -368,8 +370,40 @@ namespace Bentley.ECObjects.XML
     }
 }
 
+namespace Bentley.ECObjects.Instance
+{
+    public static class ECPropertyValueExtensions
+    {
+        /// <summary>The value when it is not null.</summary>
+        public static bool TryGetNativeValue(this IECPropertyValue propertyValue, out object value)
+        {
+            value = propertyValue.IsNull ? null : propertyValue.NativeValue;
+            return value != null;
+        }
+    }
+}
+
+namespace Bentley.ECObjects.Instance.Support
+{
+    using Bentley.ECObjects.Instance;
+
+    public static class ECRelationshipUtility
+    {
+        /// <summary>The value of the instance's property named by the accessor, or null when its class has none.</summary>
+        public static IECPropertyValue GetRelatedPropertyValue(IECInstance instance, string propertyAccessor, object schemaContext)
+        {
+            return instance.GetPropertyValue(propertyAccessor);
+        }
+    }
+}
+
 namespace Bentley.ECObjects.ECObjectsException
 {
+    public class ClassNotFound : Bentley.ECObjects.Instance.ECObjectsException
+    {
+        public ClassNotFound(string message) : base(message) { }
+    }
+
     public class SchemaNotFound : Bentley.ECObjects.Instance.ECObjectsException
     {
         public SchemaNotFound(string schemaName) : base("Schema not found: " + schemaName) { }

@@ -430,6 +430,19 @@ namespace Bentley.EC.Persistence
             return null;
         }
 
+        /// <summary>Hands the change set to the providers of the connection's plug-in.</summary>
+        public void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, string comments, IExtendedParameters extendedParameters)
+        {
+            foreach (Bentley.EC.Plugin.PersistenceProvider provider in ProvidersFor(connection, extendedParameters))
+                provider.CommitChangeSet(connection, changeSet, comments, WriteModifiers.None, null, null, null, extendedParameters);
+        }
+
+        /// <summary>What the property accessors are read against: the connection's schemas.</summary>
+        public object GetSchemaContext(RepositoryConnection connection)
+        {
+            return GetSchemas(connection);
+        }
+
         /// <summary>The schemas of the connection's providers.</summary>
         public IList<IECSchema> GetSchemas(RepositoryConnection connection)
         {

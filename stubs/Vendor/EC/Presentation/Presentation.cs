@@ -50,6 +50,11 @@ namespace Bentley.EC.AbstractUI
             Visible = visible;
         }
 
+        public AUICommandItem(string commandId, string label, string imageId)
+            : this(commandId, null, label, label, imageId, false, true, true)
+        {
+        }
+
         public AUICommandItem(string commandId, string label, string toolTip, string imageId, bool isSeparator, bool enabled, bool visible)
             : this(commandId, null, label, toolTip, imageId, isSeparator, enabled, visible)
         {
@@ -81,6 +86,12 @@ namespace Bentley.EC.AbstractUI
     public interface IAUICommandManagerExtension
     {
         AUICommandItemList GetCommandItems(ECSession session, AUIDisplayItem displayItem, IExtendedParameters context);
+    }
+
+    /// <summary>Runs commands with or without a connection; true when it handled the command.</summary>
+    public interface IAUICommandConnectionlessExecutorExtension : IAUICommandExecutorExtension
+    {
+        bool ExecuteCommand(string commandId, IExtendedParameters parameters);
     }
 
     /// <summary>Runs the commands of a connection; true when it handled the command.</summary>
@@ -172,6 +183,8 @@ namespace Bentley.ECSystem.Extensibility
 
     public enum ApplicationEvent { ShutDown = 1 }
 
+    public enum EventHookPoints { CloseECPlus = 2 }
+
     public interface IEventHookHandler
     {
         string[] ApplicationTypes { get; }
@@ -208,6 +221,21 @@ namespace Bentley.ECSystem.Extensibility
 
 namespace Bentley.EC.Presentation
 {
+    public static class InstanceLabel
+    {
+        /// <summary>The label of an instance: its display label, name or id.</summary>
+        public static string Get(IECInstance instance)
+        {
+            foreach (string name in new[] { "DISPLAY_LABEL", "DisplayLabel", "NAME", "Name" })
+            {
+                IECPropertyValue value = instance[name];
+                if (value != null && !value.IsNull && value.StringValue.Length > 0)
+                    return value.StringValue;
+            }
+            return instance.InstanceId;
+        }
+    }
+
     /// <summary>The providers of one service, one per plug-in id.</summary>
     public abstract class ProviderService<TProvider> where TProvider : class
     {
@@ -392,9 +420,31 @@ namespace Bentley.EC.Presentation.Image
 
 namespace Bentley.EC.Presentation.View
 {
+    /// <summary>What a content control shows of a node: a display type, or the fields of queries.</summary>
     public class ContentGroup
     {
+        private readonly List<Bentley.EC.Presentation.Content.FieldDisplayInfo> m_fields = new List<Bentley.EC.Presentation.Content.FieldDisplayInfo>();
+
         public string DisplayType { get; set; }
+        public List<Bentley.EC.Persistence.Query.ECQuery> Queries { get; set; }
+        public IList<Bentley.EC.Presentation.Content.FieldDisplayInfo> FieldDisplayInfos { get { return m_fields; } }
+
+        /// <summary>One field a selected property of each search class of the queries (all its properties when the query selects all).</summary>
+        public void GenerateFieldsFromQuery()
+        {
+            m_fields.Clear();
+            if (Queries == null)
+                return;
+            foreach (Bentley.EC.Persistence.Query.ECQuery query in Queries)
+                foreach (Bentley.EC.Persistence.Query.SearchClass searchClass in query.SearchClasses)
+                {
+                    IEnumerable<IECProperty> properties = query.SelectClause.SelectAllProperties
+                        ? searchClass.Class.AllProperties() : query.SelectClause.SelectedProperties;
+                    foreach (IECProperty property in properties)
+                        if (!m_fields.Exists(f => f.Name == property.Name))
+                            m_fields.Add(new Bentley.EC.Presentation.Content.FieldDisplayInfo(property.Name, property.DisplayLabel ?? property.Name, property.Name, false));
+                }
+        }
     }
 
     /// <summary>What is shown for a node: its content groups.</summary>
@@ -450,7 +500,24 @@ namespace Bentley.EC.Presentation.Content
         public ContentGroup ContentGroup { get; private set; }
     }
 
-    /// <summary>The contents of a group gathered from the providers.</summary>
+    /// <summary>A column of a content group: the property (accessor) it shows.</summary>
+    public class FieldDisplayInfo
+    {
+        public FieldDisplayInfo(string name, string displayLabel, string propertyAccessor, bool isInstanceLabelField)
+        {
+            Name = name;
+            DisplayLabel = displayLabel;
+            PropertyAccessor = propertyAccessor;
+            IsInstanceLabelField = isInstanceLabelField;
+        }
+
+        public string Name { get; private set; }
+        public string DisplayLabel { get; private set; }
+        public string PropertyAccessor { get; private set; }
+        public bool IsInstanceLabelField { get; private set; }
+    }
+
+    /// <summary>The contents of a group gathered from the providers, or the results of its query.</summary>
     public class ContentServicePageableContainer : PageableContainer<object>
     {
         public ContentServicePageableContainer(RepositoryConnection connection, List<object> items)
@@ -458,9 +525,31 @@ namespace Bentley.EC.Presentation.Content
         {
         }
 
+        public ContentServicePageableContainer(RepositoryConnection connection, int count, int pageSize, IEnumerable<IECInstance> instances, ContentGroup contentGroup)
+            : base(connection, count, pageSize, new ForwardCursorDataSupplier<object>(new List<IECInstance>(instances).ConvertAll(i => (object)i)))
+        {
+            ContentGroup = contentGroup;
+        }
+
+        public ContentGroup ContentGroup { get; private set; }
+        public bool IsReadOnly { get; set; }
+
         public IECInstance GetElementAsECInstance(int index)
         {
             return this[index] as IECInstance;
+        }
+
+        public bool TryGetBackedIECInstance(int index, out IECInstance instance)
+        {
+            instance = index >= 0 && index < Count ? this[index] as IECInstance : null;
+            return instance != null;
+        }
+
+        /// <summary>One column a field: named after the field, its caption the field's property accessor.</summary>
+        public static void AddColumnsByFieldInfo(System.Data.DataTable table, IList<FieldDisplayInfo> fields)
+        {
+            foreach (FieldDisplayInfo field in fields)
+                table.Columns.Add(field.Name, typeof(object)).Caption = field.PropertyAccessor;
         }
     }
 

@@ -24,3 +24,13 @@ namespace Bentley.ECObjects.Schema.Query { internal static class ReportingNamesp
 namespace Bentley.ECObjects.Schema.Persistence { internal static class ReportingNamespaceMarker { } }
 namespace Bentley.ECObjects.Instance.Transaction { internal static class ReportingNamespaceMarker { } }
 namespace Bentley.ECObjects.Utility { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.EC.Presentation.Queries { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.EC.Presentation.UI { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.EC.Presentation.Metadata { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.EC.Presentation.Cache { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.EC.Controls.Actions { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.ECObjects.Standards { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.ECObjects.Queries { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.ECObjects.OnDemand { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.ECObjects.Instance.Extended { internal static class ReportingNamespaceMarker { } }
+namespace Bentley.Common.Serialization { internal static class ReportingNamespaceMarker { } }
