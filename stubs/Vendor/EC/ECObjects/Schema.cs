@@ -43,7 +43,7 @@ namespace Bentley.ECObjects.Schema
         string NamespacePrefix { get; }
         string DisplayLabel { get; }
         /// <summary>The class of that name, or null.</summary>
-        IECClass this[string className] { get; }
+        ECClass this[string className] { get; }
         IECClass GetClass(string className);
         IECClass[] GetClasses();
         IECSchema[] GetReferencedSchemas();
@@ -210,9 +210,9 @@ namespace Bentley.ECObjects.Schema
             get { return string.Format(CultureInfo.InvariantCulture, "{0}.{1:00}.{2:00}", Name, VersionMajor, VersionMinor); }
         }
 
-        public IECClass this[string className]
+        public ECClass this[string className]
         {
-            get { return m_classes.Find(c => c.Name == className); }
+            get { return m_classes.Find(c => c.Name == className) as ECClass; }
         }
 
         public IECClass GetClass(string className)

@@ -210,6 +210,26 @@ namespace Bentley.ECObjects.Schema
 {
     using Bentley.ECObjects.Instance;
 
+    /// <summary>A class of a relationship end.</summary>
+    public interface IECRelationshipConstraintClass
+    {
+        IECClass Class { get; }
+    }
+
+    public static class ECRelationshipConstraintExtensions
+    {
+        private sealed class ConstraintClass : IECRelationshipConstraintClass
+        {
+            public ConstraintClass(IECClass ecClass) { Class = ecClass; }
+            public IECClass Class { get; private set; }
+        }
+
+        public static IECRelationshipConstraintClass[] GetClasses(this IECRelationshipConstraint constraint)
+        {
+            return Array.ConvertAll(constraint.Classes, c => (IECRelationshipConstraintClass)new ConstraintClass(c));
+        }
+    }
+
     public interface IECCustomAttributeContainer
     {
         void SetCustomAttribute(IECInstance attribute);
@@ -379,6 +399,20 @@ namespace Bentley.ECObjects.Instance
         {
             value = propertyValue.IsNull ? null : propertyValue.NativeValue;
             return value != null;
+        }
+    }
+}
+
+namespace Bentley.ECObjects.DataAccess
+{
+    using Bentley.ECObjects.Instance;
+
+    public static class ECMultiInstancePropertyAdapter
+    {
+        /// <summary>The value as the user sees it: its text, or empty when null.</summary>
+        public static string GetDefaultDisplayString(IECPropertyValue propertyValue)
+        {
+            return propertyValue == null || propertyValue.IsNull ? string.Empty : propertyValue.StringValue;
         }
     }
 }

@@ -13,6 +13,12 @@ using Bentley.ECObjects.Schema;
 
 namespace Bentley.ECObjects.UI
 {
+    /// <summary>The category custom attribute: the pane groups a class's properties under it.</summary>
+    public class ECCategory : ECInstance
+    {
+        internal ECCategory(IECClass categoryClass) : base(categoryClass) { }
+    }
+
     public class ECInstanceListSet : List<ECInstanceList>
     {
     }
@@ -180,12 +186,15 @@ namespace Bentley.ECObjects.UI
             return instance;
         }
 
-        public static IECInstance CreateCategory(string name, string displayLabel, string description, int priority, bool expand)
+        public static ECCategory CreateCategory(string name, string displayLabel, string description, int priority, bool expand)
         {
-            return CreateAttribute(CategoryClass, "Name", name, "DisplayLabel", displayLabel, "Description", description, "Priority", priority, "Expand", expand);
+            ECCategory category = new ECCategory(CreateAttribute(CategoryClass).ClassDefinition);
+            foreach (IECPropertyValue value in CreateAttribute(CategoryClass, "Name", name, "DisplayLabel", displayLabel, "Description", description, "Priority", priority, "Expand", expand))
+                category[value.Property.Name].NativeValue = value.NativeValue;
+            return category;
         }
 
-        public static IECInstance CreateCategory(string name, string displayLabel, string description, int priority)
+        public static ECCategory CreateCategory(string name, string displayLabel, string description, int priority)
         {
             return CreateCategory(name, displayLabel, description, priority, true);
         }
