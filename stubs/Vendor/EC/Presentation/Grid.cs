@@ -149,6 +149,7 @@ namespace Bentley.EC.Presentation.Controller
         private readonly ECGridControl m_grid;
         private readonly DataTable m_table = new DataTable();
         private readonly List<IECInstance> m_modified = new List<IECInstance>();
+        private readonly List<IECInstance> m_rowInstances = new List<IECInstance>();
 
         private ContentModelObserverGrid(ContentModelAdapter adapter, ECGridControl grid) : base(adapter)
         {
@@ -174,14 +175,14 @@ namespace Bentley.EC.Presentation.Controller
             m_table.ColumnChanged -= OnColumnChanged;
             m_table.Rows.Clear();
             m_table.Columns.Clear();
-            m_table.Columns.Add("__instance", typeof(object));
+            m_rowInstances.Clear();
             foreach (FieldDisplayInfo field in PageableContainer.ContentGroup.FieldDisplayInfos)
                 m_table.Columns.Add(field.Name, typeof(string)).Caption = field.DisplayLabel;
             for (int i = 0; i < PageableContainer.Count; i++)
             {
                 IECInstance instance = PageableContainer.GetElementAsECInstance(i);
                 DataRow row = m_table.NewRow();
-                row[0] = instance;
+                m_rowInstances.Add(instance);
                 foreach (FieldDisplayInfo field in PageableContainer.ContentGroup.FieldDisplayInfos)
                 {
                     IECPropertyValue value = instance.GetPropertyValue(field.PropertyAccessor);
@@ -194,16 +195,13 @@ namespace Bentley.EC.Presentation.Controller
             m_table.ColumnChanged += OnColumnChanged;
             m_grid.Grid.DataSource = null;
             m_grid.Grid.DataSource = m_table;
-            if (m_grid.Grid.Columns.Count > 0)
-                m_grid.Grid.Columns[0].Visible = false;
             foreach (DataGridViewColumn column in m_grid.Grid.Columns)
-                if (column.Index > 0)
-                    column.HeaderText = m_table.Columns[column.DataPropertyName].Caption;
+                column.HeaderText = m_table.Columns[column.DataPropertyName].Caption;
         }
 
         private void OnColumnChanged(object sender, DataColumnChangeEventArgs e)
         {
-            IECInstance instance = (IECInstance)e.Row[0];
+            IECInstance instance = m_rowInstances[m_table.Rows.IndexOf(e.Row)];
             IECPropertyValue value = instance.GetPropertyValue(e.Column.ColumnName);
             if (value == null)
                 return;
@@ -256,7 +254,6 @@ namespace Bentley.EC.Presentation.Controller
         public void ExportContent(string fileName)
         {
             DataTable table = ((ContentModelObserverGrid)Observer).Table.Copy();
-            table.Columns.RemoveAt(0);
             ExportUtility.ExportToCSV(table, fileName);
         }
 
