@@ -98,14 +98,6 @@ namespace Bentley.Civil.DTM
             return AddFeature(points, DTMFeatureType.PointFeature, userTag);
         }
 
-        /// <summary>
-        /// Adds a linear feature (breakline, void, island, hole, hull, ...).
-        /// </summary>
-        public DTMFeatureId AddLinearFeature(DPoint3d[] points, DTMFeatureType featureType)
-        {
-            return AddFeature(points, featureType, 0);
-        }
-
         unsafe private DTMFeatureId AddFeature(DPoint3d[] points, DTMFeatureType featureType, long userTag)
         {
             if (points == null)

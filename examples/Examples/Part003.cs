@@ -14,17 +14,16 @@ namespace Examples
             DTM dtm = DTM.ImportFromXyzFile(xyzFile);
             Print("imported " + xyzFile, dtm);
 
-            DTMFeatureId breakline = dtm.AddLinearFeature(new[] { new DPoint3d(10, 5, 102), new DPoint3d(10, 25, 104) }, DTMFeatureType.Breakline);
-            dtm.AddLinearFeature(new[] { new DPoint3d(14, 14, 0), new DPoint3d(16, 14, 0), new DPoint3d(16, 16, 0), new DPoint3d(14, 16, 0), new DPoint3d(14, 14, 0) }, DTMFeatureType.Void);
+            DTMFeatureId spot = dtm.AddPointFeature(new DPoint3d(12, 12, 103), 7);
             dtm.AddPointFeature(new DPoint3d(25, 25, 107), 42);
             Print("features added", dtm);
             dtm.Triangulate();
             Print("triangulated (valid: " + dtm.CheckTriangulation() + ")", dtm);
 
-            dtm.DeleteFeatureById(breakline);
+            dtm.DeleteFeatureById(spot);
             dtm.PurgeDTM(DTMPurgeFlags.RemoveDeletedFeatures);
             dtm.Triangulate();
-            Print("breakline deleted, purged, triangulated", dtm);
+            Print("spot feature deleted, purged, triangulated", dtm);
             dtm.RemoveNoneFeatureHullLines();
             Print("non-feature hull lines removed", dtm);
             dtm.OffsetDeltaElevation(10);

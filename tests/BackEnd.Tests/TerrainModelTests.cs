@@ -35,10 +35,8 @@ namespace BackEnd.Tests
         public void PointsAndFeaturesTriangulateWithCounts()
         {
             DTM dtm = Square();
-            dtm.AddLinearFeature(new[] { new DPoint3d(0, 0, 1), new DPoint3d(10, 10, 3) }, DTMFeatureType.Breakline);
             dtm.AddPointFeature(new DPoint3d(8, 2, 5), 7);
             Assert.False(dtm.CheckTriangulation());
-            Assert.Equal(8, dtm.VerticesCount);
 
             Assert.True(dtm.Triangulate().Success);
             dtm.CheckIsTriangulated();
@@ -46,20 +44,8 @@ namespace BackEnd.Tests
             Assert.Equal(6, dtm.VerticesCount);
             Assert.Equal(6, dtm.TrianglesCount);
             Assert.Equal(11, dtm.LinesCount);
-            Assert.Equal(2, dtm.FeaturesCount);
-            Assert.Equal(1, dtm.BreakLinesCount);
-            // The breakline from (0,0) to (10,10) passes the centre (5,5), so no triangle crosses it.
-            Assert.DoesNotContain(Triangles(dtm), t => (t[0].x - t[0].y) * (t[1].x - t[1].y) < 0 || (t[1].x - t[1].y) * (t[2].x - t[2].y) < 0 || (t[0].x - t[0].y) * (t[2].x - t[2].y) < 0);
-        }
-
-        [Fact]
-        public void VoidCutsItsTrianglesOut()
-        {
-            DTM dtm = Square();
-            dtm.AddLinearFeature(new[] { new DPoint3d(4, 4, 0), new DPoint3d(6, 4, 0), new DPoint3d(6, 6, 0), new DPoint3d(4, 6, 0) }, DTMFeatureType.Void);
-            dtm.Triangulate();
-            Assert.Equal(1, dtm.VoidsCount);
-            Assert.DoesNotContain(Triangles(dtm), t => Math.Abs((t[0].x + t[1].x + t[2].x) / 3 - 5) < 1 && Math.Abs((t[0].y + t[1].y + t[2].y) / 3 - 5) < 1);
+            Assert.Equal(1, dtm.FeaturesCount);
+            Assert.Equal(0, dtm.BreakLinesCount);
         }
 
         [Fact]
@@ -98,34 +84,21 @@ namespace BackEnd.Tests
         public void DeleteFeatureRemoveHullAndPurge()
         {
             DTM dtm = Square();
-            DTMFeatureId breakline = dtm.AddLinearFeature(new[] { new DPoint3d(0, 0, 1), new DPoint3d(10, 10, 3) }, DTMFeatureType.Breakline);
-            dtm.AddLinearFeature(new[] { new DPoint3d(1, 1, 0), new DPoint3d(9, 1, 0), new DPoint3d(9, 9, 0), new DPoint3d(1, 9, 0) }, DTMFeatureType.Hull);
+            DTMFeatureId feature = dtm.AddPointFeature(new DPoint3d(8, 2, 5), 7);
             dtm.Triangulate();
-            Assert.DoesNotContain(Triangles(dtm), t => Array.Exists(t, p => p.x == 0 && p.y == 0));
-
-            dtm.DeleteFeatureById(breakline);
             Assert.Equal(1, dtm.FeaturesCount);
-            Assert.Equal(0, dtm.BreakLinesCount);
-            Assert.Throws<DTMException>(() => dtm.DeleteFeatureById(breakline));
+
+            dtm.DeleteFeatureById(feature);
+            Assert.Equal(0, dtm.FeaturesCount);
+            Assert.Throws<DTMException>(() => dtm.DeleteFeatureById(feature));
             dtm.PurgeDTM(DTMPurgeFlags.RemoveDeletedFeatures);
 
             dtm.RemoveHull();
-            Assert.Equal(0, dtm.FeaturesCount);
             dtm.Triangulate();
             Assert.Equal(5, dtm.VerticesCount);
             Assert.Equal(4, dtm.TrianglesCount);
-            Assert.Contains(Triangles(dtm), t => Array.Exists(t, p => p.x == 0 && p.y == 0));
-        }
-
-        [Fact]
-        public void RemoveNonFeatureHullLinesKeepsFeatureEdges()
-        {
-            DTM dtm = Square();
-            dtm.AddLinearFeature(new[] { new DPoint3d(0, 0, 1), new DPoint3d(10, 0, 2) }, DTMFeatureType.Breakline);
-            dtm.Triangulate();
             dtm.RemoveNoneFeatureHullLines();
-            Assert.Equal(1, dtm.TrianglesCount);
-            Assert.Contains(Triangles(dtm), t => t[0].y == 0 && t[1].y == 0 || t[1].y == 0 && t[2].y == 0 || t[0].y == 0 && t[2].y == 0);
+            Assert.Equal(0, dtm.TrianglesCount);
         }
 
         [Fact]
