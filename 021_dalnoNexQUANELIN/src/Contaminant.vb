@@ -305,7 +305,7 @@ Friend Class Contaminant
                 Replace(Settings.LandUse, "'", "''") & "' As LOCA_LDUS1, CNMT_EXOUT FROM CNMT WHERE CNMT_SGVM <> 0 " & IIf(Settings.GroupByType = s_CNMT_Depth, " AND Depth " & Settings.DepthGroupBySign & CType(Settings.DepthGroupByDepth, String), "") & IIf(pvbIsProPlus, " AND belleLiaProjectID = " & pviProjectID.ToString & " ", "")
             Else
                 SQL = "SELECT " & IIf(pvbIsProPlus, "CNMT.belleLiaProjectID,", "") & "CNMT.PointID, CNMT.ItemKey, Depth, CNMT_TTYP, CNMT_RESL, CNMT_RESD, CNMT_EXCD, " &
-                "CNMT_EXCDN, CNMT_OUTR, CNMT_OUTRN, CNMT_SGVM, CNMT_UNIT, '' AS HOLE_LOCA, '' AS LOCA_LDUS1, CNMT_EXOUT FROM CNMT " & _
+                "CNMT_EXCDN, CNMT_OUTR, CNMT_OUTRN, CNMT_SGVM, CNMT_UNIT, POINT.HOLE_LOCA, '' AS LOCA_LDUS1, CNMT_EXOUT FROM CNMT " & _
                 "INNER Join POINT On CNMT.PointID=POINT.PointID" & IIf(pvbIsProPlus, " AND CNMT.belleliaProjectID = POINT.belleLiaProjectID", "") & _
                 " WHERE CNMT_SGVM <> 0 " & IIf(Settings.GroupByType = s_CNMT_Depth, " AND Depth " & Settings.DepthGroupBySign & CType(Settings.DepthGroupByDepth, String), "") & IIf(pvbIsProPlus, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "")
             End If
@@ -344,7 +344,7 @@ Friend Class Contaminant
                         "CLEA_USxx, CLEA_PFMEAN, CLEA_T, CLEA_PFMAX, ItemKey, CLEA_MAXX, CLEA_TDIS, CLEA_REM, CLEA_MINX, CLEA_TN, " & _
                         "CLEA_MINY FROM CLEA WHERE CLEA_CNMT = '" & Replace(rsCNMT.Fields(s_CNMT_ItemKey).Value.ToString, "'", "''") & "' AND CLEA_UNIT = '" & _
                         Replace(rsCNMT.Fields(s_CNMT_UNIT).Value.ToString, "'", "''") & "' AND CLEA_TTYP = '" & Replace(rsCNMT.Fields(s_CNMT_TTYP).Value.ToString, "'", "''") & "' " & _
-                        IIf(Len(Settings.LandUse) = 0, " AND CLEA_LOCA = '" & Replace(rsCNMT.Fields("LOCA_LDUS1").Value.ToString, "'", "''") & "' ", "") & _
+                        IIf(Len(Settings.LandUse) = 0, " AND CLEA_LOCA = '" & Replace(rsCNMT.Fields("HOLE_LOCA").Value.ToString, "'", "''") & "' ", "") & _
                         IIf(pvbIsProPlus, " AND belleLiaProjectID = " & pviProjectID.ToString & " ", "") & sGroupBy
                     rsCLEA = goBelleliaRulesData.CurrentProject.OpenRecordset(SQL, DAO.RecordsetTypeEnum.dbOpenSnapshot)
                     If rsCLEA.EOF = False Then

@@ -65,7 +65,7 @@ Friend Class Outlier
             If Not pvbKeepRows Then ClearTable()
             rs = goBelleliaRulesData.CurrentProject.OpenRecordset(Analysis.CnmtStatsSQL(), RecordsetTypeEnum.dbOpenSnapshot)
             Do While Not rs.EOF
-                Dim liProjectID As Integer = IIf(IsProPlusDatabase, rs.Fields("belleLiaProjectID").Value, 0)
+                Dim liProjectID As Integer = If(IsProPlusDatabase, CInt(rs.Fields("belleLiaProjectID").Value), 0)
                 Dim lsContaminant As String = "" & rs.Fields("ItemKey").Value.ToString
                 Dim lsLocation As String = "" & rs.Fields("HOLE_LOCA").Value.ToString
                 Dim lsGroupBy As String = "" & rs.Fields("CLEA_GPBY").Value.ToString
@@ -81,7 +81,7 @@ Friend Class Outlier
                 Dim n As Integer = adX.Length
                 Dim ldMean As Double = Analysis.Mean(adX)
                 Dim ldStdDev As Double = Analysis.StandardDeviation(adX, ldMean)
-                Dim ldMax As Double = IIf(n > 0, adX.Max(), 0)
+                Dim ldMax As Double = If(n > 0, adX.Max(), 0)
                 Dim ldT As Double = 0, ldCrit As Double = 0, ldCritMaybe As Double = 0
                 Dim lsOutlier As String = "No"
                 Dim lsRemark As String = ""

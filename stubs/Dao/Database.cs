@@ -84,12 +84,14 @@ namespace Microsoft.Office.Interop.Access.Dao
             return v;
         }
 
-        internal List<string> Columns(string table)
+        internal List<string> Columns(string table, bool numericOnly = false)
         {
             List<string> names = new List<string>();
             using (SqliteCommand cmd = Command("PRAGMA table_info([" + table + "])"))
             using (SqliteDataReader r = cmd.ExecuteReader())
-                while (r.Read()) names.Add(r.GetString(1));
+                while (r.Read())
+                    if (!numericOnly || System.Text.RegularExpressions.Regex.IsMatch(r.GetString(2), "INT|REAL|DOUB|FLOA|NUM|BIT", System.Text.RegularExpressions.RegexOptions.IgnoreCase))
+                        names.Add(r.GetString(1));
             return names;
         }
 

@@ -3,6 +3,7 @@
 // SQLite lacks (IIf, Len, natural Log, First, StDev).
 using System;
 using System.Collections.Generic;
+using System.Linq;
 using System.Text;
 using System.Text.RegularExpressions;
 using Mono.Data.Sqlite;
@@ -14,6 +15,16 @@ namespace Microsoft.Office.Interop.Access.Dao
         internal static string ToSqlite(string sql, Database db)
         {
             sql = Regex.Replace(sql, @"\[?(\w+)\]?\s+IN\s+'([^']*)'", m => db.Attach(m.Groups[2].Value) + ".[" + m.Groups[1].Value + "]", RegexOptions.IgnoreCase);
+            Match update = Regex.Match(sql, @"^\s*UPDATE\s+\[?(\w+)\]?\s+SET\s", RegexOptions.IgnoreCase);
+            if (update.Success)
+            {
+                // Jet stores an empty text given to a number field as Null.
+                List<string> numeric = db.Columns(update.Groups[1].Value, true);
+                Match where = Regex.Match(sql, @"\sWHERE\s", RegexOptions.IgnoreCase);
+                int end = where.Success ? where.Index : sql.Length;
+                sql = Regex.Replace(sql.Substring(0, end), @"\[?(\w+)\]?\s*=\s*''",
+                    m => numeric.Contains(m.Groups[1].Value, StringComparer.OrdinalIgnoreCase) ? m.Groups[1].Value + " = NULL" : m.Value) + sql.Substring(end);
+            }
             StringBuilder sb = new StringBuilder();
             bool likeNext = false;
             int i = 0;

@@ -1,0 +1,146 @@
+Imports System.IO
+Imports System.Reflection
+Imports dalnoNex.QUANELIN
+Imports Microsoft.Office.Interop.Access.Dao
+Imports RulesHost
+
+''' <summary>
+''' 021: does the host's part for the statistics rules plug-in. Makes a project database and a
+''' library (SQLite, in the folder given by --folder, default a temporary folder) with two
+''' contaminants at eight boreholes, hands them to the host stand-in, and starts the named procedure
+''' through clsStats.StartClass; prints the host's Success and ErrorMessage. The host's licence level
+''' is refused, so the licensed procedures stop at the licence check. --behind-check instead runs the
+''' calculation that CLEA_FromAddIn runs after its check, and prints what it wrote. --auto closes each
+''' dialog the procedure opens (printing its text) instead of waiting for a click.
+''' </summary>
+Public Class Part021
+
+    Public Shared Function Run(ByVal args() As String) As Integer
+        Dim procedure As String = If(args.FirstOrDefault(Function(a) Not a.StartsWith("--")), "VersionEditionInfo")
+        Dim folderAt As Integer = Array.IndexOf(args, "--folder")
+        Dim folder As String = If(folderAt >= 0, args(folderAt + 1), Path.Combine(Path.GetTempPath(), "part021"))
+        Dim host As RulesData = MakeProject(folder)
+        host.ProcedureName = procedure
+        If args.Contains("--auto") Then CloseDialogs()
+
+        Dim stats As New clsStats
+        If args.Contains("--behind-check") Then
+            CommonProcedures.goBelleliaRulesData = host
+            Calculate(stats)
+            PrintTable(host.CurrentProject, "SELECT CLEA_CNMT, CLEA_LOCA, CLEA_N, CLEA_AX, CLEA_S, CLEA_MAXX, CLEA_MINX, CLEA_SGV, CLEA_USzz, CLEA_T0, CLEA_P1, " &
+                       "CLEA_PFMAX, CLEA_NOUTR, CLEA_OUT_EXCL, CLEA_NDT_EXCL, CAN_REJECT_NULL, CLEA_BASIS FROM CLEA")
+            PrintTable(host.CurrentProject, "SELECT ItemKey, TotalPopulation, Count, PCT_POP, [Minimum Detection Limit], [Maximum Detection Limit], Remark FROM CNDT")
+            PrintTable(host.CurrentProject, "SELECT ItemKey, Method, W, SampleSize, PP05, UCL95, LCL95, tZero, IsNormal FROM CDIST")
+            PrintTable(host.CurrentProject, "SELECT ItemKey, Method, SampleSize, Maximum, T, TCrit, Outlier FROM COUT")
+            PrintTable(host.CurrentProject, "SELECT PointID, ItemKey, CNMT_RESL, CNMT_RESD, CNMT_EXCD, CNMT_OUTR, CNMT_EXOUT FROM CNMT WHERE CNMT_OUTR <> 'No'")
+        Else
+            stats.StartClass(host)
+        End If
+        Console.WriteLine("{0}: Success = {1}, ErrorMessage = '{2}'", procedure, host.Success, host.ErrorMessage)
+        For Each script As String In host.Scripts
+            Console.WriteLine("Script handed to the host:" & script)
+        Next
+        host.CurrentProject.Close()
+        Return 0
+    End Function
+
+    ''' <summary>The steps CLEA_FromAddIn takes after its licence check, with outlier detection on.</summary>
+    Private Shared Sub Calculate(ByVal stats As clsStats)
+        Dim run As Action(Of String) = Sub(name) GetType(clsStats).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).
+            Invoke(stats, If(name = "StatsCount", New Object() {False, 0}, Nothing))
+        If Not Validation.IsValidProject(CommonProcedures.goBelleliaRulesData.CurrentProject) Then Exit Sub
+        If Not Contaminant.HasData(False, 0) OrElse Not SGVL.CheckSGVMatch() Then Exit Sub
+        CommonProcedures.Settings.NumberOfCalculationsPerformed = 0
+        Contaminant.IncludeOutliers(False, 0)
+        NonDetect.Populate()
+        Do
+            Contaminant.ExcludeOutliers(False, 0)
+            Outlier.Populate(False)
+            Distribution.Populate()
+            run("CLEA_Statistics")
+            Contaminant.MaxMinOutlier(False, 0)
+            CommonProcedures.Settings.NumberOfCalculationsPerformed += 1
+        Loop While Contaminant.OutlierCount(False, 0) > 0
+        run("StatsCount")
+    End Sub
+
+    ''' <summary>Project database and library with two contaminants at eight boreholes of one site.</summary>
+    Friend Shared Function MakeProject(ByVal folder As String) As RulesData
+        Directory.CreateDirectory(folder)
+        Dim schema As String = Path.Combine(Path.GetDirectoryName(GetType(clsStats).Assembly.Location), "Schema")
+        Dim projectFile As String = Path.Combine(folder, "project.db")
+        Dim libraryFile As String = Path.Combine(folder, "library.db")
+        File.Delete(projectFile)
+        File.Delete(libraryFile)
+
+        Dim library As New Database(libraryFile)
+        RunScript(library, Path.Combine(schema, "Library.sql"))
+        For Each sql As String In {"INSERT INTO AGS_CHEMICALS VALUES ('Pb', 'Lead', 'Metals')", "INSERT INTO AGS_CHEMICALS VALUES ('As', 'Arsenic', 'Metals')",
+                                   "INSERT INTO AGS_CHEM_GROUP VALUES ('Metals', '1')", "INSERT INTO QUANELIN_CROSSTAB_RPTS VALUES ('Standard', 8, 40, 0)",
+                                   "INSERT INTO QUANELIN_FORMATTING VALUES ('E', '<b>', '</b>')", "INSERT INTO QUANELIN_FORMATTING VALUES ('O', '<i>', '</i>')",
+                                   "INSERT INTO QUANELIN_FORMATTING VALUES ('X', '<u>', '</u>')"}
+            library.Execute(sql)
+        Next
+        library.Close()
+
+        Dim project As New Database(projectFile)
+        RunScript(project, Path.Combine(schema, "Project.sql"))
+        project.Execute("INSERT INTO LDUS VALUES ('Residential', 1)")
+        project.Execute("INSERT INTO LOCA VALUES ('SITE-A', 'Residential', 'Planning')")
+        project.Execute("INSERT INTO SGVL (ItemKey, SGVL_TTYP, SGVL_LDUS, SGVL_UNIT, SGVL_SGV) VALUES ('Pb', 'Total', 'Residential', 'mg/kg', 200)")
+        project.Execute("INSERT INTO SGVL (ItemKey, SGVL_TTYP, SGVL_LDUS, SGVL_UNIT, SGVL_SGV) VALUES ('As', 'Total', 'Residential', 'mg/kg', 37)")
+        project.Execute("INSERT INTO CSET (PROJ_NOCALCS, PROJ_STGPBYTY, PROJ_USNO, PROJ_CRA, PROJ_MINN, PROJ_EXOUT, CSET_AUTO_EXCLUDE, ExcludeNonDetects, " &
+                        "CSET_NDT_PCT, PROJ_SPMB, PROJ_SPCALC, QUANELIN_TEST_SCENARIO) VALUES (0, 'Standard', 95, 5, 5, -1, -1, 0, 50, 0, 0, 'Planning')")
+        Dim lead As String() = {"120", "95", "140", "110", "130", "105", "980", "125"}
+        Dim arsenic As String() = {"12", "15", "9", "11", "<5", "14", "10", "13"}
+        For i As Integer = 0 To 7
+            Dim point As String = "BH0" & (i + 1)
+            project.Execute("INSERT INTO POINT (PointID, HOLE_LOCA) VALUES ('" & point & "', 'SITE-A')")
+            For Each sample As String() In {New String() {"Pb", lead(i)}, New String() {"As", arsenic(i)}}
+                project.Execute("INSERT INTO CNMT (PointID, SAMP_Depth, SAMP_REF, SAMP_TYPE, Depth, SPEC_REF, ItemKey, CNMT_TTYP, CNMT_METH, CNMT_UNIT, CNMT_RESL) " &
+                                "VALUES ('" & point & "', 0.5, '1', 'ES', 0.5, '1', '" & sample(0) & "', 'Total', 'ICP', 'mg/kg', '" & sample(1) & "')")
+            Next
+        Next
+        Return New RulesData(project, libraryFile)
+    End Function
+
+    Private Shared Sub RunScript(ByVal db As Database, ByVal file As String)
+        For Each line As String In IO.File.ReadAllLines(file)
+            If line.StartsWith("CREATE") Then db.Execute(line.TrimEnd(";"c))
+        Next
+    End Sub
+
+    Private Shared Sub PrintTable(ByVal db As Database, ByVal sql As String)
+        Dim rs As Recordset = db.OpenRecordset(sql, RecordsetTypeEnum.dbOpenSnapshot)
+        Console.WriteLine(String.Join(" | ", Enumerable.Range(0, rs.Fields.Count).Select(Function(i) rs.Fields(i).Name)))
+        Do While Not rs.EOF
+            Console.WriteLine(String.Join(" | ", Enumerable.Range(0, rs.Fields.Count).Select(
+                Function(i) If(TypeOf rs.Fields(i).Value Is Double, CDbl(rs.Fields(i).Value).ToString("0.####"), rs.Fields(i).Value.ToString()))))
+            rs.MoveNext()
+        Loop
+        Console.WriteLine()
+    End Sub
+
+    ''' <summary>Prints and closes every dialog the procedure opens, as a user clicking it away would.</summary>
+    Private Shared Sub CloseDialogs()
+        Dim timer As New Windows.Forms.Timer With {.Interval = 500}
+        AddHandler timer.Tick,
+            Sub()
+                For Each form As Windows.Forms.Form In Windows.Forms.Application.OpenForms.Cast(Of Windows.Forms.Form)().ToList()
+                    Dim message As FieldInfo = form.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance)
+                    Dim texts As IEnumerable(Of String) = If(message IsNot Nothing, {CStr(message.GetValue(form))},
+                        AllControls(form).OfType(Of Windows.Forms.Label)().Select(Function(l) l.Text).Concat(
+                        AllControls(form).OfType(Of Windows.Forms.ListBox)().SelectMany(Function(l) l.Items.Cast(Of Object)().Select(Function(o) o.ToString()))))
+                    Console.WriteLine("[dialog '{0}'] {1}", form.Text, String.Join(" / ", texts.Where(Function(t) Not String.IsNullOrEmpty(t))))
+                    form.DialogResult = Windows.Forms.DialogResult.Cancel
+                    form.Close()
+                Next
+            End Sub
+        timer.Start()
+    End Sub
+
+    Private Shared Function AllControls(ByVal parent As Windows.Forms.Control) As IEnumerable(Of Windows.Forms.Control)
+        Return parent.Controls.Cast(Of Windows.Forms.Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
+    End Function
+
+End Class
