@@ -94,7 +94,7 @@ namespace Bentley.GeoCoordinates
     /// <summary>
     /// A TreeNode that represents an ellipsoid-library in the <see cref="EllipsoidEditingPanel"/> tree control.
     /// </summary>
-    public class EllipsoidLibraryNode : EllipsoidTreeNode
+    public partial class EllipsoidLibraryNode : EllipsoidTreeNode
         {
         bool                            m_isUserLib;
         unsafe Cartographic.Library     *m_library;

@@ -6,6 +6,7 @@ namespace Bentley.GeoCoordinates
     using System.IO;
      
     using Bentley.GeoCoordinates;
+    using Bentley.GeoCoordinates.Cartographic;
     using Bentley.ECObjects;
     using Bentley.ECObjects.Schema;
     using Bentley.ECObjects.XML;
@@ -15,7 +16,7 @@ namespace Bentley.GeoCoordinates
     /// <summary>
     /// FileTreeNode is the top level node for an entire file.
     /// </summary>
-    internal class FileTreeNode : GroupTreeNode
+    internal partial class FileTreeNode : GroupTreeNode
         {
         private string m_orgFileName;                   // if not null, the file that should contain the organizational structure (the name we read).
         private bool m_organizationChanged;             // set the flag if the group organization changed and we should write it.

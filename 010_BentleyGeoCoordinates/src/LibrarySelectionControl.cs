@@ -8,6 +8,7 @@ using System.IO;
 using System.Runtime.InteropServices;
 using System.Windows.Forms;
 using System.Drawing;
+using Bentley.GeoCoordinates.Cartographic;
 
 namespace Bentley.GeoCoordinates
     {
