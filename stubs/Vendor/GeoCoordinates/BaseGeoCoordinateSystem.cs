@@ -40,6 +40,9 @@ namespace Bentley.GeoCoordinates
         GcsDefinition m_def;
         IntPtr m_peer;
         bool m_canEdit;
+        GeographicCoordinateSystem m_geographic;    // built on first conversion
+        CoordinateSystem m_cartesian;
+        readonly Dictionary<object, MathTransform> m_transforms = new Dictionary<object, MathTransform>();
 
         /// <summary>Creates the system of that key name from the libraries; throws for an unknown key.</summary>
         public BaseGeoCoordinateSystem(string keyName)
@@ -104,6 +107,9 @@ namespace Bentley.GeoCoordinates
         {
             if (!m_canEdit)
                 throw new InvalidOperationException("The coordinate system " + m_def.Name + " is read-only");
+            m_geographic = null;
+            m_cartesian = null;
+            m_transforms.Clear();
         }
 
         /// <summary>Checks the definition; errors receives one text per problem found.</summary>
@@ -127,6 +133,16 @@ namespace Bentley.GeoCoordinates
 
         GeographicCoordinateSystem Geographic()
         {
+            return m_geographic ?? (m_geographic = CreateGeographic());
+        }
+
+        CoordinateSystem Cartesian()
+        {
+            return m_cartesian ?? (m_cartesian = CreateCartesian());
+        }
+
+        GeographicCoordinateSystem CreateGeographic()
+        {
             CoordinateSystemFactory factory = new CoordinateSystemFactory();
             DatumDefinition datum = LibraryData.FindDatum(m_def.DatumName);
             if (null == datum)
@@ -139,7 +155,7 @@ namespace Bentley.GeoCoordinates
                                                             new AxisInfo("Lon", AxisOrientationEnum.East), new AxisInfo("Lat", AxisOrientationEnum.North));
         }
 
-        CoordinateSystem Cartesian()
+        CoordinateSystem CreateCartesian()
         {
             GeographicCoordinateSystem geo = Geographic();
             if (m_def.Projection == "LL")
@@ -174,13 +190,25 @@ namespace Bentley.GeoCoordinates
                                                            new AxisInfo("East", AxisOrientationEnum.East), new AxisInfo("North", AxisOrientationEnum.North));
         }
 
-        static double[] Transform(CoordinateSystem from, CoordinateSystem to, double[] point)
+        /// <summary>Transforms with the transformation kept under key (built on first use).</summary>
+        double[] Transform(object key, CoordinateSystem from, CoordinateSystem to, double[] point)
         {
-            ICoordinateTransformation t = new CoordinateTransformationFactory().CreateFromCoordinateSystems(from, to);
-            return t.MathTransform.Transform(point);
+            MathTransform transform;
+            lock (m_transforms)
+            {
+                if (!m_transforms.TryGetValue(key, out transform))
+                    m_transforms[key] = transform = new CoordinateTransformationFactory().CreateFromCoordinateSystems(from, to).MathTransform;
+            }
+            return transform.Transform(point);
         }
 
-        /// <summary>Latitude/longitude (in this system's datum) of a point in this system's Cartesian coordinates.</summary>
+        /// <summary>Metres per unit of the Cartesian coordinates (elevations too); 1 for latitude/longitude.</summary>
+        double UnitToMeter
+        {
+            get { return m_def.Projection == "LL" ? 1.0 : LibraryData.Units.First(u => u.Name == m_def.UnitName).ToMeter; }
+        }
+
+        /// <summary>Latitude/longitude (in this system's datum) of a point in this system's Cartesian coordinates (elevation to metres).</summary>
         public void LatLongFromCartesian(ref GeoPoint outLatLong, ref DPoint3d inCartesian)
         {
             if (m_def.Projection == "LL")
@@ -188,11 +216,11 @@ namespace Bentley.GeoCoordinates
                 outLatLong = new GeoPoint(inCartesian.x, inCartesian.y, inCartesian.z);
                 return;
             }
-            double[] r = Transform(Cartesian(), Geographic(), new[] { inCartesian.x, inCartesian.y });
-            outLatLong = new GeoPoint(r[0], r[1], inCartesian.z);
+            double[] r = Transform("inverse", Cartesian(), Geographic(), new[] { inCartesian.x, inCartesian.y });
+            outLatLong = new GeoPoint(r[0], r[1], inCartesian.z * UnitToMeter);
         }
 
-        /// <summary>Cartesian coordinates in this system of a latitude/longitude in this system's datum.</summary>
+        /// <summary>Cartesian coordinates in this system (elevation in its units) of a latitude/longitude in this system's datum.</summary>
         public void CartesianFromLatLong(ref DPoint3d outCartesian, ref GeoPoint inLatLong)
         {
             if (m_def.Projection == "LL")
@@ -200,8 +228,8 @@ namespace Bentley.GeoCoordinates
                 outCartesian = new DPoint3d(inLatLong.Longitude, inLatLong.Latitude, inLatLong.Elevation);
                 return;
             }
-            double[] r = Transform(Geographic(), Cartesian(), new[] { inLatLong.Longitude, inLatLong.Latitude });
-            outCartesian = new DPoint3d(r[0], r[1], inLatLong.Elevation);
+            double[] r = Transform("forward", Geographic(), Cartesian(), new[] { inLatLong.Longitude, inLatLong.Latitude });
+            outCartesian = new DPoint3d(r[0], r[1], inLatLong.Elevation / UnitToMeter);
         }
 
         /// <summary>Converts a latitude/longitude in the datum of sourceGCS to this system's datum.</summary>
@@ -213,7 +241,7 @@ namespace Bentley.GeoCoordinates
                 outLatLong = inLatLong;
                 return;
             }
-            double[] r = Transform(sourceGCS.Geographic(), Geographic(), new[] { inLatLong.Longitude, inLatLong.Latitude, inLatLong.Elevation });
+            double[] r = Transform(sourceGCS.Geographic(), sourceGCS.Geographic(), Geographic(), new[] { inLatLong.Longitude, inLatLong.Latitude, inLatLong.Elevation });
             outLatLong = new GeoPoint(r[0], r[1], inLatLong.Elevation);
         }
 
