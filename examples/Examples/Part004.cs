@@ -1,6 +1,7 @@
 using System;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Text;
 using System.Windows.Forms;
 using Bentley.Civil.DTM;
@@ -70,7 +71,7 @@ namespace Examples
             timer.Tick += delegate
             {
                 timer.Stop();
-                foreach (Form form in Application.OpenForms)
+                foreach (Form form in Application.OpenForms.Cast<Form>().ToArray())
                     if (form.Modal)
                         form.DialogResult = DialogResult.Cancel;
             };
