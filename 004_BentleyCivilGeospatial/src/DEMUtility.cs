@@ -119,7 +119,7 @@ namespace Bentley.Civil.Geospatial
 			{
 				// the value is valid, so convert it to a long
 				// use rounding to achieve accuracy
-                outValue = (long)(tmpValue + 0.000001);
+                outValue = (long)Math.Round(tmpValue);
 			}  // getdouble found valid elevation value
 			// otherwise outValue is left at the MissingDataValue
 
