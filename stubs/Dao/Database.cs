@@ -28,10 +28,17 @@ namespace Microsoft.Office.Interop.Access.Dao
         private readonly SqliteConnection _connection;
         private readonly Dictionary<string, string> _attached = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
 
-        public Database(string path)
+        private readonly bool _readOnly;
+        private readonly List<Recordset> _recordsets = new List<Recordset>();
+        internal Workspace Workspace;
+
+        public Database(string path) : this(path, false) { }
+
+        internal Database(string path, bool readOnly)
         {
             Name = path;
-            _connection = new SqliteConnection("Data Source=" + path);
+            _readOnly = readOnly;
+            _connection = new SqliteConnection("Data Source=" + path + (readOnly ? ";Read Only=True" : ""));
             _connection.Open();
         }
 
@@ -54,14 +61,62 @@ namespace Microsoft.Office.Interop.Access.Dao
             string sql = Name.Trim();
             if (sql.IndexOf(' ') < 0) sql = "SELECT * FROM [" + sql + "]";
             RecordsetTypeEnum type = Type == null ? RecordsetTypeEnum.dbOpenDynaset : (RecordsetTypeEnum)Convert.ToInt32(Type);
-            return new Recordset(this, sql, type);
+            Recordset rs = new Recordset(this, sql, type);
+            _recordsets.Add(rs);
+            return rs;
         }
 
         public TableDefs TableDefs { get { return new TableDefs(this); } }
 
         public Relations Relations { get { return new Relations(this); } }
 
-        public void Close() { _connection.Close(); }
+        public QueryDefs QueryDefs { get { return new QueryDefs(this); } }
+
+        public Properties Properties { get { return new Properties(this, "D:"); } }
+
+        public Recordsets Recordsets { get { return new Recordsets(_recordsets); } }
+
+        public bool Transactions { get { return true; } }
+
+        public bool Updatable { get { return !_readOnly; } }
+
+        /// <summary>The SQLite engine's version.</summary>
+        public string Version { get { return _connection.ServerVersion; } }
+
+        public TableDef CreateTableDef(object Name = null, object Attributes = null, object SourceTableName = null, object Connect = null)
+        {
+            return new TableDef(this, Name as string, false);
+        }
+
+        public Relation CreateRelation(object Name = null, object Table = null, object ForeignTable = null, object Attributes = null)
+        {
+            return new Relation(this) { Name = Name as string, Table = Table as string, ForeignTable = ForeignTable as string, Attributes = Attributes == null ? 0 : Convert.ToInt32(Attributes) };
+        }
+
+        /// <summary>A named query definition is stored at once (as a view), as DAO appends it.</summary>
+        public QueryDef CreateQueryDef(object Name = null, object SQLText = null)
+        {
+            QueryDef q = new QueryDef(this, Name as string, SQLText as string, false);
+            if (!string.IsNullOrEmpty(q.Name)) QueryDefs.Append(q);
+            return q;
+        }
+
+        public Property CreateProperty(object Name = null, object Type = null, object Value = null, object DDL = null)
+        {
+            return new Property { Name = Name as string, Type = Type == null ? (short)0 : Convert.ToInt16(Type), Value = Value };
+        }
+
+        /// <summary>A SQLite file holds no password.</summary>
+        public void NewPassword(string bstrOld, string bstrNew)
+        {
+            throw new NotSupportedException("A SQLite database has no password.");
+        }
+
+        public void Close()
+        {
+            _connection.Close();
+            if (Workspace != null) Workspace.Databases.Remove(this);
+        }
 
         public void Dispose() { Close(); }
 
@@ -93,13 +148,56 @@ namespace Microsoft.Office.Interop.Access.Dao
             return names;
         }
 
-        internal List<string> Tables()
+        internal List<string> Tables(bool views = true)
         {
             List<string> names = new List<string>();
-            using (SqliteCommand cmd = Command("SELECT name FROM sqlite_master WHERE type IN ('table','view') AND name NOT LIKE 'sqlite_%' ORDER BY name"))
+            using (SqliteCommand cmd = Command("SELECT name FROM sqlite_master WHERE type IN ('table'" + (views ? ",'view'" : "") + ") AND name NOT LIKE 'sqlite_%' AND name <> '" + Properties.Table + "' ORDER BY name"))
             using (SqliteDataReader r = cmd.ExecuteReader())
                 while (r.Read()) names.Add(r.GetString(0));
             return names;
+        }
+
+        internal object Scalar(string sql, params object[] values)
+        {
+            using (SqliteCommand cmd = Command(sql, values)) return cmd.ExecuteScalar();
+        }
+
+        /// <summary>SQLite adds no key to a table that exists: the table is made anew with the clause added.</summary>
+        internal void AddConstraint(string table, string clause)
+        {
+            string sql = (string)Scalar("SELECT sql FROM sqlite_master WHERE type = 'table' AND name = ? COLLATE NOCASE", table);
+            int close = sql.LastIndexOf(')');
+            ReplaceTable(table, sql.Substring(0, close) + ", " + clause + sql.Substring(close));
+        }
+
+        /// <summary>Makes the table anew from its new CREATE statement, keeping its rows and indexes.</summary>
+        internal void ReplaceTable(string table, string createSql)
+        {
+            string temp = "__new_" + table;
+            List<string> indexes = new List<string>();
+            using (SqliteCommand cmd = Command("SELECT sql FROM sqlite_master WHERE type = 'index' AND tbl_name = ? COLLATE NOCASE AND sql IS NOT NULL", table))
+            using (SqliteDataReader r = cmd.ExecuteReader())
+                while (r.Read()) indexes.Add(r.GetString(0));
+            List<string> steps = new List<string>
+            {
+                "SAVEPOINT replace_table",
+                System.Text.RegularExpressions.Regex.Replace(createSql, @"^\s*CREATE\s+TABLE\s+(\[[^\]]*\]|""[^""]*""|\S+)", "CREATE TABLE [" + temp + "]"),
+                "INSERT INTO [" + temp + "] SELECT * FROM [" + table + "]",
+                "DROP TABLE [" + table + "]",
+                "ALTER TABLE [" + temp + "] RENAME TO [" + table + "]"
+            };
+            steps.AddRange(indexes);
+            steps.Add("RELEASE replace_table");
+            try
+            {
+                foreach (string step in steps)
+                    using (SqliteCommand cmd = Command(step)) cmd.ExecuteNonQuery();
+            }
+            catch
+            {
+                using (SqliteCommand cmd = Command("ROLLBACK TO replace_table; RELEASE replace_table")) cmd.ExecuteNonQuery();
+                throw;
+            }
         }
 
         /// <summary>Jet's "T In 'file'" names a table of another database: attach the file once.</summary>
@@ -114,99 +212,5 @@ namespace Microsoft.Office.Interop.Access.Dao
             }
             return alias;
         }
-    }
-
-    /// <summary>Table definitions of the database, by name (any case) or position.</summary>
-    public class TableDefs : IEnumerable
-    {
-        private readonly Database _db;
-        private readonly List<string> _names;
-
-        internal TableDefs(Database db) { _db = db; _names = db.Tables(); }
-
-        public int Count { get { return _names.Count; } }
-
-        public TableDef this[object Item]
-        {
-            get
-            {
-                if (Item is string)
-                {
-                    string name = _names.Find(n => string.Equals(n, (string)Item, StringComparison.OrdinalIgnoreCase));
-                    if (name == null) throw new KeyNotFoundException("Item not found in this collection.");
-                    return new TableDef(_db, name);
-                }
-                return new TableDef(_db, _names[Convert.ToInt32(Item)]);
-            }
-        }
-
-        public IEnumerator GetEnumerator()
-        {
-            foreach (string n in _names) yield return new TableDef(_db, n);
-        }
-    }
-
-    public class TableDef
-    {
-        private readonly Database _db;
-
-        internal TableDef(Database db, string name) { _db = db; Name = name; }
-
-        public string Name { get; private set; }
-
-        public Fields Fields
-        {
-            get
-            {
-                List<Field> list = new List<Field>();
-                foreach (string c in _db.Columns(Name)) list.Add(new Field(c));
-                return new Fields(list);
-            }
-        }
-
-        /// <summary>Custom properties (captions) are not kept: a name asked for gives Nothing.</summary>
-        public Properties Properties { get { return new Properties(); } }
-    }
-
-    public class Properties : IEnumerable
-    {
-        public Property this[object Item] { get { return null; } }
-
-        public IEnumerator GetEnumerator() { yield break; }
-    }
-
-    public class Property
-    {
-        public string Name { get; set; }
-
-        public object Value { get; set; }
-    }
-
-    /// <summary>Relations read from the SQLite foreign keys: Table is the parent, ForeignTable the child.</summary>
-    public class Relations : IEnumerable
-    {
-        private readonly List<Relation> _list = new List<Relation>();
-
-        internal Relations(Database db)
-        {
-            foreach (string child in db.Tables())
-                using (SqliteCommand cmd = db.Command("PRAGMA foreign_key_list([" + child + "])"))
-                using (SqliteDataReader r = cmd.ExecuteReader())
-                    while (r.Read())
-                        _list.Add(new Relation { Name = r.GetString(2) + child, Table = r.GetString(2), ForeignTable = child });
-        }
-
-        public int Count { get { return _list.Count; } }
-
-        public IEnumerator GetEnumerator() { return _list.GetEnumerator(); }
-    }
-
-    public class Relation
-    {
-        public string Name { get; set; }
-
-        public string Table { get; set; }
-
-        public string ForeignTable { get; set; }
     }
 }

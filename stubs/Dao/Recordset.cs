@@ -23,9 +23,15 @@ namespace Microsoft.Office.Interop.Access.Dao
         private object[] _buffer;
         private bool[] _dirty;
 
+        private string _source;
+        private RecordsetTypeEnum _type;
+        private int _lastModified = -1;
+
         internal Recordset(Database db, string sql, RecordsetTypeEnum type)
         {
             _db = db;
+            _source = sql;
+            _type = type;
             Match t = Regex.Match(sql, @"^\s*TRANSFORM\s+(?<agg>.+?)\s+SELECT\s+(?<sel>.+?)\s+FROM\s+(?<from>.+?)\s+GROUP\s+BY\s+(?<grp>.+?)\s+PIVOT\s+(?<piv>.+?)\s*;?\s*$",
                 RegexOptions.IgnoreCase | RegexOptions.Singleline);
             if (t.Success)
@@ -109,7 +115,7 @@ namespace Microsoft.Office.Interop.Access.Dao
 
         public Fields Fields { get { return new Fields(Enumerable.Range(0, _names.Length).Select(i => new Field(this, i)).ToList()); } }
 
-        internal string Name(int i) { return _names[i]; }
+        internal string ColumnName(int i) { return _names[i]; }
 
         public void MoveFirst() { _mode = 0; _pos = 0; }
 
@@ -164,6 +170,7 @@ namespace Microsoft.Office.Interop.Access.Dao
                         " WHERE rowid = ?", values.Concat(new object[] { _rowIds[_pos] }).ToArray()))
                         cmd.ExecuteNonQuery();
                 _rows[_pos] = _buffer;
+                _lastModified = _pos;
             }
             else
             {
@@ -172,6 +179,7 @@ namespace Microsoft.Office.Interop.Access.Dao
                 using (SqliteCommand cmd = _db.Command(sql, values)) cmd.ExecuteNonQuery();
                 using (SqliteCommand cmd = _db.Command("SELECT last_insert_rowid()")) _rowIds.Add(Convert.ToInt64(cmd.ExecuteScalar()));
                 _rows.Add(_buffer.Select(Database.ToDb).ToArray());
+                _lastModified = _rows.Count - 1;
             }
             _mode = 0;
         }
@@ -220,13 +228,140 @@ namespace Microsoft.Office.Interop.Access.Dao
         }
 
         public void Close() { _rows = new List<object[]>(); _mode = 0; }
+
+        /// <summary>The SQL or table the rows were read from.</summary>
+        public string Name { get { return _source; } }
+
+        public short Type { get { return (short)_type; } }
+
+        public bool Updatable { get { return _table != null; } }
+
+        public bool Transactions { get { return true; } }
+
+        public string ValidationRule { get { return ""; } }
+
+        public string ValidationText { get { return ""; } }
+
+        public object DateCreated { get { return System.IO.File.GetCreationTime(_db.Name); } }
+
+        public object LastUpdated { get { return System.IO.File.GetLastWriteTime(_db.Name); } }
+
+        public Properties Properties { get { return new Properties(); } }
+
+        /// <summary>0 none, 1 Edit, 2 AddNew (dbEditNone, dbEditInProgress, dbEditAdd).</summary>
+        public short EditMode { get { return (short)_mode; } }
+
+        /// <summary>A bookmark is the record's position in the set.</summary>
+        public object Bookmark { get { return _pos; } set { _mode = 0; _pos = Convert.ToInt32(value); } }
+
+        public object LastModified { get { return _lastModified; } }
+
+        public bool NoMatch { get; private set; }
+
+        /// <summary>The index Seek looks up by: an index name of the table, or PrimaryKey.</summary>
+        public string Index { get; set; }
+
+        public void Move(int Rows, object StartBookmark = null)
+        {
+            _mode = 0;
+            _pos = Math.Max(-1, Math.Min(_rows.Count, (StartBookmark == null ? _pos : Convert.ToInt32(StartBookmark)) + Rows));
+        }
+
+        public Recordset Clone()
+        {
+            Recordset copy = new Recordset(_db) { _names = _names, _table = _table, _rows = _rows, _rowIds = _rowIds, _source = _source, _type = _type };
+            return copy;
+        }
+
+        public void Requery(object NewQueryDef = null)
+        {
+            Recordset fresh = new Recordset(_db, _source, _type);
+            _names = fresh._names; _rows = fresh._rows; _rowIds = fresh._rowIds; _table = fresh._table; _pos = 0; _mode = 0;
+        }
+
+        public void Cancel() { }
+
+        public void FindFirst(string Criteria) { Find(Criteria, 0, 1); }
+
+        public void FindLast(string Criteria) { Find(Criteria, _rows.Count - 1, -1); }
+
+        public void FindNext(string Criteria) { Find(Criteria, _pos + 1, 1); }
+
+        public void FindPrevious(string Criteria) { Find(Criteria, _pos - 1, -1); }
+
+        /// <summary>Moves to the first record from start on (in the step's direction) that meets the
+        /// criteria, SQLite judging them over the record's values; NoMatch when none does.</summary>
+        private void Find(string criteria, int start, int step)
+        {
+            _mode = 0;
+            string from = "(SELECT " + string.Join(", ", _names.Select((n, i) => "? AS [" + n + "]")) + ")";
+            for (int i = start; i >= 0 && i < _rows.Count; i += step)
+                using (SqliteCommand cmd = _db.Command("SELECT CASE WHEN (" + JetSql.ToSqlite(criteria, _db) + ") THEN 1 ELSE 0 END FROM " + from, _rows[i]))
+                    if (Convert.ToInt32(cmd.ExecuteScalar()) == 1) { _pos = i; NoMatch = false; return; }
+            NoMatch = true;
+        }
+
+        /// <summary>Table-type lookup on the current Index: the first record in index order whose keys
+        /// compare as asked ("=", "&gt;=", "&gt;"), or the last for "&lt;=" and "&lt;".</summary>
+        public void Seek(string Comparison, object Key1, object Key2 = null, object Key3 = null, object Key4 = null, object Key5 = null, object Key6 = null,
+            object Key7 = null, object Key8 = null, object Key9 = null, object Key10 = null, object Key11 = null, object Key12 = null, object Key13 = null)
+        {
+            if (_table == null || string.IsNullOrEmpty(Index)) throw new InvalidOperationException("Operation is not supported for this type of object (no current index).");
+            Index index = new TableDef(_db, _table, true).Indexes[Index];
+            object[] keys = new[] { Key1, Key2, Key3, Key4, Key5, Key6, Key7, Key8, Key9, Key10, Key11, Key12, Key13 }.Take(index.Fields.Count).Where(k => k != null).ToArray();
+            int[] cols = index.Fields.Cast<Field>().Take(keys.Length).Select(f => Array.FindIndex(_names, n => string.Equals(n, f.Name, StringComparison.OrdinalIgnoreCase))).ToArray();
+            string op = Comparison.Trim();
+            string criteria = string.Join(" AND ", cols.Select((c, k) => "[" + _names[c] + "] " + (k == cols.Length - 1 ? op : "=") + " ?"));
+            string from = "(SELECT " + string.Join(", ", _names.Select(n => "? AS [" + n + "]")) + ")";
+            List<int> order = Enumerable.Range(0, _rows.Count).OrderBy(i => cols.Select(c => _rows[i][c] is DBNull ? null : _rows[i][c]).ToArray(), new KeyComparer()).ToList();
+            if (op.StartsWith("<")) order.Reverse();
+            foreach (int i in order)
+                using (SqliteCommand cmd = _db.Command("SELECT CASE WHEN (" + criteria + ") THEN 1 ELSE 0 END FROM " + from, _rows[i].Concat(keys).ToArray()))
+                    if (Convert.ToInt32(cmd.ExecuteScalar()) == 1) { _pos = i; NoMatch = false; return; }
+            NoMatch = true;
+        }
+
+        private class KeyComparer : IComparer<object[]>
+        {
+            public int Compare(object[] a, object[] b)
+            {
+                for (int i = 0; i < a.Length; i++)
+                {
+                    int c = Comparer<object>.Default.Compare(a[i], b[i]);
+                    if (c != 0) return c;
+                }
+                return 0;
+            }
+        }
     }
 
     public class Fields : IEnumerable
     {
         private readonly List<Field> _list;
+        internal Action<Field> Appending;
+        internal Action<Field> Deleting;
 
         internal Fields(List<Field> list) { _list = list; }
+
+        /// <summary>Adds a field; on a stored table's fields that adds the column. A name there already is refused.</summary>
+        public void Append(object Object)
+        {
+            Field f = (Field)Object;
+            if (string.IsNullOrEmpty(f.Name)) throw new InvalidOperationException("The field has no name.");
+            if (_list.Exists(x => string.Equals(x.Name, f.Name, StringComparison.OrdinalIgnoreCase))) throw new InvalidOperationException("Field '" + f.Name + "' already exists.");
+            if (Appending != null) Appending(f);
+            f.OrdinalPosition = (short)_list.Count;
+            _list.Add(f);
+        }
+
+        public void Delete(string Name)
+        {
+            Field f = this[Name];
+            if (Deleting != null) Deleting(f);
+            _list.Remove(f);
+        }
+
+        public void Refresh() { }
 
         public int Count { get { return _list.Count; } }
 
@@ -251,13 +386,25 @@ namespace Microsoft.Office.Interop.Access.Dao
     {
         private readonly Recordset _rs;
         private readonly int _index;
-        private readonly string _name;
+        private string _name;
 
         internal Field(string name) { _name = name; }
 
         internal Field(Recordset rs, int index) { _rs = rs; _index = index; }
 
-        public string Name { get { return _rs == null ? _name : _rs.Name(_index); } }
+        private string _tableName;
+        private TableDef _table;
+
+        public string Name
+        {
+            get { return _rs == null ? _name : _rs.ColumnName(_index); }
+            set
+            {
+                if (_table != null && _table.Persisted)
+                    using (SqliteCommand cmd = _table.Db.Command("ALTER TABLE [" + _table.Name + "] RENAME COLUMN [" + _name + "] TO [" + value + "]")) cmd.ExecuteNonQuery();
+                _name = value;
+            }
+        }
 
         public object Value
         {
@@ -265,6 +412,54 @@ namespace Microsoft.Office.Interop.Access.Dao
             set { _rs.Set(_index, value); }
         }
 
-        public Properties Properties { get { return new Properties(); } }
+        public Properties Properties { get { return _table != null && _table.Persisted ? new Properties(_table.Db, "F:" + _tableName + "." + _name) : new Properties(); } }
+
+        /// <summary>DAO's type code (dbText 10, dbLong 4, ...).</summary>
+        public short Type { get; set; }
+
+        public int Size { get; set; }
+
+        /// <summary>16 (dbAutoIncrField) makes a stored column autonumbered.</summary>
+        public int Attributes { get; set; }
+
+        public bool Required { get; set; }
+
+        public bool AllowZeroLength { get; set; }
+
+        public object DefaultValue { get; set; }
+
+        public short OrdinalPosition { get; set; }
+
+        /// <summary>In a relation, the field of the foreign table.</summary>
+        public string ForeignName { get; set; }
+
+        public string SourceField { get { return _rs == null ? _name : Name; } }
+
+        public string SourceTable { get; internal set; }
+
+        public bool DataUpdatable { get { return _rs != null; } }
+
+        public int FieldSize { get { return _rs == null ? 0 : Convert.ToString(Value).Length; } }
+
+        public bool ValidateOnSet { get; set; }
+
+        public string ValidationRule { get; set; } = "";
+
+        public string ValidationText { get; set; } = "";
+
+        public Property CreateProperty(object Name = null, object Type = null, object Value = null, object DDL = null)
+        {
+            return new Property { Name = Name as string, Type = Type == null ? (short)0 : Convert.ToInt16(Type), Value = Value };
+        }
+
+        internal void Bind(TableDef table) { _table = table; _tableName = table.Name; SourceTable = table.Name; }
+
+        internal string ColumnSql()
+        {
+            if ((Attributes & 16) != 0) return "[" + _name + "] INTEGER PRIMARY KEY AUTOINCREMENT";
+            string sql = "[" + _name + "] " + FieldTypes.SqlType(this) + (Required ? " NOT NULL" : "");
+            if (DefaultValue != null && Convert.ToString(DefaultValue) != "") sql += " DEFAULT " + DefaultValue;
+            return sql;
+        }
     }
 }

@@ -331,7 +331,7 @@ Namespace ACE
         ''' The source must be closed, and DstName must not exist yet. The default option keeps the
         ''' source's file format.
         ''' </summary>
-        Public Sub CompactDatabase(SrcName As String, DstName As String, Optional Locale As String = Nothing, Optional Options As DatabaseTypeEnum = DatabaseTypeEnum.dbSameAsSourceDb)
+        Public Sub CompactDatabase(SrcName As String, DstName As String, Optional Locale As String = Nothing, Optional Options As DatabaseTypeEnum = DatabaseTypeEnum.dbSameAsSourceDb) Implements IDatabaseManager.CompactDatabase
             Try
                 _DaoDBM.CompactDatabase(SrcName, DstName, Locale, Options)
             Catch ex As Exception

@@ -6,8 +6,8 @@ Imports dalnoNex.IDAO
 
 Namespace ACE
 ''' <summary>
-''' Wraps a DAO Fields collection behind IFields. Append, Exists and Items are not supported and
-''' throw NotImplementedException.
+''' Wraps a DAO Fields collection behind IFields. Items is not supported and throws
+''' NotImplementedException.
 ''' </summary>
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.AutoDual)> _
 Friend Class AceFields
@@ -37,7 +37,11 @@ Friend Class AceFields
 	Friend Event Field_Append As IDAO.IFields.Field_AppendEventHandler Implements IDAO.IFields.Field_Append
 
 	Public Sub Append(pvoField As IField) Implements IFields.Append
-		Throw New NotImplementedException("Append")
+		Try
+			_Fields.Append(CType(pvoField, AceField).DaoObject)
+		Catch ex As Exception
+			Throw New Exception("Error in Append(): " & ex.Message)
+		End Try
 	End Sub
 
 	Public ReadOnly Property Count As Integer Implements IFields.Count
@@ -63,7 +67,14 @@ Friend Class AceFields
 
 	Public ReadOnly Property Exists(pvsFieldName As String) As Boolean Implements IFields.Exists
 		Get
-			Throw New NotImplementedException("Exists() get")
+			Try
+			    For Each o As Access.Dao.Field In _Fields
+			        If String.Equals(o.Name, pvsFieldName, StringComparison.OrdinalIgnoreCase) Then Return True
+			    Next
+			    Return False
+			Catch ex As Exception
+			    Throw New Exception("Error in Exists(): " & ex.Message)
+			End Try
 		End Get
 	End Property
 

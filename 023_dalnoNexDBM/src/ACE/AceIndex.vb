@@ -17,6 +17,12 @@ Namespace ACE
         ''' reaches the caller as the wrapped exception.
         ''' </summary>
         Private _Index As AccessDao.Index = Nothing
+        ''' <summary>The wrapped DAO object, for the collections' Append.</summary>
+        Friend ReadOnly Property DaoObject As AccessDao.Index
+            Get
+                Return _Index
+            End Get
+        End Property
 
         Public Sub New()
 

@@ -29,10 +29,14 @@ Namespace ACE
         Friend Event Field_Append(pvoFields As IFields, ByVal pvoField As IField) Implements IFields.Field_Append
 
         ''' <summary>
-        ''' Always throws, so fields cannot be added through this wrapper.
+        ''' Adds the field (made by the index's CreateField) to the index.
         ''' </summary>
         Public Sub Append(pvoField As IField) Implements IFields.Append
-            Throw New NotImplementedException("Append()")
+            Try
+                _Fields.Append(CType(pvoField, AceField).DaoObject)
+            Catch ex As Exception
+                Throw New Exception("Error in Append(): " & ex.Message)
+            End Try
         End Sub
 
         Public ReadOnly Property Count As Integer Implements IFields.Count
@@ -60,7 +64,14 @@ Namespace ACE
         ''' </summary>
         Public ReadOnly Property Exists(pvsFieldName As String) As Boolean Implements IFields.Exists
             Get
-                Throw New NotImplementedException("Exists() get")
+                Try
+                    For Each o As AccessDao.Field In _Fields
+                        If String.Equals(o.Name, pvsFieldName, StringComparison.OrdinalIgnoreCase) Then Return True
+                    Next
+                    Return False
+                Catch ex As Exception
+                    Throw New Exception("Error in Exists(): " & ex.Message)
+                End Try
             End Get
         End Property
 

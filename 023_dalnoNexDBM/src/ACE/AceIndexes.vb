@@ -34,7 +34,11 @@ Namespace ACE
         ''' Always throws, so indexes cannot be added through this wrapper.
         ''' </summary>
         Public Sub Append(pvoIndex As IIndex) Implements IIndexes.Append
-            Throw New NotImplementedException("Append(index)")
+            Try
+                _Indexes.Append(CType(pvoIndex, AceIndex).DaoObject)
+            Catch ex As Exception
+                Throw New Exception("Error in Append(): " & ex.Message)
+            End Try
         End Sub
 
         Public ReadOnly Property Count As Integer Implements IIndexes.Count
@@ -58,10 +62,17 @@ Namespace ACE
         End Sub
 
         ''' <summary>
-        ''' Always throws NotImplementedException and never returns False.
+        ''' Whether the table has an index of that name (any case).
         ''' </summary>
         Public Function Exists(pvsIndexName As String) As Boolean Implements IIndexes.Exists
-            Throw New NotImplementedException("Exists()")
+            Try
+                For Each o As AccessDao.Index In _Indexes
+                    If String.Equals(o.Name, pvsIndexName, StringComparison.OrdinalIgnoreCase) Then Return True
+                Next
+                Return False
+            Catch ex As Exception
+                Throw New Exception("Error in Exists(): " & ex.Message)
+            End Try
         End Function
 
         ''' <summary>

@@ -40,7 +40,11 @@ Namespace ACE
         ''' <remarks></remarks>
         Friend Event Property_Append As IProperties.Property_AppendEventHandler Implements IProperties.Property_Append
         Public Sub Append(pvoProperty As IProperty) Implements IProperties.Append
-            Throw New NotImplementedException("Append")
+            Try
+                _Properties.Append(CType(pvoProperty, AceProperty).DaoObject)
+            Catch ex As Exception
+                Throw New Exception("Error in Append(): " & ex.Message)
+            End Try
         End Sub
 
         ''' <summary>
@@ -85,7 +89,14 @@ Namespace ACE
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function Exists(pvsPropertyName As String) As Boolean Implements IProperties.Exists
-            Throw New NotImplementedException("Exists")
+            Try
+                For Each o As Dao.Property In _Properties
+                    If String.Equals(o.Name, pvsPropertyName, StringComparison.OrdinalIgnoreCase) Then Return True
+                Next
+                Return False
+            Catch ex As Exception
+                Throw New Exception("Error in Exists(): " & ex.Message)
+            End Try
         End Function
 
         ''' <summary>

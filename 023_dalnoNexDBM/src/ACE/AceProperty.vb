@@ -11,6 +11,12 @@ Namespace ACE
         ''' error that names that member.
         ''' </summary>
         Private _Property As Dao.Property
+        ''' <summary>The wrapped DAO object, for the collections' Append.</summary>
+        Friend ReadOnly Property DaoObject As Dao.Property
+            Get
+                Return _Property
+            End Get
+        End Property
 
         Public Sub New()
             _Property = Nothing

@@ -16,6 +16,12 @@ Friend Class AceRelation
 
 #Region "Member Variables"
     Private _Relation As DAO.Relation = Nothing
+    ''' <summary>The wrapped DAO object, for the collections' Append.</summary>
+    Friend ReadOnly Property DaoObject As DAO.Relation
+        Get
+            Return _Relation
+        End Get
+    End Property
 #End Region
 
 #Region "Constructors"

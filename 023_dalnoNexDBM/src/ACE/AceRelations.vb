@@ -34,7 +34,11 @@ Friend Class AceRelations
 
 #Region "Methods"
     Public Sub Append(pvoRelation As IDAO.IRelation) Implements IDAO.IRelations.Append
-        Throw New System.NotImplementedException("Append")
+        Try
+            _Relations.Append(CType(pvoRelation, AceRelation).DaoObject)
+        Catch ex As Exception
+            Throw New Exception("Error in Append(): " & ex.Message)
+        End Try
     End Sub
     Public Sub Delete(pvsName As String) Implements IDAO.IRelations.Delete
         Try
@@ -46,7 +50,14 @@ Friend Class AceRelations
         End Try
     End Sub
     Public Function Exists(pvsRelationName As String) As Boolean Implements IDAO.IRelations.Exists
-        Throw New System.NotImplementedException("Exists()")
+        Try
+            For Each o As DAO.Relation In _Relations
+                If String.Equals(o.Name, pvsRelationName, StringComparison.OrdinalIgnoreCase) Then Return True
+            Next
+            Return False
+        Catch ex As Exception
+            Throw New Exception("Error in Exists(): " & ex.Message)
+        End Try
     End Function
     Public Function GetEnumerator() As IEnumerator Implements IDAO.IRelations.GetEnumerator
         Try

@@ -22,6 +22,12 @@ Friend Class AceTabledef
     ''' instead of a bare null reference.
     ''' </summary>
     Private _Tabledef As Microsoft.Office.Interop.Access.Dao.TableDef = Nothing
+    ''' <summary>The wrapped DAO object, for the collections' Append.</summary>
+    Friend ReadOnly Property DaoObject As Microsoft.Office.Interop.Access.Dao.TableDef
+        Get
+            Return _Tabledef
+        End Get
+    End Property
 
 #End Region
 
