@@ -231,9 +231,9 @@ namespace Bentley.EC.SQLAdapter
         /// <param name="resultInstance">Result instance.</param>
         protected virtual void FillXData(SQLInstance resultInstance)
             {
-            // When the row width differs from the expected extended-column count, every field in
-            // the row, including mapped ones, is copied into the extra columns by its reader name.
-            if (m_expectedExtColumns.Count != m_dataReader.FieldCount)
+            // When the row width differs from the expected standard and extended columns, every field
+            // in the row, including mapped ones, is copied into the extra columns by its reader name.
+            if (m_expectedStdColumns.Count + m_expectedExtColumns.Count != m_dataReader.FieldCount)
                 {
                 //go over all columns and add them all to extra columns if they are not already there
                 for (int i = 0; i < m_dataReader.FieldCount; i++)

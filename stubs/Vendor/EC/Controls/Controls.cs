@@ -1,6 +1,7 @@
-// Stand-in for the maker's EC framework (Bentley.EC.Controls): the open-repository dialog's events that
-// a plug-in's hook handler answers with its connection control, and the location control the dialog shows.
+// Stand-in for the maker's EC framework (Bentley.EC.Controls): the open-repository dialog, which shows the
+// location above the connection control that the plug-in's hook handler hands in, and the events of its hooks.
 using System.Windows.Forms;
+using Bentley.ECSystem.Extensibility;
 using Bentley.ECSystem.Repository;
 
 namespace Bentley.EC.Controls
@@ -59,6 +60,72 @@ namespace Bentley.EC.Controls
         public ComboBox LocationCombo
         {
             get { return m_location; }
+        }
+    }
+
+    /// <summary>
+    /// The framework's open-repository dialog for one plug-in: the location on top, the plug-in's connection
+    /// control (hook 8) below it; OK reads the connection info back from the control (hook 11).
+    /// </summary>
+    public class OpenRepositoryDialog : Form
+    {
+        private readonly string m_ecPluginId;
+        private readonly LocationUserControl m_location = new LocationUserControl { Dock = DockStyle.Fill };
+        private readonly Panel m_connectionPanel = new Panel { Dock = DockStyle.Fill };
+
+        public OpenRepositoryDialog(string ecPluginId, ConnectionInfo connectionInfo)
+        {
+            m_ecPluginId = ecPluginId;
+            Text = "Open repository";
+            ClientSize = new System.Drawing.Size(500, 440);
+            TableLayoutPanel layout = new TableLayoutPanel { Dock = DockStyle.Fill, RowCount = 3, ColumnCount = 1 };
+            layout.RowStyles.Add(new RowStyle(SizeType.Absolute, 34));
+            layout.RowStyles.Add(new RowStyle(SizeType.Percent, 100));
+            layout.RowStyles.Add(new RowStyle(SizeType.Absolute, 36));
+            Panel locationPanel = new Panel { Dock = DockStyle.Fill };
+            locationPanel.Controls.Add(m_location);
+            FlowLayoutPanel buttons = new FlowLayoutPanel { Dock = DockStyle.Fill, FlowDirection = FlowDirection.RightToLeft };
+            Button cancel = new Button { Text = "Cancel", DialogResult = DialogResult.Cancel };
+            Button ok = new Button { Text = "OK" };
+            ok.Click += (sender, e) => { if (RetrieveConnectionInfo()) DialogResult = DialogResult.OK; };
+            buttons.Controls.Add(cancel);
+            buttons.Controls.Add(ok);
+            layout.Controls.Add(locationPanel, 0, 0);
+            layout.Controls.Add(m_connectionPanel, 0, 1);
+            layout.Controls.Add(buttons, 0, 2);
+            Controls.Add(layout);
+            AcceptButton = ok;
+            CancelButton = cancel;
+
+            ConnectionInfoRenderEvent render = new ConnectionInfoRenderEvent(ecPluginId, connectionInfo);
+            int returnCode;
+            if (EventHookManager.Raise(OpenRepositoryControlEvent.APPLICATION, OpenRepositoryControlEvent.RenderConnectionInfo, render, out returnCode) && render.Control != null)
+                m_connectionPanel.Controls.Add(render.Control);
+        }
+
+        /// <summary>The plug-in's connection control, or null when no handler gave one.</summary>
+        public Control ConnectionControl
+        {
+            get { return m_connectionPanel.Controls.Count > 0 ? m_connectionPanel.Controls[0] : null; }
+        }
+
+        public string Location
+        {
+            get { return m_location.LocationCombo.Text; }
+            set { m_location.LocationCombo.Text = value; }
+        }
+
+        /// <summary>The connection info read back from the plug-in's control when OK was pressed.</summary>
+        public ConnectionInfo ConnectionInfo { get; private set; }
+
+        public bool RetrieveConnectionInfo()
+        {
+            RetrieveConnectionInfoEvent retrieve = new RetrieveConnectionInfoEvent(m_ecPluginId, ConnectionControl);
+            int returnCode;
+            if (!EventHookManager.Raise(OpenRepositoryControlEvent.APPLICATION, OpenRepositoryControlEvent.RetrieveConnectionInfo, retrieve, out returnCode))
+                return false;
+            ConnectionInfo = retrieve.ConnectionInfo;
+            return ConnectionInfo != null;
         }
     }
 }

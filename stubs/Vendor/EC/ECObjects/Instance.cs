@@ -188,9 +188,8 @@ namespace Bentley.ECObjects.Instance
 
         public IEnumerator<IECPropertyValue> GetEnumerator(bool includeNulls)
         {
-            foreach (IECPropertyValue value in m_values.ToArray())
-                if (includeNulls || !value.IsNull)
-                    yield return value;
+            // A list's enumerator, so that callers may Reset it.
+            return m_values.FindAll(v => includeNulls || !v.IsNull).GetEnumerator();
         }
 
         public IEnumerator<IECPropertyValue> GetEnumerator()

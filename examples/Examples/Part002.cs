@@ -1,0 +1,164 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Windows.Forms;
+using Bentley.EC.Controls;
+using Bentley.EC.DBStructure;
+using Bentley.EC.Persistence;
+using Bentley.EC.Persistence.Operations;
+using Bentley.EC.Persistence.Query;
+using Bentley.EC.Plugin;
+using Bentley.EC.SchemaMapping;
+using Bentley.ECObjects.Instance;
+using Bentley.ECObjects.Schema;
+using Bentley.ECObjects.Standards;
+using Bentley.ECSystem.Extensibility;
+using Bentley.ECSystem.Operations;
+using Bentley.ECSystem.Repository;
+using Bentley.ECSystem.Session;
+using Bentley.SQLECPlugin;
+using Mono.Data.Sqlite;
+
+namespace Examples
+{
+    /// <summary>
+    /// 002/015: does the EC framework's part for the SQL plug-in. Makes a SQLite database (CUSTOMER, ORDERS and
+    /// their foreign key), generates its schema and mapping with 007 into ECSCHEMA_PATH, registers the plug-in's
+    /// provider classes, opens the repository, queries, commits a change set, executes operations and closes it;
+    /// with "show" it opens the framework's open-repository dialog with the plug-in's connection control.
+    /// </summary>
+    public static class Part002
+    {
+        public static int Run(string[] args)
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "Part002");
+            Directory.CreateDirectory(folder);
+            Environment.SetEnvironmentVariable("ECSCHEMA_PATH", folder);
+            string file = Path.Combine(folder, "shop.sqlite");
+            File.Delete(file);
+            using (SqliteConnection db = new SqliteConnection("Data Source=" + file))
+            {
+                db.Open();
+                new SqliteCommand("create table CUSTOMER (ID integer primary key, NAME varchar(60), CITY varchar(40));" +
+                    "create table ORDERS (ID integer primary key, CUSTOMER_ID integer references CUSTOMER (ID), AMOUNT double);" +
+                    "insert into CUSTOMER values (1, 'Smith', 'Leeds'); insert into CUSTOMER values (2, 'Jones', 'York');" +
+                    "insert into ORDERS values (10, 1, 25.5); insert into ORDERS values (11, 1, 12); insert into ORDERS values (12, 2, 7.25)", db).ExecuteNonQuery();
+            }
+            DatabaseCollection databases = new DatabaseCollection();
+            Database database = databases.Add("SHOP");
+            database.ConnectionString = "Data Source=" + file + ";Provider Name=SQLite (OLE DB schema stand-in)";
+            new DBSchemaProvider(database.ConnectionString).LoadDatabase(database, true);
+            DBSchemaGenerator generator = new DBSchemaGenerator(databases, "Shop");
+            // A generated mapping maps every property read-only; the mapping editor's part: make them writable.
+            foreach (ECClassMap classMap in generator.SchemaMap.ClassMaps)
+                foreach (ECPropertyMap propertyMap in classMap.PropertyMaps)
+                    propertyMap.IsReadOnly = false;
+            generator.SaveSchemaByDefaultPath();
+            generator.SaveMappingByDefaultPath();
+
+            // The framework creates the plug-in's providers and hook handler (015's classes).
+            string pluginId = ECPluginRegistry.Register(typeof(SqlDbRepositoryConnectionProvider).AssemblyQualifiedName,
+                typeof(SqlDbPersistenceProvider).AssemblyQualifiedName);
+            EventHookManager.Register(new SqlDbAuthenticationControlExtension());
+            string connectionString = "Data Source=" + file + ";Provider Name=Mono Sqlite Provider";
+            ConnectionInfo info = new ConnectionInfo(4);
+            info.Fields[0] = new ConnectionFieldInfo("Schema", generator.Schema.FullName);
+            info.Fields[1] = new ConnectionFieldInfo("Application", generator.SchemaMap.Application);
+            info.Fields[2] = new ConnectionFieldInfo("Mapping", generator.SchemaMap.FullName);
+            info.Fields[3] = new ConnectionFieldInfo("ConnectionString", connectionString);
+
+            if (Array.IndexOf(args, "show") >= 0)
+            {
+                using (OpenRepositoryDialog dialog = new OpenRepositoryDialog(pluginId, info))
+                {
+                    dialog.Location = LocationBuilder.BuildLocation(connectionString);
+                    Console.WriteLine("dialog shows {0}", dialog.ConnectionControl == null ? "no control" : dialog.ConnectionControl.GetType().Name);
+                    if (dialog.ShowDialog() == DialogResult.OK)
+                        info = dialog.ConnectionInfo;
+                }
+            }
+
+            ECSession session = new ECSession();
+            RepositoryConnection connection = RepositoryConnectionService.Open(session, pluginId, LocationBuilder.BuildLocation(connectionString), info);
+            Console.WriteLine("2a opened {0}: {1}", connection.RepositoryIdentifier, RepositoryConnectionService.GetState(connection));
+            PersistenceService service = PersistenceServiceFactory.GetService();
+            IECSchema schema = service.GetSchema(connection, generator.Schema.FullName);
+            IECClass customer = schema.GetClass("CUSTOMER");
+            IECClass orders = schema.GetClass("ORDERS");
+            IECRelationshipClass placed = Array.Find(schema.GetClasses(), c => c is IECRelationshipClass) as IECRelationshipClass;
+
+            ECQuery query = new ECQuery(customer);
+            query.WhereClause.Add(new PropertyExpression(RelationalOperator.EqualTo, customer["CITY"], "Leeds"));
+            query.SelectClause.SelectAllProperties = false;
+            query.SelectClause.SelectedProperties.Add(customer["NAME"]);
+            query.SelectClause.SelectedRelatedInstances.Add(new RelatedInstanceSelectCriteria(
+                new QueryRelatedClassSpecifier(placed, RelatedInstanceDirection.Forward, orders), true));
+            Print("2b customers in Leeds with their orders", service.ExecuteQuery(connection, query));
+            ECQuery all = new ECQuery(orders) { MaxResults = 2 };
+            Print("2b at most 2 orders", service.ExecuteQuery(connection, all));
+            ECQuery count = new ECQuery(StandardClassesHelper.InstanceCountClass);
+            Print("2b instance counts", service.ExecuteQuery(connection, count));
+
+            BatchExecutionController<IECInstance> controller = new BatchExecutionController<IECInstance>();
+            controller.ExecutionResultAvailable += (sender, e) => Console.WriteLine("   record {0} {1}: {2}", e.Result.Operations[0].GetType().Name,
+                e.Result.Instance, e.Result.Succeeded ? "ok" : e.Result.Error.Exception.Message);
+            ChangeSet changes = new ChangeSet();
+            changes.Add(NewCustomer(customer, "3", "Brown", "Hull"), ChangeSetElementState.Added);
+            changes.Add(NewCustomer(customer, "1", "Smith", "Harrogate"), ChangeSetElementState.Changed);
+            changes.Add(NewCustomer(customer, "2", "Jones", "York"), ChangeSetElementState.Added);
+            IECInstance order = orders.CreateInstance();
+            order.InstanceId = "12";
+            changes.Add(order, ChangeSetElementState.Deleted);
+            Console.WriteLine("2c commit: insert 3, update 1, insert 2 again (fails), delete order 12");
+            service.CommitChangeSet(connection, changes, controller);
+            Print("2c customers", service.ExecuteQuery(connection, new ECQuery(customer)));
+
+            Console.WriteLine("2d operations");
+            service.ExecuteOperation(connection, Container(NewCustomer(customer, "4", "Green", "Ripon")), new InsertOperation(), controller);
+            service.ExecuteOperation(connection, Container(NewCustomer(customer, "4", "Green", "Selby")), new UpdateOperation(), controller);
+            service.ExecuteOperation(connection, Container(NewCustomer(customer, "5", "White", "Wakefield"), NewCustomer(customer, "3", "Brown", "Hornsea")), new InsertOrUpdateOperation(), controller);
+            service.ExecuteOperation(connection, Container(NewCustomer(customer, "2", null, null)), new DeleteOperation(), controller);
+            Print("2d customers", service.ExecuteQuery(connection, new ECQuery(customer)));
+
+            RepositoryConnectionService.Close(connection);
+            Console.WriteLine("2a closed: {0}", RepositoryConnectionService.GetState(connection));
+            return 0;
+        }
+
+        private static IECInstance NewCustomer(IECClass customer, string id, string name, string city)
+        {
+            IECInstance instance = customer.CreateInstance();
+            instance.InstanceId = id;
+            instance["ID"].StringValue = id;
+            if (name != null)
+                instance["NAME"].StringValue = name;
+            if (city != null)
+                instance["CITY"].StringValue = city;
+            return instance;
+        }
+
+        private static PageableContainer<IECInstance> Container(params IECInstance[] instances)
+        {
+            return new PageableContainer<IECInstance>(new Bentley.ECSystem.ForwardCursorDataSupplier<IECInstance>(instances));
+        }
+
+        private static void Print(string title, QueryResults results)
+        {
+            Console.WriteLine("{0}:", title);
+            foreach (IECInstance instance in results.ElementsInAllPages)
+            {
+                List<string> values = new List<string>();
+                foreach (IECPropertyValue value in instance)
+                    values.Add(value.ToString());
+                Console.WriteLine("   {0} {{{1}}}", instance, string.Join(", ", values.ToArray()));
+                foreach (IECRelationshipInstance related in instance.GetRelationshipInstances())
+                {
+                    List<string> relatedValues = new List<string>();
+                    foreach (IECPropertyValue value in related.Target)
+                        relatedValues.Add(value.ToString());
+                    Console.WriteLine("      {0} -> {1} {{{2}}}", related.ClassDefinition.Name, related.Target, string.Join(", ", relatedValues.ToArray()));
+                }
+            }
+        }
+    }
+}
