@@ -31,6 +31,10 @@ namespace Bentley.GeoCoordinates
             m_organizationClass.Add (new ECProperty ("Root", ECObjects.ECObjects.StringType));
             m_coordinateSystemClass = new ECClass ("CoordinateSystem") { DisplayLabel = GeoCoordinateLocalization.GetLocalizedString ("CoordinateSystem") };
             m_ellipsoidClass = new ECClass ("Ellipsoid") { DisplayLabel = GeoCoordinateLocalization.GetLocalizedString ("Ellipsoid") };
+            foreach (string name in new[] { "KeyName", "Description", "Group", "Projection", "Units", "Datum", "Ellipsoid", "EPSG", "OriginLongitude", "OriginLatitude", "FalseEasting", "FalseNorthing" })
+                m_coordinateSystemClass.Add (new ECProperty (name, ECObjects.ECObjects.StringType));
+            foreach (string name in new[] { "Name", "Description", "Source", "EquatorialRadius", "PolarRadius", "Eccentricity", "EPSG" })
+                m_ellipsoidClass.Add (new ECProperty (name, ECObjects.ECObjects.StringType));
             m_schema.AddClass (m_organizationClass);
             m_schema.AddClass (m_coordinateSystemClass);
             m_schema.AddClass (m_ellipsoidClass);

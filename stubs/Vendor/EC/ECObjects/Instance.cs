@@ -1,10 +1,13 @@
 // Stand-in for the maker's EC framework (Bentley.ECObjects.Instance): instances of the in-memory classes,
 // their property values (held as the CLR type of the property's primitive type), relationship instances
-// joining two instances, extended data, and the differences between two instances.
+// joining two instances, extended data, the differences between two instances, and the instances written as XML.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
+using System.IO;
+using System.Text;
+using System.Xml;
 using Bentley.Collections;
 using Bentley.ECObjects.Schema;
 
@@ -34,6 +37,19 @@ namespace Bentley.ECObjects.Instance
         void SetToNull();
     }
 
+    /// <summary>A value with named members, made on first access.</summary>
+    public interface IECStructValue : IECPropertyValue, IEnumerable<IECPropertyValue>
+    {
+        IECPropertyValue this[string propertyName] { get; }
+    }
+
+    public interface IECArrayValue : IECPropertyValue
+    {
+        int Count { get; }
+        /// <summary>The member at index; the array grows to reach it.</summary>
+        IECPropertyValue this[int index] { get; }
+    }
+
     public interface IECRelationshipInstanceCollection : ICollection<IECRelationshipInstance>
     {
     }
@@ -59,9 +75,12 @@ namespace Bentley.ECObjects.Instance
         IECInstance Target { get; set; }
     }
 
-    public class ECPropertyValue : IECPropertyValue
+    /// <summary>A property's value; used as a struct or an array, it holds members or items made on first access.</summary>
+    public class ECPropertyValue : IECStructValue, IECArrayValue
     {
         private object m_value;
+        private readonly List<IECPropertyValue> m_members = new List<IECPropertyValue>();
+        private readonly List<IECPropertyValue> m_items = new List<IECPropertyValue>();
 
         public ECPropertyValue(IECProperty property)
         {
@@ -110,6 +129,36 @@ namespace Bentley.ECObjects.Instance
         {
             m_value = null;
         }
+
+        public IECPropertyValue this[string propertyName]
+        {
+            get
+            {
+                IECPropertyValue member = m_members.Find(v => v.AccessString == propertyName);
+                if (member == null)
+                {
+                    member = new ECPropertyValue(new ECProperty(propertyName, ECObjects.StringType));
+                    m_members.Add(member);
+                }
+                return member;
+            }
+        }
+
+        public int Count { get { return m_items.Count; } }
+
+        public IECPropertyValue this[int index]
+        {
+            get
+            {
+                while (m_items.Count <= index)
+                    m_items.Add(new ECPropertyValue(Property));
+                return m_items[index];
+            }
+        }
+
+        internal IList<IECPropertyValue> Items { get { return m_items; } }
+        public IEnumerator<IECPropertyValue> GetEnumerator() { return m_members.GetEnumerator(); }
+        IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
 
         private object ToNative(object value)
         {
@@ -328,6 +377,65 @@ namespace Bentley.ECObjects.Instance
             }
             return list;
         }
+    }
+
+    /// <summary>The instances of one query or object.</summary>
+    public class ECInstanceList : List<IECInstance> { }
+
+    /// <summary>Several instance lists shown together (e.g. by a property pane).</summary>
+    public class ECInstanceListSet : List<ECInstanceList> { }
+
+    /// <summary>Writes an instance as XML: an element per property, array members repeated.</summary>
+    public class ECInstanceXmlStreamWriter : IDisposable
+    {
+        readonly Stream m_stream;
+        readonly Encoding m_encoding;
+
+        public ECInstanceXmlStreamWriter(Stream stream, Encoding encoding)
+        {
+            m_stream = stream;
+            m_encoding = encoding;
+            Indent = 2;
+        }
+
+        public bool Unformatted { get; set; }
+        public int Indent { get; set; }
+
+        public void Serialize(IECInstance instance)
+        {
+            XmlWriterSettings settings = new XmlWriterSettings { Encoding = m_encoding, Indent = !Unformatted, IndentChars = new string(' ', Indent) };
+            using (XmlWriter writer = XmlWriter.Create(m_stream, settings))
+            {
+                writer.WriteStartElement(instance.ClassDefinition.Name, null == instance.ClassDefinition.Schema ? "" : instance.ClassDefinition.Schema.FullName);
+                WriteMembers(writer, instance);
+                writer.WriteEndElement();
+            }
+        }
+
+        static void WriteMembers(XmlWriter writer, IEnumerable<IECPropertyValue> values)
+        {
+            foreach (ECPropertyValue value in values)
+            {
+                if (value.Count > 0)
+                {
+                    foreach (ECPropertyValue item in value.Items)
+                        WriteValue(writer, item);
+                }
+                else
+                    WriteValue(writer, value);
+            }
+        }
+
+        static void WriteValue(XmlWriter writer, ECPropertyValue value)
+        {
+            writer.WriteStartElement(value.AccessString);
+            if (!value.IsNull)
+                writer.WriteString(value.StringValue);
+            WriteMembers(writer, value);
+            writer.WriteEndElement();
+        }
+
+        public void Dispose() { m_stream.Dispose(); }
     }
 }
 
