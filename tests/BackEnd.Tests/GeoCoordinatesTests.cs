@@ -93,10 +93,11 @@ namespace BackEnd.Tests
         }
 
         [Fact]
-        public void SearchTabListsTheResultsAndSelects()
+        public void SearchTabListsSelectsAndAddsToFavorites()
         {
+            string favorites = Favorites();
             using (Form host = new Form())
-            using (GCSSelectionPanel panel = new GCSSelectionPanel(null, "", host, null, true, true, true, null, null))
+            using (GCSSelectionPanel panel = new GCSSelectionPanel(null, favorites, host, null, true, true, true, null, null))
             {
                 host.Controls.Add(panel);
                 host.Show();
@@ -110,7 +111,16 @@ namespace BackEnd.Tests
                 Assert.Equal(new[] { "TX83-C", "TX-C" }, list.Items.Cast<ListViewItem>().Select(i => i.Text));
                 list.Items[1].Selected = true;
                 Assert.Equal("TX-C", panel.SelectedGCS.Name);
+                Find<Button>(panel).First(b => b.Text == "Add to Favorites").PerformClick();
+                panel.WriteOrganizationFiles();
                 host.Close();
+            }
+            using (Form host = new Form())
+            using (GCSSelectionPanel panel = new GCSSelectionPanel(null, favorites, host, null, true, true, true, null, null))
+            {
+                TreeView tree = Find<TreeView>(panel).First();
+                Assert.Equal(new[] { "Colorado", "LL84", "TX-C" }, Node(tree, "Favorites").Nodes.Cast<TreeNode>().Select(n => n.Text.Split(' ')[0]));
+                Assert.Equal(2, Node(tree, "Favorites", "Colorado").Nodes.Count);
             }
         }
 

@@ -5,6 +5,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.IO;
+using System.Linq;
 using System.Text;
 using System.Xml;
 using Bentley.ECObjects.Schema;
@@ -124,6 +125,8 @@ namespace Bentley.ECObjects.Instance
             foreach (IECPropertyValue member in value)
             {
                 ECValue v = (ECValue)member;
+                if (v.Count == 0 && null == v.StringValue && !v.Any())
+                    continue;               // never set: an empty array or a null value
                 if (v.Count > 0)
                 {
                     foreach (IECPropertyValue item in v.Items)
