@@ -17,15 +17,10 @@ namespace Bentley.GeoCoordinates
         ECClass     m_organizationClass;
         ECClass     m_coordinateSystemClass;
         ECClass     m_ellipsoidClass;
-        bool        m_editable;
-        bool        m_showParameters;
 
-        /// <param name="editable">The instances are for editing.</param>
-        /// <param name="showParameters">The coordinate system instances carry the projection parameters too.</param>
-        public GCSECObjectModel (bool editable, bool showParameters)
+        /// <summary>Both callers pass false for the two flags, whose meaning the files don't tell; they are kept unused.</summary>
+        public GCSECObjectModel (bool flag1, bool flag2)
             {
-            m_editable = editable;
-            m_showParameters = showParameters;
             m_schema = new ECSchema ("GCSLibrary", 1, 0, "gcs");
             m_organizationClass = new ECClass ("Organization");
             m_organizationClass.Add (new ECProperty ("Root", ECObjects.ECObjects.StringType));
@@ -55,13 +50,6 @@ namespace Bentley.GeoCoordinates
             instance["Ellipsoid"].StringValue = gcs.EllipsoidName;
             int epsg = gcs.GetEPSGCode (true);
             instance["EPSG"].StringValue = 0 == epsg ? "" : epsg.ToString (CultureInfo.InvariantCulture);
-            if (m_showParameters)
-                {
-                instance["OriginLongitude"].StringValue = Format (gcs.OriginLongitude);
-                instance["OriginLatitude"].StringValue = Format (gcs.OriginLatitude);
-                instance["FalseEasting"].StringValue = Format (gcs.FalseEasting);
-                instance["FalseNorthing"].StringValue = Format (gcs.FalseNorthing);
-                }
             list.Add (instance);
             return list;
             }

@@ -44,10 +44,10 @@ namespace Bentley.GeoCoordinates
         CoordinateSystem m_cartesian;
         readonly Dictionary<object, MathTransform> m_transforms = new Dictionary<object, MathTransform>();
 
-        /// <summary>Creates the system of that key name from the libraries; throws for an unknown key.</summary>
+        /// <summary>Creates the system of that key name from the libraries (the user library first); throws for an unknown key.</summary>
         public BaseGeoCoordinateSystem(string keyName)
         {
-            GcsDefinition def = Cartographic.Library.s_libraries.Select(l => l.FindSystem(keyName)).FirstOrDefault(d => null != d);
+            GcsDefinition def = Cartographic.Library.s_libraries.AsEnumerable().Reverse().Select(l => l.FindSystem(keyName)).FirstOrDefault(d => null != d);
             if (null == def)
                 throw new ArgumentException("Unknown coordinate system key name: " + keyName);
             m_def = def.Clone();
@@ -89,15 +89,10 @@ namespace Bentley.GeoCoordinates
         public string Description { get { return m_def.Description ?? ""; } set { CheckEditable(); m_def.Description = value; } }
         /// <summary>The library group the system belongs to ("LL" for the latitude/longitude systems).</summary>
         public string Group { get { return m_def.Group ?? ""; } }
-        public string Units { get { return m_def.UnitName; } set { CheckEditable(); m_def.UnitName = value; } }
+        public string Units { get { return m_def.UnitName; } }
         public string Projection { get { return m_def.Projection; } }
-        public string DatumName { get { return m_def.DatumName; } set { CheckEditable(); m_def.DatumName = value; } }
+        public string DatumName { get { return m_def.DatumName; } }
         public string EllipsoidName { get { DatumDefinition d = LibraryData.FindDatum(m_def.DatumName); return null == d ? "" : d.EllipsoidName; } }
-        public string Source { get { return m_def.Source; } }
-        public double FalseEasting { get { return m_def.FalseEasting; } set { CheckEditable(); m_def.FalseEasting = value; } }
-        public double FalseNorthing { get { return m_def.FalseNorthing; } set { CheckEditable(); m_def.FalseNorthing = value; } }
-        public double OriginLongitude { get { return m_def.OriginLongitude; } set { CheckEditable(); m_def.OriginLongitude = value; } }
-        public double OriginLatitude { get { return m_def.OriginLatitude; } set { CheckEditable(); m_def.OriginLatitude = value; } }
         public VerticalDatumCode VerticalDatum { get; set; } = VerticalDatumCode.NAVD88;
         public bool CanEdit { get { return m_canEdit; } set { m_canEdit = value; } }
 

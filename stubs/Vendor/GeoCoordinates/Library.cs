@@ -67,13 +67,6 @@ namespace Bentley.GeoCoordinates.Cartographic
             return data.Ellipsoids.Select(e => new GeoEllipsoid(e, data)).ToList();
         }
 
-        /// <summary>The library holding the coordinate system, or null.</summary>
-        public static unsafe Library* GetLibraryOf(BaseGeoCoordinateSystem gcs)
-        {
-            LibraryData data = s_libraries.FirstOrDefault(l => l.FindSystem(gcs.Name) != null);
-            return null == data ? null : HandleOf(data);
-        }
-
         public static unsafe int DeleteCoordinateSystem(Library* library, string keyName)
         {
             LibraryData data = Get(library);
@@ -145,7 +138,7 @@ namespace Bentley.GeoCoordinates
 
     internal class GcsDefinition
     {
-        public string Name, Description, Group, Source = "Stand-in library";
+        public string Name, Description, Group;
         public string Projection;  // "LL", "TM", "LCC"
         public string DatumName, UnitName;
         public int EPSGCode;
@@ -189,12 +182,12 @@ namespace Bentley.GeoCoordinates
 
         public static EllipsoidDefinition FindAnyEllipsoid(string name)
         {
-            return Cartographic.Library.s_libraries.Select(l => l.FindEllipsoid(name)).FirstOrDefault(e => null != e);
+            return Cartographic.Library.s_libraries.AsEnumerable().Reverse().Select(l => l.FindEllipsoid(name)).FirstOrDefault(e => null != e);
         }
 
         static IEnumerable<DatumDefinition> s_libraryDatums()
         {
-            return Cartographic.Library.s_libraries.SelectMany(l => l.Datums);
+            return Cartographic.Library.s_libraries.AsEnumerable().Reverse().SelectMany(l => l.Datums);
         }
 
         static EllipsoidDefinition Ellipsoid(string name, string description, double a, double inverseFlattening, int epsg)

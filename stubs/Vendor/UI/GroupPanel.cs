@@ -10,7 +10,6 @@ namespace Bentley.UI.Controls.WinForms
         public enum GroupLayoutPreset { TwoColumns, Category }
 
         readonly ListView m_list;
-        ECInstanceListSet m_instances;
 
         public GroupPanel()
         {
@@ -22,12 +21,8 @@ namespace Bentley.UI.Controls.WinForms
 
         public GroupLayoutPreset LayoutPreset { get; set; }
 
-        /// <summary>The rows shown: property name and value.</summary>
-        public ListView.ListViewItemCollection Rows { get { return m_list.Items; } }
-
         public virtual void SetInstanceListSet(ECInstanceListSet instances)
         {
-            m_instances = instances;
             m_list.BeginUpdate();
             m_list.Items.Clear();
             m_list.Groups.Clear();
@@ -44,7 +39,5 @@ namespace Bentley.UI.Controls.WinForms
             }
             m_list.EndUpdate();
         }
-
-        public ECInstanceListSet InstanceListSet { get { return m_instances; } }
     }
 }
