@@ -79,7 +79,7 @@ namespace Bentley.ECObjects.Instance
     public class ECPropertyValue : IECStructValue, IECArrayValue
     {
         private object m_value;
-        private readonly List<IECPropertyValue> m_members = new List<IECPropertyValue>();
+        internal readonly List<IECPropertyValue> m_members = new List<IECPropertyValue>();
         private readonly List<IECPropertyValue> m_items = new List<IECPropertyValue>();
 
         public ECPropertyValue(IECProperty property)
@@ -416,6 +416,8 @@ namespace Bentley.ECObjects.Instance
         {
             foreach (ECPropertyValue value in values)
             {
+                if (value.Count == 0 && value.IsNull && value.m_members.Count == 0)
+                    continue;               // never set: an empty array or a null value
                 if (value.Count > 0)
                 {
                     foreach (ECPropertyValue item in value.Items)
