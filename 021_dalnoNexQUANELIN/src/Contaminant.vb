@@ -81,7 +81,7 @@ Friend Class Contaminant
                         ' The recordset carries belleLiaProjectID only when pvbIsProPlus was True.
                         ' IsProPlusDatabase must agree with it, or reading that field throws.
                         Message = "Test Result with 0 value found in " & GetTableCaption(s_Table_CNMT) & " table: " &
-                                IIf(IsProPlusDatabase, GetFieldCaption(s_Table_CNMT, "belleLiaProjectID") & " = " & l_rs.Fields("belleLiaProjectID").Value.ToString & ", ", "") &
+                                If(IsProPlusDatabase, GetFieldCaption(s_Table_CNMT, "belleLiaProjectID") & " = " & l_rs.Fields("belleLiaProjectID").Value.ToString & ", ", "") &
                                 GetFieldCaption(s_Table_CNMT, s_CNMT_PointID) & " = " & l_rs.Fields(s_CNMT_PointID).Value.ToString & ", " &
                                 GetFieldCaption(s_Table_CNMT, s_CNMT_SAMP_Depth) & " = " & l_rs.Fields(s_CNMT_SAMP_Depth).Value.ToString & ", " &
                                 GetFieldCaption(s_Table_CNMT, s_CNMT_SAMP_REF) & " = " & l_rs.Fields(s_CNMT_SAMP_REF).Value.ToString & ", " &

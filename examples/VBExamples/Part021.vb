@@ -21,7 +21,7 @@ Public Class Part021
         Dim folder As String = If(folderAt >= 0, args(folderAt + 1), Path.Combine(Path.GetTempPath(), "part021"))
         Dim host As RulesData = MakeProject(folder)
         host.ProcedureName = procedure
-        If args.Contains("--auto") Then CloseDialogs()
+        If args.Contains("--auto") Then CloseDialogs(AddressOf Console.WriteLine)
 
         Dim stats As New clsStats
         If args.Contains("--behind-check") Then
@@ -45,7 +45,7 @@ Public Class Part021
     End Function
 
     ''' <summary>The steps CLEA_FromAddIn takes after its licence check, with outlier detection on.</summary>
-    Private Shared Sub Calculate(ByVal stats As clsStats)
+    Public Shared Sub Calculate(ByVal stats As clsStats)
         Dim run As Action(Of String) = Sub(name) GetType(clsStats).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).
             Invoke(stats, If(name = "StatsCount", New Object() {False, 0}, Nothing))
         If Not Validation.IsValidProject(CommonProcedures.goBelleliaRulesData.CurrentProject) Then Exit Sub
@@ -65,9 +65,9 @@ Public Class Part021
     End Sub
 
     ''' <summary>Project database and library with two contaminants at eight boreholes of one site.</summary>
-    Friend Shared Function MakeProject(ByVal folder As String) As RulesData
+    Public Shared Function MakeProject(ByVal folder As String) As RulesData
         Directory.CreateDirectory(folder)
-        Dim schema As String = Path.Combine(Path.GetDirectoryName(GetType(clsStats).Assembly.Location), "Schema")
+        Dim schema As String = Path.Combine(Path.GetDirectoryName(New Uri(GetType(clsStats).Assembly.CodeBase).LocalPath), "Schema")
         Dim projectFile As String = Path.Combine(folder, "project.db")
         Dim libraryFile As String = Path.Combine(folder, "library.db")
         File.Delete(projectFile)
@@ -121,8 +121,8 @@ Public Class Part021
         Console.WriteLine()
     End Sub
 
-    ''' <summary>Prints and closes every dialog the procedure opens, as a user clicking it away would.</summary>
-    Private Shared Sub CloseDialogs()
+    ''' <summary>Reports and closes every dialog the procedure opens, as a user clicking it away would.</summary>
+    Public Shared Function CloseDialogs(ByVal report As Action(Of String)) As Windows.Forms.Timer
         Dim timer As New Windows.Forms.Timer With {.Interval = 500}
         AddHandler timer.Tick,
             Sub()
@@ -131,13 +131,14 @@ Public Class Part021
                     Dim texts As IEnumerable(Of String) = If(message IsNot Nothing, {CStr(message.GetValue(form))},
                         AllControls(form).OfType(Of Windows.Forms.Label)().Select(Function(l) l.Text).Concat(
                         AllControls(form).OfType(Of Windows.Forms.ListBox)().SelectMany(Function(l) l.Items.Cast(Of Object)().Select(Function(o) o.ToString()))))
-                    Console.WriteLine("[dialog '{0}'] {1}", form.Text, String.Join(" / ", texts.Where(Function(t) Not String.IsNullOrEmpty(t))))
+                    report(String.Format("[dialog '{0}'] {1}", form.Text, String.Join(" / ", texts.Where(Function(t) Not String.IsNullOrEmpty(t)))))
                     form.DialogResult = Windows.Forms.DialogResult.Cancel
                     form.Close()
                 Next
             End Sub
         timer.Start()
-    End Sub
+        Return timer
+    End Function
 
     Private Shared Function AllControls(ByVal parent As Windows.Forms.Control) As IEnumerable(Of Windows.Forms.Control)
         Return parent.Controls.Cast(Of Windows.Forms.Control)().SelectMany(Function(c) {c}.Concat(AllControls(c)))
