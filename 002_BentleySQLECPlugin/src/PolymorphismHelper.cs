@@ -170,7 +170,7 @@ namespace Bentley.SQLECPlugin
         /// </summary>
         public static bool IsSelectablePolymorphically(IECClass ecClass, ECSchemaAnalyzer schemaAnalyzer,
             Bentley.EC.Plugin.PersistenceProvider provider, Bentley.ECSystem.Repository.RepositoryConnection connection,
-            Bentley.ECSystem.IExtendedParameters extendedParameters)
+            Bentley.Collections.IExtendedParameters extendedParameters)
         {
             List<IECClass> classes = schemaAnalyzer.GetClassDescriptor(ecClass.Schema.Name, ecClass.Name).GetDerivedClasses();
             classes.Insert(0, ecClass);

@@ -161,19 +161,19 @@ namespace BackEnd.Tests
             query.SelectClause.SelectAllProperties = false;
             query.SelectClause.SelectedProperties.Add(customer["NAME"]);
             query.SelectClause.SelectedRelatedInstances.Add(new RelatedInstanceSelectCriteria(new QueryRelatedClassSpecifier(placed, RelatedInstanceDirection.Forward, orders), true));
-            IECInstance smith = Assert.Single(List(m_service.ExecuteQuery(m_connection, query)));
+            IECInstance smith = Assert.Single(List(m_service.ExecuteQuery(m_connection, query, -1, null)));
             Assert.Equal("1", smith.InstanceId);
             Assert.Equal("Smith", smith["NAME"].StringValue);
-            Assert.Null(smith.FindPropertyValue("CITY", true, false, false));
+            Assert.Null(smith.FindPropertyValue("CITY", false, false, false));
             List<string> orderIds = new List<IECRelationshipInstance>(smith.GetRelationshipInstances()).ConvertAll(r => r.Target.InstanceId);
             orderIds.Sort();
             Assert.Equal(new[] { "10", "11" }, orderIds);
 
-            Assert.Equal(2, List(m_service.ExecuteQuery(m_connection, new ECQuery(orders) { MaxResults = 2 })).Count);
+            Assert.Equal(2, List(m_service.ExecuteQuery(m_connection, new ECQuery(orders) { MaxResults = 2 }, -1, null)).Count);
             ECQuery count = new ECQuery(StandardClassesHelper.InstanceCountClass);
             count.WhereClause.Add(new Expression("ECSchemaName", RelationalOperator.EqualTo, m_generator.Schema.FullName));
             count.WhereClause.Add(new Expression("ECClassName", RelationalOperator.EqualTo, "ORDERS"));
-            Assert.Equal(3, Assert.Single(List(m_service.ExecuteQuery(m_connection, count)))["Count"].IntValue);
+            Assert.Equal(3, Assert.Single(List(m_service.ExecuteQuery(m_connection, count, -1, null)))["Count"].IntValue);
         }
 
         [Fact]
@@ -190,7 +190,7 @@ namespace BackEnd.Tests
             changes.Add(StandardClassesHelper.CreateInstanceCountInstance(m_generator.Schema.FullName, "CUSTOMER", 0), ChangeSetElementState.Added);
             BatchExecutionController<IECInstance> controller;
             List<ExecutionResult<IECInstance>> results = Results(out controller);
-            m_service.CommitChangeSet(m_connection, changes, controller);
+            m_service.CommitChangeSet(m_connection, changes, null, null, controller);
 
             Assert.Equal(5, results.Count);
             Assert.Equal(new[] { "CUSTOMER:3", "CUSTOMER:2", "InstanceCount", "CUSTOMER:1", "ORDERS:12" },
@@ -220,12 +220,12 @@ namespace BackEnd.Tests
             Assert.Equal(0L, Sql("select count(*) from CUSTOMER where ID = 4"));
             Assert.True(results.TrueForAll(r => r.Succeeded));
             Assert.Throws<ArgumentException>(() => ECPluginRegistry.GetPersistenceProvider(m_pluginId).ExecuteOperations(m_connection, Container(Customer("6", "A", "B")), null,
-                new List<ECOperation> { new InsertOperation(), new DeleteOperation() }, null, null, controller, null));
+                new List<ECOperation> { new InsertOperation(), new DeleteOperation() }, LoadModifiers.None, WriteModifiers.None, controller, null));
         }
 
-        private static PageableContainer<IECInstance> Container(params IECInstance[] instances)
+        private static Bentley.ECSystem.PageableContainer<IECInstance> Container(params IECInstance[] instances)
         {
-            return new PageableContainer<IECInstance>(new Bentley.ECSystem.ForwardCursorDataSupplier<IECInstance>(instances));
+            return new Bentley.ECSystem.PageableContainer<IECInstance>(null, instances.Length, -1, new Bentley.ECSystem.ForwardCursorDataSupplier<IECInstance>(instances));
         }
 
         [Fact]
@@ -257,7 +257,7 @@ namespace BackEnd.Tests
         [Fact]
         public void OpenRepositoryDialogShowsTheConnectionControlAndReadsItsConnectionInfo()
         {
-            EventHookManager.Register(new SqlDbAuthenticationControlExtension());
+            EventHookManager.RegisterEventHook(new SqlDbAuthenticationControlExtension());
             using (OpenRepositoryDialog dialog = new OpenRepositoryDialog(m_pluginId, Info(m_generator.SchemaMap.FullName, ConnectionString)))
             {
                 BaseSqlDbAuthenticationControl control = Assert.IsType<BaseSqlDbAuthenticationControl>(dialog.ConnectionControl);
