@@ -59,7 +59,7 @@ namespace Examples
             // The framework creates the plug-in's providers and hook handler (015's classes).
             string pluginId = ECPluginRegistry.Register(typeof(SqlDbRepositoryConnectionProvider).AssemblyQualifiedName,
                 typeof(SqlDbPersistenceProvider).AssemblyQualifiedName);
-            EventHookManager.Register(new SqlDbAuthenticationControlExtension());
+            EventHookManager.RegisterEventHook(new SqlDbAuthenticationControlExtension());
             string connectionString = "Data Source=" + file + ";Provider Name=Mono Sqlite Provider";
             ConnectionInfo info = new ConnectionInfo(4);
             info.Fields[0] = new ConnectionFieldInfo("Schema", generator.Schema.FullName);
@@ -80,7 +80,7 @@ namespace Examples
 
             ECSession session = new ECSession();
             RepositoryConnection connection = RepositoryConnectionService.Open(session, pluginId, LocationBuilder.BuildLocation(connectionString), info);
-            Console.WriteLine("2a opened {0}: {1}", connection.RepositoryIdentifier, RepositoryConnectionService.GetState(connection));
+            Console.WriteLine("2a opened {0} at {1}: {2}", connection.RepositoryIdentifier.ECPluginID, connection.RepositoryIdentifier.Location, RepositoryConnectionService.GetState(connection));
             PersistenceService service = PersistenceServiceFactory.GetService();
             IECSchema schema = service.GetSchema(connection, generator.Schema.FullName);
             IECClass customer = schema.GetClass("CUSTOMER");
@@ -93,11 +93,11 @@ namespace Examples
             query.SelectClause.SelectedProperties.Add(customer["NAME"]);
             query.SelectClause.SelectedRelatedInstances.Add(new RelatedInstanceSelectCriteria(
                 new QueryRelatedClassSpecifier(placed, RelatedInstanceDirection.Forward, orders), true));
-            Print("2b customers in Leeds with their orders", service.ExecuteQuery(connection, query));
+            Print("2b customers in Leeds with their orders", service.ExecuteQuery(connection, query, -1, null));
             ECQuery all = new ECQuery(orders) { MaxResults = 2 };
-            Print("2b at most 2 orders", service.ExecuteQuery(connection, all));
+            Print("2b at most 2 orders", service.ExecuteQuery(connection, all, -1, null));
             ECQuery count = new ECQuery(StandardClassesHelper.InstanceCountClass);
-            Print("2b instance counts", service.ExecuteQuery(connection, count));
+            Print("2b instance counts", service.ExecuteQuery(connection, count, -1, null));
 
             BatchExecutionController<IECInstance> controller = new BatchExecutionController<IECInstance>();
             controller.ExecutionResultAvailable += (sender, e) => Console.WriteLine("   record {0} {1}: {2}", e.Result.Operations[0].GetType().Name,
@@ -110,15 +110,15 @@ namespace Examples
             order.InstanceId = "12";
             changes.Add(order, ChangeSetElementState.Deleted);
             Console.WriteLine("2c commit: insert 3, update 1, insert 2 again (fails), delete order 12");
-            service.CommitChangeSet(connection, changes, controller);
-            Print("2c customers", service.ExecuteQuery(connection, new ECQuery(customer)));
+            service.CommitChangeSet(connection, changes, null, null, controller);
+            Print("2c customers", service.ExecuteQuery(connection, new ECQuery(customer), -1, null));
 
             Console.WriteLine("2d operations");
             service.ExecuteOperation(connection, Container(NewCustomer(customer, "4", "Green", "Ripon")), new InsertOperation(), controller);
             service.ExecuteOperation(connection, Container(NewCustomer(customer, "4", "Green", "Selby")), new UpdateOperation(), controller);
             service.ExecuteOperation(connection, Container(NewCustomer(customer, "5", "White", "Wakefield"), NewCustomer(customer, "3", "Brown", "Hornsea")), new InsertOrUpdateOperation(), controller);
             service.ExecuteOperation(connection, Container(NewCustomer(customer, "2", null, null)), new DeleteOperation(), controller);
-            Print("2d customers", service.ExecuteQuery(connection, new ECQuery(customer)));
+            Print("2d customers", service.ExecuteQuery(connection, new ECQuery(customer), -1, null));
 
             RepositoryConnectionService.Close(connection);
             Console.WriteLine("2a closed: {0}", RepositoryConnectionService.GetState(connection));
@@ -137,9 +137,19 @@ namespace Examples
             return instance;
         }
 
-        private static PageableContainer<IECInstance> Container(params IECInstance[] instances)
+        private static Bentley.ECSystem.PageableContainer<IECInstance> Container(params IECInstance[] instances)
         {
-            return new PageableContainer<IECInstance>(new Bentley.ECSystem.ForwardCursorDataSupplier<IECInstance>(instances));
+            return new Bentley.ECSystem.PageableContainer<IECInstance>(null, instances.Length, -1, new Bentley.ECSystem.ForwardCursorDataSupplier<IECInstance>(instances));
+        }
+
+        /// <summary>The values the instance holds (not null), as name=value.</summary>
+        private static List<string> Values(IECInstance instance)
+        {
+            List<string> values = new List<string>();
+            IEnumerator<IECPropertyValue> set = instance.GetEnumerator(false);
+            while (set.MoveNext())
+                values.Add(set.Current.AccessString + "=" + set.Current.StringValue);
+            return values;
         }
 
         private static void Print(string title, QueryResults results)
@@ -147,15 +157,11 @@ namespace Examples
             Console.WriteLine("{0}:", title);
             foreach (IECInstance instance in results.ElementsInAllPages)
             {
-                List<string> values = new List<string>();
-                foreach (IECPropertyValue value in instance)
-                    values.Add(value.ToString());
+                List<string> values = Values(instance);
                 Console.WriteLine("   {0} {{{1}}}", instance, string.Join(", ", values.ToArray()));
                 foreach (IECRelationshipInstance related in instance.GetRelationshipInstances())
                 {
-                    List<string> relatedValues = new List<string>();
-                    foreach (IECPropertyValue value in related.Target)
-                        relatedValues.Add(value.ToString());
+                    List<string> relatedValues = Values(related.Target);
                     Console.WriteLine("      {0} -> {1} {{{2}}}", related.ClassDefinition.Name, related.Target, string.Join(", ", relatedValues.ToArray()));
                 }
             }

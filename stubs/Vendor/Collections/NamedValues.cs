@@ -18,6 +18,8 @@ namespace Bentley.Collections
         bool ContainsKey(string name);
         ICollection<string> Keys { get; }
         bool Remove(string name);
+        /// <summary>The value of that name when it is a TValue.</summary>
+        bool TryGetValueAs<TValue>(string name, out TValue value);
     }
 
     /// <summary>An object that carries extended data.</summary>
@@ -35,6 +37,18 @@ namespace Bentley.Collections
         ICollection<string> IReadAndRemoveNamedValues<T>.Keys
         {
             get { return Keys; }
+        }
+
+        public bool TryGetValueAs<TValue>(string name, out TValue value)
+        {
+            T raw;
+            if (TryGetValue(name, out raw) && raw is TValue)
+            {
+                value = (TValue)(object)raw;
+                return true;
+            }
+            value = default(TValue);
+            return false;
         }
 
         private sealed class Setter : IAddAndSetNamedValues<T>

@@ -98,8 +98,7 @@ namespace Bentley.EC.Controls
             CancelButton = cancel;
 
             ConnectionInfoRenderEvent render = new ConnectionInfoRenderEvent(ecPluginId, connectionInfo);
-            int returnCode;
-            if (EventHookManager.Raise(OpenRepositoryControlEvent.APPLICATION, OpenRepositoryControlEvent.RenderConnectionInfo, render, out returnCode) && render.Control != null)
+            if (EventHookManager.RaiseEvent(OpenRepositoryControlEvent.APPLICATION, OpenRepositoryControlEvent.RenderConnectionInfo, render) && render.Control != null)
                 m_connectionPanel.Controls.Add(render.Control);
         }
 
@@ -121,8 +120,7 @@ namespace Bentley.EC.Controls
         public bool RetrieveConnectionInfo()
         {
             RetrieveConnectionInfoEvent retrieve = new RetrieveConnectionInfoEvent(m_ecPluginId, ConnectionControl);
-            int returnCode;
-            if (!EventHookManager.Raise(OpenRepositoryControlEvent.APPLICATION, OpenRepositoryControlEvent.RetrieveConnectionInfo, retrieve, out returnCode))
+            if (!EventHookManager.RaiseEvent(OpenRepositoryControlEvent.APPLICATION, OpenRepositoryControlEvent.RetrieveConnectionInfo, retrieve))
                 return false;
             ConnectionInfo = retrieve.ConnectionInfo;
             return ConnectionInfo != null;

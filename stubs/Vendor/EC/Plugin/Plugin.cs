@@ -1,9 +1,8 @@
-// Stand-in for the maker's EC framework (Bentley.EC.Plugin): the two provider classes a plug-in
-// implements (opening repositories, and persistence on an open connection), the registry that creates a
-// plug-in's providers and finds them by plug-in id, and the connection service that opens and closes
-// repositories through them.
+// Stand-in for the maker's EC framework (Bentley.EC.Plugin): the persistence provider a plug-in implements,
+// and the registry that creates a plug-in's providers from their type names and finds them by plug-in id.
 using System;
 using System.Collections.Generic;
+using Bentley.Collections;
 using Bentley.EC.Persistence;
 using Bentley.EC.Persistence.Operations;
 using Bentley.EC.Persistence.Query;
@@ -16,36 +15,6 @@ using Bentley.ECSystem.Session;
 
 namespace Bentley.EC.Plugin
 {
-    /// <summary>Opens and closes a plug-in's repositories.</summary>
-    public abstract class RepositoryConnectionProvider
-    {
-        public abstract ConnectionFormatInfo GetConnectionFormat(ECSession session, bool includeValues, IExtendedParameters extendedParameters);
-        public abstract RepositoryConnection Open(ECSession session, string location, ConnectionInfo connectionInfo, IExtendedParameters extendedParameters);
-        public abstract void Close(RepositoryConnection connection, IExtendedParameters extendedParameters);
-        public abstract RepositoryIdentifier GetIdentifier(ECSession session, string location, IExtendedParameters extendedParameters);
-        public abstract ECPluginIdentifier GetECPluginIdentifier(ECSession session);
-        public abstract ConnectionState GetState(RepositoryConnection connection, IExtendedParameters extendedParameters);
-        public abstract ICollection<RepositoryIdentifier> GetKnownRepositories(ECSession session, IExtendedParameters extendedParameters);
-        public abstract ICollection<RepositoryConnection> GetOpenConnections(ECSession session, RepositoryIdentifier repository, IExtendedParameters extendedParameters);
-        public abstract ICollection<RepositoryConnection> GetOpenConnections(ECSession session, IExtendedParameters extendedParameters);
-
-        /// <summary>What the provider supports whatever the repository; by default nothing.</summary>
-        public virtual void GetProviderPolicy(RepositoryConnectionServicePolicy policy, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
-        {
-        }
-
-        /// <summary>By default what the provider supports.</summary>
-        public virtual void GetRepositoryPolicy(RepositoryConnectionServicePolicy policy, RepositoryIdentifier repositoryIdentifier, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
-        {
-            GetProviderPolicy(policy, policyAssertions, extendedParameters);
-        }
-
-        public abstract void GetRepositoryConnectionPolicy(RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-        public abstract void GetClassPolicy(RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection, IECClass ecClass, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-        public abstract void GetInstancePolicy(RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection, ECTypedKey typedKey, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-        public abstract void GetInstancePolicy(RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection, IECInstance instance, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-    }
-
     /// <summary>Reads and writes the instances of a plug-in's open repositories.</summary>
     public abstract class PersistenceProvider
     {
@@ -59,12 +28,30 @@ namespace Bentley.EC.Plugin
         public abstract void ExecuteOperations(RepositoryConnection connection, ECQuery query, string comments, IList<ECOperation> operationSequence,
             LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters);
         public abstract ECPluginIdentifier GetECPluginIdentifier(ECSession session);
-        public abstract void GetProviderPolicy(PersistenceServicePolicy policy, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-        public abstract void GetRepositoryPolicy(PersistenceServicePolicy policy, RepositoryIdentifier repositoryIdentifier, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-        public abstract void GetRepositoryConnectionPolicy(PersistenceServicePolicy policy, RepositoryConnection repositoryConnection, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-        public abstract void GetClassPolicy(PersistenceServicePolicy policy, RepositoryConnection repositoryConnection, IECClass ecClass, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-        public abstract void GetInstancePolicy(PersistenceServicePolicy policy, RepositoryConnection repositoryConnection, ECTypedKey typedKey, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
-        public abstract void GetInstancePolicy(PersistenceServicePolicy policy, RepositoryConnection repositoryConnection, IECInstance instance, ICollection<string> policyAssertions, IExtendedParameters extendedParameters);
+        /// <summary>What the provider supports; by default nothing.</summary>
+        public virtual void GetProviderPolicy(PersistenceServicePolicy policy, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+        }
+        /// <summary>What the provider supports; by default nothing.</summary>
+        public virtual void GetRepositoryPolicy(PersistenceServicePolicy policy, RepositoryIdentifier repositoryIdentifier, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+        }
+        /// <summary>What the provider supports; by default nothing.</summary>
+        public virtual void GetRepositoryConnectionPolicy(PersistenceServicePolicy policy, RepositoryConnection repositoryConnection, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+        }
+        /// <summary>What the provider supports; by default nothing.</summary>
+        public virtual void GetClassPolicy(PersistenceServicePolicy policy, RepositoryConnection repositoryConnection, IECClass ecClass, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+        }
+        /// <summary>What the provider supports; by default nothing.</summary>
+        public virtual void GetInstancePolicy(PersistenceServicePolicy policy, RepositoryConnection repositoryConnection, ECTypedKey typedKey, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+        }
+        /// <summary>What the provider supports; by default nothing.</summary>
+        public virtual void GetInstancePolicy(PersistenceServicePolicy policy, RepositoryConnection repositoryConnection, IECInstance instance, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+        }
     }
 
     /// <summary>The plug-ins the framework knows: their providers, created from the types a plug-in names, by plug-in id.</summary>
@@ -86,6 +73,8 @@ namespace Bentley.EC.Plugin
                 s_connectionProviders[id] = connectionProvider;
                 s_persistenceProviders[id] = persistenceProvider;
             }
+            if (!PersistenceServiceFactory.GetService().IsProviderRegistered(id))
+                PersistenceServiceFactory.GetService().AddProvider(persistenceProvider);
             return id;
         }
 
@@ -107,25 +96,6 @@ namespace Bentley.EC.Plugin
                 PersistenceProvider provider;
                 return ecPluginId != null && s_persistenceProviders.TryGetValue(ecPluginId, out provider) ? provider : null;
             }
-        }
-    }
-
-    /// <summary>Opens and closes repositories through the connection provider of their plug-in.</summary>
-    public static class RepositoryConnectionService
-    {
-        public static RepositoryConnection Open(ECSession session, string ecPluginId, string location, ConnectionInfo connectionInfo)
-        {
-            return ECPluginRegistry.GetConnectionProvider(ecPluginId).Open(session, location, connectionInfo, null);
-        }
-
-        public static ConnectionState GetState(RepositoryConnection connection)
-        {
-            return ECPluginRegistry.GetConnectionProvider(connection.RepositoryIdentifier.ECPluginID).GetState(connection, null);
-        }
-
-        public static void Close(RepositoryConnection connection)
-        {
-            ECPluginRegistry.GetConnectionProvider(connection.RepositoryIdentifier.ECPluginID).Close(connection, null);
         }
     }
 }
