@@ -19,19 +19,6 @@ namespace Bentley.Collections
         }
     }
 
-    public interface IReadAndRemoveNamedValues<T>
-    {
-        T this[string name] { get; }
-        bool ContainsKey(string name);
-        bool Remove(string name);
-        bool TryGetValueAs<TValue>(string name, out TValue value);
-    }
-
-    public interface IAddAndSetNamedValues<T>
-    {
-        void Add(string name, T value);
-    }
-
     /// <summary>Named values of an object (its extended data); a missing name reads as null.</summary>
     public class NamedValues : IReadAndRemoveNamedValues<object>, IAddAndSetNamedValues<object>
     {
@@ -46,6 +33,7 @@ namespace Bentley.Collections
         public void Add(string name, object value) { m_values[name] = value; }
         public bool ContainsKey(string name) { return m_values.ContainsKey(name); }
         public bool Remove(string name) { return m_values.Remove(name); }
+        public ICollection<string> Keys { get { return m_values.Keys; } }
 
         public bool TryGetValueAs<TValue>(string name, out TValue value)
         {

@@ -7,6 +7,8 @@ using System.Collections.Generic;
 using System.Configuration;
 using System.Globalization;
 using Bentley.Collections;
+using Bentley.ECObjects.Instance;
+using Bentley.ECObjects.Schema;
 using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Session;
 
@@ -15,6 +17,9 @@ namespace Bentley.ECSystem.Session
     /// <summary>A user's session: the cultures its plug-ins answer in.</summary>
     public class ECSession
     {
+        private readonly Guid m_id = Guid.NewGuid();
+        private bool m_closed;
+
         public ECSession()
         {
             Culture = CultureInfo.CurrentCulture;
@@ -23,6 +28,14 @@ namespace Bentley.ECSystem.Session
 
         public CultureInfo Culture { get; set; }
         public CultureInfo UICulture { get; set; }
+        public Guid ID { get { return m_id; } }
+        /// <summary>True until the session is closed.</summary>
+        public bool IsValid { get { return !m_closed; } }
+
+        public void Close()
+        {
+            m_closed = true;
+        }
     }
 }
 
@@ -125,14 +138,13 @@ namespace Bentley.ECSystem
 
 namespace Bentley.ECSystem.Repository
 {
-    public enum ConnectionState { Closed, Open }
-
-    public class ConnectionInfo
+    [Flags]
+    public enum ConnectionState
     {
-    }
-
-    public class ConnectionFormatInfo
-    {
+        None = 0,
+        Open = 1,
+        AuthenticationAccepted = 2,
+        Closed = 4
     }
 
     public class RepositoryIdentifier
@@ -165,7 +177,7 @@ namespace Bentley.ECSystem.Repository
         }
     }
 
-    public class RepositoryConnection
+    public class RepositoryConnection : IExtendable
     {
         public RepositoryConnection(ECSession session, RepositoryIdentifier repositoryIdentifier, ConnectionInfo connectionInfo, string connectionId)
         {
@@ -181,6 +193,8 @@ namespace Bentley.ECSystem.Repository
         public RepositoryIdentifier RepositoryIdentifier { get; private set; }
         public ConnectionInfo ConnectionInfo { get; private set; }
         public NamedValues ExtendedData { get { return m_extendedData; } }
+        IReadAndRemoveNamedValues<object> IExtendable.ExtendedData { get { return m_extendedData; } }
+        public IAddAndSetNamedValues<object> ExtendedDataValueSetter { get { return m_extendedData; } }
         public string ConnectionId { get; private set; }
     }
 
@@ -188,18 +202,50 @@ namespace Bentley.ECSystem.Repository
     {
     }
 
-    /// <summary>A plug-in's opening and closing of its repositories.</summary>
+    /// <summary>Opens and closes a plug-in's repositories.</summary>
     public abstract class RepositoryConnectionProvider
     {
-        public abstract ECPluginIdentifier GetECPluginIdentifier(ECSession session);
-        public abstract void Close(RepositoryConnection connection, IExtendedParameters extendedParameters);
         public abstract ConnectionFormatInfo GetConnectionFormat(ECSession session, bool includeValues, IExtendedParameters extendedParameters);
-        public abstract RepositoryIdentifier GetIdentifier(ECSession session, string location, IExtendedParameters extendedParameters);
-        public abstract ICollection<RepositoryIdentifier> GetKnownRepositories(ECSession session, IExtendedParameters extendedParameters);
-        public abstract ICollection<RepositoryConnection> GetOpenConnections(ECSession session, IExtendedParameters extendedParameters);
-        public abstract ICollection<RepositoryConnection> GetOpenConnections(ECSession session, RepositoryIdentifier repository, IExtendedParameters extendedParameters);
-        public abstract ConnectionState GetState(RepositoryConnection connection, IExtendedParameters extendedParameters);
         public abstract RepositoryConnection Open(ECSession session, string location, ConnectionInfo connectionInfo, IExtendedParameters extendedParameters);
+        public abstract void Close(RepositoryConnection connection, IExtendedParameters extendedParameters);
+        public abstract RepositoryIdentifier GetIdentifier(ECSession session, string location, IExtendedParameters extendedParameters);
+        public abstract ECPluginIdentifier GetECPluginIdentifier(ECSession session);
+        public abstract ConnectionState GetState(RepositoryConnection connection, IExtendedParameters extendedParameters);
+        public abstract ICollection<RepositoryIdentifier> GetKnownRepositories(ECSession session, IExtendedParameters extendedParameters);
+        public abstract ICollection<RepositoryConnection> GetOpenConnections(ECSession session, RepositoryIdentifier repository, IExtendedParameters extendedParameters);
+        public abstract ICollection<RepositoryConnection> GetOpenConnections(ECSession session, IExtendedParameters extendedParameters);
+
+        /// <summary>What the provider supports whatever the repository; by default nothing.</summary>
+        public virtual void GetProviderPolicy(RepositoryConnectionServicePolicy policy, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+        }
+
+        /// <summary>By default what the provider supports.</summary>
+        public virtual void GetRepositoryPolicy(RepositoryConnectionServicePolicy policy, RepositoryIdentifier repositoryIdentifier, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+            GetProviderPolicy(policy, policyAssertions, extendedParameters);
+        }
+
+        /// <summary>By default what the repository supports.</summary>
+        public virtual void GetRepositoryConnectionPolicy(RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+            GetRepositoryPolicy(policy, repositoryConnection.RepositoryIdentifier, policyAssertions, extendedParameters);
+        }
+        /// <summary>By default what the repository supports.</summary>
+        public virtual void GetClassPolicy(RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection, IECClass ecClass, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+            GetRepositoryPolicy(policy, repositoryConnection.RepositoryIdentifier, policyAssertions, extendedParameters);
+        }
+        /// <summary>By default what the repository supports.</summary>
+        public virtual void GetInstancePolicy(RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection, ECTypedKey typedKey, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+            GetRepositoryPolicy(policy, repositoryConnection.RepositoryIdentifier, policyAssertions, extendedParameters);
+        }
+        /// <summary>By default what the repository supports.</summary>
+        public virtual void GetInstancePolicy(RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection, IECInstance instance, ICollection<string> policyAssertions, IExtendedParameters extendedParameters)
+        {
+            GetRepositoryPolicy(policy, repositoryConnection.RepositoryIdentifier, policyAssertions, extendedParameters);
+        }
     }
 
     /// <summary>The connection providers a caller works with.</summary>
@@ -213,6 +259,22 @@ namespace Bentley.ECSystem.Repository
         }
 
         public IList<RepositoryConnectionProvider> Providers { get { return m_providers; } }
+
+        /// <summary>Opens a repository through the connection provider of the plug-in.</summary>
+        public static RepositoryConnection Open(ECSession session, string ecPluginId, string location, ConnectionInfo connectionInfo)
+        {
+            return Bentley.EC.Plugin.ECPluginRegistry.GetConnectionProvider(ecPluginId).Open(session, location, connectionInfo, null);
+        }
+
+        public static ConnectionState GetState(RepositoryConnection connection)
+        {
+            return Bentley.EC.Plugin.ECPluginRegistry.GetConnectionProvider(connection.RepositoryIdentifier.ECPluginID).GetState(connection, null);
+        }
+
+        public static void Close(RepositoryConnection connection)
+        {
+            Bentley.EC.Plugin.ECPluginRegistry.GetConnectionProvider(connection.RepositoryIdentifier.ECPluginID).Close(connection, null);
+        }
 
         /// <summary>The connections open in the session through these providers.</summary>
         public IList<RepositoryConnection> GetOpenConnections(ECSession session, IExtendedParameters extendedParameters)
@@ -240,6 +302,10 @@ namespace Bentley.ECSystem.Repository
     {
         public LocationNotFoundException(string ecPluginId, string location)
             : base(string.Format(CultureInfo.CurrentCulture, "{0}: location not found: {1}", ecPluginId, location))
+        {
+        }
+
+        public LocationNotFoundException(string ecPluginId, string location, string message) : base(message)
         {
         }
     }
@@ -324,6 +390,7 @@ namespace Bentley.ECSystem.Logging
             private readonly string m_name;
             public TraceLogger(string name) { m_name = name; }
             public void error(string message) { System.Diagnostics.Trace.TraceError(m_name + ": " + message); }
+            public void debug(string message) { System.Diagnostics.Trace.WriteLine(m_name + ": " + message); }
         }
 
         public static Bentley.Logging.ILogger CreateLogger(string name)

@@ -33,6 +33,12 @@ namespace Bentley.ECObjects.Schema
         IECProperty this[string propertyName] { get; }
     }
 
+    /// <summary>A primitive type and the CLR type its values are held as.</summary>
+    public interface IECPrimitiveType : IECType
+    {
+        Type NativeCLRType { get; }
+    }
+
     public interface IECSchema
     {
         string Name { get; }
@@ -54,12 +60,36 @@ namespace Bentley.ECObjects.Schema
 
     public enum RelatedInstanceDirection { Forward, Backward }
 
-    /// <summary>One end (source or target) of a relationship class.</summary>
-    public enum RelationshipCardinality { ZeroOne, ZeroMany, OneOne, OneMany }
+    /// <summary>How many instances one end may relate to; int.MaxValue for "many".</summary>
+    public interface IECRelationshipCardinality
+    {
+        int LowerLimit { get; }
+        int UpperLimit { get; }
+    }
 
+    /// <summary>The cardinalities an end may have.</summary>
+    public sealed class RelationshipCardinality : IECRelationshipCardinality
+    {
+        public static readonly RelationshipCardinality ZeroOne = new RelationshipCardinality(0, 1);
+        public static readonly RelationshipCardinality ZeroMany = new RelationshipCardinality(0, int.MaxValue);
+        public static readonly RelationshipCardinality OneOne = new RelationshipCardinality(1, 1);
+        public static readonly RelationshipCardinality OneMany = new RelationshipCardinality(1, int.MaxValue);
+
+        private RelationshipCardinality(int lowerLimit, int upperLimit)
+        {
+            LowerLimit = lowerLimit;
+            UpperLimit = upperLimit;
+        }
+
+        public int LowerLimit { get; private set; }
+        public int UpperLimit { get; private set; }
+    }
+
+    /// <summary>One end (source or target) of a relationship class.</summary>
     public interface IECRelationshipConstraint
     {
         RelationshipCardinality Cardinality { get; set; }
+        /// <summary>True when classes derived from the named ones take part too.</summary>
         bool IsPolymorphic { get; set; }
         IECClass[] Classes { get; }
         void AddClass(IECClass ecClass);
@@ -129,6 +159,7 @@ namespace Bentley.ECObjects.Schema
             get { return m_properties.Find(p => p.Name == propertyName); }
         }
 
+
         public void Add(IECProperty property)
         {
             if (this[property.Name] != null)
@@ -156,8 +187,9 @@ namespace Bentley.ECObjects.Schema
     {
         private readonly List<IECClass> m_classes = new List<IECClass>();
 
-        public RelationshipCardinality Cardinality { get; set; }
-        public bool IsPolymorphic { get; set; }
+        public bool IsPolymorphic { get; set; } = true;
+        public RelationshipCardinality Cardinality { get; set; } = RelationshipCardinality.ZeroMany;
+
 
         public IECClass[] Classes
         {
@@ -184,6 +216,7 @@ namespace Bentley.ECObjects.Schema
         public RelatedInstanceDirection StrengthDirection { get; set; }
         public IECRelationshipConstraint Source { get { return m_source; } }
         public IECRelationshipConstraint Target { get { return m_target; } }
+
     }
 
     public class ECSchema : IECSchema
@@ -247,6 +280,32 @@ namespace Bentley.ECObjects.Schema
         public override string ToString()
         {
             return FullName;
+        }
+    }
+
+    /// <summary>Compares classes by schema and name (two loads of one schema give equal classes).</summary>
+    public static class ECClassHelper
+    {
+        public static bool AreEqual(IECClass a, IECClass b)
+        {
+            if (ReferenceEquals(a, b))
+                return true;
+            if (a == null || b == null || a.Name != b.Name)
+                return false;
+            return (a.Schema == null ? null : a.Schema.FullName) == (b.Schema == null ? null : b.Schema.FullName);
+        }
+    }
+
+    public class ECClassComparer : IEqualityComparer<IECClass>
+    {
+        public bool Equals(IECClass x, IECClass y)
+        {
+            return ECClassHelper.AreEqual(x, y);
+        }
+
+        public int GetHashCode(IECClass obj)
+        {
+            return obj == null ? 0 : obj.Name.GetHashCode();
         }
     }
 

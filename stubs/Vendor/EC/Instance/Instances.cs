@@ -5,7 +5,11 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Runtime.CompilerServices;
+using System.Globalization;
+using System.IO;
+using System.Text;
 using System.Xml;
+using Bentley.Collections;
 using Bentley.ECObjects.Schema;
 
 namespace Bentley.ECObjects.Instance
@@ -28,6 +32,13 @@ namespace Bentley.ECObjects.Instance
     public class ECObjectsException : Exception
     {
         public ECObjectsException(string message) : base(message) { }
+
+        /// <summary>A class whose schema is not known.</summary>
+        [Serializable]
+        public class ClassHasNoSchema : ECObjectsException
+        {
+            public ClassHasNoSchema(string className) : base("Class " + className + " belongs to no schema.") { }
+        }
     }
 
     public interface IECPropertyValue
@@ -35,10 +46,17 @@ namespace Bentley.ECObjects.Instance
         IECProperty Property { get; }
         IECInstance Instance { get; }
         string AccessString { get; }
+        IECType Type { get; }
         bool IsNull { get; }
+        bool IsAlwaysNull { get; }
+        bool IsStruct { get; }
         bool IsArray { get; }
+        bool IsPrimitive { get; }
+        int IntValue { get; set; }
+        double DoubleValue { get; set; }
         string StringValue { get; set; }
         object NativeValue { get; set; }
+        void SetToNull();
     }
 
     public class ECPropertyValueChangedEventArgs : EventArgs
@@ -53,14 +71,20 @@ namespace Bentley.ECObjects.Instance
 
     public delegate void ECPropertyValueChangedHandler(object sender, ECPropertyValueChangedEventArgs args);
 
-    public interface IECInstance : IEnumerable<IECPropertyValue>
+    public interface IECInstance : IEnumerable<IECPropertyValue>, IExtendable
     {
         string InstanceId { get; set; }
         IECClass ClassDefinition { get; }
+        /// <summary>The instance's enabler (its name and label), or null.</summary>
+        IECNamed Enabler { get; set; }
         /// <summary>The value of the class's property of that name, or null when the class has none.</summary>
         IECPropertyValue this[string propertyName] { get; }
         IECPropertyValue GetPropertyValue(string propertyName);
         IECPropertyValue FindPropertyValue(string accessString, bool includeNulls, bool includeStructs, bool includeArrays);
+        /// <summary>The values of the class's properties; without includeNulls only those set.</summary>
+        IEnumerator<IECPropertyValue> GetEnumerator(bool includeNulls);
+        /// <summary>Unsets the value.</summary>
+        void RemoveValue(IECPropertyValue value);
         IECRelationshipInstanceCollection GetRelationshipInstances();
         event ECPropertyValueChangedHandler ECPropertyValueChanged;
         IECInstance Clone();
@@ -86,11 +110,145 @@ namespace Bentley.ECObjects.Instance
         public IECInstance Owner { get; private set; }
     }
 
+    /// <summary>A value with named members, made on first access.</summary>
+    public interface IECStructValue : IECPropertyValue, IEnumerable<IECPropertyValue>
+    {
+        IECPropertyValue this[string propertyName] { get; }
+    }
+
+    public interface IECArrayValue : IECPropertyValue
+    {
+        int Count { get; }
+        /// <summary>The member at index; the array grows to reach it.</summary>
+        IECPropertyValue this[int index] { get; }
+    }
+
+    /// <summary>A struct member or an array item: a string value with members or items of its own, made on first access.</summary>
+    internal class ECCompositeValue : IECStructValue, IECArrayValue
+    {
+        private readonly IECInstance m_instance;
+        internal readonly List<IECPropertyValue> Members = new List<IECPropertyValue>();
+        internal readonly List<IECPropertyValue> Items = new List<IECPropertyValue>();
+
+        public ECCompositeValue(IECInstance instance, string accessString)
+        {
+            m_instance = instance;
+            Property = new ECProperty(accessString, ECObjects.StringType);
+        }
+
+        public IECProperty Property { get; private set; }
+        public IECInstance Instance { get { return m_instance; } }
+        public string AccessString { get { return Property.Name; } }
+        public IECType Type { get { return Property.Type; } }
+        public bool IsNull { get { return StringValue == null; } }
+        public bool IsAlwaysNull { get { return false; } }
+        public bool IsStruct { get { return Members.Count > 0; } }
+        public bool IsArray { get { return Items.Count > 0; } }
+        public bool IsPrimitive { get { return true; } }
+        public string StringValue { get; set; }
+        public object NativeValue { get { return StringValue; } set { StringValue = value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture); } }
+        public int IntValue { get { return Convert.ToInt32(StringValue, CultureInfo.InvariantCulture); } set { NativeValue = value; } }
+        public double DoubleValue { get { return Convert.ToDouble(StringValue, CultureInfo.InvariantCulture); } set { NativeValue = value; } }
+        public void SetToNull() { StringValue = null; }
+
+        public IECPropertyValue this[string propertyName]
+        {
+            get
+            {
+                IECPropertyValue member = Members.Find(v => v.AccessString == propertyName);
+                if (member == null)
+                {
+                    member = new ECCompositeValue(m_instance, propertyName);
+                    Members.Add(member);
+                }
+                return member;
+            }
+        }
+
+        public int Count { get { return Items.Count; } }
+
+        public IECPropertyValue this[int index]
+        {
+            get
+            {
+                while (Items.Count <= index)
+                    Items.Add(new ECCompositeValue(m_instance, AccessString));
+                return Items[index];
+            }
+        }
+
+        /// <summary>Never set: no value, no members, no items.</summary>
+        internal bool IsEmpty { get { return StringValue == null && Members.Count == 0 && Items.Count == 0; } }
+
+        public IEnumerator<IECPropertyValue> GetEnumerator() { return Members.GetEnumerator(); }
+        IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
+    }
+
+    /// <summary>Several instance lists shown together (e.g. by a property pane).</summary>
+    public class ECInstanceListSet : List<ECInstanceList> { }
+
+    /// <summary>Writes an instance as XML: an element per property, struct members nested, array items repeated, values never set left out.</summary>
+    public class ECInstanceXmlStreamWriter : IDisposable
+    {
+        readonly Stream m_stream;
+        readonly Encoding m_encoding;
+
+        public ECInstanceXmlStreamWriter(Stream stream, Encoding encoding)
+        {
+            m_stream = stream;
+            m_encoding = encoding;
+            Indent = 2;
+        }
+
+        public bool Unformatted { get; set; }
+        public int Indent { get; set; }
+
+        public void Serialize(IECInstance instance)
+        {
+            XmlWriterSettings settings = new XmlWriterSettings { Encoding = m_encoding, Indent = !Unformatted, IndentChars = new string(' ', Indent) };
+            using (XmlWriter writer = XmlWriter.Create(m_stream, settings))
+            {
+                writer.WriteStartElement(instance.ClassDefinition.Name, null == instance.ClassDefinition.Schema ? "" : instance.ClassDefinition.Schema.FullName);
+                foreach (IECProperty property in instance.ClassDefinition.AllProperties())
+                {
+                    ECCompositeValue composite = ((ECInstance)instance).FindComposite(property.Name);
+                    IECPropertyValue value = instance[property.Name];
+                    if (composite != null && !composite.IsEmpty)
+                        WriteComposite(writer, composite);
+                    else if (!value.IsNull)
+                        writer.WriteElementString(property.Name, value.StringValue);
+                }
+                writer.WriteEndElement();
+            }
+        }
+
+        static void WriteComposite(XmlWriter writer, ECCompositeValue value)
+        {
+            if (value.IsEmpty)
+                return;
+            if (value.Count > 0)
+            {
+                foreach (ECCompositeValue item in value.Items)
+                    WriteComposite(writer, item);
+                return;
+            }
+            writer.WriteStartElement(value.AccessString);
+            if (null != value.StringValue)
+                writer.WriteString(value.StringValue);
+            foreach (ECCompositeValue member in value.Members)
+                WriteComposite(writer, member);
+            writer.WriteEndElement();
+        }
+
+        public void Dispose() { m_stream.Dispose(); }
+    }
+
     public class ECInstanceList : List<IECInstance>
     {
     }
 
-    internal class ECPropertyValue : IECPropertyValue
+    /// <summary>A property's value in an instance, held as the CLR type of the property's primitive type.</summary>
+    internal class ECPropertyValue : IECStructValue, IECArrayValue
     {
         private readonly ECInstance m_instance;
 
@@ -103,28 +261,97 @@ namespace Bentley.ECObjects.Instance
         public IECProperty Property { get; private set; }
         public IECInstance Instance { get { return m_instance; } }
         public string AccessString { get { return Property.Name; } }
+        public IECType Type { get { return Property.Type; } }
         public bool IsArray { get { return false; } }
+        public bool IsAlwaysNull { get { return false; } }
+        public bool IsStruct { get { return false; } }
+        public bool IsPrimitive { get { return Property.Type is IECPrimitiveType; } }
         public bool IsNull { get { return NativeValue == null; } }
 
         public object NativeValue
         {
             get { object value; return m_instance.Values.TryGetValue(Property.Name, out value) ? value : null; }
-            set { m_instance.Values[Property.Name] = value; }
+            set { m_instance.Values[Property.Name] = value == null || value is DBNull ? null : ToNative(value); }
         }
 
         public string StringValue
         {
-            get { object value = NativeValue; return value == null ? null : Convert.ToString(value, System.Globalization.CultureInfo.InvariantCulture); }
+            get
+            {
+                object value = NativeValue;
+                if (value is DateTime)
+                    return ((DateTime)value).ToString("o", CultureInfo.InvariantCulture);
+                return value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture);
+            }
             set { NativeValue = value; }
         }
 
+        public int IntValue
+        {
+            get { return Convert.ToInt32(NativeValue, CultureInfo.InvariantCulture); }
+            set { NativeValue = value; }
+        }
+
+        public double DoubleValue
+        {
+            get { return Convert.ToDouble(NativeValue, CultureInfo.InvariantCulture); }
+            set { NativeValue = value; }
+        }
+
+        public void SetToNull()
+        {
+            m_instance.Values[Property.Name] = null;
+        }
+
+        private object ToNative(object value)
+        {
+            IECPrimitiveType primitive = Property.Type as IECPrimitiveType;
+            Type type = primitive == null ? null : primitive.NativeCLRType;
+            if (type == null || type.IsInstanceOfType(value) || type == typeof(byte[]))
+                return value;
+            if (type == typeof(bool) && value is string)
+            {
+                bool b;
+                if (bool.TryParse((string)value, out b))
+                    return b;
+                return Convert.ToDouble(value, CultureInfo.InvariantCulture) != 0;
+            }
+            if (type == typeof(DateTime) && value is string)
+                return DateTime.Parse((string)value, CultureInfo.InvariantCulture, DateTimeStyles.RoundtripKind);
+            return Convert.ChangeType(value, type, CultureInfo.InvariantCulture);
+        }
+
         public override string ToString() { return StringValue; }
+
+        /// <summary>Used as a struct or an array, the value keeps its members or items in the instance.</summary>
+        private ECCompositeValue Composite { get { return m_instance.Composite(Property.Name); } }
+        public IECPropertyValue this[string propertyName] { get { return Composite[propertyName]; } }
+        public int Count { get { return Composite.Count; } }
+        public IECPropertyValue this[int index] { get { return Composite[index]; } }
+        public IEnumerator<IECPropertyValue> GetEnumerator() { return Composite.GetEnumerator(); }
+        IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
 
     public class ECInstance : IECInstance, ICloneable
     {
         internal readonly Dictionary<string, object> Values = new Dictionary<string, object>();
+        private readonly Dictionary<string, ECCompositeValue> m_composites = new Dictionary<string, ECCompositeValue>();
+
+        internal ECCompositeValue Composite(string propertyName)
+        {
+            ECCompositeValue composite;
+            if (!m_composites.TryGetValue(propertyName, out composite))
+                m_composites[propertyName] = composite = new ECCompositeValue(this, propertyName);
+            return composite;
+        }
+
+        internal ECCompositeValue FindComposite(string propertyName)
+        {
+            ECCompositeValue composite;
+            return m_composites.TryGetValue(propertyName, out composite) ? composite : null;
+        }
         private ECRelationshipInstanceCollection m_relationships;
+        private OptimizedDictionary<object> m_extendedData;
 
         public ECInstance(IECClass ecClass)
         {
@@ -133,7 +360,18 @@ namespace Bentley.ECObjects.Instance
 
         public string InstanceId { get; set; }
         public IECClass ClassDefinition { get; private set; }
+        public IECNamed Enabler { get; set; }
         public event ECPropertyValueChangedHandler ECPropertyValueChanged;
+
+        public IAddAndSetNamedValues<object> ExtendedDataValueSetter
+        {
+            get { return OptimizedDictionary<object>.GetToAddAndSetNamedValues(ref m_extendedData); }
+        }
+
+        public IReadAndRemoveNamedValues<object> ExtendedData
+        {
+            get { return OptimizedDictionary<object>.GetToReadAndRemoveNamedValues(m_extendedData); }
+        }
 
         public IECPropertyValue this[string propertyName]
         {
@@ -154,6 +392,11 @@ namespace Bentley.ECObjects.Instance
             return value == null || (value.IsNull && !includeNulls) ? null : value;
         }
 
+        public void RemoveValue(IECPropertyValue value)
+        {
+            Values.Remove(value.AccessString);
+        }
+
         public IECRelationshipInstanceCollection GetRelationshipInstances()
         {
             if (m_relationships == null)
@@ -168,21 +411,34 @@ namespace Bentley.ECObjects.Instance
                 ECPropertyValueChanged(this, new ECPropertyValueChangedEventArgs(value));
         }
 
+        public IEnumerator<IECPropertyValue> GetEnumerator(bool includeNulls)
+        {
+            // A list's enumerator, so that callers may Reset it.
+            List<IECPropertyValue> values = new List<IECPropertyValue>();
+            foreach (IECProperty property in ClassDefinition.AllProperties())
+                if (includeNulls || Values.ContainsKey(property.Name) && Values[property.Name] != null)
+                    values.Add(new ECPropertyValue(this, property));
+            return values.GetEnumerator();
+        }
+
         public IEnumerator<IECPropertyValue> GetEnumerator()
         {
-            foreach (IECProperty property in ClassDefinition.AllProperties())
-                yield return new ECPropertyValue(this, property);
+            return GetEnumerator(true);
         }
 
         IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
 
-        /// <summary>A copy with the same id and values, and no event handlers or relationships.</summary>
+        /// <summary>A copy with the same id, values and extended data, and no event handlers or relationships.</summary>
         public virtual IECInstance Clone()
         {
             ECInstance copy = (ECInstance)ClassDefinition.CreateInstance();
             copy.InstanceId = InstanceId;
+            copy.Enabler = Enabler;
             foreach (KeyValuePair<string, object> pair in Values)
                 copy.Values[pair.Key] = pair.Value;
+            if (m_extendedData != null)
+                foreach (KeyValuePair<string, object> pair in m_extendedData)
+                    copy.ExtendedDataValueSetter[pair.Key] = pair.Value;
             IECRelationshipInstance relationship = this as IECRelationshipInstance;
             if (relationship != null)
             {
@@ -227,6 +483,11 @@ namespace Bentley.ECObjects.Schema
         public static IECRelationshipConstraintClass[] GetClasses(this IECRelationshipConstraint constraint)
         {
             return Array.ConvertAll(constraint.Classes, c => (IECRelationshipConstraintClass)new ConstraintClass(c));
+        }
+
+        public static int GetClassCount(this IECRelationshipConstraint constraint)
+        {
+            return constraint.Classes.Length;
         }
     }
 

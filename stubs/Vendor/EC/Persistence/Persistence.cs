@@ -1,321 +1,18 @@
-// Stand-in for the maker's EC persistence framework (Bentley.EC.Persistence, its Query namespace and
-// the provider base of Bentley.EC.Plugin): queries (search classes, selected properties and related
-// instances, where criteria) written as XML and read back against a connection's schemas, change
-// sets, query results, and the persistence service that hands each call to the provider of the
-// connection's plug-in.
+// Stand-in for the maker's EC persistence framework (Bentley.EC.Persistence and .Operations): query
+// results, change sets, instance change events, policies, batch execution with per-record results, and
+// the persistence service that hands each call on a connection to the providers of its plug-in.
 using System;
 using System.Collections;
 using System.Collections.Generic;
-using System.Globalization;
-using System.Xml;
-using Bentley.Collections;
-using Bentley.EC.Persistence;
+using Bentley.EC.Persistence.Operations;
 using Bentley.EC.Persistence.Query;
+using Bentley.Collections;
+using Bentley.EC.Plugin;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Operations;
 using Bentley.ECSystem.Repository;
-using Bentley.ECSystem.Session;
-
-namespace Bentley.EC.Persistence.Query
-{
-    public class SearchClass
-    {
-        public SearchClass(IECClass ecClass, bool isPolymorphic)
-        {
-            Class = ecClass;
-            IsPolymorphic = isPolymorphic;
-        }
-
-        public IECClass Class { get; private set; }
-        public bool IsPolymorphic { get; set; }
-    }
-
-    public class RelatedClassSpecifier
-    {
-        public RelatedClassSpecifier(IECRelationshipClass relationshipClass, RelatedInstanceDirection relatedDirection, bool isRelationshipPolyMorphic)
-        {
-            RelationshipClass = relationshipClass;
-            RelatedDirection = relatedDirection;
-            IsRelationshipPolyMorphic = isRelationshipPolyMorphic;
-        }
-
-        public IECRelationshipClass RelationshipClass { get; private set; }
-        public RelatedInstanceDirection RelatedDirection { get; private set; }
-        public bool IsRelationshipPolyMorphic { get; private set; }
-    }
-
-    public class RelatedInstanceSelectCriteria
-    {
-        public RelatedInstanceSelectCriteria(RelatedClassSpecifier relatedClassSpecifier)
-        {
-            RelatedClassSpecifier = relatedClassSpecifier;
-        }
-
-        public RelatedClassSpecifier RelatedClassSpecifier { get; private set; }
-    }
-
-    public class SelectCriteria
-    {
-        private readonly List<IECProperty> m_properties = new List<IECProperty>();
-        private readonly List<RelatedInstanceSelectCriteria> m_related = new List<RelatedInstanceSelectCriteria>();
-
-        public SelectCriteria()
-        {
-            SelectAllProperties = true;
-        }
-
-        public bool SelectAllProperties { get; set; }
-        public IList<IECProperty> SelectedProperties { get { return m_properties; } }
-        public IList<RelatedInstanceSelectCriteria> SelectedRelatedInstances { get { return m_related; } }
-    }
-
-    public abstract partial class WhereCriterion
-    {
-        /// <summary>Whether the instance meets the criterion.</summary>
-        public abstract bool Matches(IECInstance instance);
-    }
-
-    public class WhereCriteria : List<WhereCriterion>
-    {
-    }
-
-    /// <summary>A related-instance criterion: the instance is related through the relationship class.</summary>
-    public class RelatedCriterion : WhereCriterion
-    {
-        public RelatedCriterion(RelatedClassSpecifier relatedClassSpecifier)
-        {
-            RelatedClassSpecifier = relatedClassSpecifier;
-        }
-
-        public RelatedClassSpecifier RelatedClassSpecifier { get; private set; }
-
-        public override bool Matches(IECInstance instance)
-        {
-            foreach (IECRelationshipInstance relationship in instance.GetRelationshipInstances())
-                if (relationship.ClassDefinition.Is(RelatedClassSpecifier.RelationshipClass))
-                    return true;
-            return false;
-        }
-    }
-
-    /// <summary>A comparison of a property's value with a value, as text (equal, not equal, like with % and _).</summary>
-    public class PropertyExpression : WhereCriterion
-    {
-        public PropertyExpression(string propertyName, string op, string value)
-        {
-            PropertyName = propertyName;
-            Operator = op;
-            Value = value;
-        }
-
-        public string PropertyName { get; private set; }
-        public string Operator { get; private set; }
-        public string Value { get; private set; }
-
-        public override bool Matches(IECInstance instance)
-        {
-            IECPropertyValue value = instance[PropertyName];
-            string text = value == null || value.IsNull ? null : value.StringValue;
-            switch (Operator)
-            {
-                case "<>":
-                    return text != Value;
-                case "LIKE":
-                    return text != null && System.Text.RegularExpressions.Regex.IsMatch(text,
-                        "^" + System.Text.RegularExpressions.Regex.Escape(Value).Replace("%", ".*").Replace("_", ".") + "$",
-                        System.Text.RegularExpressions.RegexOptions.IgnoreCase);
-                default:
-                    return text == Value;
-            }
-        }
-    }
-
-    public static class EvaluationHelper
-    {
-        /// <summary>True when the instance meets every criterion of the where clause (an empty or missing clause matches all).</summary>
-        public static bool IsMatch(object context, IECInstance instance, WhereCriteria whereClause)
-        {
-            if (whereClause == null)
-                return true;
-            foreach (WhereCriterion criterion in whereClause)
-                if (!criterion.Matches(instance))
-                    return false;
-            return true;
-        }
-    }
-
-    /// <summary>
-    /// A query: its search classes, what it selects and its where criteria. Written as XML with the
-    /// schema's full name on each class, and read back against the schemas of the connection set in
-    /// the parameters (RepositoryConnectionAccessor).
-    /// </summary>
-    public partial class ECQuery
-    {
-        private readonly List<SearchClass> m_searchClasses = new List<SearchClass>();
-        private SelectCriteria m_selectClause = new SelectCriteria();
-        private WhereCriteria m_whereClause = new WhereCriteria();
-
-        public IList<SearchClass> SearchClasses { get { return m_searchClasses; } }
-        public SelectCriteria SelectClause { get { return m_selectClause; } }
-        public WhereCriteria WhereClause { get { return m_whereClause; } }
-
-        public void AddSearchClass(IECClass ecClass)
-        {
-            m_searchClasses.Add(new SearchClass(ecClass, true));
-        }
-
-        public void WriteXml(XmlWriter writer, IExtendedParameters extendedParameters)
-        {
-            writer.WriteStartElement("ECQuery");
-            foreach (SearchClass searchClass in m_searchClasses)
-            {
-                writer.WriteStartElement("SearchClass");
-                WriteClass(writer, "", searchClass.Class);
-                writer.WriteAttributeString("polymorphic", searchClass.IsPolymorphic ? "true" : "false");
-                writer.WriteEndElement();
-            }
-            writer.WriteStartElement("Select");
-            writer.WriteAttributeString("all", m_selectClause.SelectAllProperties ? "true" : "false");
-            foreach (IECProperty property in m_selectClause.SelectedProperties)
-                writer.WriteElementString("Property", property.Name);
-            foreach (RelatedInstanceSelectCriteria related in m_selectClause.SelectedRelatedInstances)
-                WriteRelated(writer, "RelatedInstances", related.RelatedClassSpecifier);
-            writer.WriteEndElement();
-            foreach (WhereCriterion criterion in m_whereClause)
-            {
-                PropertyExpression expression = criterion as PropertyExpression;
-                RelatedCriterion relatedCriterion = criterion as RelatedCriterion;
-                if (expression != null)
-                {
-                    writer.WriteStartElement("Where");
-                    writer.WriteAttributeString("property", expression.PropertyName);
-                    writer.WriteAttributeString("operator", expression.Operator);
-                    writer.WriteAttributeString("value", expression.Value);
-                    writer.WriteEndElement();
-                }
-                else if (relatedCriterion != null)
-                    WriteRelated(writer, "WhereRelated", relatedCriterion.RelatedClassSpecifier);
-            }
-            writer.WriteEndElement();
-            writer.Flush();
-        }
-
-        private static void WriteClass(XmlWriter writer, string prefix, IECClass ecClass)
-        {
-            writer.WriteAttributeString(prefix + "schema", ecClass.Schema == null ? "" : ecClass.Schema.FullName);
-            writer.WriteAttributeString(prefix + "class", ecClass.Name);
-        }
-
-        private static void WriteRelated(XmlWriter writer, string element, RelatedClassSpecifier specifier)
-        {
-            writer.WriteStartElement(element);
-            WriteClass(writer, "", specifier.RelationshipClass);
-            writer.WriteAttributeString("direction", specifier.RelatedDirection.ToString());
-            writer.WriteAttributeString("polymorphic", specifier.IsRelationshipPolyMorphic ? "true" : "false");
-            writer.WriteEndElement();
-        }
-
-        public void ReadXml(XmlReader reader, IExtendedParameters extendedParameters)
-        {
-            RepositoryConnection connection;
-            NamedValueAccessor<RepositoryConnectionAccessor, RepositoryConnection>.TryGetFrom(extendedParameters, out connection);
-            XmlDocument document = new XmlDocument();
-            document.XmlResolver = null;
-            document.Load(reader);
-            XmlElement root = document.DocumentElement;
-            if (root == null || root.LocalName != "ECQuery")
-                throw new Bentley.Serialization.XmlFormatError("An ECQuery element was expected.");
-            m_searchClasses.Clear();
-            m_selectClause = new SelectCriteria();
-            m_whereClause = new WhereCriteria();
-            foreach (XmlNode node in root.ChildNodes)
-            {
-                XmlElement element = node as XmlElement;
-                if (element == null)
-                    continue;
-                switch (element.LocalName)
-                {
-                    case "SearchClass":
-                        m_searchClasses.Add(new SearchClass(FindClass(connection, element), element.GetAttribute("polymorphic") != "false"));
-                        break;
-                    case "Select":
-                        m_selectClause.SelectAllProperties = element.GetAttribute("all") != "false";
-                        foreach (XmlElement child in element.ChildNodes.OfType<XmlElement>())
-                        {
-                            if (child.LocalName == "Property")
-                            {
-                                foreach (SearchClass searchClass in m_searchClasses)
-                                {
-                                    IECProperty property = searchClass.Class[child.InnerText];
-                                    if (property != null)
-                                    {
-                                        m_selectClause.SelectedProperties.Add(property);
-                                        break;
-                                    }
-                                }
-                            }
-                            else if (child.LocalName == "RelatedInstances")
-                                m_selectClause.SelectedRelatedInstances.Add(new RelatedInstanceSelectCriteria(ReadRelated(connection, child)));
-                        }
-                        break;
-                    case "Where":
-                        m_whereClause.Add(new PropertyExpression(element.GetAttribute("property"), element.GetAttribute("operator"), element.GetAttribute("value")));
-                        break;
-                    case "WhereRelated":
-                        m_whereClause.Add(new RelatedCriterion(ReadRelated(connection, element)));
-                        break;
-                }
-            }
-        }
-
-        private static RelatedClassSpecifier ReadRelated(RepositoryConnection connection, XmlElement element)
-        {
-            IECRelationshipClass relationshipClass = FindClass(connection, element) as IECRelationshipClass;
-            if (relationshipClass == null)
-                throw new Bentley.Serialization.XmlFormatError(element.GetAttribute("class") + " is not a relationship class.");
-            RelatedInstanceDirection direction = element.GetAttribute("direction") == "Backward" ? RelatedInstanceDirection.Backward : RelatedInstanceDirection.Forward;
-            return new RelatedClassSpecifier(relationshipClass, direction, element.GetAttribute("polymorphic") == "true");
-        }
-
-        private static IECClass FindClass(RepositoryConnection connection, XmlElement element)
-        {
-            string schemaName = element.GetAttribute("schema");
-            IECSchema schema = connection == null ? null : PersistenceServiceFactory.GetService().GetSchema(connection, schemaName);
-            if (schema == null)
-                throw new Bentley.ECObjects.ECObjectsException.SchemaNotFound(schemaName);
-            IECClass ecClass = schema[element.GetAttribute("class")];
-            if (ecClass == null)
-                throw new Bentley.Serialization.XmlFormatError("Class " + element.GetAttribute("class") + " is not in schema " + schemaName);
-            return ecClass;
-        }
-    }
-
-    internal static class XmlNodeListOfType
-    {
-        public static IEnumerable<T> OfType<T>(this XmlNodeList nodes) where T : XmlNode
-        {
-            foreach (XmlNode node in nodes)
-                if (node is T)
-                    yield return (T)node;
-        }
-    }
-}
-
-namespace Bentley.Serialization
-{
-    /// <summary>Reads the objects written as XML by the framework (queries).</summary>
-    public static class DynamicXmlSerializer
-    {
-        public static object Deserialize(XmlReader reader, IExtendedParameters extendedParameters)
-        {
-            ECQuery query = new ECQuery();
-            query.ReadXml(reader, extendedParameters);
-            return query;
-        }
-    }
-}
 
 namespace Bentley.EC.Persistence
 {
@@ -325,20 +22,40 @@ namespace Bentley.EC.Persistence
     [Flags]
     public enum LoadModifiers { None = 0 }
 
+    public class QueryResults : PageableContainer<IECInstance>
+    {
+        public QueryResults(RepositoryConnection connection, int count, int pageSize, IPageableContainerDataSupplier<IECInstance> supplier, ECQuery query)
+            : base(connection, count, pageSize, supplier)
+        {
+            Connection = connection;
+            Query = query;
+        }
+
+        public RepositoryConnection Connection { get; private set; }
+        public ECQuery Query { get; private set; }
+    }
+
     /// <summary>The state of an element of a change set; the plain names stand for the same values.</summary>
     public enum ChangeSetElementState
     {
         Persisted = 0,
         New = 1,
         Create = New,
+        Added = New,
         ModifiedPersisted = 2,
         Modified = ModifiedPersisted,
+        Changed = ModifiedPersisted,
         DeletedPersisted = 3,
-        Deleted = DeletedPersisted
+        Deleted = DeletedPersisted,
+        ToBeInserted = 4,
+        ToBeUpdated = 5,
+        ToBeDeleted = 6
     }
 
+    public enum ChangeClassification { Unspecified }
+
     /// <summary>Instances to create, modify or delete in one commit, in the order added.</summary>
-    public class ChangeSet : IEnumerable, IDisposable
+    public class ChangeSet : IEnumerable<IECInstance>, IDisposable
     {
         private readonly List<IECInstance> m_instances = new List<IECInstance>();
         private readonly Dictionary<IECInstance, ChangeSetElementState> m_states = new Dictionary<IECInstance, ChangeSetElementState>();
@@ -357,21 +74,190 @@ namespace Bentley.EC.Persistence
         }
 
         public int Count { get { return m_instances.Count; } }
-        public IEnumerator GetEnumerator() { return m_instances.GetEnumerator(); }
-        public void Dispose() { }
+
+        public void Dispose()
+        {
+        }
+
+        public IEnumerator<IECInstance> GetEnumerator()
+        {
+            return m_instances.GetEnumerator();
+        }
+
+        IEnumerator IEnumerable.GetEnumerator()
+        {
+            return GetEnumerator();
+        }
     }
 
-    public class QueryResults : PageableContainer<IECInstance>
+    public class InstanceChangePreviewEventArguments : EventArgs
     {
-        public QueryResults(RepositoryConnection connection, int count, int pageSize, IPageableContainerDataSupplier<IECInstance> supplier, ECQuery query)
-            : base(connection, count, pageSize, supplier)
+        public InstanceChangePreviewEventArguments(IECInstance instance, ChangeSetElementState state)
+        {
+            Instance = instance;
+            State = state;
+        }
+
+        public IECInstance Instance { get; private set; }
+        public ChangeSetElementState State { get; private set; }
+        /// <summary>Set by a listener to keep the change out of the change events.</summary>
+        public bool ExcludeFromChangeManagementConsideration { get; set; }
+    }
+
+    public class InstanceChangeEventArguments : EventArgs
+    {
+        public InstanceChangeEventArguments(IECInstance oldInstance, IECInstance newInstance, ChangeSetElementState state, IList<PropertyValueDifference> differences)
+        {
+            OldInstance = oldInstance;
+            NewInstance = newInstance;
+            State = state;
+            Differences = differences;
+        }
+
+        public IECInstance OldInstance { get; private set; }
+        public IECInstance NewInstance { get; private set; }
+        public ChangeSetElementState State { get; private set; }
+        public IList<PropertyValueDifference> Differences { get; private set; }
+    }
+
+    /// <summary>
+    /// Raises the instance change events to the listeners of the framework. Changed events are held
+    /// while triggering is suppressed and raised by TriggerInstanceChangedEvent.
+    /// </summary>
+    public class ChangeEventManager
+    {
+        public static event EventHandler<InstanceChangePreviewEventArguments> InstanceChangePreview;
+        public static event EventHandler<InstanceChangeEventArguments> InstanceChanging;
+        public static event EventHandler<InstanceChangeEventArguments> InstanceChanged;
+
+        private readonly List<InstanceChangeEventArguments> m_pending = new List<InstanceChangeEventArguments>();
+
+        internal static bool HasPreviewListener { get { return InstanceChangePreview != null; } }
+        internal static bool HasChangingListener { get { return InstanceChanging != null; } }
+        internal static bool HasChangedListener { get { return InstanceChanged != null; } }
+
+        public bool SuppressEventTrigger { get; set; }
+
+        public InstanceChangePreviewEventArguments OnInstanceChangePreview(IECInstance instance, ChangeSetElementState state)
+        {
+            InstanceChangePreviewEventArguments args = new InstanceChangePreviewEventArguments(instance, state);
+            EventHandler<InstanceChangePreviewEventArguments> handler = InstanceChangePreview;
+            if (handler != null)
+                handler(this, args);
+            return args;
+        }
+
+        public InstanceChangePreviewEventArguments OnRelationshipChangePreview(IECRelationshipInstance instance, ChangeSetElementState state)
+        {
+            return OnInstanceChangePreview(instance, state);
+        }
+
+        public void OnInstanceChanging(IECInstance oldInstance, IECInstance newInstance, ChangeSetElementState state)
+        {
+            EventHandler<InstanceChangeEventArguments> handler = InstanceChanging;
+            if (handler != null)
+                handler(this, new InstanceChangeEventArguments(oldInstance, newInstance, state, null));
+        }
+
+        public void OnRelationshipChanging(IECRelationshipInstance oldInstance, IECRelationshipInstance newInstance, ChangeSetElementState state)
+        {
+            OnInstanceChanging(oldInstance, newInstance, state);
+        }
+
+        public void OnInstanceChanged(IECInstance instance, IList<PropertyValueDifference> differences, ChangeSetElementState state)
+        {
+            Changed(new InstanceChangeEventArguments(null, instance, state, differences));
+        }
+
+        public void OnRelationshipChanged(IECRelationshipInstance instance, ChangeSetElementState state)
+        {
+            Changed(new InstanceChangeEventArguments(null, instance, state, null));
+        }
+
+        public void OnRelationshipChanged(IECRelationshipInstance oldInstance, IECRelationshipInstance newInstance)
+        {
+            Changed(new InstanceChangeEventArguments(oldInstance, newInstance, ChangeSetElementState.ToBeUpdated, null));
+        }
+
+        private void Changed(InstanceChangeEventArguments args)
+        {
+            m_pending.Add(args);
+            if (!SuppressEventTrigger)
+                TriggerInstanceChangedEvent(ChangeClassification.Unspecified);
+        }
+
+        public void TriggerInstanceChangedEvent(ChangeClassification classification)
+        {
+            InstanceChangeEventArguments[] pending = m_pending.ToArray();
+            m_pending.Clear();
+            EventHandler<InstanceChangeEventArguments> handler = InstanceChanged;
+            if (handler != null)
+                foreach (InstanceChangeEventArguments args in pending)
+                    handler(this, args);
+        }
+    }
+
+    /// <summary>The change events of one commit on a connection.</summary>
+    public class InstanceChangeEventContext : IDisposable
+    {
+        public InstanceChangeEventContext(RepositoryConnection connection)
         {
             Connection = connection;
-            Query = query;
+            ChangeEventManager = new ChangeEventManager();
         }
 
         public RepositoryConnection Connection { get; private set; }
-        public ECQuery Query { get; private set; }
+        public ChangeEventManager ChangeEventManager { get; private set; }
+        public bool HaveAtLeastOneChangePreviewListener { get { return ChangeEventManager.HasPreviewListener; } }
+        public bool HaveAtLeastOneChangingListener { get { return ChangeEventManager.HasChangingListener; } }
+        public bool HaveAtLeastOneChangedListener { get { return ChangeEventManager.HasChangedListener; } }
+
+        public void Dispose()
+        {
+        }
+    }
+
+    public class InstanceChangeEventsPolicyAssertion : PolicyAssertion
+    {
+        public InstanceChangeEventsPolicyAssertion(bool value) : base(value) { }
+
+        public bool SupportsInstancesInEvents { get; set; }
+        public bool SupportsInstanceChangePreviewEvents { get; set; }
+        public bool SupportsInstanceChangingEvents { get; set; }
+        public bool GeneratesPropertyValueDifferences { get; set; }
+        public bool PerformsRelationshipModificationAsDeleteFollowedByAdd { get; set; }
+        public bool SupportsDependencyEvents { get; set; }
+        public bool SupportsResourceChangeEvents { get; set; }
+        public bool SupportsUndoRedoEvents { get; set; }
+    }
+
+    /// <summary>What a plug-in supports for a repository, a class or an instance.</summary>
+    public class PersistenceServicePolicy
+    {
+        public static class PolicyAssertionNames
+        {
+            public const string Selectable = "Selectable";
+            public const string SelectablePolymorphically = "SelectablePolymorphically";
+            public const string Updateable = "Updateable";
+            public const string Insertable = "Insertable";
+            public const string Deleteable = "Deleteable";
+            public const string SupportsMaxResults = "SupportsMaxResults";
+            public const string SupportsInstanceChangeEvents = "SupportsInstanceChangeEvents";
+        }
+
+        public PolicyAssertion Selectable { get; set; }
+        public PolicyAssertion SelectablePolymorphically { get; set; }
+        public PolicyAssertion Updateable { get; set; }
+        public PolicyAssertion Insertable { get; set; }
+        public PolicyAssertion Deleteable { get; set; }
+        public PolicyAssertion SupportsMaxResults { get; set; }
+        public InstanceChangeEventsPolicyAssertion SupportsInstanceChangeEvents { get; set; }
+    }
+
+    [Serializable]
+    public class SchemaNotSupportedException : Exception
+    {
+        public SchemaNotSupportedException() : base("The class is not supported by the repository's schema mapping.") { }
     }
 
     /// <summary>The persistence providers of the plug-ins; each call goes to the providers of the connection's plug-in.</summary>
@@ -430,11 +316,19 @@ namespace Bentley.EC.Persistence
             return null;
         }
 
-        /// <summary>Hands the change set to the providers of the connection's plug-in.</summary>
-        public void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, string comments, IExtendedParameters extendedParameters)
+        /// <summary>Hands the change set to the providers of the connection's plug-in; the controller receives each record's result.</summary>
+        public void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, string comments, IExtendedParameters extendedParameters,
+            BatchExecutionController<IECInstance> controller = null)
         {
             foreach (Bentley.EC.Plugin.PersistenceProvider provider in ProvidersFor(connection, extendedParameters))
-                provider.CommitChangeSet(connection, changeSet, comments, WriteModifiers.None, null, null, null, extendedParameters);
+                provider.CommitChangeSet(connection, changeSet, comments, WriteModifiers.None, null, null, controller, extendedParameters);
+        }
+
+        /// <summary>Executes the operation on the container's instances through the providers of the connection's plug-in.</summary>
+        public void ExecuteOperation(RepositoryConnection connection, PageableContainer<IECInstance> container, ECOperation operation, BatchExecutionController<IECInstance> controller)
+        {
+            foreach (Bentley.EC.Plugin.PersistenceProvider provider in ProvidersFor(connection, null))
+                provider.ExecuteOperations(connection, container, null, new List<ECOperation> { operation }, LoadModifiers.None, WriteModifiers.None, controller, null);
         }
 
         /// <summary>What the property accessors are read against: the connection's schemas.</summary>
@@ -469,25 +363,100 @@ namespace Bentley.EC.Persistence
     }
 }
 
-namespace Bentley.ECSystem.Operations
+namespace Bentley.EC.Persistence.Operations
 {
-    /// <summary>Watches a batch of operations; the stand-in runs batches whole.</summary>
-    public class BatchExecutionController<T>
+    public class ExecutionError
     {
+        public ExecutionError(int errorCode, Exception exception)
+        {
+            ErrorCode = errorCode;
+            Exception = exception;
+        }
+
+        public int ErrorCode { get; private set; }
+        public Exception Exception { get; private set; }
+    }
+
+    /// <summary>The result of one record of a batch: its operations, the instance, and the error if it failed.</summary>
+    public class ExecutionResult<T>
+    {
+        public ExecutionResult(IList<ECOperation> operations, T instance, string ecPluginId) : this(operations, instance, null, ecPluginId) { }
+
+        public ExecutionResult(IList<ECOperation> operations, T instance, ExecutionError error, string ecPluginId)
+        {
+            Operations = operations;
+            Instance = instance;
+            Error = error;
+            ECPluginID = ecPluginId;
+        }
+
+        public IList<ECOperation> Operations { get; private set; }
+        public T Instance { get; private set; }
+        public ExecutionError Error { get; private set; }
+        public string ECPluginID { get; private set; }
+        public bool Succeeded { get { return Error == null; } }
+    }
+
+    [Serializable]
+    public class OperationNotSupportedException : Exception
+    {
+        public OperationNotSupportedException(string message, IList<ECOperation> operations, int index) : base(message)
+        {
+            Operations = operations;
+        }
+
+        public IList<ECOperation> Operations { get; private set; }
     }
 }
 
-namespace Bentley.EC.Plugin
+namespace Bentley.EC.Persistence.Operations
 {
-    /// <summary>A plug-in's reading and writing of its repositories.</summary>
-    public abstract class PersistenceProvider
+    /// <summary>The operations a change set's records are committed with.</summary>
+    public static class PersistenceOperation
     {
-        public abstract ECPluginIdentifier GetECPluginIdentifier(ECSession session);
-        public abstract void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, string comments, WriteModifiers writeModifiers, IList<ECOperation> preCommitSequence, IList<ECOperation> postCommitSequence, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters);
-        public abstract QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query, int pageSize, LoadModifiers loadModifiers, IExtendedParameters extendedParameters);
-        public abstract string[] GetLocalSchemaNames(RepositoryConnection connection);
-        public abstract IECSchema GetSchema(RepositoryConnection connection, string schemaFullName);
-        public abstract void ExecuteOperations(RepositoryConnection connection, ECQuery query, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters);
-        public abstract void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<ECOperation> operationSequence, LoadModifiers loadModifiers, WriteModifiers writeModifiers, BatchExecutionController<IECInstance> batchExecutionController, IExtendedParameters extendedParameters);
+        public static readonly ECOperation Insert = new InsertOperation();
+        public static readonly ECOperation Update = new UpdateOperation();
+        public static readonly ECOperation Delete = new DeleteOperation();
+    }
+}
+
+namespace Bentley.ECSystem.Operations
+{
+    using Bentley.EC.Persistence.Operations;
+
+    /// <summary>Lets the caller of a batch receive each record's result and cancel the rest.</summary>
+    public class BatchExecutionController<T>
+    {
+        private bool m_canceled;
+
+        public event EventHandler<ExecutionResultEventArgs<T>> ExecutionResultAvailable;
+
+        public void Cancel()
+        {
+            m_canceled = true;
+        }
+
+        public void ThrowIfCanceled()
+        {
+            if (m_canceled)
+                throw new OperationCanceledException();
+        }
+
+        public void RaiseExecutionResultAvailable(ExecutionResult<T> result)
+        {
+            EventHandler<ExecutionResultEventArgs<T>> handler = ExecutionResultAvailable;
+            if (handler != null)
+                handler(this, new ExecutionResultEventArgs<T>(result));
+        }
+    }
+
+    public class ExecutionResultEventArgs<T> : EventArgs
+    {
+        public ExecutionResultEventArgs(ExecutionResult<T> result)
+        {
+            Result = result;
+        }
+
+        public ExecutionResult<T> Result { get; private set; }
     }
 }

@@ -19,10 +19,6 @@ namespace Bentley.ECObjects.UI
         internal ECCategory(IECClass categoryClass) : base(categoryClass) { }
     }
 
-    public class ECInstanceListSet : List<ECInstanceList>
-    {
-    }
-
     /// <summary>A property of an instance as the pane's grid sees it.</summary>
     public class ECEnumerablePropertyDescriptor : PropertyDescriptor
     {
