@@ -93,7 +93,7 @@ namespace Bentley.ECObjects.UI
                 Type editor;
                 if (extendedType != null && ECPropertyPane.Editors.TryGetValue(extendedType["Name"].StringValue, out editor))
                     attrs.Add(new EditorAttribute(editor, typeof(UITypeEditor)));
-                list.Add(new KeyValuePair<int, PropertyDescriptor>(priority == null ? 0 : (int)priority["Priority"].NativeValue,
+                list.Add(new KeyValuePair<int, PropertyDescriptor>(priority == null ? 0 : Convert.ToInt32(priority["Priority"].NativeValue, System.Globalization.CultureInfo.InvariantCulture),
                     new ECEnumerablePropertyDescriptor(m_instance, property, category == null ? null : category["DisplayLabel"].StringValue, attrs.ToArray())));
             }
             list.Sort((a, b) => b.Key.CompareTo(a.Key));
