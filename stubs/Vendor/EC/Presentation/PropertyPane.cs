@@ -216,14 +216,15 @@ namespace Bentley.ECObjects.UI
             Editors[extendedType["Name"].StringValue] = editorType;
         }
 
-        public ECPropertyPane(ECInstanceListSet instanceListSet, object filter, object context, string title, bool showCategories, bool showToolbar, bool showDescription, string statePath, int labelWidth)
+        /// <summary>The pane over the first instance of the set; the flags, state file and label width are not used here (the grid shows categories, no tool bar or description, so that a short pane shows its rows).</summary>
+        public ECPropertyPane(ECInstanceListSet instanceListSet, object filter, object context, string title, bool flag1, bool flag2, bool flag3, string statePath, int labelWidth)
         {
             m_instanceListSet = instanceListSet;
             m_groupPanels.Add(new ECGroupPanel());
             m_grid.Dock = DockStyle.Fill;
-            m_grid.ToolbarVisible = showToolbar;
-            m_grid.HelpVisible = showDescription;
-            m_grid.PropertySort = showCategories ? PropertySort.Categorized : PropertySort.NoSort;
+            m_grid.ToolbarVisible = false;
+            m_grid.HelpVisible = false;
+            m_grid.PropertySort = PropertySort.Categorized;
             Controls.Add(m_grid);
             RefreshAllPropertyGrids();
         }
