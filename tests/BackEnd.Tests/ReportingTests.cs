@@ -288,23 +288,22 @@ namespace BackEnd.Tests
         }
 
         [Fact]
-        public void GridExportWritesCsvAndSpreadsheet()
+        public void ReportMenuExportsTheResultsToCsvAndSpreadsheet()
         {
-            ECQuery query = new ECQuery();
-            query.AddSearchClass(s_plant.Schema["PUMP"]);
-            query.SelectClause.SelectAllProperties = false;
-            query.SelectClause.SelectedProperties.Add(s_plant.Schema["PUMP"]["NAME"]);
-            query.SelectClause.SelectedProperties.Add(s_plant.Schema["PUMP"]["FLOW"]);
-            Type executor = typeof(GridReport).Assembly.GetType("Bentley.EC.Reporting.Grid.GridReportContextMenuExecutorExtension");
-            BindingFlags flags = BindingFlags.NonPublic | BindingFlags.Static;
-            object results = executor.GetMethod("GetQueryResults", flags).Invoke(null, new object[] { query, m_data });
+            string pumps = AddCategory("Pumps");
+            string report = AddReport(pumps, "PumpList", s_plant.QueryXml("NAME", "FLOW"), AddGridTemplate());
+            NavNode node = NavigationServiceFactory.GetService().GetNodeFromKey(m_server.ReportsConnection,
+                new ECTypedKey("Bentley.EC.ReportingServices.UI.TypeSystem", "REPORT", report));
+            AUICommandItem export = AUICommandManager.GetInstance().GetCommandItems(m_data.Session, node, null).Single(i => i.CommandId == "Export");
 
             string csv = Path.Combine(m_folder, "pumps.csv");
-            executor.GetMethod("ExportContent", flags).Invoke(null, new object[] { results, m_data, csv });
+            SaveAs(csv);
+            Assert.True(AUICommandExecutor.GetInstance().ExecuteCommand(m_server.Connection, export.CommandId, export.CommandArgs));
             Assert.Equal(new[] { "NAME,FLOW", "P-101,120", "P-102,80" }, File.ReadAllLines(csv));
 
             string xlsx = Path.Combine(m_folder, "pumps.xlsx");
-            executor.GetMethod("ExportContent", flags).Invoke(null, new object[] { results, m_data, xlsx });
+            SaveAs(xlsx);
+            Assert.True(AUICommandExecutor.GetInstance().ExecuteCommand(m_server.Connection, export.CommandId, export.CommandArgs));
             XmlDocument book = new XmlDocument();
             book.Load(xlsx);
             XmlNamespaceManager ns = new XmlNamespaceManager(book.NameTable);
@@ -312,6 +311,22 @@ namespace BackEnd.Tests
             Assert.Equal(new[] { "NAME", "FLOW", "P-101", "120", "P-102", "80" },
                 book.SelectNodes("//ss:Data", ns).Cast<XmlNode>().Select(n => n.InnerText));
             Assert.Equal("bold", ((XmlElement)book.SelectSingleNode("//ss:Row", ns)).GetAttribute("StyleID", ns.LookupNamespace("ss")));
+        }
+
+        /// <summary>Answers the next save dialog with the file name, as a user types it and presses Save.</summary>
+        private static void SaveAs(string fileName)
+        {
+            Timer answer = new Timer { Interval = 100 };
+            answer.Tick += delegate
+            {
+                Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal && f.Text == "Save As");
+                if (dialog == null)
+                    return;
+                answer.Stop();
+                FindAll<ComboBox>(dialog).First(c => c.Text.Length == 0).Text = fileName;
+                FindAll<Button>(dialog).First(b => b.Text == "Save").PerformClick();
+            };
+            answer.Start();
         }
 
         [Fact]
