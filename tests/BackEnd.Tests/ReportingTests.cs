@@ -249,6 +249,29 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void EditQueryKeepsTheChosenClassWithEachOfItsProperties()
+        {
+            IECInstance instance = m_server.ReportSchema["REPORT"].CreateInstance();
+            Timer choose = new Timer { Interval = 100 };
+            choose.Tick += delegate
+            {
+                QueryForm form = Application.OpenForms.OfType<QueryForm>().FirstOrDefault();
+                if (form == null)
+                    return;
+                choose.Stop();
+                form.CheckClass("PUMP");
+                FindAll<Button>(form).Single(b => b.Name == "okButton").PerformClick();
+            };
+            choose.Start();
+            instance["ECQUERY_DEFINITION"].StringValue = (string)new EditQuery().EditValue(null, null, null, instance["ECQUERY_DEFINITION"], null);
+
+            ECQuery query = new ECReport(instance).Query;
+            Assert.Equal("PUMP", query.SearchClasses.Single().Class.Name);
+            Assert.False(query.SelectClause.SelectAllProperties);
+            Assert.Equal(new[] { "NAME", "FLOW", "STATUS" }, query.SelectClause.SelectedProperties.Select(p => p.Name));
+        }
+
+        [Fact]
         public void ReportsRunThroughTheirTemplatesFactories()
         {
             string pumps = AddCategory("Pumps");
