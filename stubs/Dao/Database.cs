@@ -90,7 +90,7 @@ namespace Microsoft.Office.Interop.Access.Dao
 
         public Relation CreateRelation(object Name = null, object Table = null, object ForeignTable = null, object Attributes = null)
         {
-            return new Relation(this) { Name = Name as string, Table = Table as string, ForeignTable = ForeignTable as string, Attributes = Attributes == null ? 0 : Convert.ToInt32(Attributes) };
+            return new Relation(this) { Name = Name as string, Table = Table as string, ForeignTable = ForeignTable as string, Attributes = Given(Attributes) ? Convert.ToInt32(Attributes) : 0 };
         }
 
         /// <summary>A named query definition is stored at once (as a view), as DAO appends it.</summary>
@@ -103,7 +103,7 @@ namespace Microsoft.Office.Interop.Access.Dao
 
         public Property CreateProperty(object Name = null, object Type = null, object Value = null, object DDL = null)
         {
-            return new Property { Name = Name as string, Type = Type == null ? (short)0 : Convert.ToInt16(Type), Value = Value };
+            return new Property { Name = Name as string, Type = Given(Type) ? Convert.ToInt16(Type) : (short)0, Value = Given(Value) ? Value : null };
         }
 
         /// <summary>A SQLite file holds no password.</summary>
@@ -156,6 +156,9 @@ namespace Microsoft.Office.Interop.Access.Dao
                 while (r.Read()) names.Add(r.GetString(0));
             return names;
         }
+
+        /// <summary>An optional argument left out (Nothing, or Type.Missing as COM callers pass).</summary>
+        internal static bool Given(object arg) { return arg != null && !(arg is Missing); }
 
         internal object Scalar(string sql, params object[] values)
         {

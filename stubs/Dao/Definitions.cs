@@ -201,8 +201,8 @@ namespace Microsoft.Office.Interop.Access.Dao
         public Field CreateField(object Name = null, object Type = null, object Size = null)
         {
             Field f = new Field(Name as string);
-            f.Type = Type == null ? (short)0 : Convert.ToInt16(Type);
-            int size = Size == null ? -1 : Convert.ToInt32(Size);
+            f.Type = Database.Given(Type) ? Convert.ToInt16(Type) : (short)0;
+            int size = Database.Given(Size) ? Convert.ToInt32(Size) : -1;
             f.Size = size > 0 ? size : FieldTypes.Fixed(f.Type);
             if (f.Type == 10 && size <= 0) f.Size = 255;
             return f;
@@ -366,9 +366,12 @@ namespace Microsoft.Office.Interop.Access.Dao
         internal Index Sorted() { Fields.Sort(); return this; }
     }
 
-    /// <summary>The fields of an index; a field's Attributes 1 (dbDescending) orders it descending.</summary>
+    /// <summary>The fields of an index, by name or by position counted from 1; a field's Attributes 1
+    /// (dbDescending) orders it descending.</summary>
     public class IndexFields : Fields
     {
+        public new Field this[object Item] { get { return Item is string ? base[Item] : base[Convert.ToInt32(Item) - 1]; } }
+
         private readonly List<KeyValuePair<int, Field>> _positions = new List<KeyValuePair<int, Field>>();
 
         internal IndexFields(List<Field> list) : base(list) { }
