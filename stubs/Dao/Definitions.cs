@@ -38,9 +38,9 @@ namespace Microsoft.Office.Interop.Access.Dao
         internal static void FromSql(Field f, string declared)
         {
             Match m = Regex.Match(declared ?? "", @"^\s*(\w+)\s*(?:\(\s*(\d+))?");
-            short type = 10;
-            if (m.Success && !Names.ContainsValue(m.Groups[1].Value.ToUpperInvariant()) && !Read.TryGetValue(m.Groups[1].Value, out type)) type = 10;
-            if (m.Success && Names.ContainsValue(m.Groups[1].Value.ToUpperInvariant())) type = Names.First(p => p.Value == m.Groups[1].Value.ToUpperInvariant()).Key;
+            string word = m.Success ? m.Groups[1].Value.ToUpperInvariant() : "";
+            short type = Names.FirstOrDefault(p => p.Value == word).Key;
+            if (type == 0 && !Read.TryGetValue(word, out type)) type = 10;
             f.Type = type;
             f.Size = type == 10 ? (m.Groups[2].Success ? int.Parse(m.Groups[2].Value) : 255) : Fixed(type);
         }
@@ -238,11 +238,13 @@ namespace Microsoft.Office.Interop.Access.Dao
             string sql = _db.Scalar("SELECT sql FROM sqlite_master WHERE name = ? COLLATE NOCASE", _name) as string ?? "";
             Index pk = new Index(Regex.Match(sql, @"CONSTRAINT\s+\[?(\w+)\]?\s+PRIMARY\s+KEY", RegexOptions.IgnoreCase) is Match m && m.Success ? m.Groups[1].Value : "PrimaryKey")
             { Primary = true, Unique = true, Required = true };
+            SortedList<int, string> keys = new SortedList<int, string>();
             using (SqliteCommand cmd = _db.Command("PRAGMA table_info([" + _name + "])"))
             using (SqliteDataReader r = cmd.ExecuteReader())
                 while (r.Read())
-                    if (r.GetInt32(5) > 0) pk.Fields.Add(r.GetInt32(5), r.GetString(1));
-            if (pk.Fields.Count > 0) list.Add(pk.Sorted());
+                    if (r.GetInt32(5) > 0) keys.Add(r.GetInt32(5), r.GetString(1));
+            foreach (string k in keys.Values) pk.Fields.Append(new Field(k));
+            if (keys.Count > 0) list.Add(pk);
             List<object[]> indexes = new List<object[]>();
             using (SqliteCommand cmd = _db.Command("PRAGMA index_list([" + _name + "])"))
             using (SqliteDataReader r = cmd.ExecuteReader())
@@ -254,8 +256,8 @@ namespace Microsoft.Office.Interop.Access.Dao
                 using (SqliteCommand cmd = _db.Command("PRAGMA index_xinfo([" + i[0] + "])"))
                 using (SqliteDataReader r = cmd.ExecuteReader())
                     while (r.Read())
-                        if (r.GetInt32(5) == 1) index.Fields.Add(r.GetInt32(0), r.GetString(2), r.GetInt32(3) != 0 ? 1 : 0);
-                list.Add(index.Sorted());
+                        if (r.GetInt32(5) == 1) index.Fields.Append(new Field(r.GetString(2)) { Attributes = r.GetInt32(3) != 0 ? 1 : 0 });
+                list.Add(index);
             }
             foreach (Index i in list) i.Bind(this);
             return list;
@@ -362,8 +364,6 @@ namespace Microsoft.Office.Interop.Access.Dao
         {
             using (SqliteCommand cmd = db.Command("CREATE " + (Unique ? "UNIQUE " : "") + "INDEX [" + Name + "] ON [" + table + "] (" + ColumnList() + ")")) cmd.ExecuteNonQuery();
         }
-
-        internal Index Sorted() { Fields.Sort(); return this; }
     }
 
     /// <summary>The fields of an index, by name or by position counted from 1; a field's Attributes 1
@@ -372,22 +372,7 @@ namespace Microsoft.Office.Interop.Access.Dao
     {
         public new Field this[object Item] { get { return Item is string ? base[Item] : base[Convert.ToInt32(Item) - 1]; } }
 
-        private readonly List<KeyValuePair<int, Field>> _positions = new List<KeyValuePair<int, Field>>();
-
         internal IndexFields(List<Field> list) : base(list) { }
-
-        internal void Add(int position, string name, int attributes = 0)
-        {
-            _positions.Add(new KeyValuePair<int, Field>(position, new Field(name) { Attributes = attributes }));
-        }
-
-        internal void Sort()
-        {
-            foreach (KeyValuePair<int, Field> p in _positions.OrderBy(p => p.Key)) Append(p.Value);
-            _positions.Clear();
-        }
-
-        public new int Count { get { return base.Count + _positions.Count; } }
     }
 
     /// <summary>Relations read from the SQLite foreign keys: Table is the parent, ForeignTable the child.</summary>
