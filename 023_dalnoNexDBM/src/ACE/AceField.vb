@@ -14,9 +14,9 @@ Friend Class AceField
 	Private _Field As Access.Dao.Field
 	''' <summary>The wrapped DAO object, for the collections' Append.</summary>
 	Friend ReadOnly Property DaoObject As Access.Dao.Field
-	    Get
-	        Return _Field
-	    End Get
+		Get
+			Return _Field
+		End Get
 	End Property
 	Private _IsInitialized As Boolean
 	Private _IsModified As Boolean

@@ -68,12 +68,12 @@ Friend Class AceFields
 	Public ReadOnly Property Exists(pvsFieldName As String) As Boolean Implements IFields.Exists
 		Get
 			Try
-			    For Each o As Access.Dao.Field In _Fields
-			        If String.Equals(o.Name, pvsFieldName, StringComparison.OrdinalIgnoreCase) Then Return True
-			    Next
-			    Return False
+				For Each o As Access.Dao.Field In _Fields
+					If String.Equals(o.Name, pvsFieldName, StringComparison.OrdinalIgnoreCase) Then Return True
+				Next
+				Return False
 			Catch ex As Exception
-			    Throw New Exception("Error in Exists(): " & ex.Message)
+				Throw New Exception("Error in Exists(): " & ex.Message)
 			End Try
 		End Get
 	End Property
