@@ -272,6 +272,17 @@ namespace Bentley.EC.SQLAdapter
             ECRelationshipMap relMap = m_classMap as ECRelationshipMap;
             MultiFieldMap keysMap = new MultiFieldMap();
 
+            // A foreign key joins the source key to the target key columns of the target's row: those
+            // columns take the source's ID, and the row is found by the target's own instance ID.
+            if (null != relMap && relMap.IsFKRelationship)
+            {
+                keysMap.Fill(relMap.TargetKey);
+                keysMap.TableColumnProcessor = m_sourceMap.Instance.ID.TableColumnProcessor;
+                AddValueIfMapped("SourceKey", instance.Source.ID, keysMap, map);
+                AddValueIfMapped("TargetKey", instance.Target.ID, m_targetMap.Instance.ID, map);
+                return;
+            }
+
             //Handle source key data
             if (null != relMap)
                 if (!relMap.SourceKey.Empty)

@@ -109,9 +109,19 @@ namespace Examples
             IECInstance order = orders.CreateInstance();
             order.InstanceId = "12";
             changes.Add(order, ChangeSetElementState.Deleted);
-            Console.WriteLine("2c commit: insert 3, update 1, insert 2 again (fails), delete order 12");
+            IECRelationshipInstance orderOfJones = (IECRelationshipInstance)placed.CreateInstance();
+            orderOfJones.InstanceId = "2.11";
+            orderOfJones.Source = NewCustomer(customer, "2", "Jones", "York");
+            IECInstance order11 = orders.CreateInstance();
+            order11.InstanceId = "11";
+            orderOfJones.Target = order11;
+            changes.Add(orderOfJones, ChangeSetElementState.Added);
+            Console.WriteLine("2c commit: insert 3, update 1, insert 2 again (fails), delete order 12, relate order 11 to customer 2");
             service.CommitChangeSet(connection, changes, null, null, controller);
-            Print("2c customers", service.ExecuteQuery(connection, new ECQuery(customer), -1, null));
+            ECQuery withOrders = new ECQuery(customer);
+            withOrders.SelectClause.SelectedRelatedInstances.Add(new RelatedInstanceSelectCriteria(
+                new QueryRelatedClassSpecifier(placed, RelatedInstanceDirection.Forward, orders), true));
+            Print("2c customers and their orders", service.ExecuteQuery(connection, withOrders, -1, null));
 
             Console.WriteLine("2d operations");
             service.ExecuteOperation(connection, Container(NewCustomer(customer, "4", "Green", "Ripon")), new InsertOperation(), controller);

@@ -112,6 +112,18 @@ namespace BackEnd.Tests
             return instance;
         }
 
+        /// <summary>The foreign-key relationship from the customer to the order.</summary>
+        private IECRelationshipInstance Placed(string customerId, string orderId)
+        {
+            IECRelationshipClass placed = (IECRelationshipClass)Array.Find(m_service.GetSchema(m_connection, m_generator.Schema.FullName).GetClasses(), c => c is IECRelationshipClass);
+            IECRelationshipInstance relationship = (IECRelationshipInstance)placed.CreateInstance();
+            relationship.InstanceId = customerId + "." + orderId;
+            relationship.Source = Customer(customerId, null, null);
+            relationship.Target = Class("ORDERS").CreateInstance();
+            relationship.Target.InstanceId = orderId;
+            return relationship;
+        }
+
         private List<ExecutionResult<IECInstance>> Results(out BatchExecutionController<IECInstance> controller)
         {
             List<ExecutionResult<IECInstance>> results = new List<ExecutionResult<IECInstance>>();
@@ -188,19 +200,21 @@ namespace BackEnd.Tests
             order.InstanceId = "12";
             changes.Add(order, ChangeSetElementState.Deleted);
             changes.Add(StandardClassesHelper.CreateInstanceCountInstance(m_generator.Schema.FullName, "CUSTOMER", 0), ChangeSetElementState.Added);
+            changes.Add(Placed("2", "11"), ChangeSetElementState.Added);
             BatchExecutionController<IECInstance> controller;
             List<ExecutionResult<IECInstance>> results = Results(out controller);
             m_service.CommitChangeSet(m_connection, changes, null, null, controller);
 
-            Assert.Equal(5, results.Count);
-            Assert.Equal(new[] { "CUSTOMER:3", "CUSTOMER:2", "InstanceCount", "CUSTOMER:1", "ORDERS:12" },
+            Assert.Equal(6, results.Count);
+            Assert.Equal(new[] { "CUSTOMER:3", "CUSTOMER:2", "InstanceCount", "FK_ORDERS_0:2.11", "CUSTOMER:1", "ORDERS:12" },
                 results.ConvertAll(r => r.Instance.ClassDefinition.Name == "InstanceCount" ? "InstanceCount" : r.Instance.ToString()).ToArray());
-            Assert.Equal(new[] { true, false, false, true, true }, results.ConvertAll(r => r.Succeeded).ToArray());
+            Assert.Equal(new[] { true, false, false, true, true, true }, results.ConvertAll(r => r.Succeeded).ToArray());
             Assert.IsType<SchemaNotSupportedException>(results[2].Error.Exception);
             Assert.Equal("Hull", Sql("select CITY from CUSTOMER where ID = 3"));
             Assert.Equal("York", Sql("select CITY from CUSTOMER where ID = 2"));
             Assert.Equal("Harrogate", Sql("select CITY from CUSTOMER where ID = 1"));
             Assert.Equal(0L, Sql("select count(*) from ORDERS where ID = 12"));
+            Assert.Equal(2L, Sql("select CUSTOMER_ID from ORDERS where ID = 11"));
         }
 
         [Fact]
@@ -218,6 +232,8 @@ namespace BackEnd.Tests
             Assert.Equal("Hull", Sql("select CITY from CUSTOMER where ID = 2"));
             m_service.ExecuteOperation(m_connection, Container(Customer("4", null, null)), new DeleteOperation(), controller);
             Assert.Equal(0L, Sql("select count(*) from CUSTOMER where ID = 4"));
+            m_service.ExecuteOperation(m_connection, Container(Placed("1", "10")), new DeleteOperation(), controller);
+            Assert.Equal(DBNull.Value, Sql("select CUSTOMER_ID from ORDERS where ID = 10"));
             Assert.True(results.TrueForAll(r => r.Succeeded));
             Assert.Throws<ArgumentException>(() => ECPluginRegistry.GetPersistenceProvider(m_pluginId).ExecuteOperations(m_connection, Container(Customer("6", "A", "B")), null,
                 new List<ECOperation> { new InsertOperation(), new DeleteOperation() }, LoadModifiers.None, WriteModifiers.None, controller, null));

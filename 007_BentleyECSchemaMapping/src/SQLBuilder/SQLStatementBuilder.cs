@@ -373,7 +373,7 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
         /// <summary>
         /// A foreign-key relationship lives in the rows of one of the related classes: inserting it sets the
         /// key columns of that row, deleting it sets them to NULL. The row is found by the related class's
-        /// instance ID columns among the relationship's key columns.
+        /// instance ID columns in the table.
         /// </summary>
         private List<StatementAndParams> GetForeignKeyStatements (CommitOperationType type, ECRelationshipMap relationshipMap, ECClassMap sourceMap, ECClassMap targetMap)
             {
@@ -386,7 +386,8 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
             ListOfColumns allKeys = new ListOfColumns (relationshipMap.SourceKey.Concat (relationshipMap.TargetKey));
             foreach (string table in relationshipMap.Tables)
                 {
-                ListOfColumns rowKeys = new ListOfColumns (allKeys.FindAll (c => c.TableName == table && relatedIds.Contains (c)));
+                // The row is the related class's whose instance ID columns lie in this table.
+                ListOfColumns rowKeys = new ListOfColumns (relatedIds.FindAll (c => c.TableName == table));
                 ListOfColumns foreignKeys = new ListOfColumns (allKeys.FindAll (c => c.TableName == table && !relatedIds.Contains (c)));
                 if (type == CommitOperationType.ECCommitUpdate || rowKeys.Count == 0 || foreignKeys.Count == 0)
                     throw new SQLStatementBuilderException (string.Format (CultureInfo.InvariantCulture,

@@ -10,8 +10,6 @@ namespace Bentley.ECObjects.Query { internal static class NamespaceMarker { } }
 namespace Bentley.ECSystem.Dependency { internal static class NamespaceMarker { } }
 namespace Bentley.ECSystem.Diagnostics { internal static class NamespaceMarker { } }
 namespace Bentley.ECSystem.Server { internal static class NamespaceMarker { } }
-namespace Bentley.ECSystem.Query { internal static class NamespaceMarker { } }
-namespace Bentley.Collections.Generic { internal static class NamespaceMarker { } }
 namespace Bentley.Management.Settings { internal static class NamespaceMarker { } }
 namespace Bentley.ECSqlPersistence.Common { internal static class NamespaceMarker { } }
 namespace Bentley.ECPlugins.Common { internal static class NamespaceMarker { } }
