@@ -274,6 +274,8 @@ namespace BackEnd.Tests
         public void OpenRepositoryDialogShowsTheConnectionControlAndReadsItsConnectionInfo()
         {
             EventHookManager.RegisterEventHook(new SqlDbAuthenticationControlExtension());
+            string custom = Directory.CreateDirectory(Path.Combine(m_folder, "custom")).FullName;
+            MappingManager.Instance.AddCustomMappingPath(custom);
             using (OpenRepositoryDialog dialog = new OpenRepositoryDialog(m_pluginId, Info(m_generator.SchemaMap.FullName, ConnectionString)))
             {
                 BaseSqlDbAuthenticationControl control = Assert.IsType<BaseSqlDbAuthenticationControl>(dialog.ConnectionControl);
@@ -285,7 +287,9 @@ namespace BackEnd.Tests
                 Assert.Equal(m_generator.SchemaMap.FullName, dialog.ConnectionInfo.GetFieldValue("Mapping"));
                 Assert.Equal(m_generator.SchemaMap.Application, dialog.ConnectionInfo.GetFieldValue("Application"));
                 Assert.Equal(ConnectionString, dialog.ConnectionInfo.GetFieldValue("ConnectionString"));
+                Assert.Contains(custom, control.Controls.Find("textBoxMappingDirectories", false)[0].Text);
             }
+            MappingManager.Instance.RemoveCustomMappingPath(custom);
         }
     }
 }
