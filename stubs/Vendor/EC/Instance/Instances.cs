@@ -6,6 +6,8 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Runtime.CompilerServices;
 using System.Globalization;
+using System.IO;
+using System.Text;
 using System.Xml;
 using Bentley.Collections;
 using Bentley.ECObjects.Schema;
@@ -108,12 +110,145 @@ namespace Bentley.ECObjects.Instance
         public IECInstance Owner { get; private set; }
     }
 
+    /// <summary>A value with named members, made on first access.</summary>
+    public interface IECStructValue : IECPropertyValue, IEnumerable<IECPropertyValue>
+    {
+        IECPropertyValue this[string propertyName] { get; }
+    }
+
+    public interface IECArrayValue : IECPropertyValue
+    {
+        int Count { get; }
+        /// <summary>The member at index; the array grows to reach it.</summary>
+        IECPropertyValue this[int index] { get; }
+    }
+
+    /// <summary>A struct member or an array item: a string value with members or items of its own, made on first access.</summary>
+    internal class ECCompositeValue : IECStructValue, IECArrayValue
+    {
+        private readonly IECInstance m_instance;
+        internal readonly List<IECPropertyValue> Members = new List<IECPropertyValue>();
+        internal readonly List<IECPropertyValue> Items = new List<IECPropertyValue>();
+
+        public ECCompositeValue(IECInstance instance, string accessString)
+        {
+            m_instance = instance;
+            Property = new ECProperty(accessString, ECObjects.StringType);
+        }
+
+        public IECProperty Property { get; private set; }
+        public IECInstance Instance { get { return m_instance; } }
+        public string AccessString { get { return Property.Name; } }
+        public IECType Type { get { return Property.Type; } }
+        public bool IsNull { get { return StringValue == null; } }
+        public bool IsAlwaysNull { get { return false; } }
+        public bool IsStruct { get { return Members.Count > 0; } }
+        public bool IsArray { get { return Items.Count > 0; } }
+        public bool IsPrimitive { get { return true; } }
+        public string StringValue { get; set; }
+        public object NativeValue { get { return StringValue; } set { StringValue = value == null ? null : Convert.ToString(value, CultureInfo.InvariantCulture); } }
+        public int IntValue { get { return Convert.ToInt32(StringValue, CultureInfo.InvariantCulture); } set { NativeValue = value; } }
+        public double DoubleValue { get { return Convert.ToDouble(StringValue, CultureInfo.InvariantCulture); } set { NativeValue = value; } }
+        public void SetToNull() { StringValue = null; }
+
+        public IECPropertyValue this[string propertyName]
+        {
+            get
+            {
+                IECPropertyValue member = Members.Find(v => v.AccessString == propertyName);
+                if (member == null)
+                {
+                    member = new ECCompositeValue(m_instance, propertyName);
+                    Members.Add(member);
+                }
+                return member;
+            }
+        }
+
+        public int Count { get { return Items.Count; } }
+
+        public IECPropertyValue this[int index]
+        {
+            get
+            {
+                while (Items.Count <= index)
+                    Items.Add(new ECCompositeValue(m_instance, AccessString));
+                return Items[index];
+            }
+        }
+
+        /// <summary>Never set: no value, no members, no items.</summary>
+        internal bool IsEmpty { get { return StringValue == null && Members.Count == 0 && Items.Count == 0; } }
+
+        public IEnumerator<IECPropertyValue> GetEnumerator() { return Members.GetEnumerator(); }
+        IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
+    }
+
+    /// <summary>Several instance lists shown together (e.g. by a property pane).</summary>
+    public class ECInstanceListSet : List<ECInstanceList> { }
+
+    /// <summary>Writes an instance as XML: an element per property, struct members nested, array items repeated, values never set left out.</summary>
+    public class ECInstanceXmlStreamWriter : IDisposable
+    {
+        readonly Stream m_stream;
+        readonly Encoding m_encoding;
+
+        public ECInstanceXmlStreamWriter(Stream stream, Encoding encoding)
+        {
+            m_stream = stream;
+            m_encoding = encoding;
+            Indent = 2;
+        }
+
+        public bool Unformatted { get; set; }
+        public int Indent { get; set; }
+
+        public void Serialize(IECInstance instance)
+        {
+            XmlWriterSettings settings = new XmlWriterSettings { Encoding = m_encoding, Indent = !Unformatted, IndentChars = new string(' ', Indent) };
+            using (XmlWriter writer = XmlWriter.Create(m_stream, settings))
+            {
+                writer.WriteStartElement(instance.ClassDefinition.Name, null == instance.ClassDefinition.Schema ? "" : instance.ClassDefinition.Schema.FullName);
+                foreach (IECProperty property in instance.ClassDefinition.AllProperties())
+                {
+                    ECCompositeValue composite = ((ECInstance)instance).FindComposite(property.Name);
+                    IECPropertyValue value = instance[property.Name];
+                    if (composite != null && !composite.IsEmpty)
+                        WriteComposite(writer, composite);
+                    else if (!value.IsNull)
+                        writer.WriteElementString(property.Name, value.StringValue);
+                }
+                writer.WriteEndElement();
+            }
+        }
+
+        static void WriteComposite(XmlWriter writer, ECCompositeValue value)
+        {
+            if (value.IsEmpty)
+                return;
+            if (value.Count > 0)
+            {
+                foreach (ECCompositeValue item in value.Items)
+                    WriteComposite(writer, item);
+                return;
+            }
+            writer.WriteStartElement(value.AccessString);
+            if (null != value.StringValue)
+                writer.WriteString(value.StringValue);
+            foreach (ECCompositeValue member in value.Members)
+                WriteComposite(writer, member);
+            writer.WriteEndElement();
+        }
+
+        public void Dispose() { m_stream.Dispose(); }
+    }
+
     public class ECInstanceList : List<IECInstance>
     {
     }
 
     /// <summary>A property's value in an instance, held as the CLR type of the property's primitive type.</summary>
-    internal class ECPropertyValue : IECPropertyValue
+    internal class ECPropertyValue : IECStructValue, IECArrayValue
     {
         private readonly ECInstance m_instance;
 
@@ -187,11 +322,34 @@ namespace Bentley.ECObjects.Instance
         }
 
         public override string ToString() { return StringValue; }
+
+        /// <summary>Used as a struct or an array, the value keeps its members or items in the instance.</summary>
+        private ECCompositeValue Composite { get { return m_instance.Composite(Property.Name); } }
+        public IECPropertyValue this[string propertyName] { get { return Composite[propertyName]; } }
+        public int Count { get { return Composite.Count; } }
+        public IECPropertyValue this[int index] { get { return Composite[index]; } }
+        public IEnumerator<IECPropertyValue> GetEnumerator() { return Composite.GetEnumerator(); }
+        IEnumerator IEnumerable.GetEnumerator() { return GetEnumerator(); }
     }
 
     public class ECInstance : IECInstance, ICloneable
     {
         internal readonly Dictionary<string, object> Values = new Dictionary<string, object>();
+        private readonly Dictionary<string, ECCompositeValue> m_composites = new Dictionary<string, ECCompositeValue>();
+
+        internal ECCompositeValue Composite(string propertyName)
+        {
+            ECCompositeValue composite;
+            if (!m_composites.TryGetValue(propertyName, out composite))
+                m_composites[propertyName] = composite = new ECCompositeValue(this, propertyName);
+            return composite;
+        }
+
+        internal ECCompositeValue FindComposite(string propertyName)
+        {
+            ECCompositeValue composite;
+            return m_composites.TryGetValue(propertyName, out composite) ? composite : null;
+        }
         private ECRelationshipInstanceCollection m_relationships;
         private OptimizedDictionary<object> m_extendedData;
 
