@@ -248,26 +248,25 @@ namespace BackEnd.Tests
         public void AdapterReadsCountsChecksAndFollowsForeignKeyRelationships()
         {
             Open();
-            SQLPersistenceProvider provider = SessionOf(m_connection);
-            string customer = ECClassMap.ClassFullName(Class("CUSTOMER"));
-            Assert.Equal(2, provider.InstancesCount(null, customer));
-            Assert.True(provider.InstanceExists(Customer("1", "Smith", "Leeds")));
-            Assert.False(provider.InstanceExists(Customer("9", "Nobody", "Nowhere")));
-            IECRelationshipClass placed = (IECRelationshipClass)Array.Find(m_service.GetSchema(m_connection, m_generator.Schema.FullName).GetClasses(), c => c is IECRelationshipClass);
-            List<string> ends = new List<string>();
-            foreach (SQLRelationshipInstance relationship in provider.GetRelationshipInstances(ECClassMap.ClassFullName(placed), customer,
-                ECClassMap.ClassFullName(Class("ORDERS")), null, true, "2"))
-                ends.Add(relationship.Source.ID + "->" + relationship.Target.ID);
-            Assert.Equal(new[] { "2->12" }, ends.ToArray());
-            Assert.Throws<SQLPersistenceProviderException>(() => provider.InstancesCount(null, "Other.01.00:NOTHING"));
-        }
-
-        private static SQLPersistenceProvider SessionOf(RepositoryConnection connection)
-        {
-            // The plug-in's session registry is internal: the provider of the session is reached as the plug-in reaches it.
-            Type registry = typeof(SQLSession).Assembly.GetType("Bentley.SQLECPlugin.SessionRegistry");
-            SQLSessionRegistry instance = (SQLSessionRegistry)registry.GetProperty("Instance").GetValue(null);
-            return instance[connection].SQLPersistenceProvider;
+            // The adapter over the mapping, as the plug-in's connection provider makes it for a session.
+            ECSchemaMap schemaMap;
+            DatabaseCollection databases = new DatabaseCollection();
+            MappingManager.Instance.LoadMapping(m_generator.SchemaMap.FullName, out schemaMap, databases);
+            IECSchema schema = m_service.GetSchema(m_connection, m_generator.Schema.FullName);
+            using (SQLPersistenceProvider provider = new SQLPersistenceProvider(schemaMap, new SQLInstanceConverter(schema), databases, new[] { ConnectionString }))
+            {
+                string customer = ECClassMap.ClassFullName(Class("CUSTOMER"));
+                Assert.Equal(2, provider.InstancesCount(null, customer));
+                Assert.True(provider.InstanceExists(Customer("1", "Smith", "Leeds")));
+                Assert.False(provider.InstanceExists(Customer("9", "Nobody", "Nowhere")));
+                IECRelationshipClass placed = (IECRelationshipClass)Array.Find(m_service.GetSchema(m_connection, m_generator.Schema.FullName).GetClasses(), c => c is IECRelationshipClass);
+                List<string> ends = new List<string>();
+                foreach (SQLRelationshipInstance relationship in provider.GetRelationshipInstances(ECClassMap.ClassFullName(placed), customer,
+                    ECClassMap.ClassFullName(Class("ORDERS")), null, true, "2"))
+                    ends.Add(relationship.Source.ID + "->" + relationship.Target.ID);
+                Assert.Equal(new[] { "2->12" }, ends.ToArray());
+                Assert.Throws<SQLPersistenceProviderException>(() => provider.InstancesCount(null, "Other.01.00:NOTHING"));
+            }
         }
 
         [Fact]
