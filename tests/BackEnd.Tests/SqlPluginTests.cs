@@ -112,6 +112,18 @@ namespace BackEnd.Tests
             return instance;
         }
 
+        /// <summary>The foreign-key relationship from the customer to the order.</summary>
+        private IECRelationshipInstance Placed(string customerId, string orderId)
+        {
+            IECRelationshipClass placed = (IECRelationshipClass)Array.Find(m_service.GetSchema(m_connection, m_generator.Schema.FullName).GetClasses(), c => c is IECRelationshipClass);
+            IECRelationshipInstance relationship = (IECRelationshipInstance)placed.CreateInstance();
+            relationship.InstanceId = customerId + "." + orderId;
+            relationship.Source = Customer(customerId, null, null);
+            relationship.Target = Class("ORDERS").CreateInstance();
+            relationship.Target.InstanceId = orderId;
+            return relationship;
+        }
+
         private List<ExecutionResult<IECInstance>> Results(out BatchExecutionController<IECInstance> controller)
         {
             List<ExecutionResult<IECInstance>> results = new List<ExecutionResult<IECInstance>>();
@@ -188,19 +200,21 @@ namespace BackEnd.Tests
             order.InstanceId = "12";
             changes.Add(order, ChangeSetElementState.Deleted);
             changes.Add(StandardClassesHelper.CreateInstanceCountInstance(m_generator.Schema.FullName, "CUSTOMER", 0), ChangeSetElementState.Added);
+            changes.Add(Placed("2", "11"), ChangeSetElementState.Added);
             BatchExecutionController<IECInstance> controller;
             List<ExecutionResult<IECInstance>> results = Results(out controller);
             m_service.CommitChangeSet(m_connection, changes, null, null, controller);
 
-            Assert.Equal(5, results.Count);
-            Assert.Equal(new[] { "CUSTOMER:3", "CUSTOMER:2", "InstanceCount", "CUSTOMER:1", "ORDERS:12" },
+            Assert.Equal(6, results.Count);
+            Assert.Equal(new[] { "CUSTOMER:3", "CUSTOMER:2", "InstanceCount", "FK_ORDERS_0:2.11", "CUSTOMER:1", "ORDERS:12" },
                 results.ConvertAll(r => r.Instance.ClassDefinition.Name == "InstanceCount" ? "InstanceCount" : r.Instance.ToString()).ToArray());
-            Assert.Equal(new[] { true, false, false, true, true }, results.ConvertAll(r => r.Succeeded).ToArray());
+            Assert.Equal(new[] { true, false, false, true, true, true }, results.ConvertAll(r => r.Succeeded).ToArray());
             Assert.IsType<SchemaNotSupportedException>(results[2].Error.Exception);
             Assert.Equal("Hull", Sql("select CITY from CUSTOMER where ID = 3"));
             Assert.Equal("York", Sql("select CITY from CUSTOMER where ID = 2"));
             Assert.Equal("Harrogate", Sql("select CITY from CUSTOMER where ID = 1"));
             Assert.Equal(0L, Sql("select count(*) from ORDERS where ID = 12"));
+            Assert.Equal(2L, Sql("select CUSTOMER_ID from ORDERS where ID = 11"));
         }
 
         [Fact]
@@ -218,6 +232,8 @@ namespace BackEnd.Tests
             Assert.Equal("Hull", Sql("select CITY from CUSTOMER where ID = 2"));
             m_service.ExecuteOperation(m_connection, Container(Customer("4", null, null)), new DeleteOperation(), controller);
             Assert.Equal(0L, Sql("select count(*) from CUSTOMER where ID = 4"));
+            m_service.ExecuteOperation(m_connection, Container(Placed("1", "10")), new DeleteOperation(), controller);
+            Assert.Equal(DBNull.Value, Sql("select CUSTOMER_ID from ORDERS where ID = 10"));
             Assert.True(results.TrueForAll(r => r.Succeeded));
             Assert.Throws<ArgumentException>(() => ECPluginRegistry.GetPersistenceProvider(m_pluginId).ExecuteOperations(m_connection, Container(Customer("6", "A", "B")), null,
                 new List<ECOperation> { new InsertOperation(), new DeleteOperation() }, LoadModifiers.None, WriteModifiers.None, controller, null));
@@ -232,32 +248,33 @@ namespace BackEnd.Tests
         public void AdapterReadsCountsChecksAndFollowsForeignKeyRelationships()
         {
             Open();
-            SQLPersistenceProvider provider = SessionOf(m_connection);
-            string customer = ECClassMap.ClassFullName(Class("CUSTOMER"));
-            Assert.Equal(2, provider.InstancesCount(null, customer));
-            Assert.True(provider.InstanceExists(Customer("1", "Smith", "Leeds")));
-            Assert.False(provider.InstanceExists(Customer("9", "Nobody", "Nowhere")));
-            IECRelationshipClass placed = (IECRelationshipClass)Array.Find(m_service.GetSchema(m_connection, m_generator.Schema.FullName).GetClasses(), c => c is IECRelationshipClass);
-            List<string> ends = new List<string>();
-            foreach (SQLRelationshipInstance relationship in provider.GetRelationshipInstances(ECClassMap.ClassFullName(placed), customer,
-                ECClassMap.ClassFullName(Class("ORDERS")), null, true, "2"))
-                ends.Add(relationship.Source.ID + "->" + relationship.Target.ID);
-            Assert.Equal(new[] { "2->12" }, ends.ToArray());
-            Assert.Throws<SQLPersistenceProviderException>(() => provider.InstancesCount(null, "Other.01.00:NOTHING"));
-        }
-
-        private static SQLPersistenceProvider SessionOf(RepositoryConnection connection)
-        {
-            // The plug-in's session registry is internal: the provider of the session is reached as the plug-in reaches it.
-            Type registry = typeof(SQLSession).Assembly.GetType("Bentley.SQLECPlugin.SessionRegistry");
-            SQLSessionRegistry instance = (SQLSessionRegistry)registry.GetProperty("Instance").GetValue(null);
-            return instance[connection].SQLPersistenceProvider;
+            // The adapter over the mapping, as the plug-in's connection provider makes it for a session.
+            ECSchemaMap schemaMap;
+            DatabaseCollection databases = new DatabaseCollection();
+            MappingManager.Instance.LoadMapping(m_generator.SchemaMap.FullName, out schemaMap, databases);
+            IECSchema schema = m_service.GetSchema(m_connection, m_generator.Schema.FullName);
+            using (SQLPersistenceProvider provider = new SQLPersistenceProvider(schemaMap, new SQLInstanceConverter(schema), databases, new[] { ConnectionString }))
+            {
+                string customer = ECClassMap.ClassFullName(Class("CUSTOMER"));
+                Assert.Equal(2, provider.InstancesCount(null, customer));
+                Assert.True(provider.InstanceExists(Customer("1", "Smith", "Leeds")));
+                Assert.False(provider.InstanceExists(Customer("9", "Nobody", "Nowhere")));
+                IECRelationshipClass placed = (IECRelationshipClass)Array.Find(m_service.GetSchema(m_connection, m_generator.Schema.FullName).GetClasses(), c => c is IECRelationshipClass);
+                List<string> ends = new List<string>();
+                foreach (SQLRelationshipInstance relationship in provider.GetRelationshipInstances(ECClassMap.ClassFullName(placed), customer,
+                    ECClassMap.ClassFullName(Class("ORDERS")), null, true, "2"))
+                    ends.Add(relationship.Source.ID + "->" + relationship.Target.ID);
+                Assert.Equal(new[] { "2->12" }, ends.ToArray());
+                Assert.Throws<SQLPersistenceProviderException>(() => provider.InstancesCount(null, "Other.01.00:NOTHING"));
+            }
         }
 
         [Fact]
         public void OpenRepositoryDialogShowsTheConnectionControlAndReadsItsConnectionInfo()
         {
             EventHookManager.RegisterEventHook(new SqlDbAuthenticationControlExtension());
+            string custom = Directory.CreateDirectory(Path.Combine(m_folder, "custom")).FullName;
+            MappingManager.Instance.AddCustomMappingPath(custom);
             using (OpenRepositoryDialog dialog = new OpenRepositoryDialog(m_pluginId, Info(m_generator.SchemaMap.FullName, ConnectionString)))
             {
                 BaseSqlDbAuthenticationControl control = Assert.IsType<BaseSqlDbAuthenticationControl>(dialog.ConnectionControl);
@@ -269,7 +286,9 @@ namespace BackEnd.Tests
                 Assert.Equal(m_generator.SchemaMap.FullName, dialog.ConnectionInfo.GetFieldValue("Mapping"));
                 Assert.Equal(m_generator.SchemaMap.Application, dialog.ConnectionInfo.GetFieldValue("Application"));
                 Assert.Equal(ConnectionString, dialog.ConnectionInfo.GetFieldValue("ConnectionString"));
+                Assert.Contains(custom, control.Controls.Find("textBoxMappingDirectories", false)[0].Text);
             }
+            MappingManager.Instance.RemoveCustomMappingPath(custom);
         }
     }
 }
