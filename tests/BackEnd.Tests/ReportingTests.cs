@@ -225,6 +225,62 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void CommandsAddACategoryMoveAReportAndDeleteIt()
+        {
+            string pumps = AddCategory("Pumps");
+            string report = AddReport(pumps, "PumpList", s_plant.QueryXml("NAME"), AddGridTemplate());
+            string root = m_server.Categories.First(c => c.BaseCategory == null).Instance.InstanceId;
+            AUICommandExecutor commands = AUICommandExecutor.GetInstance();
+            ECReportUI.CurrentECReportPresentationForm.Refresh();
+
+            // New category under the selected one, named in its dialog.
+            Select("REPORT_CATEGORY", root);
+            Answer(form => form.GetType().Name == "EditCategoryForm", form =>
+            {
+                PropertyGrid grid = FindAll<PropertyGrid>(form).Single();
+                var properties = System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject);
+                properties["CATEGORY_NAME"].SetValue(grid.SelectedObject, "Tanks");
+                properties["DISPLAY_LABEL"].SetValue(grid.SelectedObject, "Tanks");
+                FindAll<Button>(form).Single(b => b.Name == "okButton").PerformClick();
+            });
+            Assert.True(commands.ExecuteCommand(m_server.Connection, "NewCategory", null));
+            IECReportCategory tanks = m_server.Categories.Single(c => c.Name == "Tanks");
+            Assert.Equal(root, tanks.BaseCategory.Instance.InstanceId);
+
+            // Cut the report, paste it into Tanks: it leaves Pumps.
+            Select("REPORT", report);
+            commands.ExecuteCommand(m_server.Connection, "Cut", null);
+            Select("REPORT_CATEGORY", tanks.Instance.InstanceId);
+            commands.ExecuteCommand(m_server.Connection, "Paste", null);
+            Assert.Empty(m_server.GetCategoryById(pumps).Reports);
+            IECReport moved = m_server.GetCategoryById(tanks.Instance.InstanceId).Reports.Single();
+            Assert.Equal("PumpList", moved.Name);
+
+            // Delete it, confirmed in the message box.
+            Select("REPORT", moved.Instance.InstanceId);
+            Answer(form => FindAll<Button>(form).Any(b => b.Text.Replace("&", "") == "Yes"),
+                form => FindAll<Button>(form).First(b => b.Text.Replace("&", "") == "Yes").PerformClick());
+            commands.ExecuteCommand(m_server.Connection, "Delete", null);
+            Assert.Empty(m_server.Reports);
+            Assert.DoesNotContain("PumpList", File.ReadAllText(ReportFile));
+        }
+
+        /// <summary>Acts on the next modal window that matches, as the user does.</summary>
+        private static void Answer(Func<Form, bool> match, Action<Form> act)
+        {
+            Timer answer = new Timer { Interval = 100 };
+            answer.Tick += delegate
+            {
+                Form dialog = Application.OpenForms.Cast<Form>().FirstOrDefault(f => f.Modal && match(f));
+                if (dialog == null)
+                    return;
+                answer.Stop();
+                act(dialog);
+            };
+            answer.Start();
+        }
+
+        [Fact]
         public void EditingAReportChangesItsQueryTemplatesAndDefault()
         {
             string pumps = AddCategory("Pumps");
