@@ -299,7 +299,7 @@ namespace Bentley.ECExchange.Configuration
         private static RepositoryConnectionService Service { get { return RepositoryConnectionServiceFactory.GetService (); } }
         public bool IsRegistered { get { return Service.IsProviderRegistered (ID); } }
         public bool IsAvailable { get { return IsRegistered; } }
-        public string Label { get { return Service.GetECPluginIdentifier (null, ID).DisplayName; } }
+        public string Label { get { return Service.GetECPluginIdentifier (null, ID).DisplayLabel; } }
         public ConnectionFormatInfo GetConnectionFormat () { return Service.GetConnectionFormat (null, ID, true, null); }
         }
 

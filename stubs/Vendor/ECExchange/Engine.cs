@@ -10,6 +10,7 @@ using Bentley.EC.Persistence.Operations;
 using Bentley.EC.Persistence.Query;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
+using Bentley.ECSystem;
 using Bentley.ECSystem.Operations;
 using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Session;
@@ -250,14 +251,14 @@ namespace Bentley.ECExchange
                           : (target ? RepositoryPairPolicyAssertionSupport.OnlyTarget : RepositoryPairPolicyAssertionSupport.None);
             }
 
-        private static SchemaContext Schemas (RepositoryConnection connection) { return (SchemaContext)PersistenceServiceFactory.GetService ().GetSchemaContext (connection); }
+        private static IList<IECSchema> Schemas (RepositoryConnection connection) { return PersistenceServiceFactory.GetService ().GetSchemas (connection); }
 
-        public IECSchema GetSourceSchema (string name) { return Schemas (m_engine.SourceConnection).FindSchema (name); }
-        public IECSchema GetTargetSchema (string name) { return Schemas (m_engine.TargetConnection).FindSchema (name); }
+        public IECSchema GetSourceSchema (string name) { return Schemas (m_engine.SourceConnection).FirstOrDefault (s => s.Name == name); }
+        public IECSchema GetTargetSchema (string name) { return Schemas (m_engine.TargetConnection).FirstOrDefault (s => s.Name == name); }
 
         public string[] GetCommonSchemaNames ()
             {
-            return Schemas (m_engine.SourceConnection).Schemas.Select (s => s.Name).Where (n => null != GetTargetSchema (n)).ToArray ();
+            return Schemas (m_engine.SourceConnection).Select (s => s.Name).Where (n => null != GetTargetSchema (n)).ToArray ();
             }
 
         public string[] GetCommonClassNames (string schemaName)

@@ -20,34 +20,6 @@ namespace Bentley.EC.Persistence.Query
     public class QueryDeserializationSchemaContext : NamedValueAccessor<QueryDeserializationSchemaContext, object> { }
     }
 
-namespace Bentley.Serialization
-    {
-    /// <summary>Reads the objects written as XML by the EC libraries (here: EC queries).</summary>
-    public static class DynamicXmlSerializer
-        {
-        public static object Deserialize (XmlReader reader, IExtendedParameters parameters)
-            {
-            object context;
-            QueryDeserializationSchemaContext.TryGetFrom (parameters, out context);
-            SchemaContext schemas = context as SchemaContext;
-            XElement element = XElement.Load (reader);
-            if (element.Name.LocalName != "ECQuery")
-                throw new XmlException ("Not an EC query: " + element.Name.LocalName);
-            ECQuery query = new ECQuery ();
-            foreach (XElement searchClass in element.Elements ("SearchClass"))
-                {
-                string schemaName = (string)searchClass.Attribute ("schema");
-                string className = (string)searchClass.Attribute ("class");
-                IECClass ecClass = null == schemas ? null : schemas.FindClass (schemaName, className);
-                if (null == ecClass)
-                    throw new XmlException ("Class " + schemaName + ":" + className + " is not in the repository's schemas.");
-                query.SearchClasses.Add (new SearchClass (ecClass, (bool?)searchClass.Attribute ("polymorphic") ?? false));
-                }
-            return query;
-            }
-        }
-    }
-
 namespace Bentley.ECExchange
     {
     public class Query
@@ -135,12 +107,12 @@ namespace Bentley.ECExchange
             List<RelatedInstanceSelectCriteria> result = new List<RelatedInstanceSelectCriteria> ();
             object context;
             QueryDeserializationSchemaContext.TryGetFrom (schemaContext, out context);
-            SchemaContext schemas = context as SchemaContext;
+            IEnumerable<IECSchema> schemas = context as IEnumerable<IECSchema>;
             if (null == schemas)
                 return result;
             ECQuery query = GetECQuery (schemaContext);
             foreach (IECClass ecClass in query.Classes)
-                foreach (IECRelationshipClass relationship in schemas.Schemas.SelectMany (s => s.GetClasses ()).OfType<IECRelationshipClass> ())
+                foreach (IECRelationshipClass relationship in schemas.SelectMany (s => s.GetClasses ()).OfType<IECRelationshipClass> ())
                     {
                     if (relationship.Source.Classes.Any (c => c.Name == ecClass.Name))
                         foreach (IECClass related in relationship.Target.Classes)

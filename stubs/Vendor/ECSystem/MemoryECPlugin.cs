@@ -12,6 +12,7 @@ using Bentley.EC.Plugin;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
 using Bentley.ECSystem.Operations;
+using Bentley.EC.Persistence.Operations;
 using Bentley.ECSystem.Session;
 
 namespace Bentley.ECSystem.Repository

@@ -10,20 +10,6 @@ namespace Bentley.ECSystem.Operations
     {
     public class OriginalInstanceIdAccessor : NamedValueAccessor<OriginalInstanceIdAccessor, string> { }
 
-    public partial class ExecutionError
-        {
-        public Exception InnerException { get { return Exception; } }
-        public string ErrorMessage { get { return Exception.Message; } }
-        }
-
-    public partial class ExecutionResult<T>
-        {
-        private OptimizedDictionary<object> m_extendedData;
-        public bool IsSuccess { get { return Succeeded; } }
-        public T Item { get { return Instance; } }
-        public IReadAndRemoveNamedValues<object> ExtendedData { get { return OptimizedDictionary<object>.GetToReadAndRemoveNamedValues (m_extendedData); } }
-        }
-
     public class ContinuingBatchEventArgs : EventArgs
         {
         public bool Cancel { get; set; }
@@ -82,11 +68,20 @@ namespace Bentley.EC.Persistence.Operations
         }
     }
 
-namespace Bentley.ECSystem.Configuration
+namespace Bentley.EC.Persistence.Operations
     {
-    /// <summary>The process's configuration: the appSettings of its .config file.</summary>
-    public static class ConfigurationRoot
+    public partial class ExecutionError
         {
-        public static string GetAppSetting (string key) { return System.Configuration.ConfigurationManager.AppSettings[key]; }
+        public Exception InnerException { get { return Exception; } }
+        public string ErrorMessage { get { return Exception.Message; } }
         }
+
+    public partial class ExecutionResult<T>
+        {
+        private Bentley.Collections.OptimizedDictionary<object> m_extendedData;
+        public bool IsSuccess { get { return Succeeded; } }
+        public T Item { get { return Instance; } }
+        public Bentley.Collections.IReadAndRemoveNamedValues<object> ExtendedData { get { return Bentley.Collections.OptimizedDictionary<object>.GetToReadAndRemoveNamedValues (m_extendedData); } }
+        }
+
     }

@@ -13,11 +13,6 @@ using Bentley.ECSystem.Session;
 
 namespace Bentley.ECSystem
     {
-    public partial class ECPluginIdentifier
-        {
-        public string DisplayLabel { get { return DisplayName; } }
-        }
-
     public partial class PolicyAssertion
         {
         public bool Supported { get { return Value; } }
@@ -107,7 +102,7 @@ namespace Bentley.ECSystem.Repository
         }
 
     /// <summary>Opens, creates and closes repositories through the plug-ins' connection providers.</summary>
-    public class RepositoryConnectionService
+    public partial class RepositoryConnectionService
         {
         private static RepositoryConnectionProvider Provider (string ecPluginID)
             {
@@ -181,9 +176,9 @@ namespace Bentley.ECSystem.Repository
             }
         }
 
-    public static class RepositoryConnectionServiceFactory
+    public static partial class RepositoryConnectionServiceFactory
         {
-        private static readonly RepositoryConnectionService s_service = new RepositoryConnectionService ();
+        private static readonly RepositoryConnectionService s_service = new RepositoryConnectionService (new RepositoryConnectionProvider[0]);
         public static RepositoryConnectionService GetService () { return s_service; }
         }
     }

@@ -52,152 +52,27 @@ namespace Bentley.UI.Controls.WinForms
         }
     }
 
-namespace Bentley.ECObjects.UI
+namespace Bentley.ECObjects.Instance
     {
-    public class ECPropertyValueChangedEventArgs : EventArgs
-        {
-        public ECPropertyValueChangedEventArgs (IECPropertyValue value) { PropertyValue = value; }
-        public IECPropertyValue PropertyValue { get; private set; }
-        }
-
     public class ECArrayCountChangedEventArgs : EventArgs { }
 
-    public class PropertyCategory
-        {
-        public PropertyCategory (string name, string displayLabel, string description, int priority, bool expand)
-            {
-            Name = name;
-            DisplayLabel = displayLabel;
-            Priority = priority;
-            }
-        public string Name { get; private set; }
-        public string DisplayLabel { get; private set; }
-        public int Priority { get; private set; }
-        }
-
-    /// <summary>A grid of the properties of the instances in its set (one row a property), their values editable.</summary>
-    public class ECPropertyPane : UserControl
-        {
-        private static readonly Dictionary<IECProperty, PropertyCategory> s_categories = new Dictionary<IECProperty, PropertyCategory> ();
-        private readonly DataGridView m_grid = new DataGridView ();
-        private readonly List<IECPropertyValue> m_rows = new List<IECPropertyValue> ();
-
-        public ECPropertyPane (ECInstanceListSet instanceListSet, object arg1, object arg2, object arg3, bool arg4, bool arg5, bool arg6, object arg7, int labelWidth)
-            {
-            m_grid.Dock = DockStyle.Fill;
-            m_grid.AllowUserToAddRows = m_grid.AllowUserToDeleteRows = false;
-            m_grid.RowHeadersVisible = false;
-            m_grid.AutoSizeColumnsMode = DataGridViewAutoSizeColumnsMode.Fill;
-            m_grid.Columns.Add ("Property", "Property");
-            m_grid.Columns.Add ("Value", "Value");
-            m_grid.Columns[0].ReadOnly = true;
-            m_grid.Columns[0].Width = labelWidth;
-            m_grid.CellEndEdit += OnCellEndEdit;
-            Controls.Add (m_grid);
-            SetInstanceListSet (instanceListSet);
-            }
-
-        public ECInstanceListSet InstanceListSet { get; private set; }
-
-        public static PropertyCategory CreateCategory (string name, string displayLabel, string description, int priority, bool expand)
-            {
-            return new PropertyCategory (name, displayLabel, description, priority, expand);
-            }
-
-        public static void SetCategory (IECProperty property, PropertyCategory category) { s_categories[property] = category; }
-
-        public void SetInstanceListSet (ECInstanceListSet set)
-            {
-            InstanceListSet = set ?? new ECInstanceListSet ();
-            RefreshProperties ();
-            }
-
-        public void RefreshProperties ()
-            {
-            m_grid.Rows.Clear ();
-            m_rows.Clear ();
-            foreach (IECInstance instance in InstanceListSet.SelectMany (l => l))
-                foreach (IECProperty property in instance.ClassDefinition)
-                    {
-                    IECPropertyValue value = instance.FindPropertyValue (property.Name, true, true, false);
-                    PropertyCategory category;
-                    string label = property.DisplayLabel ?? property.Name;
-                    if (s_categories.TryGetValue (property, out category))
-                        label = category.DisplayLabel + ": " + label;
-                    m_rows.Add (value);
-                    m_grid.Rows.Add (label, value.StringValue);
-                    }
-            }
-
-        public void SelectProperty (string className, string propertyName)
-            {
-            int index = m_rows.FindIndex (v => v.Instance.ClassDefinition.Name == className && v.Property.Name == propertyName);
-            if (index >= 0)
-                m_grid.CurrentCell = m_grid.Rows[index].Cells[1];
-            }
-
-        private void OnCellEndEdit (object sender, DataGridViewCellEventArgs e)
-            {
-            if (e.RowIndex >= 0 && e.RowIndex < m_rows.Count)
-                m_rows[e.RowIndex].StringValue = Convert.ToString (m_grid.Rows[e.RowIndex].Cells[1].Value);
-            }
-        }
+    public delegate void ECArrayCountChangedHandler (object sender, ECArrayCountChangedEventArgs args);
     }
 
 namespace Bentley.EC.Controls
     {
-    /// <summary>The generic query dialog: pick classes of the repository's schemas to search.</summary>
-    public class QueryForm : Form
+    public partial class QueryForm
         {
-        private readonly CheckedListBox m_classes = new CheckedListBox ();
-        private readonly CheckBox m_polymorphic = new CheckBox ();
-
-        public QueryForm (RepositoryConnection connection) : this (connection, null, null) { }
-
-        public QueryForm (RepositoryConnection connection, ECQuery initialQuery) : this (connection, initialQuery, null) { }
-
-        public QueryForm (RepositoryConnection connection, ECQuery initialQuery, IECClass[] allowedClasses)
+        /// <summary>The dialog offering only the allowed classes (a child query's related classes).</summary>
+        public QueryForm (RepositoryConnection connection, ECQuery query, IECClass[] allowedClasses)
+            : this (connection, query)
             {
-            Text = "Query";
-            Size = new Size (360, 420);
-            IEnumerable<IECClass> classes = allowedClasses ?? ((Bentley.EC.Persistence.SchemaContext)Bentley.EC.Persistence.PersistenceServiceFactory.GetService ().GetSchemaContext (connection)).Schemas.SelectMany (s => s.GetClasses ()).Where (c => !(c is IECRelationshipClass));
-            foreach (IECClass ecClass in classes)
-                m_classes.Items.Add (new ClassItem (ecClass), null != initialQuery && initialQuery.Classes.Any (c => c.Name == ecClass.Name));
-            m_classes.SetBounds (10, 10, 320, 290);
-            m_classes.CheckOnClick = true;
-            m_polymorphic.Text = "Polymorphic";
-            m_polymorphic.SetBounds (10, 305, 200, 24);
-            m_polymorphic.Checked = null != initialQuery && initialQuery.SearchClasses.Any (s => s.IsPolymorphic);
-            Button ok = new Button { Text = "OK", DialogResult = DialogResult.OK };
-            ok.SetBounds (170, 340, 75, 25);
-            Button cancel = new Button { Text = "Cancel", DialogResult = DialogResult.Cancel };
-            cancel.SetBounds (255, 340, 75, 25);
-            Controls.AddRange (new Control[] { m_classes, m_polymorphic, ok, cancel });
-            AcceptButton = ok;
-            CancelButton = cancel;
-            }
-
-        public CheckedListBox ClassList { get { return m_classes; } }
-
-        /// <summary>The query over the checked classes; null when none is checked.</summary>
-        public ECQuery Query
-            {
-            get
-                {
-                if (0 == m_classes.CheckedItems.Count)
-                    return null;
-                ECQuery query = new ECQuery ();
-                foreach (ClassItem item in m_classes.CheckedItems)
-                    query.SearchClasses.Add (new SearchClass (item.Class, m_polymorphic.Checked));
-                return query;
-                }
-            }
-
-        private class ClassItem
-            {
-            public ClassItem (IECClass ecClass) { Class = ecClass; }
-            public IECClass Class { get; private set; }
-            public override string ToString () { return (null == Class.Schema ? "" : Class.Schema.Name + ":") + Class.Name; }
+            for (int ii = m_classList.Count - 1; ii >= 0; ii--)
+                if (!allowedClasses.Any (c => c.Name == m_classList[ii].Name && (c.Schema == null || c.Schema.Name == m_classList[ii].Schema.Name)))
+                    {
+                    m_classList.RemoveAt (ii);
+                    m_classes.Items.RemoveAt (ii);
+                    }
             }
         }
 
@@ -258,4 +133,21 @@ namespace Bentley.EC.Controls
 namespace Bentley.EC.Controls.Diff
     {
     internal static class NsMarker { }
+    }
+
+namespace Bentley.ECObjects.UI
+    {
+    public partial class ECPropertyPane
+        {
+        private static readonly System.Collections.Generic.Dictionary<IECProperty, ECCategory> s_categories = new System.Collections.Generic.Dictionary<IECProperty, ECCategory> ();
+
+        /// <summary>Puts the property under the category in every pane.</summary>
+        public static void SetCategory (IECProperty property, ECCategory category) { s_categories[property] = category; }
+
+        public void SetInstanceListSet (ECInstanceListSet instanceListSet)
+            {
+            m_instanceListSet = instanceListSet;
+            RefreshAllPropertyGrids ();
+            }
+        }
     }

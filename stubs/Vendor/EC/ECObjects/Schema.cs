@@ -17,21 +17,20 @@ namespace Bentley.ECObjects.Schema
     {
         string Name { get; }
         IECType Type { get; }
-        string DisplayLabel { get; }
+        string DisplayLabel { get; set; }
         string Description { get; }
     }
 
     public interface IECClass : IEnumerable<IECProperty>
     {
         string Name { get; }
-        string DisplayLabel { get; }
+        string DisplayLabel { get; set; }
         IECSchema Schema { get; }
+        IECClass[] BaseClasses { get; }
+        void AddBaseClass(IECClass baseClass);
+        void Add(IECProperty property);
         /// <summary>The property of that name, or null.</summary>
         IECProperty this[string propertyName] { get; }
-        /// <summary>True for the class itself and for a class derived from the given one.</summary>
-        bool Is(IECClass ecClass);
-        /// <summary>A new, empty instance of the class (a relationship instance for a relationship class).</summary>
-        Bentley.ECObjects.Instance.IECInstance CreateInstance();
     }
 
     /// <summary>A primitive type and the CLR type its values are held as.</summary>
@@ -50,7 +49,7 @@ namespace Bentley.ECObjects.Schema
         string NamespacePrefix { get; }
         string DisplayLabel { get; }
         /// <summary>The class of that name, or null.</summary>
-        IECClass this[string className] { get; }
+        ECClass this[string className] { get; }
         IECClass GetClass(string className);
         IECClass[] GetClasses();
         IECSchema[] GetReferencedSchemas();
@@ -68,22 +67,32 @@ namespace Bentley.ECObjects.Schema
         int UpperLimit { get; }
     }
 
-    /// <summary>A class that a relationship end names.</summary>
-    public interface IECRelationshipConstraintClass
+    /// <summary>The cardinalities an end may have.</summary>
+    public sealed class RelationshipCardinality : IECRelationshipCardinality
     {
-        IECClass Class { get; }
+        public static readonly RelationshipCardinality ZeroOne = new RelationshipCardinality(0, 1);
+        public static readonly RelationshipCardinality ZeroMany = new RelationshipCardinality(0, int.MaxValue);
+        public static readonly RelationshipCardinality OneOne = new RelationshipCardinality(1, 1);
+        public static readonly RelationshipCardinality OneMany = new RelationshipCardinality(1, int.MaxValue);
+
+        private RelationshipCardinality(int lowerLimit, int upperLimit)
+        {
+            LowerLimit = lowerLimit;
+            UpperLimit = upperLimit;
+        }
+
+        public int LowerLimit { get; private set; }
+        public int UpperLimit { get; private set; }
     }
 
     /// <summary>One end (source or target) of a relationship class.</summary>
     public interface IECRelationshipConstraint
     {
+        RelationshipCardinality Cardinality { get; set; }
+        /// <summary>True when classes derived from the named ones take part too.</summary>
+        bool IsPolymorphic { get; set; }
         IECClass[] Classes { get; }
         void AddClass(IECClass ecClass);
-        IECRelationshipConstraintClass[] GetClasses();
-        int GetClassCount();
-        /// <summary>True when classes derived from the named ones take part too.</summary>
-        bool IsPolymorphic { get; }
-        IECRelationshipCardinality Cardinality { get; }
     }
 
     public interface IECRelationshipClass : IECClass
@@ -94,7 +103,7 @@ namespace Bentley.ECObjects.Schema
         IECRelationshipConstraint Target { get; }
     }
 
-    public class ECProperty : IECProperty
+    public class ECProperty : IECProperty, IECCustomAttributeContainer
     {
         public ECProperty(string name, IECType type)
         {
@@ -106,15 +115,39 @@ namespace Bentley.ECObjects.Schema
         public IECType Type { get; private set; }
         public string DisplayLabel { get; set; }
         public string Description { get; set; }
+
+        public void SetCustomAttribute(Bentley.ECObjects.Instance.IECInstance attribute)
+        {
+            ECClassExtensions.AddCustomAttribute(this, attribute);
+        }
     }
 
-    public class ECClass : IECClass
+    public class ECClass : IECClass, IECCustomAttributeContainer
     {
         private readonly List<IECProperty> m_properties = new List<IECProperty>();
+
+        private readonly List<IECClass> m_baseClasses = new List<IECClass>();
 
         public ECClass(string name)
         {
             Name = name;
+        }
+
+        public ECClass(string name, bool isStruct) : this(name)
+        {
+        }
+
+        public IECClass[] BaseClasses { get { return m_baseClasses.ToArray(); } }
+
+        public void SetCustomAttribute(Bentley.ECObjects.Instance.IECInstance attribute)
+        {
+            ECClassExtensions.AddCustomAttribute(this, attribute);
+        }
+
+        public void AddBaseClass(IECClass baseClass)
+        {
+            if (!m_baseClasses.Contains(baseClass))
+                m_baseClasses.Add(baseClass);
         }
 
         public string Name { get; private set; }
@@ -126,23 +159,6 @@ namespace Bentley.ECObjects.Schema
             get { return m_properties.Find(p => p.Name == propertyName); }
         }
 
-        /// <summary>The classes this one derives from.</summary>
-        public List<IECClass> BaseClasses { get; } = new List<IECClass>();
-
-        public bool Is(IECClass ecClass)
-        {
-            if (ECClassHelper.AreEqual(this, ecClass))
-                return true;
-            foreach (IECClass baseClass in BaseClasses)
-                if (baseClass.Is(ecClass))
-                    return true;
-            return false;
-        }
-
-        public virtual Bentley.ECObjects.Instance.IECInstance CreateInstance()
-        {
-            return new Bentley.ECObjects.Instance.ECInstance(this);
-        }
 
         public void Add(IECProperty property)
         {
@@ -167,40 +183,13 @@ namespace Bentley.ECObjects.Schema
         }
     }
 
-    public class ECRelationshipCardinality : IECRelationshipCardinality
-    {
-        public ECRelationshipCardinality(int lowerLimit, int upperLimit)
-        {
-            LowerLimit = lowerLimit;
-            UpperLimit = upperLimit;
-        }
-
-        public int LowerLimit { get; private set; }
-        public int UpperLimit { get; private set; }
-    }
-
     public class ECRelationshipConstraint : IECRelationshipConstraint
     {
-        private sealed class ConstraintClass : IECRelationshipConstraintClass
-        {
-            public ConstraintClass(IECClass ecClass) { Class = ecClass; }
-            public IECClass Class { get; private set; }
-        }
-
         private readonly List<IECClass> m_classes = new List<IECClass>();
 
         public bool IsPolymorphic { get; set; } = true;
-        public IECRelationshipCardinality Cardinality { get; set; } = new ECRelationshipCardinality(0, int.MaxValue);
+        public RelationshipCardinality Cardinality { get; set; } = RelationshipCardinality.ZeroMany;
 
-        public IECRelationshipConstraintClass[] GetClasses()
-        {
-            return m_classes.ConvertAll(c => (IECRelationshipConstraintClass)new ConstraintClass(c)).ToArray();
-        }
-
-        public int GetClassCount()
-        {
-            return m_classes.Count;
-        }
 
         public IECClass[] Classes
         {
@@ -228,10 +217,6 @@ namespace Bentley.ECObjects.Schema
         public IECRelationshipConstraint Source { get { return m_source; } }
         public IECRelationshipConstraint Target { get { return m_target; } }
 
-        public override Bentley.ECObjects.Instance.IECInstance CreateInstance()
-        {
-            return new Bentley.ECObjects.Instance.ECRelationshipInstance(this);
-        }
     }
 
     public class ECSchema : IECSchema
@@ -258,9 +243,9 @@ namespace Bentley.ECObjects.Schema
             get { return string.Format(CultureInfo.InvariantCulture, "{0}.{1:00}.{2:00}", Name, VersionMajor, VersionMinor); }
         }
 
-        public IECClass this[string className]
+        public ECClass this[string className]
         {
-            get { return m_classes.Find(c => c.Name == className); }
+            get { return m_classes.Find(c => c.Name == className) as ECClass; }
         }
 
         public IECClass GetClass(string className)
@@ -278,11 +263,12 @@ namespace Bentley.ECObjects.Schema
             return m_references.ToArray();
         }
 
-        public void AddClass(ECClass ecClass)
+        public void AddClass(IECClass ecClass)
         {
             if (this[ecClass.Name] != null)
                 throw new ArgumentException(string.Format(CultureInfo.InvariantCulture, "Schema {0} already has a class {1}.", FullName, ecClass.Name));
-            ecClass.Schema = this;
+            if (ecClass is ECClass)
+                ((ECClass)ecClass).Schema = this;
             m_classes.Add(ecClass);
         }
 

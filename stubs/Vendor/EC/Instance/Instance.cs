@@ -1,34 +1,18 @@
-// Stand-in for the maker's EC instance library (Bentley.ECObjects.Instance), beside the instances
-// of EC/ECObjects/Instance.cs: the key (schema, class, instance id) that names an instance across
-// repositories, the containers of named values, the instance lists of a property pane, and the
-// value-change handlers.
+// Stand-in for the maker's EC instance library (Bentley.ECObjects.Instance), beside Instances.cs and
+// EC/ECObjects/Instance.cs: the key's equality and its form from an instance, the containers of
+// named values, and the helpers 009 calls on classes (relate two instances, enumerate properties).
 using System;
 using System.Collections.Generic;
 using Bentley.ECObjects.Schema;
 
 namespace Bentley.ECObjects.Instance
     {
-    public delegate void ECPropertyValueChangedHandler (object sender, Bentley.ECObjects.UI.ECPropertyValueChangedEventArgs args);
-    public delegate void ECArrayCountChangedHandler (object sender, Bentley.ECObjects.UI.ECArrayCountChangedEventArgs args);
-
-    /// <summary>Names one instance: schema, class and instance id.</summary>
-    public class ECKey : IEquatable<ECKey>
+    public partial class ECKey : IEquatable<ECKey>
         {
-        public ECKey (string schemaName, string className, string instanceId)
-            {
-            SchemaName = schemaName;
-            ClassName = className;
-            InstanceId = instanceId;
-            }
-
         public ECKey (IECInstance instance)
             : this (instance.ClassDefinition.Schema == null ? null : instance.ClassDefinition.Schema.Name, instance.ClassDefinition.Name, instance.InstanceId)
             {
             }
-
-        public string SchemaName { get; private set; }
-        public string ClassName { get; private set; }
-        public string InstanceId { get; private set; }
 
         public bool Equals (ECKey other)
             {
@@ -45,19 +29,6 @@ namespace Bentley.ECObjects.Instance
         IECClass ClassDefinition { get; }
         IECPropertyValue FindPropertyValue (string accessString, bool includeNulls, bool includeStructs, bool includeArrays);
         }
-
-    public interface IECArrayValue : IECPropertyValue, IEnumerable<IECPropertyValue>
-        {
-        int Count { get; }
-        }
-
-    public interface IECStructValue : IECPropertyValue, IECNamedValueContainer
-        {
-        }
-
-    public class ECInstanceList : List<IECInstance> { }
-
-    public class ECInstanceListSet : List<ECInstanceList> { }
 
     public static class ECClassInstanceExtensions
         {

@@ -23,20 +23,6 @@ namespace Bentley.EC.Persistence.Query
         {
         public IEnumerable<IECClass> Classes { get { return SearchClasses.Select (s => s.Class); } }
 
-        /// <summary>Writes the query as XML: its search classes (schema, class, polymorphic).</summary>
-        public void WriteXml (XmlWriter writer, IExtendedParameters parameters)
-            {
-            writer.WriteStartElement ("ECQuery");
-            foreach (SearchClass searchClass in SearchClasses)
-                {
-                writer.WriteStartElement ("SearchClass");
-                writer.WriteAttributeString ("schema", null == searchClass.Class.Schema ? "" : searchClass.Class.Schema.Name);
-                writer.WriteAttributeString ("class", searchClass.Class.Name);
-                writer.WriteAttributeString ("polymorphic", searchClass.IsPolymorphic ? "true" : "false");
-                writer.WriteEndElement ();
-                }
-            writer.WriteEndElement ();
-            }
         }
 
     public static class QueryHelper
@@ -58,28 +44,6 @@ namespace Bentley.EC.Persistence.Query
 
 namespace Bentley.EC.Persistence
     {
-    /// <summary>The schemas of a connection, for reading queries written against it.</summary>
-    public class SchemaContext
-        {
-        public SchemaContext (RepositoryConnection connection, PersistenceProvider provider)
-            {
-            Connection = connection;
-            string[] names = provider.GetLocalSchemaNames (connection) ?? new string[0];
-            Schemas = names.Select (n => provider.GetSchema (connection, n)).Where (s => null != s).ToList ();
-            }
-
-        public RepositoryConnection Connection { get; private set; }
-        public List<IECSchema> Schemas { get; private set; }
-
-        public IECSchema FindSchema (string name) { return Schemas.FirstOrDefault (s => s.Name == name); }
-
-        public IECClass FindClass (string schemaName, string className)
-            {
-            IECSchema schema = FindSchema (schemaName) ?? Schemas.FirstOrDefault ();
-            return null == schema ? null : schema[className];
-            }
-        }
-
     public enum ChangeSetEnumeratorFlags { None = 0 }
 
     public static class ECPolicy
@@ -116,29 +80,12 @@ namespace Bentley.EC.Persistence
             }
         }
 
-    public partial class PageableContainer<T> : IPageableContainerDataSupplier<T>
-        {
-        public PageableContainer (RepositoryConnection connection, int count, int pageSize, IEnumerable<T> elements)
-            : this (new ForwardCursorDataSupplier<T> (elements.ToList ()))
-            {
-            }
-
-        public PageableContainer (RepositoryConnection connection, int count, int pageSize, IPageableContainerDataSupplier<T> supplier)
-            : this (supplier)
-            {
-            }
-
-        public int Count { get { return ElementsInAllPages.Count (); } }
-        IEnumerable<T> IPageableContainerDataSupplier<T>.Items { get { return ElementsInAllPages; } }
-        }
-
     /// <summary>The elements of several suppliers, one after the other.</summary>
     public class AggregateForwardCursorDataSupplier<T> : IPageableContainerDataSupplier<T>
         {
         private readonly IEnumerable<IPageableContainerDataSupplier<T>> m_suppliers;
         public AggregateForwardCursorDataSupplier (IEnumerable<IPageableContainerDataSupplier<T>> suppliers) { m_suppliers = suppliers.ToList (); }
         public IEnumerable<T> Items { get { return m_suppliers.SelectMany (s => s.Items); } }
-        public void Dispose () { }
         }
 
     public static class EnumerableAdapter
@@ -201,5 +148,18 @@ namespace Bentley.EC.Persistence
             {
             Provider (connection.RepositoryIdentifier.ECPluginID).CommitChangeSet (connection, changeSet, comments, modifiers, preCommit, postCommit, controller, parameters);
             }
+        }
+    }
+
+namespace Bentley.ECSystem
+    {
+    public partial class PageableContainer<T> : IPageableContainerDataSupplier<T>
+        {
+        public PageableContainer (object owner, int count, int pageSize, IEnumerable<T> elements)
+            : this (owner, count, pageSize, new ForwardCursorDataSupplier<T> (elements.ToList ()))
+            {
+            }
+
+        IEnumerable<T> IPageableContainerDataSupplier<T>.Items { get { return ElementsInAllPages; } }
         }
     }

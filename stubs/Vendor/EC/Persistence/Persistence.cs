@@ -1,11 +1,12 @@
 // Stand-in for the maker's EC persistence framework (Bentley.EC.Persistence and .Operations): query
-// results as pageable containers, change sets, instance change events, policies, batch execution with
-// per-record results, and the persistence service that hands a connection's calls to its plug-in.
+// results, change sets, instance change events, policies, batch execution with per-record results, and
+// the persistence service that hands each call on a connection to the providers of its plug-in.
 using System;
 using System.Collections;
 using System.Collections.Generic;
 using Bentley.EC.Persistence.Operations;
 using Bentley.EC.Persistence.Query;
+using Bentley.Collections;
 using Bentley.EC.Plugin;
 using Bentley.ECObjects.Instance;
 using Bentley.ECObjects.Schema;
@@ -15,61 +16,46 @@ using Bentley.ECSystem.Repository;
 
 namespace Bentley.EC.Persistence
 {
-    public class LoadModifiers { }
-
-    /// <summary>What a write carries beside the instances (their files, the query folders).</summary>
     [Flags]
     public enum WriteModifiers { None = 0, Files = 1, RetainQueryFolders = 2 }
 
-    /// <summary>Instances read page by page from a data supplier; read once, then kept.</summary>
-    public partial class PageableContainer<T> : IDisposable
-    {
-        private readonly IPageableContainerDataSupplier<T> m_supplier;
-        private List<T> m_elements;
+    [Flags]
+    public enum LoadModifiers { None = 0 }
 
-        public PageableContainer(IPageableContainerDataSupplier<T> supplier)
-        {
-            m_supplier = supplier;
-        }
-
-        public IEnumerable<T> ElementsInAllPages
-        {
-            get
-            {
-                if (m_elements == null)
-                    m_elements = new List<T>(m_supplier.Items);
-                return m_elements;
-            }
-        }
-
-        public void Dispose()
-        {
-            m_supplier.Dispose();
-        }
-    }
-
-    /// <summary>The instances a query gave on a connection.</summary>
     public class QueryResults : PageableContainer<IECInstance>
     {
-        public QueryResults(RepositoryConnection connection, int totalCount, int pageSize, IPageableContainerDataSupplier<IECInstance> supplier, ECQuery query)
-            : base(supplier)
+        public QueryResults(RepositoryConnection connection, int count, int pageSize, IPageableContainerDataSupplier<IECInstance> supplier, ECQuery query)
+            : base(connection, count, pageSize, supplier)
         {
             Connection = connection;
-            TotalCount = totalCount;
             Query = query;
         }
 
         public RepositoryConnection Connection { get; private set; }
-        public int TotalCount { get; private set; }
         public ECQuery Query { get; private set; }
     }
 
-    public enum ChangeSetElementState { Added, Changed, Deleted, ToBeInserted, ToBeUpdated, ToBeDeleted }
+    /// <summary>The state of an element of a change set; the plain names stand for the same values.</summary>
+    public enum ChangeSetElementState
+    {
+        Persisted = 0,
+        New = 1,
+        Create = New,
+        Added = New,
+        ModifiedPersisted = 2,
+        Modified = ModifiedPersisted,
+        Changed = ModifiedPersisted,
+        DeletedPersisted = 3,
+        Deleted = DeletedPersisted,
+        ToBeInserted = 4,
+        ToBeUpdated = 5,
+        ToBeDeleted = 6
+    }
 
     public enum ChangeClassification { Unspecified }
 
-    /// <summary>Instances to commit, each with what is to happen to it.</summary>
-    public partial class ChangeSet : IEnumerable<IECInstance>
+    /// <summary>Instances to create, modify or delete in one commit, in the order added.</summary>
+    public partial class ChangeSet : IEnumerable<IECInstance>, IDisposable
     {
         private readonly List<IECInstance> m_instances = new List<IECInstance>();
         private readonly Dictionary<IECInstance, ChangeSetElementState> m_states = new Dictionary<IECInstance, ChangeSetElementState>();
@@ -83,7 +69,14 @@ namespace Bentley.EC.Persistence
 
         public ChangeSetElementState GetState(IECInstance instance)
         {
-            return m_states[instance];
+            ChangeSetElementState state;
+            return m_states.TryGetValue(instance, out state) ? state : ChangeSetElementState.Persisted;
+        }
+
+        public int Count { get { return m_instances.Count; } }
+
+        public void Dispose()
+        {
         }
 
         public IEnumerator<IECInstance> GetEnumerator()
@@ -267,38 +260,95 @@ namespace Bentley.EC.Persistence
         public SchemaNotSupportedException() : base("The class is not supported by the repository's schema mapping.") { }
     }
 
-    /// <summary>Hands the persistence calls on a connection to the persistence provider of its plug-in.</summary>
+    /// <summary>The persistence providers of the plug-ins; each call goes to the providers of the connection's plug-in.</summary>
     public partial class PersistenceService
     {
-        private static PersistenceProvider ProviderOf(RepositoryConnection connection)
+        private readonly List<Bentley.EC.Plugin.PersistenceProvider> m_providers = new List<Bentley.EC.Plugin.PersistenceProvider>();
+
+        public bool IsProviderRegistered(string ecPluginId)
         {
-            return ECPluginRegistry.GetPersistenceProvider(connection.RepositoryIdentifier.ECPluginID);
+            return m_providers.Exists(p => p.GetECPluginIdentifier(null).ECPluginID == ecPluginId);
         }
 
-        /// <summary>The context the connection's schemas are read in: its provider, or null for an unknown plug-in.</summary>
-        public object GetSchemaContext(RepositoryConnection connection)
+        public void AddProvider(Bentley.EC.Plugin.PersistenceProvider provider)
         {
-            return ProviderOf(connection) == null ? null : new SchemaContext(connection, ProviderOf(connection));
+            m_providers.Add(provider);
         }
 
+        private IEnumerable<Bentley.EC.Plugin.PersistenceProvider> ProvidersFor(RepositoryConnection connection, IExtendedParameters extendedParameters)
+        {
+            ProviderFilter filter = ProviderFilter.From(extendedParameters);
+            foreach (Bentley.EC.Plugin.PersistenceProvider provider in m_providers.ToArray())
+            {
+                string id = provider.GetECPluginIdentifier(connection.Session).ECPluginID;
+                if (id == connection.RepositoryIdentifier.ECPluginID && (filter == null || filter.Accepts(id)))
+                    yield return provider;
+            }
+        }
+
+        /// <summary>The instances of the query from the providers of the connection's plug-in, one container.</summary>
+        public QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query, int pageSize, IExtendedParameters extendedParameters)
+        {
+            List<IECInstance> instances = new List<IECInstance>();
+            foreach (Bentley.EC.Plugin.PersistenceProvider provider in ProvidersFor(connection, extendedParameters))
+                using (QueryResults results = provider.ExecuteQuery(connection, query, pageSize, LoadModifiers.None, extendedParameters))
+                    if (results != null)
+                        instances.AddRange(results);
+            return new QueryResults(connection, instances.Count, pageSize, new ForwardCursorDataSupplier<IECInstance>(instances), query);
+        }
+
+        /// <summary>The schema of that full name (Name.MM.mm, or the name alone) known to the connection's providers, or null.</summary>
         public IECSchema GetSchema(RepositoryConnection connection, string schemaFullName)
         {
-            return ProviderOf(connection).GetSchema(connection, schemaFullName);
+            foreach (Bentley.EC.Plugin.PersistenceProvider provider in ProvidersFor(connection, null))
+            {
+                IECSchema schema = provider.GetSchema(connection, schemaFullName);
+                if (schema != null)
+                    return schema;
+                string[] names = provider.GetLocalSchemaNames(connection) ?? new string[0];
+                foreach (string name in names)
+                {
+                    schema = provider.GetSchema(connection, name);
+                    if (schema != null && (schema.FullName == schemaFullName || schema.Name == schemaFullName))
+                        return schema;
+                }
+            }
+            return null;
         }
 
-        public QueryResults ExecuteQuery(RepositoryConnection connection, ECQuery query)
+        /// <summary>Hands the change set to the providers of the connection's plug-in; the controller receives each record's result.</summary>
+        public void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, string comments, IExtendedParameters extendedParameters,
+            BatchExecutionController<IECInstance> controller = null)
         {
-            return ProviderOf(connection).ExecuteQuery(connection, query, -1, new LoadModifiers(), null);
+            foreach (Bentley.EC.Plugin.PersistenceProvider provider in ProvidersFor(connection, extendedParameters))
+                provider.CommitChangeSet(connection, changeSet, comments, WriteModifiers.None, null, null, controller, extendedParameters);
         }
 
-        public void CommitChangeSet(RepositoryConnection connection, ChangeSet changeSet, BatchExecutionController<IECInstance> controller)
-        {
-            ProviderOf(connection).CommitChangeSet(connection, changeSet, null, new WriteModifiers(), null, null, controller, null);
-        }
-
+        /// <summary>Executes the operation on the container's instances through the providers of the connection's plug-in.</summary>
         public void ExecuteOperation(RepositoryConnection connection, PageableContainer<IECInstance> container, ECOperation operation, BatchExecutionController<IECInstance> controller)
         {
-            ProviderOf(connection).ExecuteOperations(connection, container, null, new List<ECOperation> { operation }, new LoadModifiers(), new WriteModifiers(), controller, null);
+            foreach (Bentley.EC.Plugin.PersistenceProvider provider in ProvidersFor(connection, null))
+                provider.ExecuteOperations(connection, container, null, new List<ECOperation> { operation }, LoadModifiers.None, WriteModifiers.None, controller, null);
+        }
+
+        /// <summary>What the property accessors are read against: the connection's schemas.</summary>
+        public object GetSchemaContext(RepositoryConnection connection)
+        {
+            return GetSchemas(connection);
+        }
+
+        /// <summary>The schemas of the connection's providers.</summary>
+        public IList<IECSchema> GetSchemas(RepositoryConnection connection)
+        {
+            List<IECSchema> schemas = new List<IECSchema>();
+            foreach (Bentley.EC.Plugin.PersistenceProvider provider in ProvidersFor(connection, null))
+                foreach (string name in provider.GetLocalSchemaNames(connection) ?? new string[0])
+                {
+                    IECSchema schema = provider.GetSchema(connection, name);
+                    if (schema != null && !schemas.Contains(schema))
+                        schemas.Add(schema);
+                }
+            return schemas;
         }
     }
 
@@ -313,7 +363,7 @@ namespace Bentley.EC.Persistence
     }
 }
 
-namespace Bentley.ECSystem.Operations
+namespace Bentley.EC.Persistence.Operations
 {
     public partial class ExecutionError
     {
@@ -346,6 +396,33 @@ namespace Bentley.ECSystem.Operations
         public string ECPluginID { get; private set; }
         public bool Succeeded { get { return Error == null; } }
     }
+
+    [Serializable]
+    public class OperationNotSupportedException : Exception
+    {
+        public OperationNotSupportedException(string message, IList<ECOperation> operations, int index) : base(message)
+        {
+            Operations = operations;
+        }
+
+        public IList<ECOperation> Operations { get; private set; }
+    }
+}
+
+namespace Bentley.EC.Persistence.Operations
+{
+    /// <summary>The operations a change set's records are committed with.</summary>
+    public static class PersistenceOperation
+    {
+        public static readonly ECOperation Insert = new InsertOperation();
+        public static readonly ECOperation Update = new UpdateOperation();
+        public static readonly ECOperation Delete = new DeleteOperation();
+    }
+}
+
+namespace Bentley.ECSystem.Operations
+{
+    using Bentley.EC.Persistence.Operations;
 
     /// <summary>Lets the caller of a batch receive each record's result and cancel the rest.</summary>
     public partial class BatchExecutionController<T>
@@ -381,31 +458,5 @@ namespace Bentley.ECSystem.Operations
         }
 
         public ExecutionResult<T> Result { get; private set; }
-    }
-
-}
-
-namespace Bentley.EC.Persistence.Operations
-{
-    [Serializable]
-    public class OperationNotSupportedException : Exception
-    {
-        public OperationNotSupportedException(string message, IList<ECOperation> operations, int index) : base(message)
-        {
-            Operations = operations;
-        }
-
-        public IList<ECOperation> Operations { get; private set; }
-    }
-}
-
-namespace Bentley.EC.Persistence.Operations
-{
-    /// <summary>The operations a change set's records are committed with.</summary>
-    public static class PersistenceOperation
-    {
-        public static readonly ECOperation Insert = new InsertOperation();
-        public static readonly ECOperation Update = new UpdateOperation();
-        public static readonly ECOperation Delete = new DeleteOperation();
     }
 }
