@@ -37,13 +37,25 @@ namespace Bentley.ECSystem.Repository
         private static readonly Dictionary<string, MemoryRepository> s_repositories = new Dictionary<string, MemoryRepository> (StringComparer.OrdinalIgnoreCase);
         private static bool s_registered;
 
-        /// <summary>Registers the plug-in's providers with the framework (once).</summary>
+        /// <summary>
+        /// Registers the plug-ins of the process with the framework (once): this one, and those its
+        /// configuration names in appSettings "ECPlugins" (per plug-in its connection and persistence
+        /// provider types, joined by '|'; plug-ins separated by ';').
+        /// </summary>
         public static void EnsureRegistered ()
             {
             if (s_registered)
                 return;
             s_registered = true;
             ECPluginRegistry.Register (typeof (MemoryConnectionProvider).AssemblyQualifiedName, typeof (MemoryPersistenceProvider).AssemblyQualifiedName);
+            string configured = System.Configuration.ConfigurationManager.AppSettings["ECPlugins"];
+            if (String.IsNullOrEmpty (configured))
+                return;
+            foreach (string plugin in configured.Split (new[] { ';' }, StringSplitOptions.RemoveEmptyEntries))
+                {
+                string[] types = plugin.Split ('|');
+                ECPluginRegistry.Register (types[0].Trim (), types[1].Trim ());
+                }
             }
 
         public static MemoryRepository Get (string location, bool create)
