@@ -102,6 +102,16 @@ namespace BackEnd.Tests
             public void Dispose() { Application.Idle -= OnIdle; }
         }
 
+        static IEnumerable<Control> Descendants(Control control)
+        {
+            foreach (Control child in control.Controls)
+            {
+                yield return child;
+                foreach (Control grandChild in Descendants(child))
+                    yield return grandChild;
+            }
+        }
+
         [Fact]
         public void MainFormOpensWithMenusToolbarAndStatusBar()
         {
@@ -160,12 +170,21 @@ namespace BackEnd.Tests
         [Fact]
         public void ClosingWithUnsavedChangesAsksFirst()
         {
+            Definition definition = NewDefinition("Unsaved", Unique("sample"), Unique("target"));
+            using (ExchangeMainControl saver = new ExchangeMainControl(_session))
+            {
+                saver.SelectedDefinition = definition;
+                saver.SaveDefinition();
+            }
             using (MainForm form = new MainForm())
             {
                 form.Show();
                 ExchangeMainControl control = form.Controls.OfType<ExchangeMainControl>().Single();
-                control.SelectedDefinition = NewDefinition("Unsaved", Unique("sample"), Unique("target"));
-                typeof(ExchangeMainControl).GetMethod("SetSessionModifiedFlag", BindingFlags.Instance | BindingFlags.NonPublic).Invoke(control, null);
+                ((DefinitionListControl)typeof(ExchangeMainControl).GetField("definitionList", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(control)).SelectDefinition(definition.Id);
+                // The user changes an exchange option of the definition.
+                CheckBox failOnError = Descendants(control).OfType<ExchangeOptionsControl>().Single().Controls.OfType<CheckBox>().First();
+                failOnError.Checked = true;
+                Assert.True(control.DefinitionModified);
 
                 using (DialogAnswer answer = new DialogAnswer(f => DialogResult.Cancel))
                 {
@@ -173,11 +192,11 @@ namespace BackEnd.Tests
                     Assert.Single(answer.Seen);
                 }
                 Assert.False(form.IsDisposed);
-                Assert.False(DefinitionManager.Instance.Contains("Unsaved"));
+                Assert.False(DefinitionManager.Instance["Unsaved"].Options.FailOnError);
 
                 using (new DialogAnswer(f => DialogResult.Yes))
                     form.Close();
-                Assert.True(DefinitionManager.Instance.Contains("Unsaved"));
+                Assert.True(DefinitionManager.Instance["Unsaved"].Options.FailOnError);
             }
         }
 
