@@ -13,7 +13,8 @@ Friend Module Analysis
         "AVG(IIf(CNMT_RESD > 0, Log(CNMT_RESD), Null)) As y, StDev(IIf(CNMT_RESD > 0, Log(CNMT_RESD), Null)) As sy, " &
         "MIN(IIf(CNMT_RESD > 0, Log(CNMT_RESD), Null)) As ymin, MAX(IIf(CNMT_RESD > 0, Log(CNMT_RESD), Null)) As ymax"
 
-    Private Function SqlText(ByVal pvsValue As String) As String
+    ''' <summary>Doubles single quotes for an Access SQL string literal.</summary>
+    Friend Function SqlText(ByVal pvsValue As String) As String
         Return Replace(pvsValue, "'", "''")
     End Function
 

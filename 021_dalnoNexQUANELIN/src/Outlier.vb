@@ -27,10 +27,6 @@ Friend Class Outlier
     Friend Shared _Required_Columns() As String = {"ItemKey", "CLEA_LOCA", "CLEA_GPBY", "CLEA_CHGP", "CLEA_TTYP", "CNMT_UNIT",
                                                    s_Method, s_SampleSize, s_Mean, s_StdDev, s_Maximum, s_T, s_TCrit, s_TCritMaybe, s_Outlier, "Remark"}
 
-    Private Shared Function SqlText(ByVal pvsValue As String) As String
-        Return Replace(pvsValue, "'", "''")
-    End Function
-
     Private Shared Function KeySQL(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
                                    ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
                                    ByVal pvsType As String, ByVal pvsUnits As String) As String

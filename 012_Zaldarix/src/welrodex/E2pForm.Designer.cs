@@ -17,7 +17,6 @@ namespace Zaldarix.welrodex
 
         private void InitializeComponent()
         {
-            System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(E2pForm));
             this.webBrowser = new System.Windows.Forms.WebBrowser();
             this.serverLabel = new System.Windows.Forms.Label();
             this.versionLabel = new System.Windows.Forms.Label();
@@ -29,22 +28,26 @@ namespace Zaldarix.welrodex
             // 
             // webBrowser
             // 
-            resources.ApplyResources(this.webBrowser, "webBrowser");
+            this.webBrowser.Location = new System.Drawing.Point(0, 0);
+            this.webBrowser.Size = new System.Drawing.Size(620, 440);
             this.webBrowser.Name = "webBrowser";
             // 
             // serverLabel
             // 
-            resources.ApplyResources(this.serverLabel, "serverLabel");
+            this.serverLabel.Location = new System.Drawing.Point(12, 444);
+            this.serverLabel.Size = new System.Drawing.Size(300, 17);
             this.serverLabel.Name = "serverLabel";
             // 
             // versionLabel
             // 
-            resources.ApplyResources(this.versionLabel, "versionLabel");
+            this.versionLabel.Location = new System.Drawing.Point(12, 462);
+            this.versionLabel.Size = new System.Drawing.Size(300, 17);
             this.versionLabel.Name = "versionLabel";
             // 
             // buttonPanel
             // 
-            resources.ApplyResources(this.buttonPanel, "buttonPanel");
+            this.buttonPanel.Location = new System.Drawing.Point(0, 620);
+            this.buttonPanel.Size = new System.Drawing.Size(620, 35);
             this.buttonPanel.Controls.Add(this.okButton);
             this.buttonPanel.Controls.Add(this.cancelButton);
             this.buttonPanel.Dock = System.Windows.Forms.DockStyle.Bottom;
@@ -52,14 +55,18 @@ namespace Zaldarix.welrodex
             // 
             // okButton
             // 
-            resources.ApplyResources(this.okButton, "okButton");
+            this.okButton.Location = new System.Drawing.Point(452, 6);
+            this.okButton.Size = new System.Drawing.Size(75, 23);
+            this.okButton.Text = "Submit";
             this.okButton.DialogResult = System.Windows.Forms.DialogResult.OK;
             this.okButton.Name = "okButton";
             this.okButton.UseVisualStyleBackColor = true;
             // 
             // cancelButton
             // 
-            resources.ApplyResources(this.cancelButton, "cancelButton");
+            this.cancelButton.Location = new System.Drawing.Point(533, 6);
+            this.cancelButton.Size = new System.Drawing.Size(75, 23);
+            this.cancelButton.Text = "Cancel";
             this.cancelButton.DialogResult = System.Windows.Forms.DialogResult.Cancel;
             this.cancelButton.Name = "cancelButton";
             this.cancelButton.UseVisualStyleBackColor = true;
@@ -67,7 +74,8 @@ namespace Zaldarix.welrodex
             // E2pForm
             // 
             this.AcceptButton = this.okButton;
-            resources.ApplyResources(this, "$this");
+            this.ClientSize = new System.Drawing.Size(620, 655);
+            this.Text = "Welrodex Registration";
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.AutoScroll = true;
             this.CancelButton = this.cancelButton;

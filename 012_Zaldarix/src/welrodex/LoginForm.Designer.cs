@@ -17,7 +17,6 @@ namespace Zaldarix.welrodex
 
         private void InitializeComponent()
         {
-            System.ComponentModel.ComponentResourceManager resources = new System.ComponentModel.ComponentResourceManager(typeof(LoginForm));
             this.accountLabel = new System.Windows.Forms.Label();
             this.accountTextBox = new System.Windows.Forms.TextBox();
             this.loginLabel = new System.Windows.Forms.Label();
@@ -32,55 +31,70 @@ namespace Zaldarix.welrodex
             // 
             // accountLabel
             // 
-            resources.ApplyResources(this.accountLabel, "accountLabel");
+            this.accountLabel.Location = new System.Drawing.Point(12, 15);
+            this.accountLabel.Size = new System.Drawing.Size(90, 17);
+            this.accountLabel.Text = "Account:";
             this.accountLabel.Name = "accountLabel";
             // 
             // accountTextBox
             // 
-            resources.ApplyResources(this.accountTextBox, "accountTextBox");
+            this.accountTextBox.Location = new System.Drawing.Point(110, 12);
+            this.accountTextBox.Size = new System.Drawing.Size(220, 20);
             this.accountTextBox.Name = "accountTextBox";
             // 
             // loginLabel
             // 
-            resources.ApplyResources(this.loginLabel, "loginLabel");
+            this.loginLabel.Location = new System.Drawing.Point(12, 45);
+            this.loginLabel.Size = new System.Drawing.Size(90, 17);
+            this.loginLabel.Text = "Login:";
             this.loginLabel.Name = "loginLabel";
             // 
             // loginTextBox
             // 
-            resources.ApplyResources(this.loginTextBox, "loginTextBox");
+            this.loginTextBox.Location = new System.Drawing.Point(110, 42);
+            this.loginTextBox.Size = new System.Drawing.Size(220, 20);
             this.loginTextBox.Name = "loginTextBox";
             // 
             // passwordLabel
             // 
-            resources.ApplyResources(this.passwordLabel, "passwordLabel");
+            this.passwordLabel.Location = new System.Drawing.Point(12, 75);
+            this.passwordLabel.Size = new System.Drawing.Size(90, 17);
+            this.passwordLabel.Text = "Password:";
             this.passwordLabel.Name = "passwordLabel";
             // 
             // passwordTextBox
             // 
-            resources.ApplyResources(this.passwordTextBox, "passwordTextBox");
+            this.passwordTextBox.Location = new System.Drawing.Point(110, 72);
+            this.passwordTextBox.Size = new System.Drawing.Size(220, 20);
             this.passwordTextBox.Name = "passwordTextBox";
             this.passwordTextBox.UseSystemPasswordChar = true;
             // 
             // serverLabel
             // 
-            resources.ApplyResources(this.serverLabel, "serverLabel");
+            this.serverLabel.Location = new System.Drawing.Point(12, 105);
+            this.serverLabel.Size = new System.Drawing.Size(318, 17);
             this.serverLabel.Name = "serverLabel";
             // 
             // versionLabel
             // 
-            resources.ApplyResources(this.versionLabel, "versionLabel");
+            this.versionLabel.Location = new System.Drawing.Point(12, 125);
+            this.versionLabel.Size = new System.Drawing.Size(318, 17);
             this.versionLabel.Name = "versionLabel";
             // 
             // okButton
             // 
-            resources.ApplyResources(this.okButton, "okButton");
+            this.okButton.Location = new System.Drawing.Point(174, 150);
+            this.okButton.Size = new System.Drawing.Size(75, 23);
+            this.okButton.Text = "OK";
             this.okButton.DialogResult = System.Windows.Forms.DialogResult.OK;
             this.okButton.Name = "okButton";
             this.okButton.UseVisualStyleBackColor = true;
             // 
             // cancelButton
             // 
-            resources.ApplyResources(this.cancelButton, "cancelButton");
+            this.cancelButton.Location = new System.Drawing.Point(255, 150);
+            this.cancelButton.Size = new System.Drawing.Size(75, 23);
+            this.cancelButton.Text = "Cancel";
             this.cancelButton.DialogResult = System.Windows.Forms.DialogResult.Cancel;
             this.cancelButton.Name = "cancelButton";
             this.cancelButton.UseVisualStyleBackColor = true;
@@ -88,7 +102,8 @@ namespace Zaldarix.welrodex
             // LoginForm
             // 
             this.AcceptButton = this.okButton;
-            resources.ApplyResources(this, "$this");
+            this.ClientSize = new System.Drawing.Size(342, 185);
+            this.Text = "Welrodex Login";
             this.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font;
             this.CancelButton = this.cancelButton;
             this.Controls.Add(this.accountLabel);

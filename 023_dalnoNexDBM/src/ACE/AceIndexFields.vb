@@ -60,7 +60,7 @@ Namespace ACE
         End Sub
 
         ''' <summary>
-        ''' Always throws, so it cannot be used as a membership test.
+        ''' Whether the index has a field of that name (any case).
         ''' </summary>
         Public ReadOnly Property Exists(pvsFieldName As String) As Boolean Implements IFields.Exists
             Get

@@ -31,7 +31,7 @@ Namespace ACE
         Friend Event Index_Append(pvoIndexes As IIndexes, pvoIndex As IIndex) Implements IIndexes.Index_Append
 
         ''' <summary>
-        ''' Always throws, so indexes cannot be added through this wrapper.
+        ''' Adds the index (made by the table's CreateIndex) to the table.
         ''' </summary>
         Public Sub Append(pvoIndex As IIndex) Implements IIndexes.Append
             Try

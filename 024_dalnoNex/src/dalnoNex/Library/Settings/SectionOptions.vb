@@ -60,8 +60,9 @@ Namespace dalnoNex.Library.Settings
 
         ''' <summary>
         ''' Returns Nothing when either the table or the column has no entry.
+        ''' Setting it adds the table's entry when there is none.
         ''' </summary>
-        Friend ReadOnly Property ColumnSettingValue(ByVal table As String, column As String) As ColumnViewSetting
+        Friend Property ColumnSettingValue(ByVal table As String, column As String) As ColumnViewSetting
             Get
                 Try
                     Dim tbs As TableViewSetting = Nothing
@@ -75,6 +76,14 @@ Namespace dalnoNex.Library.Settings
                     Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.ToString & "." & System.Reflection.MethodBase.GetCurrentMethod().Name & ":" & ex.Message)
                 End Try
             End Get
+            Set(value As ColumnViewSetting)
+                Try
+                    If Not _TableViewSettings.ContainsKey(table) Then _TableViewSettings.Add(table, New TableViewSetting(table))
+                    _TableViewSettings(table)(column) = value
+                Catch ex As Exception
+                    Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod().DeclaringType.ToString & "." & System.Reflection.MethodBase.GetCurrentMethod().Name & ":" & ex.Message)
+                End Try
+            End Set
         End Property
 
         Friend Property ColumnSettingValueByName(ByVal table As String, column As String, setting As String) As String

@@ -48,8 +48,7 @@ Partial Public Class UserSettings
                     bAdd = True
                 End If
 
-                If Not xTableSetting.TableViewSettings.ContainsKey(table) Then xTableSetting.TableViewSettings.Add(table, New TableViewSetting(table))
-                xTableSetting.TableViewSettings(table)(column) = value
+                xTableSetting.ColumnSettingValue(table, column) = value
 
                 ' The new user is added only after the assignment succeeds, so a failed set leaves
                 ' no empty entry.
