@@ -102,16 +102,6 @@ namespace BackEnd.Tests
             public void Dispose() { Application.Idle -= OnIdle; }
         }
 
-        static IEnumerable<Control> Descendants(Control control)
-        {
-            foreach (Control child in control.Controls)
-            {
-                yield return child;
-                foreach (Control grandChild in Descendants(child))
-                    yield return grandChild;
-            }
-        }
-
         [Fact]
         public void MainFormOpensWithMenusToolbarAndStatusBar()
         {
@@ -182,7 +172,7 @@ namespace BackEnd.Tests
                 ExchangeMainControl control = form.Controls.OfType<ExchangeMainControl>().Single();
                 ((DefinitionListControl)typeof(ExchangeMainControl).GetField("definitionList", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(control)).SelectDefinition(definition.Id);
                 // The user changes an exchange option of the definition.
-                CheckBox failOnError = Descendants(control).OfType<ExchangeOptionsControl>().Single().Controls.OfType<CheckBox>().First();
+                CheckBox failOnError = GeoCoordinatesTests.Find<ExchangeOptionsControl>(control).Single().Controls.OfType<CheckBox>().First();
                 failOnError.Checked = true;
                 Assert.True(control.DefinitionModified);
 

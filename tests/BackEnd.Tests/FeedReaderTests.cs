@@ -130,18 +130,6 @@ namespace BackEnd.Tests
             Assert.Equal(NewsUrl, Utilities.GetOutlineUrl(new Outline { BuddiName = "RSS.Unknown", XmlUrl = NewsUrl }));
         }
 
-        static IEnumerable<Control> Descendants(Control parent)
-        {
-            foreach (Control control in parent.Controls)
-            {
-                yield return control;
-                foreach (Control child in Descendants(control))
-                {
-                    yield return child;
-                }
-            }
-        }
-
         static void WaitFor(Func<bool> done)
         {
             DateTime end = DateTime.Now.AddSeconds(30);
@@ -167,7 +155,7 @@ namespace BackEnd.Tests
                 form.Show();
                 reader.Initialize();
 
-                ToolStripSplitButton menu = Descendants(reader).OfType<ToolStrip>().SelectMany(strip => strip.Items.OfType<ToolStripSplitButton>()).Single();
+                ToolStripSplitButton menu = GeoCoordinatesTests.Find<ToolStrip>(reader).SelectMany(strip => strip.Items.OfType<ToolStripSplitButton>()).Single();
                 WaitFor(() => menu.DropDownItems["displaying"].Text.EndsWith("(3/3)"));
                 Assert.Equal("Displaying  (3/3)", menu.DropDownItems["displaying"].Text);
                 Assert.Equal(new object[] { "ED  (1)", "NE  (1)" }, ((ToolStripComboBox)menu.DropDownItems["categoryFilterCombo"]).Items.Cast<object>());
@@ -188,7 +176,7 @@ namespace BackEnd.Tests
                 form.Show();
                 settings.Initialize();
 
-                TreeView tree = Descendants(settings).OfType<TreeView>().Single();
+                TreeView tree = GeoCoordinatesTests.Find<TreeView>(settings).Single();
                 Assert.Equal(new[] { "News", "Tips" }, tree.Nodes.Cast<TreeNode>().Select(node => node.Text));
                 Assert.Equal(new[] { true, false }, tree.Nodes.Cast<TreeNode>().Select(node => node.Checked));
                 CheckedListBox categories = (CheckedListBox)settings.Controls.Find("categoryCheckedListBox", true).Single();

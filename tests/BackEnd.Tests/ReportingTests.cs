@@ -237,11 +237,11 @@ namespace BackEnd.Tests
             Select("REPORT_CATEGORY", root);
             Answer(form => form.GetType().Name == "EditCategoryForm", form =>
             {
-                PropertyGrid grid = FindAll<PropertyGrid>(form).Single();
+                PropertyGrid grid = GeoCoordinatesTests.Find<PropertyGrid>(form).Single();
                 var properties = System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject);
                 properties["CATEGORY_NAME"].SetValue(grid.SelectedObject, "Tanks");
                 properties["DISPLAY_LABEL"].SetValue(grid.SelectedObject, "Tanks");
-                FindAll<Button>(form).Single(b => b.Name == "okButton").PerformClick();
+                GeoCoordinatesTests.Find<Button>(form).Single(b => b.Name == "okButton").PerformClick();
             });
             Assert.True(commands.ExecuteCommand(m_server.Connection, "NewCategory", null));
             IECReportCategory tanks = m_server.Categories.Single(c => c.Name == "Tanks");
@@ -258,8 +258,8 @@ namespace BackEnd.Tests
 
             // Delete it, confirmed in the message box.
             Select("REPORT", moved.Instance.InstanceId);
-            Answer(form => FindAll<Button>(form).Any(b => b.Text.Replace("&", "") == "Yes"),
-                form => FindAll<Button>(form).First(b => b.Text.Replace("&", "") == "Yes").PerformClick());
+            Answer(form => GeoCoordinatesTests.Find<Button>(form).Any(b => b.Text.Replace("&", "") == "Yes"),
+                form => GeoCoordinatesTests.Find<Button>(form).First(b => b.Text.Replace("&", "") == "Yes").PerformClick());
             commands.ExecuteCommand(m_server.Connection, "Delete", null);
             Assert.Empty(m_server.Reports);
             Assert.DoesNotContain("PumpList", File.ReadAllText(ReportFile));
@@ -316,7 +316,7 @@ namespace BackEnd.Tests
                     return;
                 choose.Stop();
                 form.CheckClass("PUMP");
-                FindAll<Button>(form).Single(b => b.Name == "okButton").PerformClick();
+                GeoCoordinatesTests.Find<Button>(form).Single(b => b.Name == "okButton").PerformClick();
             };
             choose.Start();
             instance["ECQUERY_DEFINITION"].StringValue = (string)new EditQuery().EditValue(null, null, null, instance["ECQUERY_DEFINITION"], null);
@@ -402,8 +402,8 @@ namespace BackEnd.Tests
                 if (dialog == null)
                     return;
                 answer.Stop();
-                FindAll<ComboBox>(dialog).First(c => c.Text.Length == 0).Text = fileName;
-                FindAll<Button>(dialog).First(b => b.Text == "Save").PerformClick();
+                GeoCoordinatesTests.Find<ComboBox>(dialog).First(c => c.Text.Length == 0).Text = fileName;
+                GeoCoordinatesTests.Find<Button>(dialog).First(b => b.Text == "Save").PerformClick();
             };
             answer.Start();
         }
@@ -420,7 +420,7 @@ namespace BackEnd.Tests
                 if (form == null)
                     return;
                 fill.Stop();
-                PropertyGrid grid = FindAll<PropertyGrid>(form).Single();
+                PropertyGrid grid = GeoCoordinatesTests.Find<PropertyGrid>(form).Single();
                 var properties = System.ComponentModel.TypeDescriptor.GetProperties(grid.SelectedObject);
                 properties["TEMPLATE_NAME"].SetValue(grid.SelectedObject, "Pumps file");
                 properties["TEMPLATE_LOCATION"].SetValue(grid.SelectedObject, path);
@@ -430,17 +430,6 @@ namespace BackEnd.Tests
             IECReportTemplate template = factory.EditTemplate(null);
             Assert.Equal("Pumps file", template.Name);
             Assert.Equal(path, ((IECCrystalReportTemplate)template).TemplateLocation);
-        }
-
-        private static IEnumerable<T> FindAll<T>(Control parent) where T : Control
-        {
-            foreach (Control child in parent.Controls)
-            {
-                if (child is T)
-                    yield return (T)child;
-                foreach (T found in FindAll<T>(child))
-                    yield return found;
-            }
         }
 
         [Fact]
