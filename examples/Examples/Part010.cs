@@ -63,7 +63,7 @@ namespace Examples
             return 0;
         }
 
-        static IEnumerable<T> Find<T>(Control parent) where T : Control
+        internal static IEnumerable<T> Find<T>(Control parent) where T : Control
         {
             foreach (Control child in parent.Controls)
             {

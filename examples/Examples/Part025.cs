@@ -91,7 +91,6 @@ namespace Examples
             Utilities.SerializeToXML(new SubscribedRSSFeeds { Outlines = new List<Outline> { subscribed } });
         }
 
-        static IEnumerable<Control> Descendants(Control parent) { foreach (Control c in parent.Controls) { yield return c; foreach (Control d in Descendants(c)) yield return d; } }
 
         static void ShowControls(int seconds)
         {
@@ -118,7 +117,7 @@ namespace Examples
             open.Tick += delegate
             {
                 open.Stop();
-                foreach (ToolStripSplitButton menu in Descendants(reader).OfType<ToolStrip>().SelectMany(strip => strip.Items.OfType<ToolStripSplitButton>()))
+                foreach (ToolStripSplitButton menu in Part010.Find<ToolStrip>(reader).SelectMany(strip => strip.Items.OfType<ToolStripSplitButton>()))
                 {
                     foreach (ToolStripItem item in menu.DropDownItems)
                     {
