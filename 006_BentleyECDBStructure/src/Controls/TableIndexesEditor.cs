@@ -5,59 +5,39 @@ namespace Bentley.EC.DBStructure.Controls
 {
     /// <summary>
     /// Editor page for the indexes, or the primary key, of a table: the key list and the selected
-    /// key's properties, saved when the editor is left.
+    /// key's properties.
     /// </summary>
     [CLSCompliant(false)]
-    public class TableIndexesEditor : UserControl, IToolbarProvider
+    public class TableIndexesEditor : NamedObjectsEditor
     {
-        private IndexListControl indexListControl;
-        private IndexPropertiesEditor indexEditor;
+        private IndexListControl indexListControl = new IndexListControl();
+        private IndexPropertiesEditor indexEditor = new IndexPropertiesEditor();
         private IndexCollection _indexes;
-
-        public event ChangeToolbarButtonsStateEventHandler ChangeToolbarButtonsState;
-        public event NamedObjectEventHandler SelectionChanged;
 
         public TableIndexesEditor()
         {
-            indexListControl = new IndexListControl();
-            indexEditor = new IndexPropertiesEditor();
-            SuspendLayout();
-            indexListControl.Dock = DockStyle.Fill;
-            indexListControl.NameEdit = false;
-            indexListControl.SelfDisableOnExternalErrors = true;
-            indexEditor.Dock = DockStyle.Bottom;
-            indexEditor.Height = 220;
-            Controls.Add(indexListControl);
-            Controls.Add(indexEditor);
-            ResumeLayout(false);
-            indexListControl.SelectedItemsUpdated += new EventHandler(OnSelectedItemsUpdated);
-            indexEditor.Leave += new EventHandler(indexEditor_Leave);
+            Build(indexListControl, indexEditor, 220, 0);
         }
 
         public void Edit(IndexCollection indexes, Index index)
         {
             indexListControl.Items = _indexes = indexes;
-            indexListControl.SelectItem(index);
-            UpdateToolbarButtonsState();
+            EditItems(_indexes, index);
         }
 
-        public PageChangedEventArgs PageChangedEventArgs
+        /// <summary>
+        /// A table holds one primary key at most.
+        /// </summary>
+        protected override bool CanAdd
         {
-            get
-            {
-                PageChangedEventArgs e = new PageChangedEventArgs();
-                e.ClickEventHandlers = new EventHandler[] { new EventHandler(addButtonClick), new EventHandler(removeButtonClick) };
-                e.ButtonNames = new string[] { LocalizedStrings.Add, LocalizedStrings.Remove };
-                e.ButtonImageIndexes = new int[] { 0, 1 };
-                return e;
-            }
+            get { return _indexes != null && !(_indexes is PrimaryKeyCollection && _indexes.Count > 0); }
         }
 
-        private void addButtonClick(object sender, EventArgs ea)
+        protected override void AddNew()
         {
-            if (_indexes == null || _indexes.Table == null)
-                return;
             Table table = _indexes.Table;
+            if (table == null)
+                return;
             PrimaryKeyCollection primaryKeys = _indexes as PrimaryKeyCollection;
             Index index = primaryKeys != null ? new PrimaryKey(table, table.Name + "_PK")
                 : new Index(table, table.Name + "_IDX_" + (_indexes.Count + 1));
@@ -70,50 +50,25 @@ namespace Bentley.EC.DBStructure.Controls
                     _indexes.Add(index);
             }
             form.Dispose();
-            UpdateToolbarButtonsState();
         }
 
-        private void removeButtonClick(object sender, EventArgs ea)
+        protected override string RemoveQuestion(NamedObject item)
         {
-            if (_indexes == null)
-                return;
-            foreach (NamedObject temp in indexListControl.SelectedItems)
-            {
-                string question = temp is PrimaryKey ? LocalizedStrings.DoYouReallyWantToRemovePrimaryKey0 : LocalizedStrings.DoYouReallyWantToRemoveIndex0;
-                if (MessageBox.Show(this, string.Format(question, temp.Name), LocalizedStrings.Confirm,
-                    MessageBoxButtons.OKCancel, MessageBoxIcon.Question) == DialogResult.OK)
-                {
-                    indexEditor.Index = null;
-                    _indexes.Remove(temp.Name);
-                }
-            }
-            UpdateToolbarButtonsState();
+            return string.Format(item is PrimaryKey ? LocalizedStrings.DoYouReallyWantToRemovePrimaryKey0
+                : LocalizedStrings.DoYouReallyWantToRemoveIndex0, item.Name);
         }
 
-        private void UpdateToolbarButtonsState()
+        protected override void RemoveItem(string name)
         {
-            // A table holds one primary key at most.
-            bool canAdd = _indexes != null && !(_indexes is PrimaryKeyCollection && _indexes.Count > 0);
-            if (ChangeToolbarButtonsState != null)
-                ChangeToolbarButtonsState(this, new ChangeToolbarButtonsStateEventArgs(
-                    new string[] { LocalizedStrings.Add, LocalizedStrings.Remove },
-                    new bool[] { canAdd, _indexes != null && indexListControl.SelectedItems.Length > 0 }));
+            _indexes.Remove(name);
         }
 
-        private void OnSelectedItemsUpdated(object sender, EventArgs e)
+        protected override void ShowSelected(NamedObject item)
         {
-            if (indexListControl.SelectedItems.Length == 1)
-            {
-                indexEditor.Index = indexListControl.SelectedItems[0] as Index;
-                if (SelectionChanged != null)
-                    SelectionChanged(this, new NamedObjectEventArgs(indexEditor.Index));
-            }
-            else
-                indexEditor.Index = null;
-            UpdateToolbarButtonsState();
+            indexEditor.Index = item as Index;
         }
 
-        private void indexEditor_Leave(object sender, EventArgs e)
+        protected override void SaveSelected()
         {
             if (indexEditor.IsInputValid)
                 indexEditor.SaveModifications();
