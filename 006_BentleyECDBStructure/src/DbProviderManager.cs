@@ -10,7 +10,7 @@ namespace Bentley.EC.DBStructure
     /// connections and connection string builders, and keeps the chosen provider's name in the
     /// connection string as a hint ("Provider Name=...").
     /// </summary>
-    internal class DbProviderManager
+    public class DbProviderManager
     {
         private const string HintKey = "Provider Name";
 
@@ -77,7 +77,7 @@ namespace Bentley.EC.DBStructure
             return builder;
         }
 
-        public IConnectionStringBuilderWrapper WrapConnectionStringBuilder(DbConnectionStringBuilder builder, string providerName)
+        internal IConnectionStringBuilderWrapper WrapConnectionStringBuilder(DbConnectionStringBuilder builder, string providerName)
         {
             if (providerName.Contains("Access"))
                 return new AccessWrapper(builder);

@@ -1,23 +1,19 @@
 using System;
 using System.Collections.Generic;
-using System.Data;
 using System.Data.Common;
-using System.Data.SqlClient;
+using Bentley.EC.DBStructure;
 using Bentley.EC.SchemaMapping.SQLBuilder;
 
 namespace Bentley.EC.SQLAdapter
 {
     /// <summary>
-    /// Runs the statements of the SQL builder ("?" parameters) against one database. The provider is the
-    /// one named by the connection string's "Provider Name" hint (as the connection dialog writes it),
-    /// SqlClient without a hint. A reader holds its connection until it is closed (FreeConnection); a
-    /// statement run meanwhile takes another connection.
+    /// Runs the statements of the SQL builder ("?" parameters) against one database, through the provider
+    /// the connection string names (DbProviderManager, as the connection dialog wrote it). A reader holds
+    /// its connection until it is closed (FreeConnection); a statement run meanwhile takes another connection.
     /// </summary>
     [CLSCompliant(false)]
     public class SQLAdapter : IDisposable
     {
-        private const string ProviderHintKey = "Provider Name";
-
         private readonly DbProviderFactory m_factory;
         private readonly string m_connectionString;
         private readonly Stack<DbConnection> m_freeConnections = new Stack<DbConnection>();
@@ -27,17 +23,9 @@ namespace Bentley.EC.SQLAdapter
 
         public SQLAdapter(string connectionString)
         {
-            DbConnectionStringBuilder builder = new DbConnectionStringBuilder();
-            builder.ConnectionString = connectionString;
-            object providerName;
-            if (builder.TryGetValue(ProviderHintKey, out providerName))
-            {
-                builder.Remove(ProviderHintKey);
-                m_factory = GetFactory(providerName.ToString());
-            }
-            else
-                m_factory = SqlClientFactory.Instance;
-            m_connectionString = builder.ConnectionString;
+            DbProviderManager providers = DbProviderManager.Instance;
+            m_factory = providers.GetProviderFactory(providers.DetermineProviderName(connectionString));
+            m_connectionString = providers.RemoveHint(connectionString);
             // Opened here, so a wrong connection string fails when the adapter is made.
             m_freeConnections.Push(OpenConnection());
         }
@@ -46,14 +34,6 @@ namespace Bentley.EC.SQLAdapter
         public DBOptions DatabaseOptions
         {
             get { return m_options; }
-        }
-
-        private static DbProviderFactory GetFactory(string providerName)
-        {
-            foreach (DataRow row in DbProviderFactories.GetFactoryClasses().Rows)
-                if (providerName == row["Name"] as string || providerName == row["InvariantName"] as string)
-                    return DbProviderFactories.GetFactory(row);
-            return DbProviderFactories.GetFactory(providerName);
         }
 
         private DbConnection OpenConnection()
