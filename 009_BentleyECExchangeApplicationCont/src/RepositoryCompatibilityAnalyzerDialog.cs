@@ -30,8 +30,6 @@ namespace Bentley.ECExchangeApplication.Controls
             ResumeLayout (false);
             }
 
-        internal RepositoryCompatibilityAnalyzerControl AnalyzerControl { get { return analyzerControl; } }
-
         /// <summary>Analyzes the definition; the dialog opens only when the analysis succeeded.</summary>
         public void Analyze (Definition definition)
             {

@@ -26,7 +26,7 @@ namespace Bentley.GeoCoordinates
             m_organizationClass.Add (new ECProperty ("Root", ECObjects.ECObjects.StringType));
             m_coordinateSystemClass = new ECClass ("CoordinateSystem") { DisplayLabel = GeoCoordinateLocalization.GetLocalizedString ("CoordinateSystem") };
             m_ellipsoidClass = new ECClass ("Ellipsoid") { DisplayLabel = GeoCoordinateLocalization.GetLocalizedString ("Ellipsoid") };
-            foreach (string name in new[] { "KeyName", "Description", "Group", "Projection", "Units", "Datum", "Ellipsoid", "EPSG", "OriginLongitude", "OriginLatitude", "FalseEasting", "FalseNorthing" })
+            foreach (string name in new[] { "KeyName", "Description", "Group", "Projection", "Units", "Datum", "Ellipsoid", "EPSG" })
                 m_coordinateSystemClass.Add (new ECProperty (name, ECObjects.ECObjects.StringType));
             foreach (string name in new[] { "Name", "Description", "Source", "EquatorialRadius", "PolarRadius", "Eccentricity", "EPSG" })
                 m_ellipsoidClass.Add (new ECProperty (name, ECObjects.ECObjects.StringType));

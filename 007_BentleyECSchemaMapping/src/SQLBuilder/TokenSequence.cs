@@ -20,7 +20,6 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
         {
         private readonly bool m_open;
         public BracketToken (bool open) { m_open = open; }
-        public bool IsOpen { get { return m_open; } }
         internal override void AppendSql (StringBuilder sql, List<object> parameters) { sql.Append (m_open ? "(" : ")"); }
         }
 
