@@ -30,7 +30,6 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
         public DiffManager DiffManager { get; set; }
         public CommitSequences CommitSequences { get; set; }
         public bool Committing { get; private set; }
-        public int Failed { get; private set; }
 
         internal void Commit ()
             {
@@ -42,7 +41,6 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             catch (Exception e)
                 {
                 listLog.Items.Add (e.Message);
-                Failed++;
                 }
             finally
                 {
@@ -55,10 +53,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             {
             string text = args.Operation + ": " + args.Instance.ClassDefinition.Name + " " + args.Instance.InstanceId;
             if (!String.IsNullOrEmpty (args.Error))
-                {
                 text += " - " + args.Error;
-                Failed++;
-                }
             listLog.Items.Add (text);
             Application.DoEvents ();
             args.Cancel = _cancel;
