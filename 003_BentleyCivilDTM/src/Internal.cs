@@ -1,7 +1,2 @@
-namespace Bentley.Civil.DTM.Internal
-{
-    // The namespace the browsing files import; its callback forwarders stood in the import table (Module1*.cs), which is out of the build.
-    internal static class NamespaceAnchor
-    {
-    }
-}
+// The namespace the browsing files import; its callback forwarders stood in the import table (Module1*.cs), which is out of the build.
+namespace Bentley.Civil.DTM.Internal { }
