@@ -29,8 +29,6 @@ namespace Bentley.ECExchangeApplication.Controls
             set { Text = value; }
             }
 
-        internal ListView ListView { get { return listView; } }
-
         public void Fill (PersistenceServicePolicy pluginPolicy, PersistenceServicePolicy repositoryPolicy, PersistenceServicePolicy connectionPolicy)
             {
             listView.Items.Clear ();
