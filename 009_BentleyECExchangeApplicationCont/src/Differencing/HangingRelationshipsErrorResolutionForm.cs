@@ -7,7 +7,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
     {
     /// <summary>
     /// Lists the chosen relationships whose related instances are neither chosen nor in the target,
-    /// and asks whether to keep the selection, deselect those relationships, or add what they need.
+    /// and asks whether to keep the selection, deselect those relationships, or ignore the errors (commit all).
     /// </summary>
     internal class HangingRelationshipsErrorResolutionForm : Form
         {
@@ -22,7 +22,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             listRelationships.SetBounds (12, 50, 400, 150);
             comboBox = new ComboBox { DropDownStyle = ComboBoxStyle.DropDownList };
             comboBox.SetBounds (12, 208, 238, 21);
-            comboBox.Items.AddRange (new object[] { LocalizedStrings.AcceptSelection, "Deselect relationships", LocalizedStrings.DeclineSelection });
+            comboBox.Items.AddRange (new object[] { LocalizedStrings.AcceptSelection, "Deselect relationships", "Ignore errors" });
             comboBox.SelectedIndex = 0;
             Button ok = new Button { Text = "OK", DialogResult = DialogResult.OK };
             ok.SetBounds (256, 206, 75, 25);
