@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
+using System.Linq;
 using System.Runtime.Serialization;
 using System.Text;
 using Bentley.EC.DBStructure;
@@ -335,7 +336,7 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
                 {
                 ListOfColumns keys = new ListOfColumns (idColumns.FindAll (c => c.TableName == table));
                 if (null != relationshipMap)
-                    AddDistinct (keys, relationshipMap.SourceKey.Concat (relationshipMap.TargetKey).FindAll (c => c.TableName == table));
+                    AddDistinct (keys, relationshipMap.SourceKey.Concat (relationshipMap.TargetKey).Where (c => c.TableName == table));
                 ListOfColumns values = new ListOfColumns ();
                 foreach (ECPropertyMap propertyMap in SortedPropertyMaps (classMap))
                     if (propertyMap.State == States.Active && !propertyMap.IsReadOnly)
@@ -473,15 +474,5 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
             }
 
         #endregion
-        }
-
-    internal static class ListOfColumnsExtensions
-        {
-        public static List<TableColumn> Concat (this ListOfColumns first, ListOfColumns second)
-            {
-            List<TableColumn> all = new List<TableColumn> (first);
-            all.AddRange (second);
-            return all;
-            }
         }
     }
