@@ -300,9 +300,15 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
             string op = RelationalOperatorToken.ToSql (constant.ComparisonOperation);
             if (constant.ComparisonOperation == ValueComparisonOperation.IS_NULL || constant.ComparisonOperation == ValueComparisonOperation.IS_NOT_NULL)
                 return constant.FullName + " " + op;
-            parameters.Add (constant.Value);
-            bool list = constant.ComparisonOperation == ValueComparisonOperation.ANY_OF || constant.ComparisonOperation == ValueComparisonOperation.NONE_OF;
-            return constant.FullName + " " + op + (list ? " (?)" : " ?");
+            if (constant.ComparisonOperation != ValueComparisonOperation.ANY_OF && constant.ComparisonOperation != ValueComparisonOperation.NONE_OF)
+                {
+                parameters.Add (constant.Value);
+                return constant.FullName + " " + op + " ?";
+                }
+            // A list constant holds its values separated by commas (as InstanceReclassifier reads it): one parameter each.
+            string[] values = constant.Value.Split (',');
+            parameters.AddRange (values);
+            return constant.FullName + " " + op + " (" + string.Join (", ", values.Select (v => "?").ToArray ()) + ")";
             }
 
         #endregion
