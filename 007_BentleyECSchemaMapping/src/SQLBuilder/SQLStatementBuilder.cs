@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Globalization;
+using System.Linq;
 using System.Runtime.Serialization;
 using System.Text;
 using Bentley.EC.DBStructure;
@@ -299,9 +300,15 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
             string op = RelationalOperatorToken.ToSql (constant.ComparisonOperation);
             if (constant.ComparisonOperation == ValueComparisonOperation.IS_NULL || constant.ComparisonOperation == ValueComparisonOperation.IS_NOT_NULL)
                 return constant.FullName + " " + op;
-            parameters.Add (constant.Value);
-            bool list = constant.ComparisonOperation == ValueComparisonOperation.ANY_OF || constant.ComparisonOperation == ValueComparisonOperation.NONE_OF;
-            return constant.FullName + " " + op + (list ? " (?)" : " ?");
+            if (constant.ComparisonOperation != ValueComparisonOperation.ANY_OF && constant.ComparisonOperation != ValueComparisonOperation.NONE_OF)
+                {
+                parameters.Add (constant.Value);
+                return constant.FullName + " " + op + " ?";
+                }
+            // A list constant holds its values separated by commas (as InstanceReclassifier reads it): one parameter each.
+            string[] values = constant.Value.Split (',');
+            parameters.AddRange (values);
+            return constant.FullName + " " + op + " (" + string.Join (", ", values.Select (v => "?").ToArray ()) + ")";
             }
 
         #endregion
@@ -335,7 +342,7 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
                 {
                 ListOfColumns keys = new ListOfColumns (idColumns.FindAll (c => c.TableName == table));
                 if (null != relationshipMap)
-                    AddDistinct (keys, relationshipMap.SourceKey.Concat (relationshipMap.TargetKey).FindAll (c => c.TableName == table));
+                    AddDistinct (keys, relationshipMap.SourceKey.Concat (relationshipMap.TargetKey).Where (c => c.TableName == table));
                 ListOfColumns values = new ListOfColumns ();
                 foreach (ECPropertyMap propertyMap in SortedPropertyMaps (classMap))
                     if (propertyMap.State == States.Active && !propertyMap.IsReadOnly)
@@ -473,15 +480,5 @@ namespace Bentley.EC.SchemaMapping.SQLBuilder
             }
 
         #endregion
-        }
-
-    internal static class ListOfColumnsExtensions
-        {
-        public static List<TableColumn> Concat (this ListOfColumns first, ListOfColumns second)
-            {
-            List<TableColumn> all = new List<TableColumn> (first);
-            all.AddRange (second);
-            return all;
-            }
         }
     }
