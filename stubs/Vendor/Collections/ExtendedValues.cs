@@ -86,5 +86,3 @@ namespace Bentley.Collections
         }
     }
 }
-
-namespace Bentley.Collections.Generic { internal static class ReportingNamespaceMarker { } }

@@ -375,11 +375,6 @@ namespace Bentley.ECSystem.Operations
     }
 }
 
-namespace Bentley.ECSystem.Tasks { internal static class ReportingNamespaceMarker { } }
-namespace Bentley.ECSystem.Logging { internal static class ReportingNamespaceMarker { } }
-namespace Bentley.ECSystem.Query { internal static class ReportingNamespaceMarker { } }
-namespace Bentley.ECSystem.Persistence { internal static class ReportingNamespaceMarker { } }
-
 namespace Bentley.ECSystem.Logging
 {
     /// <summary>Hands out loggers that write to the trace listeners.</summary>

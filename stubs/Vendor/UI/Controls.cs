@@ -130,11 +130,6 @@ namespace Bentley.EC.Controls
         }
     }
 
-namespace Bentley.EC.Controls.Diff
-    {
-    internal static class NsMarker { }
-    }
-
 namespace Bentley.ECObjects.UI
     {
     public partial class ECPropertyPane

@@ -70,10 +70,8 @@ namespace Bentley.ECObjects.Schema
     /// <summary>The cardinalities an end may have.</summary>
     public sealed class RelationshipCardinality : IECRelationshipCardinality
     {
-        public static readonly RelationshipCardinality ZeroOne = new RelationshipCardinality(0, 1);
         public static readonly RelationshipCardinality ZeroMany = new RelationshipCardinality(0, int.MaxValue);
         public static readonly RelationshipCardinality OneOne = new RelationshipCardinality(1, 1);
-        public static readonly RelationshipCardinality OneMany = new RelationshipCardinality(1, int.MaxValue);
 
         private RelationshipCardinality(int lowerLimit, int upperLimit)
         {

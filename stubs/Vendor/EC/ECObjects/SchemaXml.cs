@@ -5,6 +5,7 @@ using System;
 using System.Collections.Generic;
 using System.Globalization;
 using System.IO;
+using System.Linq;
 using System.Xml;
 using Bentley.ECObjects.Schema;
 
@@ -82,7 +83,7 @@ namespace Bentley.ECObjects.XML
                 int.Parse(version[1], CultureInfo.InvariantCulture), Optional(root, "nameSpacePrefix"));
             schema.DisplayLabel = Optional(root, "displayLabel");
             List<XmlElement> relationships = new List<XmlElement>();
-            foreach (XmlElement element in root.ChildNodes.Elements())
+            foreach (XmlElement element in root.ChildNodes.OfType<XmlElement>())
             {
                 ECClass ecClass;
                 if (element.Name == "ECRelationshipClass")
@@ -124,16 +125,6 @@ namespace Bentley.ECObjects.XML
         private static string Optional(XmlElement element, string name)
         {
             return element.HasAttribute(name) ? element.GetAttribute(name) : null;
-        }
-    }
-
-    internal static class XmlNodeListExtensions
-    {
-        public static IEnumerable<XmlElement> Elements(this XmlNodeList nodes)
-        {
-            foreach (XmlNode node in nodes)
-                if (node is XmlElement)
-                    yield return (XmlElement)node;
         }
     }
 

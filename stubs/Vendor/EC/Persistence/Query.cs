@@ -6,6 +6,7 @@ using System;
 using System.Collections;
 using System.Collections.Generic;
 using System.Globalization;
+using System.Linq;
 using System.Xml;
 using Bentley.Collections;
 using Bentley.ECObjects.Instance;
@@ -489,15 +490,6 @@ namespace Bentley.EC.Persistence.Query
             IECClass ecClass = schema == null ? null : schema.GetClass(className);
             ecClasses = ecClass == null ? new IECClass[0] : new[] { ecClass };
             return true;
-        }
-    }
-    internal static class XmlNodeListOfType
-    {
-        public static IEnumerable<T> OfType<T>(this XmlNodeList nodes) where T : XmlNode
-        {
-            foreach (XmlNode node in nodes)
-                if (node is T)
-                    yield return (T)node;
         }
     }
 }

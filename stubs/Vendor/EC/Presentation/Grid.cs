@@ -165,7 +165,6 @@ namespace Bentley.EC.Presentation.Controller
             return observer;
         }
 
-        internal ECGridControl GridControl { get { return m_grid; } }
         internal DataTable Table { get { return m_table; } }
 
         public override void ReloadModel()
