@@ -32,10 +32,10 @@ namespace Bentley.ECObjects.Instance
 
     public static class ECClassInstanceExtensions
         {
-        /// <summary>The class's properties (the stand-in's classes have no base classes to include).</summary>
+        /// <summary>The class's properties, with those of its base classes when asked.</summary>
         public static IEnumerator<IECProperty> GetEnumerator (this IECClass ecClass, bool includeBaseClasses)
             {
-            return ecClass.GetEnumerator ();
+            return includeBaseClasses ? ecClass.AllProperties ().GetEnumerator () : ecClass.GetEnumerator ();
             }
 
         public static IECInstance CreateInstance (this IECClass ecClass, int capacity)
