@@ -5,11 +5,6 @@ namespace Bentley.Exceptions
 {
     public static class ThrowingPolicy
     {
-        public static Exception Apply(Exception exception)
-        {
-            return exception;
-        }
-
         public static T Apply<T>(T exception) where T : Exception
         {
             return exception;
