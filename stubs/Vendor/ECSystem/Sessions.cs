@@ -91,11 +91,9 @@ namespace Bentley.ECSystem
         public PageableContainer(object owner, int count, int pageSize, IPageableContainerDataSupplier<T> supplier)
         {
             m_items = supplier == null ? new List<T>() : new List<T>(supplier.Items);
-            PageSize = pageSize;
         }
 
         public int Count { get { return m_items.Count; } }
-        public int PageSize { get; private set; }
         public IEnumerable<T> ElementsInAllPages { get { return m_items; } }
         public T this[int index] { get { return m_items[index]; } }
 
@@ -184,7 +182,6 @@ namespace Bentley.ECSystem.Repository
             Session = session;
             RepositoryIdentifier = repositoryIdentifier;
             ConnectionInfo = connectionInfo;
-            ConnectionId = connectionId;
         }
 
         private readonly NamedValues m_extendedData = new NamedValues();
@@ -195,7 +192,6 @@ namespace Bentley.ECSystem.Repository
         public NamedValues ExtendedData { get { return m_extendedData; } }
         IReadAndRemoveNamedValues<object> IExtendable.ExtendedData { get { return m_extendedData; } }
         public IAddAndSetNamedValues<object> ExtendedDataValueSetter { get { return m_extendedData; } }
-        public string ConnectionId { get; private set; }
     }
 
     public class RepositoryConnectionAccessor : NamedValueAccessor<RepositoryConnectionAccessor, RepositoryConnection>
