@@ -29,10 +29,19 @@ namespace Bentley.Collections
         IReadAndRemoveNamedValues<object> ExtendedData { get; }
     }
 
-    /// <summary>Named values; the static accessors hand out a view that creates the dictionary only when written.</summary>
-    public class OptimizedDictionary<T> : Dictionary<string, T>, IReadAndRemoveNamedValues<T>
+    /// <summary>
+    /// Named values; a missing name reads as the default. The static accessors hand out a view that
+    /// creates the dictionary only when written.
+    /// </summary>
+    public class OptimizedDictionary<T> : Dictionary<string, T>, IReadAndRemoveNamedValues<T>, IAddAndSetNamedValues<T>
     {
         private static readonly OptimizedDictionary<T> s_empty = new OptimizedDictionary<T>();
+
+        public new T this[string name]
+        {
+            get { T value; TryGetValue(name, out value); return value; }
+            set { base[name] = value; }
+        }
 
         ICollection<string> IReadAndRemoveNamedValues<T>.Keys
         {
@@ -51,31 +60,11 @@ namespace Bentley.Collections
             return false;
         }
 
-        private sealed class Setter : IAddAndSetNamedValues<T>
-        {
-            private readonly OptimizedDictionary<T> m_values;
-
-            public Setter(OptimizedDictionary<T> values)
-            {
-                m_values = values;
-            }
-
-            public T this[string name]
-            {
-                set { m_values[name] = value; }
-            }
-
-            public void Add(string name, T value)
-            {
-                m_values.Add(name, value);
-            }
-        }
-
         public static IAddAndSetNamedValues<T> GetToAddAndSetNamedValues(ref OptimizedDictionary<T> values)
         {
             if (values == null)
                 values = new OptimizedDictionary<T>();
-            return new Setter(values);
+            return values;
         }
 
         /// <summary>The values to read; an empty, shared view while none was written.</summary>

@@ -184,12 +184,12 @@ namespace Bentley.ECSystem.Repository
             ConnectionInfo = connectionInfo;
         }
 
-        private readonly NamedValues m_extendedData = new NamedValues();
+        private readonly OptimizedDictionary<object> m_extendedData = new OptimizedDictionary<object>();
 
         public ECSession Session { get; private set; }
         public RepositoryIdentifier RepositoryIdentifier { get; private set; }
         public ConnectionInfo ConnectionInfo { get; private set; }
-        public NamedValues ExtendedData { get { return m_extendedData; } }
+        public OptimizedDictionary<object> ExtendedData { get { return m_extendedData; } }
         IReadAndRemoveNamedValues<object> IExtendable.ExtendedData { get { return m_extendedData; } }
         public IAddAndSetNamedValues<object> ExtendedDataValueSetter { get { return m_extendedData; } }
     }

@@ -23,7 +23,7 @@ namespace Bentley.EC.AbstractUI
     /// <summary>An item shown to the user (a tree node), with its key and the objects kept beside it.</summary>
     public class AUIDisplayItem
     {
-        private readonly NamedValues m_extendedData = new NamedValues();
+        private readonly OptimizedDictionary<object> m_extendedData = new OptimizedDictionary<object>();
 
         public AUIDisplayItem(ECTypedKey key)
         {
@@ -32,7 +32,7 @@ namespace Bentley.EC.AbstractUI
 
         public ECTypedKey Key { get; private set; }
         public string Label { get; set; }
-        public NamedValues ExtendedData { get { return m_extendedData; } }
+        public OptimizedDictionary<object> ExtendedData { get { return m_extendedData; } }
         public IAddAndSetNamedValues<object> ExtendedDataValueSetter { get { return m_extendedData; } }
     }
 
