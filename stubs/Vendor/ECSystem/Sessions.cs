@@ -91,11 +91,9 @@ namespace Bentley.ECSystem
         public PageableContainer(object owner, int count, int pageSize, IPageableContainerDataSupplier<T> supplier)
         {
             m_items = supplier == null ? new List<T>() : new List<T>(supplier.Items);
-            PageSize = pageSize;
         }
 
         public int Count { get { return m_items.Count; } }
-        public int PageSize { get; private set; }
         public IEnumerable<T> ElementsInAllPages { get { return m_items; } }
         public T this[int index] { get { return m_items[index]; } }
 
@@ -184,18 +182,16 @@ namespace Bentley.ECSystem.Repository
             Session = session;
             RepositoryIdentifier = repositoryIdentifier;
             ConnectionInfo = connectionInfo;
-            ConnectionId = connectionId;
         }
 
-        private readonly NamedValues m_extendedData = new NamedValues();
+        private readonly OptimizedDictionary<object> m_extendedData = new OptimizedDictionary<object>();
 
         public ECSession Session { get; private set; }
         public RepositoryIdentifier RepositoryIdentifier { get; private set; }
         public ConnectionInfo ConnectionInfo { get; private set; }
-        public NamedValues ExtendedData { get { return m_extendedData; } }
+        public OptimizedDictionary<object> ExtendedData { get { return m_extendedData; } }
         IReadAndRemoveNamedValues<object> IExtendable.ExtendedData { get { return m_extendedData; } }
         public IAddAndSetNamedValues<object> ExtendedDataValueSetter { get { return m_extendedData; } }
-        public string ConnectionId { get; private set; }
     }
 
     public class RepositoryConnectionAccessor : NamedValueAccessor<RepositoryConnectionAccessor, RepositoryConnection>
@@ -374,11 +370,6 @@ namespace Bentley.ECSystem.Operations
     {
     }
 }
-
-namespace Bentley.ECSystem.Tasks { internal static class ReportingNamespaceMarker { } }
-namespace Bentley.ECSystem.Logging { internal static class ReportingNamespaceMarker { } }
-namespace Bentley.ECSystem.Query { internal static class ReportingNamespaceMarker { } }
-namespace Bentley.ECSystem.Persistence { internal static class ReportingNamespaceMarker { } }
 
 namespace Bentley.ECSystem.Logging
 {
