@@ -20,9 +20,6 @@ namespace Bentley.Connect.Advisor.ApiFactory
         private bool m_initialized;
         private bool m_dialogOpen;
 
-        public string LastSearch { get; private set; }
-        public string ConnectedProjectGuid { get; private set; }
-
         public int BeginInitialize()
         {
             m_initializing = true;
@@ -42,7 +39,6 @@ namespace Bentley.Connect.Advisor.ApiFactory
         {
             if (!m_initialized)
                 return (int)ECAApiReturnCodes.UnspecifiedError;
-            LastSearch = searchString;
             m_dialogOpen = true;
             return (int)ECAApiReturnCodes.Success;
         }
@@ -93,7 +89,6 @@ namespace Bentley.Connect.Advisor.ApiFactory
             Guid parsed;
             if (!Guid.TryParse(projectGuid, out parsed))
                 return (int)ECAApiReturnCodes.UnspecifiedError;
-            ConnectedProjectGuid = projectGuid;
             return (int)ECAApiReturnCodes.Success;
         }
 

@@ -63,7 +63,6 @@ namespace CrystalDecisions.CrystalReports.Engine
         private Database m_database = new Database();
 
         public Database Database { get { return m_database; } }
-        public string FileName { get; private set; }
         public DataSet DataSource { get; private set; }
 
         /// <summary>Reads the report file's tables and fields.</summary>
@@ -82,7 +81,6 @@ namespace CrystalDecisions.CrystalReports.Engine
                     table.Fields.Add(new FieldDefinition(field.GetAttribute("name")));
                 m_database.Tables.Add(table);
             }
-            FileName = fileName;
         }
 
         public void SetDataSource(DataSet dataSet)
@@ -178,12 +176,6 @@ namespace CrystalDecisions.Windows.Forms
         public bool ShowGotoPageButton { get; set; }
         public bool ShowPrintButton { get; set; }
         public bool ShowExportButton { get; set; }
-
-        /// <summary>Raises ReportRefresh, as the viewer's refresh button does.</summary>
-        public void RefreshReport()
-        {
-            OnReportRefresh();
-        }
 
         private void OnReportRefresh()
         {

@@ -12,9 +12,9 @@ namespace Microsoft.Office.Interop.Access.Dao
 {
     public enum RecordsetTypeEnum { dbOpenTable = 1, dbOpenDynaset = 2, dbOpenSnapshot = 4, dbOpenForwardOnly = 8, dbOpenDynamic = 16 }
 
-    public enum RecordsetOptionEnum { dbDenyWrite = 1, dbDenyRead = 2, dbReadOnly = 4, dbAppendOnly = 8, dbInconsistent = 16, dbConsistent = 32, dbSQLPassThrough = 64, dbFailOnError = 128, dbForwardOnly = 256, dbSeeChanges = 512, dbRunAsync = 1024, dbExecDirect = 2048 }
+    public enum RecordsetOptionEnum { dbSeeChanges = 512 }
 
-    public enum UpdateCriteriaEnum { dbUpdateBatch = 4, dbUpdateRegular = 1, dbUpdateCurrentRecord = 2 }
+    public enum UpdateCriteriaEnum { dbUpdateRegular = 1 }
 
     /// <summary>A project database: a SQLite file.</summary>
     public class Database : IDisposable
@@ -46,14 +46,12 @@ namespace Microsoft.Office.Interop.Access.Dao
 
         public string Connect { get; set; } = "";
 
-        public int RecordsAffected { get; private set; }
-
         internal SqliteConnection Connection { get { return _connection; } }
 
         public void Execute(string Query, object Options = null)
         {
             using (SqliteCommand cmd = Command(JetSql.ToSqlite(Query, this)))
-                RecordsAffected = cmd.ExecuteNonQuery();
+                cmd.ExecuteNonQuery();
         }
 
         public Recordset OpenRecordset(string Name, object Type = null, object Options = null, object LockEdit = null)

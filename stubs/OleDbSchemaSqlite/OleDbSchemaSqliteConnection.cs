@@ -64,11 +64,9 @@ namespace OleDbSchemaSqlite
             string[] restrictionColumns;
             switch (collectionName)
             {
-                case "Tables": table = Tables(false); restrictionColumns = new[] { "TABLE_CATALOG", "TABLE_SCHEMA", "TABLE_NAME", "TABLE_TYPE" }; break;
-                case "Views": table = Tables(true); restrictionColumns = new[] { "TABLE_CATALOG", "TABLE_SCHEMA", "TABLE_NAME" }; break;
+                case "Tables": table = Tables(); restrictionColumns = new[] { "TABLE_CATALOG", "TABLE_SCHEMA", "TABLE_NAME", "TABLE_TYPE" }; break;
                 case "Columns": table = Columns(); restrictionColumns = new[] { "TABLE_CATALOG", "TABLE_SCHEMA", "TABLE_NAME", "COLUMN_NAME" }; break;
                 case "Indexes": table = Indexes(); restrictionColumns = new[] { "TABLE_CATALOG", "TABLE_SCHEMA", "INDEX_NAME", "TYPE", "TABLE_NAME" }; break;
-                case "PrimaryKeys": table = PrimaryKeys(); restrictionColumns = new[] { "TABLE_CATALOG", "TABLE_SCHEMA", "TABLE_NAME" }; break;
                 case "ForeignKeys": table = ForeignKeys(); restrictionColumns = new[] { "PK_TABLE_CATALOG", "PK_TABLE_SCHEMA", "PK_TABLE_NAME", "FK_TABLE_CATALOG", "FK_TABLE_SCHEMA", "FK_TABLE_NAME" }; break;
                 default: return _inner.GetSchema(collectionName, restrictionValues);
             }
@@ -129,15 +127,12 @@ namespace OleDbSchemaSqlite
             return names;
         }
 
-        private DataTable Tables(bool viewsOnly)
+        private DataTable Tables()
         {
-            DataTable table = NewTable(viewsOnly ? "Views" : "Tables", "TABLE_CATALOG", typeof(string), "TABLE_SCHEMA", typeof(string),
+            DataTable table = NewTable("Tables", "TABLE_CATALOG", typeof(string), "TABLE_SCHEMA", typeof(string),
                 "TABLE_NAME", typeof(string), "TABLE_TYPE", typeof(string), "DESCRIPTION", typeof(string));
-            if (!viewsOnly)
-            {
-                foreach (string name in TableNames("table"))
-                    table.Rows.Add(null, null, name, "TABLE", null);
-            }
+            foreach (string name in TableNames("table"))
+                table.Rows.Add(null, null, name, "TABLE", null);
             foreach (string name in TableNames("view"))
                 table.Rows.Add(null, null, name, "VIEW", null);
             return table;
@@ -231,19 +226,6 @@ namespace OleDbSchemaSqlite
                     foreach (object[] column in Query("pragma index_info(" + Quote(indexName) + ")"))
                         table.Rows.Add(null, null, name, indexName, 1, false, Convert.ToInt64(index[2]) != 0, column[2], Convert.ToInt64(column[0]) + 1);
                 }
-            }
-            return table;
-        }
-
-        private DataTable PrimaryKeys()
-        {
-            DataTable table = NewTable("PrimaryKeys", "TABLE_CATALOG", typeof(string), "TABLE_SCHEMA", typeof(string), "TABLE_NAME", typeof(string),
-                "COLUMN_NAME", typeof(string), "ORDINAL", typeof(long), "PK_NAME", typeof(string));
-            foreach (string name in TableNames("table"))
-            {
-                List<string> pk = PrimaryKeyColumns(name);
-                for (int i = 0; i < pk.Count; i++)
-                    table.Rows.Add(null, null, name, pk[i], i + 1, "PK_" + name);
             }
             return table;
         }

@@ -1,5 +1,5 @@
 // Stand-in ADO.NET provider for job 6b: opens a real SQLite file through Mono.Data.Sqlite and answers
-// the schema collections (Tables, Columns, Indexes, PrimaryKeys, ForeignKeys, Views) in the OLE DB
+// the schema collections it asks for (Tables, Columns, Indexes, ForeignKeys) in the OLE DB
 // shape that DBSchemaProvider's generic path reads, from SQLite's own catalog. Registered by name in
 // the <system.data><DbProviderFactories> section of the program's app.config.
 using System.Data.Common;
@@ -19,16 +19,6 @@ namespace OleDbSchemaSqlite
         public override DbConnectionStringBuilder CreateConnectionStringBuilder()
         {
             return new SqliteConnectionStringBuilder();
-        }
-
-        public override DbCommand CreateCommand()
-        {
-            return new SqliteCommand();
-        }
-
-        public override DbParameter CreateParameter()
-        {
-            return new SqliteParameter();
         }
     }
 }

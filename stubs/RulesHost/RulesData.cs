@@ -5,7 +5,6 @@
 using System;
 using System.Collections.Generic;
 using Microsoft.Office.Interop.Access.Dao;
-using Mono.Data.Sqlite;
 
 namespace RulesHost
 {
@@ -57,35 +56,21 @@ namespace RulesHost
         }
 
         /// <summary>
-        /// Reads one field of the library table's row whose key (its first column) is the given value.
+        /// Reads one field of the library table's row whose key (its first column) is the given value;
+        /// the library is a DAO database like the project.
         /// Returns False when found, True when the table, row or field is missing.
         /// </summary>
         public bool LibraryTableDataGetFnB(string table, string key, string field, ref string value)
         {
             try
             {
-                using (SqliteConnection c = new SqliteConnection("Data Source=" + BelleliaConfig.LibraryFile))
+                using (Database library = new Database(BelleliaConfig.LibraryFile))
                 {
-                    c.Open();
-                    string keyColumn;
-                    using (SqliteCommand cmd = c.CreateCommand())
-                    {
-                        cmd.CommandText = "PRAGMA table_info([" + table + "])";
-                        using (SqliteDataReader r = cmd.ExecuteReader())
-                        {
-                            if (!r.Read()) return true;
-                            keyColumn = r.GetString(1);
-                        }
-                    }
-                    using (SqliteCommand cmd = c.CreateCommand())
-                    {
-                        cmd.CommandText = "SELECT [" + field + "] FROM [" + table + "] WHERE [" + keyColumn + "] = ?";
-                        cmd.Parameters.Add(new SqliteParameter { Value = key });
-                        object found = cmd.ExecuteScalar();
-                        if (found == null) return true;
-                        value = Convert.ToString(found);
-                        return false;
-                    }
+                    Recordset rows = library.OpenRecordset(table);
+                    rows.FindFirst("[" + rows.Fields[0].Name + "] = '" + key.Replace("'", "''") + "'");
+                    if (rows.NoMatch) return true;
+                    value = Convert.ToString(rows.Fields[field].Value);
+                    return false;
                 }
             }
             catch (Exception) { return true; }

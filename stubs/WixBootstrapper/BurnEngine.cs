@@ -34,7 +34,6 @@ namespace WixInstallBA.Burn
 
         public Dictionary<string, string> StringVariables { get; } = new Dictionary<string, string>();
         public List<string> LogLines { get; } = new List<string>();
-        public LaunchAction PlannedAction { get; private set; }
         public IBootstrapperApplication Application { get; private set; }
 
         /// <summary>Creates the bootstrapper application for the command and starts it.</summary>
@@ -92,7 +91,7 @@ namespace WixInstallBA.Burn
             StringVariables[wzVariable] = Marshal.PtrToStringUni(wzValue);
         }
 
-        public void Plan(LaunchAction action) { PlannedAction = action; }
+        public void Plan(LaunchAction action) { }
         public void Apply(IntPtr hwndParent) { Apply(); }
         public void Quit(int dwExitCode) { }
 
