@@ -1,8 +1,6 @@
 ' Stand-in for the desktop client's API (Bentley.Connect.Client.API.V1): no desktop client runs
 ' here, so no user signs in or out (the registered listeners are never called) and the project
 ' chooser returns no project.
-Imports System.Collections.Generic
-
 Namespace Bentley.Connect.Client.API.V1.Interface
     Public Interface IConnectClientEvents
         Sub UserLoggedInEvent()
@@ -18,10 +16,7 @@ Namespace Bentley.Connect.Client.API.V1
 
     Public Class ConnectClientAPI
 
-        Private Shared ReadOnly _Listeners As New List(Of [Interface].IConnectClientEvents)
-
         Public Sub AddClientEventListener(ByVal listener As [Interface].IConnectClientEvents)
-            _Listeners.Add(listener)
         End Sub
 
         ''' <summary>No user is signed in, so no project can be chosen: returns Nothing.</summary>
