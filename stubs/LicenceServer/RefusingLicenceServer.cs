@@ -26,25 +26,23 @@ namespace LicenceServer
         readonly List<string> requests = new List<string>();
         Thread thread;
 
-        /// <summary>The address to hand to Welrodex.setLicenseServer, e.g. http://127.0.0.1:PORT.</summary>
-        public string Url { get; private set; }
-
         /// <summary>The path and query of each request received, in order.</summary>
         public IList<string> Requests { get { lock (requests) return requests.ToArray(); } }
 
-        /// <summary>Starts listening on a free port of 127.0.0.1 and returns the server's address.</summary>
+        /// <summary>Starts listening on a free port of 127.0.0.1 and returns the server's address (to hand to
+        /// Welrodex.setLicenseServer, e.g. http://127.0.0.1:PORT).</summary>
         public string Start()
         {
             TcpListener probe = new TcpListener(IPAddress.Loopback, 0);
             probe.Start();
             int port = ((IPEndPoint)probe.LocalEndpoint).Port;
             probe.Stop();
-            Url = "http://127.0.0.1:" + port;
-            listener.Prefixes.Add(Url + "/");
+            string url = "http://127.0.0.1:" + port;
+            listener.Prefixes.Add(url + "/");
             listener.Start();
             thread = new Thread(Serve) { IsBackground = true };
             thread.Start();
-            return Url;
+            return url;
         }
 
         void Serve()

@@ -85,8 +85,6 @@ namespace RulesHost
     /// <summary>The host's grid of the open table; the plug-in only asks it to refresh.</summary>
     public class GridData
     {
-        public int Refreshes { get; private set; }
-
-        public void ForceRefresh() { Refreshes++; }
+        public void ForceRefresh() { }
     }
 }
