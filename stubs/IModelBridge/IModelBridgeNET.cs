@@ -1,7 +1,7 @@
 // Stand-in for the iModel bridge library (IModelBridgeNET) that 026's dialog calls: no sign-in
 // service and no iModel engine here, so the cloud calls answer "not signed in"; a local iModel file
-// can be connected, a coordinate system from a small fixed list set, and the data file (CSV) and the
-// import script for the geotechnical project written from what was chosen.
+// can be connected, a coordinate system of the Vendor stand-in's system library set, and the data
+// file (CSV) and the import script for the geotechnical project written from what was chosen.
 // The library is used both as a namespace (`using IModelBridgeNET;`) and as a class
 // (`IModelBridgeNET.Initialize()` from namespace Bentley.Geotechnical.IModelBridge), so the class
 // stands in Bentley.Geotechnical, where that lookup finds it before the namespace.
@@ -27,7 +27,6 @@ namespace Bentley.Geotechnical
     {
         const string NotSignedIn = "Not signed in: the cloud service is not available here.";
 
-        static readonly List<string> s_coordSystems = new List<string> { "LL84", "UTM84-10N", "UTM84-17N", "UTM84-32N", "BritishNatGrid", "CA83-V", "TX83-CF" };
         static string s_iModel;
         static string s_coordSystem = "";
 
@@ -36,7 +35,10 @@ namespace Bentley.Geotechnical
 
         public static void UnInitialize() { s_iModel = null; s_coordSystem = ""; }
 
-        public static List<string> GetListOfCoordSystems() { return new List<string>(s_coordSystems); }
+        public static unsafe List<string> GetListOfCoordSystems()
+        {
+            return Bentley.GeoCoordinates.Cartographic.Library.GetMemberNames(Bentley.GeoCoordinates.Cartographic.Library.SystemLibrary).ToList();
+        }
 
         public static List<ManagedIModel> GetIModels(string projectGuid, ref string errorMsg)
         {
@@ -80,7 +82,7 @@ namespace Bentley.Geotechnical
 
         public static bool SetCoordSystem(string coordSystem)
         {
-            string known = s_coordSystems.FirstOrDefault(c => string.Equals(c, coordSystem, StringComparison.OrdinalIgnoreCase));
+            string known = GetListOfCoordSystems().FirstOrDefault(c => string.Equals(c, coordSystem, StringComparison.OrdinalIgnoreCase));
             if (known == null)
                 return false;
             s_coordSystem = known;
