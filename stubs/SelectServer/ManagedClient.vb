@@ -18,31 +18,15 @@ Namespace Bentley.SelectServer.ManagedClient
     Public Class FeatureUserData
     End Class
 
+    ' Product and Feature name what a licence or feature start asks for; as every start is refused,
+    ' nothing reads them back.
     Public Class Product
-        Public ReadOnly Property ProductId As Integer
-        Public ReadOnly Property Name As String
-        Public ReadOnly Property Features As String
-        Public ReadOnly Property Version As String
-        Public ReadOnly Property Attributes As ClientAttributes
-
         Public Sub New(ByVal productId As Integer, ByVal name As String, ByVal features As String, ByVal version As String, ByVal attributes As ClientAttributes)
-            Me.ProductId = productId
-            Me.Name = name
-            Me.Features = features
-            Me.Version = version
-            Me.Attributes = attributes
         End Sub
     End Class
 
     Public Class Feature
-        Public ReadOnly Property FeatureId As Guid
-        Public ReadOnly Property UserData As FeatureUserData
-        Public ReadOnly Property Time As DateTime
-
         Public Sub New(ByVal featureId As Guid, ByVal userData As FeatureUserData, ByVal time As DateTime)
-            Me.FeatureId = featureId
-            Me.UserData = userData
-            Me.Time = time
         End Sub
     End Class
 
