@@ -66,11 +66,13 @@ namespace RulesHost
             {
                 using (Database library = new Database(BelleliaConfig.LibraryFile))
                 {
-                    Recordset rows = library.OpenRecordset(table);
-                    rows.FindFirst("[" + rows.Fields[0].Name + "] = '" + key.Replace("'", "''") + "'");
-                    if (rows.NoMatch) return true;
-                    value = Convert.ToString(rows.Fields[field].Value);
-                    return false;
+                    for (Recordset rows = library.OpenRecordset(table); !rows.EOF; rows.MoveNext())
+                    {
+                        if (Convert.ToString(rows.Fields[0].Value) != key) continue;
+                        value = Convert.ToString(rows.Fields[field].Value);
+                        return false;
+                    }
+                    return true;
                 }
             }
             catch (Exception) { return true; }
