@@ -1,6 +1,6 @@
 // Part of the DAO stand-in: turns the Jet SQL the parts send into SQLite's dialect (DELETE *, & for
 // joining text, True/False, * and ? in LIKE patterns, "T In 'file'") and registers the Jet functions
-// SQLite lacks (IIf, Len, natural Log, First, StDev).
+// SQLite lacks (IIf, natural Log, First, StDev).
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -76,12 +76,6 @@ namespace Microsoft.Office.Interop.Access.Dao
         public class IIf : SqliteFunction
         {
             public override object Invoke(object[] args) { return Truth(args[0]) ? args[1] : args[2]; }
-        }
-
-        [SqliteFunction(Name = "LEN", Arguments = 1, FuncType = FunctionType.Scalar)]
-        public class Len : SqliteFunction
-        {
-            public override object Invoke(object[] args) { return args[0] is DBNull || args[0] == null ? (object)DBNull.Value : Convert.ToString(args[0]).Length; }
         }
 
         [SqliteFunction(Name = "LOG", Arguments = 1, FuncType = FunctionType.Scalar)]
