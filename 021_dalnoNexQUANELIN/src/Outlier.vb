@@ -27,13 +27,24 @@ Friend Class Outlier
     Friend Shared _Required_Columns() As String = {"ItemKey", "CLEA_LOCA", "CLEA_GPBY", "CLEA_CHGP", "CLEA_TTYP", "CNMT_UNIT",
                                                    s_Method, s_SampleSize, s_Mean, s_StdDev, s_Maximum, s_T, s_TCrit, s_TCritMaybe, s_Outlier, "Remark"}
 
-    Private Shared Function KeySQL(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
-                                   ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
-                                   ByVal pvsType As String, ByVal pvsUnits As String) As String
-        Return " WHERE ItemKey = '" & SqlText(pvsContaminant) & "' AND CLEA_LOCA = '" & SqlText(pvsLocation) &
-            "' AND CLEA_GPBY = '" & SqlText(pvsGroupBy) & "' AND CLEA_CHGP = '" & SqlText(pvsChemGroup) &
-            "' AND CLEA_TTYP = '" & SqlText(pvsType) & "' AND CNMT_UNIT = '" & SqlText(pvsUnits) & "'" &
-            IIf(pvbIsProPlus, " AND belleLiaProjectID = " & pviProjectID.ToString, "")
+    ''' <summary>
+    ''' Opens COUT on the group's row, EOF when it has none. The key is compared here, row by row,
+    ''' so that no value goes into the SQL.
+    ''' </summary>
+    Private Shared Function OpenGroupRow(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
+                                         ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
+                                         ByVal pvsType As String, ByVal pvsUnits As String) As Recordset
+        Dim lasKey() As String = {pvsContaminant, pvsLocation, pvsGroupBy, pvsChemGroup, pvsType, pvsUnits}
+        Dim rs As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset(s_Table_COUT, RecordsetTypeEnum.dbOpenDynaset)
+        Do While Not rs.EOF
+            Dim lbMatch As Boolean = Not pvbIsProPlus OrElse ("" & rs.Fields("belleLiaProjectID").Value.ToString) = pviProjectID.ToString
+            For i As Integer = 0 To lasKey.Length - 1
+                lbMatch = lbMatch AndAlso ("" & rs.Fields(_Required_Columns(i)).Value.ToString) = lasKey(i)
+            Next
+            If lbMatch Then Exit Do
+            rs.MoveNext()
+        Loop
+        Return rs
     End Function
 
     ''' <summary>Removes every COUT row.</summary>
@@ -95,14 +106,16 @@ Friend Class Outlier
                         lsOutlier = "Maybe"
                     End If
                 End If
-                Dim lsKey As String = KeySQL(IsProPlusDatabase, liProjectID, lsContaminant, lsLocation, lsGroupBy, lsChemGroup, lsType, lsUnits)
-                goBelleliaRulesData.CurrentProject.Execute("DELETE * FROM " & s_Table_COUT & lsKey, RecordsetOptionEnum.dbSeeChanges)
-                goBelleliaRulesData.CurrentProject.Execute("INSERT INTO " & s_Table_COUT & " (" & IIf(IsProPlusDatabase, "belleLiaProjectID,", "") &
-                    "ItemKey,CLEA_LOCA,CLEA_GPBY,CLEA_CHGP,CLEA_TTYP,CNMT_UNIT," & String.Join(",", _Required_Columns.Skip(6)) & ") VALUES (" &
-                    IIf(IsProPlusDatabase, liProjectID.ToString & ",", "") & "'" & SqlText(lsContaminant) & "','" & SqlText(lsLocation) & "','" &
-                    SqlText(lsGroupBy) & "','" & SqlText(lsChemGroup) & "','" & SqlText(lsType) & "','" & SqlText(lsUnits) & "','" & lsMethod & "'," &
-                    n.ToString & "," & ldMean.ToString & "," & ldStdDev.ToString & "," & ldMax.ToString & "," & ldT.ToString & "," &
-                    ldCrit.ToString & "," & ldCritMaybe.ToString & ",'" & lsOutlier & "','" & SqlText(lsRemark) & "')", RecordsetOptionEnum.dbSeeChanges)
+                Dim rsOut As Recordset = OpenGroupRow(IsProPlusDatabase, liProjectID, lsContaminant, lsLocation, lsGroupBy, lsChemGroup, lsType, lsUnits)
+                If rsOut.EOF Then rsOut.AddNew() Else rsOut.Edit()
+                If IsProPlusDatabase Then rsOut.Fields("belleLiaProjectID").Value = liProjectID
+                Dim laoValues() As Object = {lsContaminant, lsLocation, lsGroupBy, lsChemGroup, lsType, lsUnits, lsMethod, n, ldMean, ldStdDev, ldMax,
+                                             ldT, ldCrit, ldCritMaybe, lsOutlier, lsRemark}
+                For i As Integer = 0 To laoValues.Length - 1
+                    rsOut.Fields(_Required_Columns(i)).Value = laoValues(i)
+                Next
+                rsOut.Update()
+                RecordsetClose(rsOut)
                 rs.MoveNext()
             Loop
         Catch ex As Exception
@@ -117,9 +130,8 @@ Friend Class Outlier
                                          ByVal pvsLocation As String, ByVal pvsGroupBy As String, ByVal pvsChemGroup As String,
                                          ByVal pvsType As String, ByVal pvsUnits As String) As String
         Dim lsMethod As String = METHOD_NORMAL
-        Dim rs As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset("SELECT " & s_Method & " FROM " & s_Table_COUT &
-            KeySQL(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsChemGroup, pvsType, pvsUnits), RecordsetTypeEnum.dbOpenSnapshot)
-        If Not rs.EOF AndAlso Not IsDBNull(rs.Fields(0).Value) Then lsMethod = rs.Fields(0).Value.ToString
+        Dim rs As Recordset = OpenGroupRow(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsChemGroup, pvsType, pvsUnits)
+        If Not rs.EOF AndAlso Not IsDBNull(rs.Fields(s_Method).Value) Then lsMethod = rs.Fields(s_Method).Value.ToString
         RecordsetClose(rs)
         Return lsMethod
     End Function
@@ -133,8 +145,7 @@ Friend Class Outlier
                                 ByVal pvsType As String, ByVal pvsUnits As String,
                                 ByRef prdT As Double, ByRef prdTCrit As Double, ByRef prdTCritMaybe As Double, ByRef prsOutlier As String)
         prdT = 0 : prdTCrit = 0 : prdTCritMaybe = 0 : prsOutlier = ""
-        Dim rs As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset("SELECT " & s_T & "," & s_TCrit & "," & s_TCritMaybe & "," & s_Outlier &
-            " FROM " & s_Table_COUT & KeySQL(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsChemGroup, pvsType, pvsUnits), RecordsetTypeEnum.dbOpenSnapshot)
+        Dim rs As Recordset = OpenGroupRow(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsChemGroup, pvsType, pvsUnits)
         If Not rs.EOF Then
             prdT = CDbl(rs.Fields(s_T).Value)
             prdTCrit = CDbl(rs.Fields(s_TCrit).Value)
