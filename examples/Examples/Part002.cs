@@ -79,8 +79,9 @@ namespace Examples
             }
 
             ECSession session = new ECSession();
-            RepositoryConnection connection = RepositoryConnectionService.Open(session, pluginId, LocationBuilder.BuildLocation(connectionString), info);
-            Console.WriteLine("2a opened {0} at {1}: {2}", connection.RepositoryIdentifier.ECPluginID, connection.RepositoryIdentifier.Location, RepositoryConnectionService.GetState(connection));
+            RepositoryConnectionProvider provider = Bentley.EC.Plugin.ECPluginRegistry.GetConnectionProvider(pluginId);
+            RepositoryConnection connection = provider.Open(session, LocationBuilder.BuildLocation(connectionString), info, null);
+            Console.WriteLine("2a opened {0} at {1}: {2}", connection.RepositoryIdentifier.ECPluginID, connection.RepositoryIdentifier.Location, provider.GetState(connection, null));
             PersistenceService service = PersistenceServiceFactory.GetService();
             IECSchema schema = service.GetSchema(connection, generator.Schema.FullName);
             IECClass customer = schema.GetClass("CUSTOMER");
@@ -130,8 +131,8 @@ namespace Examples
             service.ExecuteOperation(connection, Container(NewCustomer(customer, "2", null, null)), new DeleteOperation(), controller);
             Print("2d customers", service.ExecuteQuery(connection, new ECQuery(customer), -1, null));
 
-            RepositoryConnectionService.Close(connection);
-            Console.WriteLine("2a closed: {0}", RepositoryConnectionService.GetState(connection));
+            provider.Close(connection, null);
+            Console.WriteLine("2a closed: {0}", provider.GetState(connection, null));
             return 0;
         }
 

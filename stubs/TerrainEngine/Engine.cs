@@ -115,11 +115,6 @@ namespace TerrainEngine
             return Find<DtmObject>(new IntPtr(input));
         }
 
-        public static IBcDTMFeature* WrapFeature(DtmFeature feature)
-        {
-            return (IBcDTMFeature*)NewHandle(feature);
-        }
-
         public static DtmFeature Get(IBcDTMFeature* feature)
         {
             return Find<DtmFeature>(new IntPtr(feature));

@@ -315,7 +315,8 @@ namespace BackEnd.Tests
                 if (form == null)
                     return;
                 choose.Stop();
-                form.CheckClass("PUMP");
+                CheckedListBox classes = GeoCoordinatesTests.Find<CheckedListBox>(form).Single();
+                classes.SetItemChecked(classes.Items.Cast<string>().ToList().FindIndex(item => item.EndsWith("PUMP", StringComparison.OrdinalIgnoreCase)), true);
                 GeoCoordinatesTests.Find<Button>(form).Single(b => b.Name == "okButton").PerformClick();
             };
             choose.Start();

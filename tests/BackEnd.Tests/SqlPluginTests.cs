@@ -63,8 +63,8 @@ namespace BackEnd.Tests
 
         public void Dispose()
         {
-            if (m_connection != null && RepositoryConnectionService.GetState(m_connection) != ConnectionState.Closed)
-                RepositoryConnectionService.Close(m_connection);
+            if (m_connection != null && ECPluginRegistry.GetConnectionProvider(m_pluginId).GetState(m_connection, null) != ConnectionState.Closed)
+                ECPluginRegistry.GetConnectionProvider(m_pluginId).Close(m_connection, null);
             Environment.SetEnvironmentVariable("ECSCHEMA_PATH", null);
             Directory.Delete(m_folder, true);
         }
@@ -92,8 +92,8 @@ namespace BackEnd.Tests
 
         private RepositoryConnection Open()
         {
-            m_connection = RepositoryConnectionService.Open(m_session, m_pluginId, LocationBuilder.BuildLocation(ConnectionString),
-                Info(m_generator.SchemaMap.FullName, ConnectionString));
+            m_connection = ECPluginRegistry.GetConnectionProvider(m_pluginId).Open(m_session, LocationBuilder.BuildLocation(ConnectionString),
+                Info(m_generator.SchemaMap.FullName, ConnectionString), null);
             return m_connection;
         }
 
@@ -141,25 +141,26 @@ namespace BackEnd.Tests
         public void OpensTheRepositoryOfTheMappingAndClosesIt()
         {
             RepositoryConnection connection = Open();
-            Assert.Equal(ConnectionState.Open | ConnectionState.AuthenticationAccepted, RepositoryConnectionService.GetState(connection));
+            Assert.Equal(ConnectionState.Open | ConnectionState.AuthenticationAccepted, ECPluginRegistry.GetConnectionProvider(m_pluginId).GetState(connection, null));
             Assert.Equal(m_pluginId, connection.RepositoryIdentifier.ECPluginID);
             Assert.Contains(m_generator.Schema.FullName, ECPluginRegistry.GetPersistenceProvider(m_pluginId).GetLocalSchemaNames(connection));
-            RepositoryConnectionService.Close(connection);
-            Assert.Equal(ConnectionState.Closed, RepositoryConnectionService.GetState(connection));
+            ECPluginRegistry.GetConnectionProvider(m_pluginId).Close(connection, null);
+            Assert.Equal(ConnectionState.Closed, ECPluginRegistry.GetConnectionProvider(m_pluginId).GetState(connection, null));
         }
 
         [Fact]
         public void OpenRefusesAMissingMappingABadConnectionStringAndAnotherLocation()
         {
             string location = LocationBuilder.BuildLocation(ConnectionString);
-            Assert.Throws<FailedToOpenException>(() => RepositoryConnectionService.Open(m_session, m_pluginId, location, Info("NoSuchMapping", ConnectionString)));
-            FailedToOpenException badProvider = Assert.Throws<FailedToOpenException>(() => RepositoryConnectionService.Open(m_session, m_pluginId, location,
-                Info(m_generator.SchemaMap.FullName, "Data Source=" + m_file + ";Provider Name=No Such Provider")));
+            RepositoryConnectionProvider provider = ECPluginRegistry.GetConnectionProvider(m_pluginId);
+            Assert.Throws<FailedToOpenException>(() => provider.Open(m_session, location, Info("NoSuchMapping", ConnectionString), null));
+            FailedToOpenException badProvider = Assert.Throws<FailedToOpenException>(() => provider.Open(m_session, location,
+                Info(m_generator.SchemaMap.FullName, "Data Source=" + m_file + ";Provider Name=No Such Provider"), null));
             Assert.Equal(11, badProvider.ErrorCode);
-            Assert.Throws<LocationNotFoundException>(() => RepositoryConnectionService.Open(m_session, m_pluginId, "elsewhere",
-                Info(m_generator.SchemaMap.FullName, ConnectionString)));
-            Assert.Throws<InvalidConnectionInfoException>(() => RepositoryConnectionService.Open(m_session, m_pluginId, location,
-                Info(m_generator.SchemaMap.FullName, null)));
+            Assert.Throws<LocationNotFoundException>(() => provider.Open(m_session, "elsewhere",
+                Info(m_generator.SchemaMap.FullName, ConnectionString), null));
+            Assert.Throws<InvalidConnectionInfoException>(() => provider.Open(m_session, location,
+                Info(m_generator.SchemaMap.FullName, null), null));
         }
 
         [Fact]

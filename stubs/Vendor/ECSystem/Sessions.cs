@@ -256,22 +256,6 @@ namespace Bentley.ECSystem.Repository
 
         public IList<RepositoryConnectionProvider> Providers { get { return m_providers; } }
 
-        /// <summary>Opens a repository through the connection provider of the plug-in.</summary>
-        public static RepositoryConnection Open(ECSession session, string ecPluginId, string location, ConnectionInfo connectionInfo)
-        {
-            return Bentley.EC.Plugin.ECPluginRegistry.GetConnectionProvider(ecPluginId).Open(session, location, connectionInfo, null);
-        }
-
-        public static ConnectionState GetState(RepositoryConnection connection)
-        {
-            return Bentley.EC.Plugin.ECPluginRegistry.GetConnectionProvider(connection.RepositoryIdentifier.ECPluginID).GetState(connection, null);
-        }
-
-        public static void Close(RepositoryConnection connection)
-        {
-            Bentley.EC.Plugin.ECPluginRegistry.GetConnectionProvider(connection.RepositoryIdentifier.ECPluginID).Close(connection, null);
-        }
-
         /// <summary>The connections open in the session through these providers.</summary>
         public IList<RepositoryConnection> GetOpenConnections(ECSession session, IExtendedParameters extendedParameters)
         {

@@ -314,14 +314,6 @@ namespace Bentley.EC.Controls
             CancelButton = cancel;
         }
 
-        /// <summary>Checks the class of that name (the way a user ticks it).</summary>
-        public void CheckClass(string className)
-        {
-            int index = m_classList.FindIndex(c => c.Name == className);
-            if (index >= 0)
-                m_classes.SetItemChecked(index, true);
-        }
-
         private void BuildQuery()
         {
             ECQuery query = new ECQuery();
