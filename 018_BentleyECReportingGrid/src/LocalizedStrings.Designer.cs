@@ -75,7 +75,7 @@ namespace Bentley.EC.Reporting.Grid {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Excel CSV (*.csv).
+        ///   Looks up a localized string similar to Excel CSV (*.csv)|*.csv.
         /// </summary>
         internal static string ExcelCSV {
             get {

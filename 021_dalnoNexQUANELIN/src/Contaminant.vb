@@ -337,7 +337,7 @@ Friend Class Contaminant
                     Else
                         sGroupBy = ""
                     End If
-                    ' The match is on contaminant, unit and test type, plus land use, project
+                    ' The match is on contaminant, unit and test type, plus the hole's location (CLEA_LOCA = HOLE_LOCA), project
                     ' and group where these apply. Only the first matching CLEA row is read if
                     ' several qualify.
                     SQL = "SELECT " & IIf(pvbIsProPlus, "belleLiaProjectID, ", "") & "CLEA_CNMT, CLEA_TTYP, CLEA_LOCA, CLEA_SGV, CLEA_UNIT, CLEA_N, CLEA_AX, CLEA_S, " & _

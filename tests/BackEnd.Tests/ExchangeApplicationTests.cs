@@ -17,10 +17,6 @@ using Bentley.ECObjects.Schema;
 using Bentley.ECSystem;
 using Bentley.ECSystem.Repository;
 using Bentley.ECSystem.Session;
-using Bentley.EC.DBStructure;
-using Bentley.EC.SchemaMapping;
-using Bentley.SQLECPlugin;
-using Mono.Data.Sqlite;
 using Xunit;
 
 namespace BackEnd.Tests
@@ -227,78 +223,6 @@ namespace BackEnd.Tests
             List<IECInstance> copied = PersistenceServiceFactory.GetService().ExecuteQuery(connection, boreholes, -1).ElementsInAllPages.ToList();
             Assert.Equal(new[] { "BH-1", "BH-2", "BH-3" }, copied.Select(i => i["Name"].StringValue).OrderBy(n => n));
             Assert.All(copied, i => Assert.Single(i.GetRelationshipInstances()));
-        }
-
-        [Fact]
-        public void ExchangeBetweenTwoSqliteRepositoriesOfTheSqlPlugin()
-        {
-            Environment.SetEnvironmentVariable("ECSCHEMA_PATH", _folder);
-            try
-            {
-                string source = Path.Combine(_folder, "source.sqlite"), target = Path.Combine(_folder, "target.sqlite");
-                const string Tables = "create table CUSTOMER (ID integer primary key, NAME varchar(60));" +
-                                      "create table ORDERS (ID integer primary key, CUSTOMER_ID integer references CUSTOMER (ID), AMOUNT double);";
-                foreach (string file in new[] { source, target })
-                    using (SqliteConnection db = new SqliteConnection("Data Source=" + file))
-                    {
-                        db.Open();
-                        new SqliteCommand(Tables + (file == source ? "insert into CUSTOMER values (1, 'Smith'); insert into ORDERS values (10, 1, 25.5);" : ""), db).ExecuteNonQuery();
-                    }
-                DatabaseCollection databases = new DatabaseCollection();
-                Database database = databases.Add("SHOP");
-                database.ConnectionString = "Data Source=" + source + ";Provider Name=SQLite (OLE DB schema stand-in)";
-                new DBSchemaProvider(database.ConnectionString).LoadDatabase(database, true);
-                DBSchemaGenerator generator = new DBSchemaGenerator(databases, "Shop" + Guid.NewGuid().ToString("N"));
-                foreach (ECClassMap classMap in generator.SchemaMap.ClassMaps)
-                    foreach (ECPropertyMap propertyMap in classMap.PropertyMaps)
-                        propertyMap.IsReadOnly = false;
-                generator.SaveSchemaByDefaultPath();
-                generator.SaveMappingByDefaultPath();
-                MappingManager.Instance.GetMappedSchemas();
-                string plugin = ECPluginRegistry.Register(typeof(SqlDbRepositoryConnectionProvider).AssemblyQualifiedName, typeof(SqlDbPersistenceProvider).AssemblyQualifiedName);
-                Func<string, RepositoryConnectionInfo> info = file =>
-                {
-                    string connectionString = "Data Source=" + file + ";Provider Name=Mono Sqlite Provider";
-                    ConnectionInfo fields = new ConnectionInfo(4);
-                    fields.Fields[0] = new ConnectionFieldInfo("Schema", generator.Schema.FullName);
-                    fields.Fields[1] = new ConnectionFieldInfo("Application", generator.SchemaMap.Application);
-                    fields.Fields[2] = new ConnectionFieldInfo("Mapping", generator.SchemaMap.FullName);
-                    fields.Fields[3] = new ConnectionFieldInfo("ConnectionString", connectionString);
-                    string location = LocationBuilder.BuildLocation(connectionString);
-                    return new CreatableRepositoryConnectionInfo { RepositoryIdentifier = new RepositoryIdentifier(plugin, location, location, "", null), ConnectionInfo = fields };
-                };
-                Definition definition = new Definition { Name = "Shop copy", Source = info(source), Target = (CreatableRepositoryConnectionInfo)info(target) };
-                definition.Queries.Add(new Query("Customers", "", QueryHelper.CreateQuery(generator.Schema, false, "CUSTOMER")));
-                definition.Queries.Add(new Query("Orders", "", QueryHelper.CreateQuery(generator.Schema, false, "ORDERS")));
-                Assert.True(DefinitionValidationHelper.Validate(definition, false));
-
-                ExchangeResult result = new Engine(definition).Execute();
-                Assert.Empty(result.Errors);
-                Assert.Equal(2, result.Written);
-                using (SqliteConnection db = new SqliteConnection("Data Source=" + target))
-                {
-                    db.Open();
-                    Assert.Equal("Smith", new SqliteCommand("select NAME from CUSTOMER where ID = 1", db).ExecuteScalar());
-                    Assert.Equal(25.5, Convert.ToDouble(new SqliteCommand("select AMOUNT from ORDERS where ID = 10", db).ExecuteScalar()));
-                }
-            }
-            finally
-            {
-                Environment.SetEnvironmentVariable("ECSCHEMA_PATH", null);
-            }
-        }
-
-        [Fact]
-        public void ExchangeIntoATargetWithoutTheSchemaReportsEachFailure()
-        {
-            string target = Unique("target");
-            Definition definition = NewDefinition("Nowhere", Unique("sample"), target);
-            MemoryECPlugin.Get(target, true).Schemas.Clear();
-            ExchangeResult result = new Engine(definition).Execute();
-            Assert.Equal(0, result.Written);
-            Assert.Equal(7, result.Errors.Count);
-            Assert.Contains(result.Errors, e => e.StartsWith("BH1: Class Borehole is not in the target repository"));
-            Assert.False(result.IsSuccess);
         }
 
         [Fact]

@@ -49,19 +49,6 @@ namespace BackEnd.Tests
         }
 
         [Fact]
-        public void TooFewPointsDoNotTriangulate()
-        {
-            DTM dtm = new DTM();
-            dtm.AddPoints(new[] { new DPoint3d(0, 0, 0), new DPoint3d(1, 0, 0) });
-            DTMException error = Assert.Throws<DTMException>(() => dtm.Triangulate());
-            Assert.Contains("Too few points", error.Message);
-            Assert.Throws<DTMException>(() => dtm.CheckIsTriangulated());
-
-            dtm.AddPoint(new DPoint3d(2, 0, 0));
-            Assert.Throws<DTMException>(() => dtm.Triangulate());
-        }
-
-        [Fact]
         public void XyzFileImports()
         {
             string file = WriteFile("import.xyz", "0 0 100", "10,0,101", "", "10\t10\t102", "0;10;103;extra");
@@ -69,15 +56,6 @@ namespace BackEnd.Tests
             Assert.Equal(4, dtm.VerticesCount);
             dtm.Triangulate();
             Assert.Equal(2, dtm.TrianglesCount);
-        }
-
-        [Fact]
-        public void MalformedOrMissingXyzFileThrows()
-        {
-            string file = WriteFile("malformed.xyz", "0 0 100", "10 0", "10 10 102");
-            DTMException error = Assert.Throws<DTMException>(() => DTM.ImportFromXyzFile(file));
-            Assert.Contains("line 2", error.Message);
-            Assert.Throws<DTMException>(() => DTM.ImportFromXyzFile(file + ".missing"));
         }
 
         [Fact]

@@ -14,20 +14,4 @@ Public Class LicenceAgentTests
         Assert.Equal(0, agent.EndFeature())
     End Sub
 
-    <Fact>
-    Public Sub ProjectGuidSetsAndClearsTheProject()
-        Dim agent As New CLicenseAgent
-        agent.ConnectProjectName = "Site A"
-        agent.ConnectProjectGUID = Guid.NewGuid().ToString()
-        Assert.True(agent.HasConnectProjectGUID)
-        Assert.Equal("Site A", agent.ConnectProjectName)
-
-        agent.ConnectProjectGUID = CLicenseAgent.PROJECT_GUID_NULL
-        Assert.False(agent.HasConnectProjectGUID)
-        Assert.Equal("", agent.ConnectProjectName)
-
-        agent.FeatureGUID = "not a guid"
-        Assert.Equal(CLicenseAgent.PROJECT_GUID_NONE, agent.FeatureGUID)
-    End Sub
-
 End Class

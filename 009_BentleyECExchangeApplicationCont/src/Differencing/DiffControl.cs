@@ -670,7 +670,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
                     form.ValidationResults = hangingRelationshipsValidationResults;
                     if (DialogResult.OK == form.ShowDialog())
                         {
-                        // IgnoreRules takes every key the validation saw, DeselectRelationships
+                        // IgnoreErrors takes every key the validation saw, DeselectRelationships
                         // drops the hanging relationship keys, and any other resolution keeps the
                         // selection unchanged.
                         if (HangingRelationshipErrorResolution.IgnoreErrors == form.HangingRelationshipErrorResolution)

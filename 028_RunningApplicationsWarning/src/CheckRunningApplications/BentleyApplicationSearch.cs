@@ -24,10 +24,12 @@ namespace CheckRunningApplications
                 {
                     if (process.Id == self)
                         continue;
-                    FileVersionInfo version = process.MainModule.FileVersionInfo;
-                    if ((version.CompanyName ?? string.Empty).StartsWith("Bentley", StringComparison.OrdinalIgnoreCase) ||
-                        process.ProcessName.StartsWith("Bentley", StringComparison.OrdinalIgnoreCase))
-                        products.Add(string.IsNullOrEmpty(version.ProductName) ? process.ProcessName : version.ProductName);
+                    bool named = process.ProcessName.StartsWith("Bentley", StringComparison.OrdinalIgnoreCase);
+                    FileVersionInfo version = null;
+                    try { version = process.MainModule.FileVersionInfo; }
+                    catch (Exception) when (named) { }
+                    if (named || (version.CompanyName ?? string.Empty).StartsWith("Bentley", StringComparison.OrdinalIgnoreCase))
+                        products.Add(string.IsNullOrEmpty(version?.ProductName) ? process.ProcessName : version.ProductName);
                 }
                 catch (Exception)
                 {
