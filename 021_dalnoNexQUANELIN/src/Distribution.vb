@@ -595,6 +595,7 @@ Exit_ProbabilityX:
                 vdSW = 0
                 vSF = 0
                 vdP1 = -1
+                vdT = 0
                 vtCrit = 0
                 vdKZero = 0
                 vdKCrit = 0

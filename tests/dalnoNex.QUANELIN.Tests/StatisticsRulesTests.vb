@@ -94,6 +94,15 @@ Public Class StatisticsRulesTests
     End Sub
 
     <Fact>
+    Public Sub ChebychevGroupAfterATTestGroupGetsNoT0OfTheFirst()
+        ' As (t-test) is written first, then Pb (Chebychev), which computes no t0.
+        Part021.Calculate(stats)
+        Assert.Equal("Chebychev", Value("SELECT Method FROM CDIST WHERE ItemKey = 'Pb'"))
+        Assert.NotEqual(0.0, CDbl(Value("SELECT tZero FROM CDIST WHERE ItemKey = 'As'")))
+        Assert.Equal(0.0, CDbl(Value("SELECT tZero FROM CDIST WHERE ItemKey = 'Pb'")))
+    End Sub
+
+    <Fact>
     Public Sub CnmtStepByStepFlagsTheOutlierThenExcludesItOnTheNextStep()
         CommonProcedures.Settings.NumberOfCalculationsPerformed = 0
         OneStep()
