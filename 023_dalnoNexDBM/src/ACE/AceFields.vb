@@ -6,8 +6,8 @@ Imports dalnoNex.IDAO
 
 Namespace ACE
 ''' <summary>
-''' Wraps a DAO Fields collection behind IFields. Items is not supported and throws
-''' NotImplementedException.
+''' Wraps a DAO Fields collection behind IFields. Exists and Items are not supported and
+''' throw NotImplementedException.
 ''' </summary>
 <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.AutoDual)> _
 Friend Class AceFields
@@ -67,14 +67,7 @@ Friend Class AceFields
 
 	Public ReadOnly Property Exists(pvsFieldName As String) As Boolean Implements IFields.Exists
 		Get
-			Try
-				For Each o As Access.Dao.Field In _Fields
-					If String.Equals(o.Name, pvsFieldName, StringComparison.OrdinalIgnoreCase) Then Return True
-				Next
-				Return False
-			Catch ex As Exception
-				Throw New Exception("Error in Exists(): " & ex.Message)
-			End Try
+			Throw New NotImplementedException("Exists() get")
 		End Get
 	End Property
 

@@ -60,18 +60,11 @@ Namespace ACE
         End Sub
 
         ''' <summary>
-        ''' Whether the index has a field of that name (any case).
+        ''' Always throws, so it cannot be used as a membership test.
         ''' </summary>
         Public ReadOnly Property Exists(pvsFieldName As String) As Boolean Implements IFields.Exists
             Get
-                Try
-                    For Each o As AccessDao.Field In _Fields
-                        If String.Equals(o.Name, pvsFieldName, StringComparison.OrdinalIgnoreCase) Then Return True
-                    Next
-                    Return False
-                Catch ex As Exception
-                    Throw New Exception("Error in Exists(): " & ex.Message)
-                End Try
+                Throw New NotImplementedException("Exists() get")
             End Get
         End Property
 

@@ -62,17 +62,10 @@ Namespace ACE
         End Sub
 
         ''' <summary>
-        ''' Whether the table has an index of that name (any case).
+        ''' Always throws NotImplementedException and never returns False.
         ''' </summary>
         Public Function Exists(pvsIndexName As String) As Boolean Implements IIndexes.Exists
-            Try
-                For Each o As AccessDao.Index In _Indexes
-                    If String.Equals(o.Name, pvsIndexName, StringComparison.OrdinalIgnoreCase) Then Return True
-                Next
-                Return False
-            Catch ex As Exception
-                Throw New Exception("Error in Exists(): " & ex.Message)
-            End Try
+            Throw New NotImplementedException("Exists()")
         End Function
 
         ''' <summary>

@@ -89,14 +89,7 @@ Namespace ACE
         ''' <returns></returns>
         ''' <remarks></remarks>
         Public Function Exists(pvsPropertyName As String) As Boolean Implements IProperties.Exists
-            Try
-                For Each o As Dao.Property In _Properties
-                    If String.Equals(o.Name, pvsPropertyName, StringComparison.OrdinalIgnoreCase) Then Return True
-                Next
-                Return False
-            Catch ex As Exception
-                Throw New Exception("Error in Exists(): " & ex.Message)
-            End Try
+            Throw New NotImplementedException("Exists")
         End Function
 
         ''' <summary>

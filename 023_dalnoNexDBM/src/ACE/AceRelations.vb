@@ -50,14 +50,7 @@ Friend Class AceRelations
         End Try
     End Sub
     Public Function Exists(pvsRelationName As String) As Boolean Implements IDAO.IRelations.Exists
-        Try
-            For Each o As DAO.Relation In _Relations
-                If String.Equals(o.Name, pvsRelationName, StringComparison.OrdinalIgnoreCase) Then Return True
-            Next
-            Return False
-        Catch ex As Exception
-            Throw New Exception("Error in Exists(): " & ex.Message)
-        End Try
+        Throw New System.NotImplementedException("Exists()")
     End Function
     Public Function GetEnumerator() As IEnumerator Implements IDAO.IRelations.GetEnumerator
         Try

@@ -14,16 +14,11 @@ Partial Friend Class AceTabledefs
         End Try
     End Sub
 
-    ''' <summary>Whether the database has a table of that name (any case).</summary>
+    ''' <summary>
+    ''' Always throws NotImplementedException and never returns False.
+    ''' </summary>
     Public Function Exists(ByVal pvsName As String) As Boolean Implements ITabledefs.Exists
-        Try
-            For Each o As Microsoft.Office.Interop.Access.Dao.TableDef In _Tabledefs
-                If String.Equals(o.Name, pvsName, StringComparison.OrdinalIgnoreCase) Then Return True
-            Next
-            Return False
-        Catch ex As Exception
-            Throw New Exception("Error in Exists(): " & ex.Message)
-        End Try
+        Throw New NotImplementedException("Exists()")
     End Function
 
 End Class
