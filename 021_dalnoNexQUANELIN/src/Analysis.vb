@@ -103,21 +103,19 @@ Friend Module Analysis
     Friend Function CnmtSQL(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
                             ByVal pvsLocation As String, ByVal pvsGroupBy As String,
                             ByVal pvsType As String, ByVal pvsUnits As String) As String
-        Return GroupSQL(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsType, pvsUnits, False)
-    End Function
-
-    ''' <summary>The result rows of one group; with pvbWithExcluded, the excluded outliers too.</summary>
-    Friend Function GroupSQL(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
-                             ByVal pvsLocation As String, ByVal pvsGroupBy As String,
-                             ByVal pvsType As String, ByVal pvsUnits As String, ByVal pvbWithExcluded As Boolean) As String
-        Return "Select CNMT.BelleliaRecID, " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") &
-            "CNMT.ItemKey, CNMT_TTYP, CNMT_UNIT, " & LocationSQL() & GroupBySQL() & " As CLEA_GPBY, CNMT_RESL, CNMT_RESD, CNMT_EXOUT, CNMT_OUTR, " &
-            "AGSCH_Group, AGSCH_Desc, AGSCHGP_Order" & FromWhereSQL(pvbWithExcluded) &
+        Return GroupSQL(False) &
             " AND CNMT.ItemKey = '" & SqlText(pvsContaminant) & "' AND CNMT_TTYP = '" & SqlText(pvsType) &
             "' AND CNMT_UNIT = '" & SqlText(pvsUnits) & "'" &
             IIf(Len(Settings.LandUse) > 0, "", " AND POINT.HOLE_LOCA = '" & SqlText(pvsLocation) & "'") &
             IIf(Settings.GroupByType = "Range", " AND " & RangeGroupSQL() & " = '" & SqlText(pvsGroupBy) & "'", "") &
             IIf(pvbIsProPlus, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString, "")
+    End Function
+
+    ''' <summary>The result rows of every group, with the columns that tell their group; with pvbWithExcluded, the excluded outliers too.</summary>
+    Friend Function GroupSQL(ByVal pvbWithExcluded As Boolean) As String
+        Return "Select CNMT.BelleliaRecID, " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") &
+            "CNMT.ItemKey, CNMT_TTYP, CNMT_UNIT, " & LocationSQL() & GroupBySQL() & " As CLEA_GPBY, CNMT_RESL, CNMT_RESD, CNMT_EXOUT, CNMT_OUTR, " &
+            "AGSCH_Group, AGSCH_Desc, AGSCHGP_Order" & FromWhereSQL(pvbWithExcluded)
     End Function
 
     ''' <summary>The group's results, ascending; Null results are left out.</summary>

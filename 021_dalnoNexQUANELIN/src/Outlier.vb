@@ -155,14 +155,23 @@ Friend Class Outlier
         RecordsetClose(rs)
     End Sub
 
-    ''' <summary>Counts the group's results (excluded ones included) that meet the condition.</summary>
+    ''' <summary>
+    ''' Counts the group's results (excluded ones included) that meet the condition. The group is
+    ''' compared here, row by row, so that no value goes into the SQL.
+    ''' </summary>
     Private Shared Function GroupCount(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String,
                                        ByVal pvsLocation As String, ByVal pvsGroupBy As String,
                                        ByVal pvsType As String, ByVal pvsUnits As String, ByVal pvsCondition As String) As Integer
-        Dim rs As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset("SELECT COUNT(*) FROM (" &
-            Analysis.GroupSQL(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsType, pvsUnits, True) &
+        Dim rs As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset("SELECT * FROM (" & Analysis.GroupSQL(True) &
             ") WHERE " & pvsCondition, RecordsetTypeEnum.dbOpenSnapshot)
-        GroupCount = CInt(rs.Fields(0).Value)
+        Do While Not rs.EOF
+            If ("" & rs.Fields("ItemKey").Value.ToString) = pvsContaminant AndAlso ("" & rs.Fields("CNMT_TTYP").Value.ToString) = pvsType AndAlso
+                ("" & rs.Fields("CNMT_UNIT").Value.ToString) = pvsUnits AndAlso
+                (Len(Settings.LandUse) > 0 OrElse ("" & rs.Fields("HOLE_LOCA").Value.ToString) = pvsLocation) AndAlso
+                (Settings.GroupByType <> "Range" OrElse ("" & rs.Fields("CLEA_GPBY").Value.ToString) = pvsGroupBy) AndAlso
+                (Not pvbIsProPlus OrElse ("" & rs.Fields("belleLiaProjectID").Value.ToString) = pviProjectID.ToString) Then GroupCount += 1
+            rs.MoveNext()
+        Loop
         RecordsetClose(rs)
     End Function
 
