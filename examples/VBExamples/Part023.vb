@@ -2,9 +2,10 @@ Imports dalnoNex.IDAO
 Imports Dao = Microsoft.Office.Interop.Access.Dao
 
 ''' <summary>
-''' 023: makes a database (CUSTOMER, ORDERS with a foreign key and an index, a query), opens it
-''' through DatabaseManager (the DAO path, SQLite behind the DAO stand-in) and lists its tables,
-''' fields, indexes, relations and query definitions; then creates the table SHIPMENT with fields, a
+''' 023: makes the database where the file is missing (CUSTOMER, ORDERS with a foreign key and an
+''' index, a query) and uses a file that is there as it is; opens it through DatabaseManager (the
+''' DAO path, SQLite behind the DAO stand-in) and lists its tables, fields, indexes, relations and
+''' query definitions; then, where it has no SHIPMENT yet, creates the table SHIPMENT with fields, a
 ''' primary key, an index, a relation to ORDERS and a description property, renames a field and
 ''' lists the definitions again as read back.
 ''' </summary>
@@ -12,22 +13,28 @@ Public Class Part023
 
     Public Shared Function Run(ByVal args() As String) As Integer
         Dim path As String = If(args.Length > 0, args(0), IO.Path.Combine(IO.Path.GetTempPath(), "part023.sqlite"))
-        If IO.File.Exists(path) Then IO.File.Delete(path)
-        Dim engine As New Dao.DBEngine
-        Dim sample As Dao.Database = engine.CreateDatabase(path, ";LANGID=0x0409;CP=1252;COUNTRY=0")
-        sample.Execute("CREATE TABLE CUSTOMER (CustomerID LONG PRIMARY KEY, Name TEXT(50) NOT NULL, City TEXT(30))")
-        sample.Execute("CREATE TABLE ORDERS (OrderID LONG PRIMARY KEY, CustomerID LONG, Amount DOUBLE, CONSTRAINT CustomerOrders FOREIGN KEY (CustomerID) REFERENCES CUSTOMER (CustomerID))")
-        sample.Execute("CREATE INDEX ByCustomer ON ORDERS (CustomerID)")
-        sample.Execute("INSERT INTO CUSTOMER VALUES (1, 'Ada', 'Leeds'), (2, 'Ben', 'York')")
-        sample.Execute("INSERT INTO ORDERS VALUES (10, 1, 12.5), (11, 1, 99), (12, 2, 40)")
-        sample.CreateQueryDef("BigOrders", "SELECT OrderID, Amount FROM ORDERS WHERE Amount > 20")
-        sample.Close()
+        If Not IO.File.Exists(path) Then
+            Dim engine As New Dao.DBEngine
+            Dim sample As Dao.Database = engine.CreateDatabase(path, ";LANGID=0x0409;CP=1252;COUNTRY=0")
+            sample.Execute("CREATE TABLE CUSTOMER (CustomerID LONG PRIMARY KEY, Name TEXT(50) NOT NULL, City TEXT(30))")
+            sample.Execute("CREATE TABLE ORDERS (OrderID LONG PRIMARY KEY, CustomerID LONG, Amount DOUBLE, CONSTRAINT CustomerOrders FOREIGN KEY (CustomerID) REFERENCES CUSTOMER (CustomerID))")
+            sample.Execute("CREATE INDEX ByCustomer ON ORDERS (CustomerID)")
+            sample.Execute("INSERT INTO CUSTOMER VALUES (1, 'Ada', 'Leeds'), (2, 'Ben', 'York')")
+            sample.Execute("INSERT INTO ORDERS VALUES (10, 1, 12.5), (11, 1, 99), (12, 2, 40)")
+            sample.CreateQueryDef("BigOrders", "SELECT OrderID, Amount FROM ORDERS WHERE Amount > 20")
+            sample.Close()
+        End If
 
         ' 23a: open and read the definitions.
         Dim manager As New DatabaseManager
         Dim db As IDatabase = manager.OpenDatabase(path)
         Console.WriteLine("Opened {0}", db.Name)
         List(db)
+        If db.TableDefs.Cast(Of ITabledef)().Any(Function(t) String.Equals(t.Name, "SHIPMENT", StringComparison.OrdinalIgnoreCase)) Then
+            Console.WriteLine("SHIPMENT is there already (an earlier run?): nothing is changed.")
+            db.Close()
+            Return 0
+        End If
 
         ' 23b: a new table with fields and a primary key, an index on it, a relation and a property.
         Dim table As ITabledef = db.CreateTableDef("SHIPMENT")
