@@ -67,20 +67,24 @@ namespace Examples
             info.Fields[2] = new ConnectionFieldInfo("Mapping", generator.SchemaMap.FullName);
             info.Fields[3] = new ConnectionFieldInfo("ConnectionString", connectionString);
 
+            string location = LocationBuilder.BuildLocation(connectionString);
             if (Array.IndexOf(args, "show") >= 0)
             {
                 using (OpenRepositoryDialog dialog = new OpenRepositoryDialog(pluginId, info))
                 {
-                    dialog.Location = LocationBuilder.BuildLocation(connectionString);
+                    dialog.Location = location;
                     Console.WriteLine("dialog shows {0}", dialog.ConnectionControl == null ? "no control" : dialog.ConnectionControl.GetType().Name);
                     if (dialog.ShowDialog() == DialogResult.OK)
+                    {
                         info = dialog.ConnectionInfo;
+                        location = dialog.Location;
+                    }
                 }
             }
 
             ECSession session = new ECSession();
             RepositoryConnectionProvider provider = Bentley.EC.Plugin.ECPluginRegistry.GetConnectionProvider(pluginId);
-            RepositoryConnection connection = provider.Open(session, LocationBuilder.BuildLocation(connectionString), info, null);
+            RepositoryConnection connection = provider.Open(session, location, info, null);
             Console.WriteLine("2a opened {0} at {1}: {2}", connection.RepositoryIdentifier.ECPluginID, connection.RepositoryIdentifier.Location, provider.GetState(connection, null));
             PersistenceService service = PersistenceServiceFactory.GetService();
             IECSchema schema = service.GetSchema(connection, generator.Schema.FullName);

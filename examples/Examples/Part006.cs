@@ -54,6 +54,8 @@ namespace Examples
             Console.WriteLine("XML written to {0}, read back {1}", xmlFile, Xml(read) == Xml(db) ? "equal" : "DIFFERENT");
 
             Application.Run(new DBStructureEditForm(dbs));
+            Console.WriteLine("After the editor closed:");
+            Print(db);
             return 0;
         }
 
