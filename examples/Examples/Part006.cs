@@ -11,7 +11,7 @@ namespace Examples
 {
     /// <summary>
     /// 006: shows the connection dialog as 002 does, loads the chosen SQLite database's structure
-    /// with the progress form, writes it as XML and reads it back, then opens the structure editor.
+    /// with the progress form, writes it as XML and reads it back, then opens the structure editor and prints the structure when it closes.
     /// Args: [database.sqlite] [structure.xml]; a database file that does not exist is made with
     /// two tables, a primary key, an index and a foreign key.
     /// </summary>
