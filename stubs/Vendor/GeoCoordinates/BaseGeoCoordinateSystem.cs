@@ -177,9 +177,6 @@ namespace Bentley.GeoCoordinates
             }
             UnitDefinition unit = LibraryData.Units.First(u => u.Name == m_def.UnitName);
             LinearUnit linear = new LinearUnit(unit.ToMeter, unit.Name, "", 0, "", "", "");
-            // The false origin is given in the system's own units.
-            for (int i = 2; i < 4; i++)
-                p[i] = new ProjectionParameter(p[i].Name, p[i].Value * unit.ToMeter);
             IProjection projection = factory.CreateProjection(m_def.Name, className, p);
             return factory.CreateProjectedCoordinateSystem(m_def.Name, geo, projection, linear,
                                                            new AxisInfo("East", AxisOrientationEnum.East), new AxisInfo("North", AxisOrientationEnum.North));
