@@ -303,7 +303,12 @@ namespace TerrainEngine
                         vertices.Add(new _dPoint3d { x = ring[k].X, y = ring[k].Y, z = ZOnLines(constraints, ring[k]) });
                     }
                 }
-                if (Cross(vertices[face[0]], vertices[face[1]], vertices[face[2]]) < 0)
+                double cross = Cross(vertices[face[0]], vertices[face[1]], vertices[face[2]]);
+                if (Math.Abs(cross) <= LineTolerance * Enumerable.Range(0, 3).Max(k => Distance(vertices[face[k]], vertices[face[(k + 1) % 3]])))
+                {
+                    continue;   // a vertex within the line tolerance of the opposite edge: no area, no face
+                }
+                if (cross < 0)
                 {
                     int swap = face[1]; face[1] = face[2]; face[2] = swap;
                 }
