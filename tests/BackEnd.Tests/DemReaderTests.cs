@@ -72,6 +72,14 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void AFullGridInItsOwnSystemGivesTwoTrianglesACell()
+        {
+            DEMRead reader = new DEMRead();
+            reader.Load(WriteDem(7, 9, (c, r) => 16000 + 25 * c + 10 * r));
+            Assert.Equal(2 * 6 * 8, reader.Build("UTM83-13", 1).TrianglesCount);
+        }
+
+        [Fact]
         public void ConvertsBetweenProjectionsLatLongAndDatums()
         {
             CoordinateSystem systems = new CoordinateSystem();
@@ -101,6 +109,7 @@ namespace BackEnd.Tests
             DPoint3d feet = new DPoint3d();
             systems.TransformGeoPoint(ref feet, ref latLong, true);
             Assert.Equal(1600 / 0.3048006096012192, feet.Z, 3);
+            Assert.Equal(2140755.320, feet.X, 2);     // by hand: to NAD27 by its mean shift, then the Lambert conic in US feet
         }
 
         [Fact]
