@@ -143,6 +143,7 @@ namespace Bentley.GeoCoordinates
                 }
             if (recurse)
                 {
+                Populate();         // the subgroups searched are then nodes of the tree
                 foreach (GroupTreeNode group in SubGroups.ToList())
                     if (group.TraverseMembers (traverser, userArg, true))
                         return true;
@@ -303,8 +304,8 @@ namespace Bentley.GeoCoordinates
 
     internal partial class FileTreeNode
         {
-        internal unsafe FileTreeNode (string name, string orgFileName, Library* library, bool canModifyOrganization, bool canModifyLibrary, ContextMenu contextMenu, GCSFilterDelegate gcsFilter)
-            : base (name, "", contextMenu, gcsFilter)
+        internal unsafe FileTreeNode (string name, string description, string orgFileName, Library* library, bool canModifyOrganization, bool canModifyLibrary, ContextMenu contextMenu, GCSFilterDelegate gcsFilter)
+            : base (name, description, contextMenu, gcsFilter)
             {
             m_orgFileName = orgFileName;
             m_library = library;
@@ -316,7 +317,7 @@ namespace Bentley.GeoCoordinates
         /// <summary>The node of a library, organized by the library's own groups.</summary>
         internal static unsafe FileTreeNode FromLibrary (Library* library, bool canModifyOrganization, bool canModifyLibrary, ContextMenu contextMenu, GCSFilterDelegate gcsFilter)
             {
-            FileTreeNode node = new FileTreeNode (Library.GetName (library), null, library, canModifyOrganization, canModifyLibrary && !Library.IsReadOnly (library), contextMenu, gcsFilter);
+            FileTreeNode node = new FileTreeNode (Library.GetName (library), "", null, library, canModifyOrganization, canModifyLibrary && !Library.IsReadOnly (library), contextMenu, gcsFilter);
             List<GroupTreeNode> groups = new List<GroupTreeNode>();
             foreach (KeyValuePair<string, string> group in Library.GetGroups (library))
                 {
@@ -344,7 +345,7 @@ namespace Bentley.GeoCoordinates
             XmlElement root = document.DocumentElement.ChildNodes.OfType<XmlElement>().FirstOrDefault (e => e.LocalName == "Root");
             if (null == root)
                 return null;
-            FileTreeNode node = new FileTreeNode (ChildText (root, "Name"), fileName, null, canModifyOrganization, false, contextMenu, gcsFilter);
+            FileTreeNode node = new FileTreeNode (ChildText (root, "Name"), ChildText (root, "Description"), fileName, null, canModifyOrganization, false, contextMenu, gcsFilter);
             node.ReadXmlContent (root);
             return node;
             }
