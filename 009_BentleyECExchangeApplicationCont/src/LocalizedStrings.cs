@@ -188,14 +188,12 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to One of the repositories should support {0} and other - {1} at least..
+        /// Looks up a localized string similar to Both repositories.
         /// </summary>
         internal static string BothRepositorySupport
         {
             get
             {
-                // This needs two arguments, one for each repository. Passing only one makes
-                // string.Format throw FormatException.
                 return ResourceManager.GetString("BothRepositorySupport", resourceCulture);
             }
         }
@@ -376,13 +374,12 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to You have modified definition {0}.
+        /// Looks up a localized string similar to You have modified the definition..
         /// </summary>
         internal static string DefinitionWasModified
         {
             get
             {
-                // {0} is inserted without quotes, unlike most messages here that carry a name.
                 return ResourceManager.GetString("DefinitionWasModified", resourceCulture);
             }
         }
@@ -658,13 +655,12 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Source and target repositories don&apos;t support {0}..
+        /// Looks up a localized string similar to Neither repository.
         /// </summary>
         internal static string NoneOfRepositoriesSupports
         {
             get
             {
-                // This takes one argument, {0}.
                 return ResourceManager.GetString("NoneOfRepositoriesSupports", resourceCulture);
             }
         }
@@ -694,32 +690,29 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Only source repository supports {0} and only target repository - {1}.
+        /// Looks up a localized string similar to Only the source repository.
         /// </summary>
         internal static string OnlySourceSupports
         {
             get
             {
-                // {0} names what only the source supports and {1} what only the target supports.
                 return ResourceManager.GetString("OnlySourceSupports", resourceCulture);
             }
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Only target repository supports {0} and only source repository - {1}.
+        /// Looks up a localized string similar to Only the target repository.
         /// </summary>
         internal static string OnlyTargetSupports
         {
             get
             {
-                // The order is reversed from OnlySourceSupports: {0} is for the target and {1} for
-                // the source.
                 return ResourceManager.GetString("OnlyTargetSupports", resourceCulture);
             }
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Plugin is not registered in ECSession.
+        /// Looks up a localized string similar to Plugin {0} is not registered in ECSession.
         /// </summary>
         internal static string PluginNotRegistered
         {
@@ -832,15 +825,12 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Query with specified name &apos;{0}&apos; already exists.&apos;{1}&apos; tab currently has changes.
+        /// Looks up a localized string similar to Query with specified name &apos;{0}&apos; already exists..
         /// </summary>
         internal static string QueryWithSpecifiedName0AlreadyExists
         {
             get
             {
-                // This takes two arguments although its name mentions only {0}: {0} is the query
-                // name and {1} the tab name. Supplying only one makes string.Format throw
-                // FormatException.
                 return ResourceManager.GetString("QueryWithSpecifiedName0AlreadyExists", resourceCulture);
             }
         }

@@ -116,7 +116,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Reports based on this template type may not run correctly..
+        ///   Looks up a localized string similar to No template is attached, so the report may not run correctly.{0}Do you want to attach a template?.
         /// </summary>
         internal static string AttachTemplateWarning {
             get {
@@ -134,12 +134,9 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to {0} could not be loaded. 
-        ///{1}.
+        ///   Looks up a localized string similar to An extension could not be loaded..
         /// </summary>
         internal static string CannotLoadExtension {
-            // Two placeholders: {0} comes first and {1} follows on the next line. It needs two
-            // format arguments.
             get {
                 return ResourceManager.GetString("CannotLoadExtension", resourceCulture);
             }
@@ -155,29 +152,27 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Cannot move category 
-        ///&apos;{0}&apos; into category &apos;{1}&apos; because a category may not be moved into one of its descendant categories..
+        ///   Looks up a localized string similar to Cannot move category
+        ///&apos;{0}&apos; into itself or into the category that already holds it..
         /// </summary>
         internal static string CannotMoveCategory {
-            // {0} is the category being moved and {1} the target category. It needs two arguments.
             get {
                 return ResourceManager.GetString("CannotMoveCategory", resourceCulture);
             }
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Cannot move report 
-        ///&apos;{0}&apos; because category &apos;{1}&apos; already has a report by that form..
+        ///   Looks up a localized string similar to Cannot move report
+        ///&apos;{0}&apos; because it is already in this category..
         /// </summary>
         internal static string CannotMoveReport {
-            // It needs two arguments: {0} for the report and {1} for the category.
             get {
                 return ResourceManager.GetString("CannotMoveReport", resourceCulture);
             }
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to A category already has a report by that name..
+        ///   Looks up a localized string similar to This category already has a report named &apos;{0}&apos;. Do you want to replace it?.
         /// </summary>
         internal static string CategoryAlreadyHasReport {
             get {
@@ -195,10 +190,9 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Category &apos;{0}&apos; already contains a category named &apos;{1}&apos;..
+        ///   Looks up a localized string similar to This category already contains a category named &apos;{0}&apos;. Do you want to replace it?.
         /// </summary>
         internal static string CategoryContainsCategory {
-            // {0} is the containing category and {1} the duplicate name. It needs two arguments.
             get {
                 return ResourceManager.GetString("CategoryContainsCategory", resourceCulture);
             }
@@ -250,10 +244,9 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Copying the category &apos;{0}&apos; into category &apos;{1}&apos; will replace one with the other. Are you sure you want to do this?.
+        ///   Looks up a localized string similar to Confirm Category Replace.
         /// </summary>
         internal static string ConfirmCategoryReplace {
-            // {0} is the copied category and {1} the target category. It needs two arguments.
             get {
                 return ResourceManager.GetString("ConfirmCategoryReplace", resourceCulture);
             }
@@ -269,10 +262,9 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Copying the report &apos;{0}&apos; into category &apos;{1}&apos; will replace the old report. Are you sure you want to do this?.
+        ///   Looks up a localized string similar to Confirm Report Replace.
         /// </summary>
         internal static string ConfirmReportReplace {
-            // {0} is the report and {1} the target category. It needs two arguments.
             get {
                 return ResourceManager.GetString("ConfirmReportReplace", resourceCulture);
             }
@@ -297,38 +289,27 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to A problem occured while trying to perform the copy. 
-        ///Error Msg: 
-        ///&quot;{0}&quot;.
+        ///   Looks up a localized string similar to A problem occured while trying to perform the copy: the category no longer exists..
         /// </summary>
         internal static string CopyingCategoryErrorMsg {
-            // Only {0}, the error message, which appears in quotes on its own line.
             get {
                 return ResourceManager.GetString("CopyingCategoryErrorMsg", resourceCulture);
             }
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to A problem occured while trying to copy category &apos;{0}&apos; into &apos;{1}&apos;. 
-        ///Error Msg: 
-        ///&quot;{2}&quot;.
+        ///   Looks up a localized string similar to Cannot copy category &apos;{0}&apos; into itself..
         /// </summary>
         internal static string CopyingCategoryErrorMsg2 {
-            // Three placeholders: {0} is the source category, {1} the target and {2} the error
-            // message. Fewer than three arguments throws FormatException.
             get {
                 return ResourceManager.GetString("CopyingCategoryErrorMsg2", resourceCulture);
             }
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to A problem occured while trying to perform the copy of &apos;{0}&apos; into &apos;{1}&apos;. 
-        ///Error Msg: 
-        ///&quot;{2}&quot;.
+        ///   Looks up a localized string similar to A problem occured while trying to perform the copy: the report no longer exists..
         /// </summary>
         internal static string CopyingReportErrorMsg {
-            // The same three-argument layout as CopyingCategoryErrorMsg2: {0} and {1} for the
-            // copy, {2} for the error message.
             get {
                 return ResourceManager.GetString("CopyingReportErrorMsg", resourceCulture);
             }
@@ -434,7 +415,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to All text fields are required..
+        ///   Looks up a localized string similar to All text fields are required: &apos;{0}&apos; is empty..
         /// </summary>
         internal static string EditCategoryFormRequiredField {
             get {
@@ -570,7 +551,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Failed to open staging file.
+        ///   Looks up a localized string similar to Failed to open staging file &apos;{0}&apos;.
         /// </summary>
         internal static string FailedOpeningFileStream {
             get {
@@ -659,8 +640,9 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to The report is not associated with any templates. This may be due to missing template(s).
-        ///You may attach a new template by editing Report Instance to associate the report with a valid template..
+        ///   Looks up a localized string similar to The report does not suit these templates:{0}
+        ///
+        ///Do you want to keep them attached? No detaches them..
         /// </summary>
         internal static string InvalidReportTemplates {
             get {
@@ -678,7 +660,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to A problem occured while trying to get the template type from the factory object..
+        ///   Looks up a localized string similar to A problem occured while trying to get the template type of &apos;{0}&apos; from the factory object..
         /// </summary>
         internal static string InvalidTemplateFactory {
             get {

@@ -2,7 +2,7 @@
 // CrystalDecisions.Windows.Forms): no report is rendered. A report file here is a plain XML
 // definition of the tables and fields the report reads (<Report><Table name="..."><Field name="..."/>
 // </Table></Report>); a ReportDocument loads it and holds the data set it is given, and the viewer
-// shows that data set as it stands, one tab a table (a grid of its rows).
+// shows that data set as it stands: every table on one page, a grid of its rows under its name.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -108,7 +108,7 @@ namespace CrystalDecisions.Windows.Forms
 
     public delegate void RefreshEventHandler(object source, ViewerEventArgs e);
 
-    /// <summary>The page area of the viewer: a tab control, one page a table of the data set.</summary>
+    /// <summary>The page area of the viewer: a tab control whose one page shows every table of the data set, each under its name.</summary>
     public class PageView : Control
     {
         private readonly TabControl m_tabs = new TabControl();
@@ -124,17 +124,29 @@ namespace CrystalDecisions.Windows.Forms
             m_tabs.TabPages.Clear();
             if (report == null || report.DataSource == null)
                 return;
+            TableLayoutPanel tables = new TableLayoutPanel();
+            tables.Dock = DockStyle.Fill;
+            tables.ColumnCount = 1;
+            tables.ColumnStyles.Add(new ColumnStyle(SizeType.Percent, 100));
             foreach (DataTable table in report.DataSource.Tables)
             {
-                TabPage page = new TabPage(table.TableName);
+                Label name = new Label();
+                name.Text = table.TableName;
+                name.AutoSize = true;
+                tables.RowStyles.Add(new RowStyle(SizeType.AutoSize));
+                tables.Controls.Add(name, 0, tables.RowStyles.Count - 1);
                 DataGridView grid = new DataGridView();
                 grid.Dock = DockStyle.Fill;
                 grid.ReadOnly = true;
                 grid.AllowUserToAddRows = false;
                 grid.DataSource = table;
-                page.Controls.Add(grid);
-                m_tabs.TabPages.Add(page);
+                tables.RowStyles.Add(new RowStyle(SizeType.Percent, 100f / report.DataSource.Tables.Count));
+                tables.Controls.Add(grid, 0, tables.RowStyles.Count - 1);
             }
+            tables.RowCount = tables.RowStyles.Count;
+            TabPage page = new TabPage("Main Report");
+            page.Controls.Add(tables);
+            m_tabs.TabPages.Add(page);
         }
     }
 

@@ -4,7 +4,7 @@ using Bentley.EC.AbstractUI;
 namespace Bentley.EC.ReportingServices.UI
     {
     /// <summary>
-    /// A tool bar button for a command item; a click runs the item's command.
+    /// A tool bar button for a command item; it follows the item's Enabled state, and a click runs the item's command.
     /// </summary>
     internal class ToolBarButton : ToolStripButton
         {
@@ -15,6 +15,7 @@ namespace Bentley.EC.ReportingServices.UI
             Text = commandItem.Label;
             ToolTipText = commandItem.ToolTip;
             Enabled = commandItem.Enabled;
+            commandItem.EnabledChanged += delegate { Enabled = commandItem.Enabled; };
             }
 
         public AUICommandItem CommandItem { get; private set; }

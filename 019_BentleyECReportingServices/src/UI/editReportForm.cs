@@ -356,7 +356,7 @@ namespace Bentley.EC.ReportingServices.UI
                 }
             // InheritedStyle is read because DefaultCellStyle.Font is null until a font has been
             // set on the row.
-            Font font = dataGrid.Rows[rowIndex].InheritedStyle.Font;
+            Font font = dataGrid.Rows[rowIndex].InheritedStyle.Font ?? dataGrid.Font;
             dataGrid.Rows[rowIndex].DefaultCellStyle.Font = new Font(font, FontStyle.Bold);
             }
 

@@ -66,7 +66,20 @@ namespace Bentley.EC.AbstractUI
         public string ToolTip { get; set; }
         public string ImageID { get; set; }
         public bool IsSeparator { get; private set; }
-        public bool Enabled { get; set; }
+        public bool Enabled
+        {
+            get { return m_enabled; }
+            set
+            {
+                m_enabled = value;
+                if (EnabledChanged != null)
+                    EnabledChanged(this, EventArgs.Empty);
+            }
+        }
+        private bool m_enabled;
+
+        /// <summary>Raised when Enabled is set, so a button or menu item shown for the item follows it.</summary>
+        public event EventHandler EnabledChanged;
         public bool Visible { get; set; }
     }
 
