@@ -265,6 +265,40 @@ namespace BackEnd.Tests
             Assert.DoesNotContain("PumpList", File.ReadAllText(ReportFile));
         }
 
+        [Fact]
+        public void PastingACutReportIntoItsOwnCategoryShowsTheMessageWithItsName()
+        {
+            string pumps = AddCategory("Pumps");
+            string report = AddReport(pumps, "PumpList", s_plant.QueryXml("NAME"), AddGridTemplate());
+            ECReportUI.CurrentECReportPresentationForm.Refresh();
+            Select("REPORT", report);
+            AUICommandExecutor.GetInstance().ExecuteCommand(m_server.Connection, "Cut", null);
+            Select("REPORT_CATEGORY", pumps);
+            string shown = null;
+            Answer(form => form.GetType().Name == "MessageBoxForm", form =>
+            {
+                shown = (string)form.GetType().GetField("msgbox_text", BindingFlags.Instance | BindingFlags.NonPublic).GetValue(form);
+                GeoCoordinatesTests.Find<Button>(form).First().PerformClick();
+            });
+            AUICommandExecutor.GetInstance().ExecuteCommand(m_server.Connection, "Paste", null);
+            Assert.Contains("'PumpList'", shown);
+            Assert.Equal(report, m_server.GetCategoryById(pumps).Reports.Single().Instance.InstanceId);
+        }
+
+        [Fact]
+        public void EditReportDialogOpensWithTheDefaultTemplateTypeInBold()
+        {
+            string report = AddReport(AddCategory("Pumps"), "PumpList", s_plant.QueryXml("NAME"), AddGridTemplate());
+            DataGridView types = null;
+            Answer(form => form is EditReportForm, form =>
+            {
+                types = GeoCoordinatesTests.Find<DataGridView>(form).Single(g => g.Name == "templateTypeGrid");
+                GeoCoordinatesTests.Find<Button>(form).Single(b => b.Name == "cancelButton").PerformClick();
+            });
+            Assert.Null(ECReportUI.ShowEditReportForm(m_server.GetReportById(report), "Edit Report"));
+            Assert.Equal("Grid Templates", types.Rows.Cast<DataGridViewRow>().Single(r => r.DefaultCellStyle.Font != null && r.DefaultCellStyle.Font.Bold).Cells[0].Value);
+        }
+
         /// <summary>Acts on the next modal window that matches, as the user does.</summary>
         private static void Answer(Func<Form, bool> match, Action<Form> act)
         {
