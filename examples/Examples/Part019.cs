@@ -30,7 +30,7 @@ namespace Examples
     /// </summary>
     public static class Part019
     {
-        /// <summary>The host's sample plug-in: schema Plant (PUMP: NAME, FLOW, STATUS) with its instances in memory.</summary>
+        /// <summary>The host's sample plug-in: schema Plant (PUMP: NAME, FLOW, STATUS; VALVE: NAME, STATUS) with its instances in memory.</summary>
         public sealed class SamplePlant : PersistenceProvider
         {
             public const string PluginId = "Sample.Plant";
@@ -51,6 +51,19 @@ namespace Examples
                     instance["NAME"].StringValue = (string)pumps[i];
                     instance["FLOW"].StringValue = (string)pumps[i + 1];
                     instance["STATUS"].StringValue = (string)pumps[i + 2];
+                    Instances.Add(instance);
+                }
+                ECClass valve = new ECClass("VALVE");
+                valve.DisplayLabel = "Valve";
+                foreach (string name in new[] { "NAME", "STATUS" })
+                    valve.Add(new ECProperty(name, Bentley.ECObjects.ECObjects.StringType));
+                Schema.AddClass(valve);
+                foreach (string name in new[] { "V-201", "V-202" })
+                {
+                    IECInstance instance = valve.CreateInstance();
+                    instance.InstanceId = name;
+                    instance["NAME"].StringValue = name;
+                    instance["STATUS"].StringValue = "open";
                     Instances.Add(instance);
                 }
             }
