@@ -188,7 +188,7 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Both repositories.
+        /// Looks up a localized string similar to One of the repositories should support {0} and other - {1} at least..
         /// </summary>
         internal static string BothRepositorySupport
         {
@@ -374,7 +374,7 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to You have modified the definition..
+        /// Looks up a localized string similar to You have modified definition {0}.
         /// </summary>
         internal static string DefinitionWasModified
         {
@@ -655,7 +655,7 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Neither repository.
+        /// Looks up a localized string similar to Source and target repositories don&apos;t support {0}..
         /// </summary>
         internal static string NoneOfRepositoriesSupports
         {
@@ -690,7 +690,7 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Only the source repository.
+        /// Looks up a localized string similar to Only source repository supports {0} and only target repository - {1}.
         /// </summary>
         internal static string OnlySourceSupports
         {
@@ -701,7 +701,7 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Only the target repository.
+        /// Looks up a localized string similar to Only target repository supports {0} and only source repository - {1}.
         /// </summary>
         internal static string OnlyTargetSupports
         {
@@ -712,7 +712,7 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Plugin {0} is not registered in ECSession.
+        /// Looks up a localized string similar to Plugin is not registered in ECSession.
         /// </summary>
         internal static string PluginNotRegistered
         {
@@ -825,7 +825,7 @@ namespace Bentley.ECExchangeApplication.Controls
         }
 
         /// <summary>
-        /// Looks up a localized string similar to Query with specified name &apos;{0}&apos; already exists..
+        /// Looks up a localized string similar to Query with specified name &apos;{0}&apos; already exists.&apos;{1}&apos; tab currently has changes.
         /// </summary>
         internal static string QueryWithSpecifiedName0AlreadyExists
         {

@@ -116,7 +116,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to No template is attached, so the report may not run correctly.{0}Do you want to attach a template?.
+        ///   Looks up a localized string similar to Reports based on this template type may not run correctly..
         /// </summary>
         internal static string AttachTemplateWarning {
             get {
@@ -134,7 +134,8 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to An extension could not be loaded..
+        ///   Looks up a localized string similar to {0} could not be loaded. 
+        ///{1}.
         /// </summary>
         internal static string CannotLoadExtension {
             get {
@@ -152,8 +153,8 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Cannot move category
-        ///&apos;{0}&apos; into itself or into the category that already holds it..
+        ///   Looks up a localized string similar to Cannot move category 
+        ///&apos;{0}&apos; into category &apos;{1}&apos; because a category may not be moved into one of its descendant categories..
         /// </summary>
         internal static string CannotMoveCategory {
             get {
@@ -162,8 +163,8 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Cannot move report
-        ///&apos;{0}&apos; because it is already in this category..
+        ///   Looks up a localized string similar to Cannot move report 
+        ///&apos;{0}&apos; because category &apos;{1}&apos; already has a report by that form..
         /// </summary>
         internal static string CannotMoveReport {
             get {
@@ -172,7 +173,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to This category already has a report named &apos;{0}&apos;. Do you want to replace it?.
+        ///   Looks up a localized string similar to A category already has a report by that name..
         /// </summary>
         internal static string CategoryAlreadyHasReport {
             get {
@@ -190,7 +191,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to This category already contains a category named &apos;{0}&apos;. Do you want to replace it?.
+        ///   Looks up a localized string similar to Category &apos;{0}&apos; already contains a category named &apos;{1}&apos;..
         /// </summary>
         internal static string CategoryContainsCategory {
             get {
@@ -244,7 +245,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Confirm Category Replace.
+        ///   Looks up a localized string similar to Copying the category &apos;{0}&apos; into category &apos;{1}&apos; will replace one with the other. Are you sure you want to do this?.
         /// </summary>
         internal static string ConfirmCategoryReplace {
             get {
@@ -262,7 +263,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Confirm Report Replace.
+        ///   Looks up a localized string similar to Copying the report &apos;{0}&apos; into category &apos;{1}&apos; will replace the old report. Are you sure you want to do this?.
         /// </summary>
         internal static string ConfirmReportReplace {
             get {
@@ -289,7 +290,9 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to A problem occured while trying to perform the copy: the category no longer exists..
+        ///   Looks up a localized string similar to A problem occured while trying to perform the copy. 
+        ///Error Msg: 
+        ///&quot;{0}&quot;.
         /// </summary>
         internal static string CopyingCategoryErrorMsg {
             get {
@@ -298,7 +301,9 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Cannot copy category &apos;{0}&apos; into itself..
+        ///   Looks up a localized string similar to A problem occured while trying to copy category &apos;{0}&apos; into &apos;{1}&apos;. 
+        ///Error Msg: 
+        ///&quot;{2}&quot;.
         /// </summary>
         internal static string CopyingCategoryErrorMsg2 {
             get {
@@ -307,7 +312,9 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to A problem occured while trying to perform the copy: the report no longer exists..
+        ///   Looks up a localized string similar to A problem occured while trying to perform the copy of &apos;{0}&apos; into &apos;{1}&apos;. 
+        ///Error Msg: 
+        ///&quot;{2}&quot;.
         /// </summary>
         internal static string CopyingReportErrorMsg {
             get {
@@ -415,7 +422,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to All text fields are required: &apos;{0}&apos; is empty..
+        ///   Looks up a localized string similar to All text fields are required..
         /// </summary>
         internal static string EditCategoryFormRequiredField {
             get {
@@ -551,7 +558,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to Failed to open staging file &apos;{0}&apos;.
+        ///   Looks up a localized string similar to Failed to open staging file.
         /// </summary>
         internal static string FailedOpeningFileStream {
             get {
@@ -640,9 +647,8 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to The report does not suit these templates:{0}
-        ///
-        ///Do you want to keep them attached? No detaches them..
+        ///   Looks up a localized string similar to The report is not associated with any templates. This may be due to missing template(s).
+        ///You may attach a new template by editing Report Instance to associate the report with a valid template..
         /// </summary>
         internal static string InvalidReportTemplates {
             get {
@@ -660,7 +666,7 @@ namespace Bentley.EC.ReportingServices {
         }
         
         /// <summary>
-        ///   Looks up a localized string similar to A problem occured while trying to get the template type of &apos;{0}&apos; from the factory object..
+        ///   Looks up a localized string similar to A problem occured while trying to get the template type from the factory object..
         /// </summary>
         internal static string InvalidTemplateFactory {
             get {
