@@ -139,6 +139,8 @@ namespace Bentley.ECExchange
             Id = Guid.NewGuid ();
             Options = new DefinitionOptions ();
             Queries = new QueryCollection ();
+            Source = new RepositoryConnectionInfo ();
+            Target = new CreatableRepositoryConnectionInfo ();
             }
 
         public Guid Id { get; set; }

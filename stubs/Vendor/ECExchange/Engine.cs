@@ -166,11 +166,12 @@ namespace Bentley.ECExchange
                 Raise (ExchangeStep.PreCommit, 30, null);
                 ECOperation operation = Definition.Options.EnforceInsert ? (ECOperation)new InsertOperation (false) : new InsertOrUpdateOperation (false);
                 BatchExecutionController<IECInstance> controller = new BatchExecutionController<IECInstance> (true);
-                int done = 0;
+                // A provider may report an item more than once (a relationship as a record and as a relationship): each counts once.
+                HashSet<string> done = new HashSet<string> ();
                 controller.ExecutionResultAvailable += delegate (object sender, ExecutionResultAvailableEventArgs<IECInstance> args)
                     {
-                    done++;
-                    if (args.Result.IsSuccess)
+                    bool first = done.Add (args.Result.Item.ClassDefinition.Name + ":" + args.Result.Item.InstanceId);
+                    if (args.Result.IsSuccess && first)
                         result.Written++;
                     else
                         {
@@ -178,7 +179,7 @@ namespace Bentley.ECExchange
                         if (Definition.Options.FailOnError)
                             throw args.Result.Error.InnerException;
                         }
-                    Raise (ExchangeStep.PreCommit, 30 + 60 * done / Math.Max (1, all.Count), args.Result.Item.InstanceId);
+                    Raise (ExchangeStep.PreCommit, 30 + 60 * done.Count / Math.Max (1, all.Count), args.Result.Item.InstanceId);
                     };
                 controller.ContinuingBatch += delegate (object sender, ContinuingBatchEventArgs args) { args.Cancel = m_abort; };
                 PersistenceServiceFactory.GetService ().ExecuteOperations (TargetConnection, new PageableContainer<IECInstance> (TargetConnection, all.Count, -1, all), Definition.Name, OperationSequenceHelper.CreateSequence (operation),

@@ -122,8 +122,18 @@ namespace Bentley.EC.Controls
                     {
                     Fields = format.Fields.Select ((f, i) => new ConnectionFieldInfo (f.ID, boxes[i].Text)).ToArray ()
                     };
-                return service.Open (Session, new RepositoryIdentifier (ecPluginID, entered.GetFieldValue ("Location") ?? location, null, "", ""), entered, null);
+                string connectionString = entered.GetFieldValue ("ConnectionString");
+                try { return service.Open (Session, new RepositoryIdentifier (ecPluginID, entered.GetFieldValue ("Location") ?? (null != connectionString ? LocationOf (connectionString) : location), null, "", ""), entered, null); }
+                catch (Exception e) { MessageBox.Show (e.Message, form.Text, MessageBoxButtons.OK, MessageBoxIcon.Error); return null; }
                 }
+            }
+
+        /// <summary>The location a SQL plug-in's connection control shows for a connection string: the values of its server, database and user keys joined by ":".</summary>
+        private static string LocationOf (string connectionString)
+            {
+            System.Data.Common.DbConnectionStringBuilder builder = new System.Data.Common.DbConnectionStringBuilder { ConnectionString = connectionString };
+            string[] keys = { "Dsn", "Server", "Dbq", "HostName", "data source", "initial catalog", "Database", "user id", "Uid" };
+            return String.Join (":", keys.Where (builder.ContainsKey).Select (k => builder[k].ToString ()).ToArray ()).ToLowerInvariant ();
             }
 
         public void Dispose () { }

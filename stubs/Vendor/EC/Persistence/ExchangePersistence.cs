@@ -112,28 +112,28 @@ namespace Bentley.EC.Persistence
         public PersistenceServicePolicy GetProviderPolicy (string ecPluginID, IExtendedParameters parameters)
             {
             PersistenceServicePolicy policy = new PersistenceServicePolicy ();
-            Provider (ecPluginID).GetProviderPolicy (policy, null, parameters);
+            Provider (ecPluginID).GetProviderPolicy (policy, ECPolicy.GetAllPolicyAssertionNames<PersistenceServicePolicy> (), parameters);
             return policy;
             }
 
         public PersistenceServicePolicy GetRepositoryPolicy (RepositoryIdentifier identifier, IExtendedParameters parameters)
             {
             PersistenceServicePolicy policy = new PersistenceServicePolicy ();
-            Provider (identifier.ECPluginID).GetRepositoryPolicy (policy, identifier, null, parameters);
+            Provider (identifier.ECPluginID).GetRepositoryPolicy (policy, identifier, ECPolicy.GetAllPolicyAssertionNames<PersistenceServicePolicy> (), parameters);
             return policy;
             }
 
         public PersistenceServicePolicy GetRepositoryConnectionPolicy (RepositoryConnection connection, IExtendedParameters parameters)
             {
             PersistenceServicePolicy policy = new PersistenceServicePolicy ();
-            Provider (connection.RepositoryIdentifier.ECPluginID).GetRepositoryConnectionPolicy (policy, connection, null, parameters);
+            Provider (connection.RepositoryIdentifier.ECPluginID).GetRepositoryConnectionPolicy (policy, connection, ECPolicy.GetAllPolicyAssertionNames<PersistenceServicePolicy> (), parameters);
             return policy;
             }
 
         public PersistenceServicePolicy GetClassPolicy (RepositoryConnection connection, IECClass ecClass, IExtendedParameters parameters)
             {
             PersistenceServicePolicy policy = new PersistenceServicePolicy ();
-            Provider (connection.RepositoryIdentifier.ECPluginID).GetClassPolicy (policy, connection, ecClass, null, parameters);
+            Provider (connection.RepositoryIdentifier.ECPluginID).GetClassPolicy (policy, connection, ecClass, ECPolicy.GetAllPolicyAssertionNames<PersistenceServicePolicy> (), parameters);
             return policy;
             }
 

@@ -306,6 +306,9 @@ namespace Bentley.EC.Controls
             ok.Text = "OK";
             ok.Name = "okButton";
             ok.Click += delegate { BuildQuery(); DialogResult = DialogResult.OK; };
+            // OK stays disabled until a class is ticked (ItemCheck comes before the new state is kept).
+            m_classes.ItemCheck += (sender, e) => ok.Enabled = m_classes.CheckedItems.Count + (e.NewValue == CheckState.Checked ? 1 : 0) - (e.CurrentValue == CheckState.Checked ? 1 : 0) > 0;
+            Load += delegate { ok.Enabled = m_classes.CheckedItems.Count > 0; };
             buttons.Controls.Add(cancel);
             buttons.Controls.Add(ok);
             Controls.Add(m_classes);
