@@ -23,9 +23,9 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             {
             ComparedPair pair = _manager.Comparer.GetPair (key);
             IECInstance instance;
-            // A deleted item exists only in the source version, so its name comes from there;
-            // every other status reads the target.
-            if (DiffStatus.DeleteOriginal == pair.InstanceStatus)
+            // A deleted original or a new item exists only in the source version, so its name
+            // comes from there; every other status reads the target.
+            if (DiffStatus.DeleteOriginal == pair.InstanceStatus || null == pair.Target)
                 instance = pair.Source.Instance;
             else
                 instance = pair.Target.Instance;
