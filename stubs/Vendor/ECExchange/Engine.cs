@@ -171,8 +171,8 @@ namespace Bentley.ECExchange
                 controller.ExecutionResultAvailable += delegate (object sender, ExecutionResultAvailableEventArgs<IECInstance> args)
                     {
                     bool first = done.Add (args.Result.Item.ClassDefinition.Name + ":" + args.Result.Item.InstanceId);
-                    if (args.Result.IsSuccess && first)
-                        result.Written++;
+                    if (args.Result.IsSuccess)
+                        result.Written += first ? 1 : 0;
                     else
                         {
                         result.Errors.Add (args.Result.Item.InstanceId + ": " + args.Result.Error.ErrorMessage);
