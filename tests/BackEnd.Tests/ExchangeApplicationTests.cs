@@ -356,6 +356,20 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void DifferencingNamesAnItemThatIsOnlyInTheSource()
+        {
+            Definition definition = NewDefinition("Names", Unique("sample"), Unique("empty"));
+            using (DiffManager manager = new DiffManager())
+            {
+                manager.SetConnections(Open(definition.Source.RepositoryIdentifier.Location), Open(definition.Target.RepositoryIdentifier.Location));
+                manager.DataSource = new DataSource.ExchangeDefinition(definition);
+                manager.DataSource.RenewSource();
+                manager.DataSource.RenewTarget();
+                Assert.Equal("BH-1", manager.NamingProvider.GetName(manager.Comparer.GetAllInstanceKeys().Single(k => k.InstanceId == "BH1")));
+            }
+        }
+
+        [Fact]
         public void ChildQueryFollowsAnEntryPointOfItsParent()
         {
             RepositoryConnection connection = Open(Unique("sample"));
