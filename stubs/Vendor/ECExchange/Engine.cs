@@ -108,20 +108,29 @@ namespace Bentley.ECExchange
             return QueryRepository (TargetConnection, queryName, includeRelationships);
             }
 
-        /// <summary>The instances of a query; a child query keeps those related to its parent's instances.</summary>
-        private List<IECInstance> Select (RepositoryConnection connection, Query query, int depth)
+        /// <summary>
+        /// The instances of a query (with the related instances of the entry point, if given); a child query keeps
+        /// those related to its parent's instances, which are selected with the child's entry point.
+        /// </summary>
+        private List<IECInstance> Select (RepositoryConnection connection, Query query, int depth, RelatedInstanceSelectCriteria entryPoint = null)
             {
             IExtendedParameters context = ExtendedParameters.Create ();
             QueryDeserializationSchemaContext.SetIn (context, PersistenceServiceFactory.GetService ().GetSchemaContext (connection));
-            List<IECInstance> instances = PersistenceServiceFactory.GetService ().ExecuteQuery (connection, query.GetECQuery (context), -1).ElementsInAllPages.ToList ();
+            ECQuery ecQuery = query.GetECQuery (context);
+            if (null != entryPoint)
+                ecQuery.SelectClause.SelectedRelatedInstances.Add (entryPoint);
+            List<IECInstance> instances = PersistenceServiceFactory.GetService ().ExecuteQuery (connection, ecQuery, -1).ElementsInAllPages.ToList ();
             if (!query.IsRelated || depth > 16)
                 return instances;
             Query parent = Definition.Queries[query.RelatedToQuery];
             if (null == parent)
                 return instances;
-            HashSet<IECInstance> parents = new HashSet<IECInstance> (Select (connection, parent, depth + 1));
-            return instances.Where (i => i.GetRelationshipInstances ().Any (r => r.ClassDefinition.Name == query.RelatedQueryRelationship &&
-                                                                                  parents.Contains (r.Source == i ? r.Target : r.Source))).ToList ();
+            entryPoint = parent.FindChildQueryEntryPoints (context).FirstOrDefault (e => e.RelatedClassSpecifier.RelationshipClass.Name == query.RelatedQueryRelationship &&
+                                                                                         e.RelatedClassSpecifier.RelatedDirection == query.RelatedQueryDirection);
+            Func<IECInstance, string> key = i => i.ClassDefinition.Name + ":" + i.InstanceId;
+            HashSet<string> related = new HashSet<string> (Select (connection, parent, depth + 1, entryPoint).SelectMany (p => p.GetRelationshipInstances ()
+                .Where (r => r.ClassDefinition.Name == query.RelatedQueryRelationship).Select (r => key (r.Source) == key (p) ? r.Target : r.Source)).Select (key));
+            return instances.Where (i => related.Contains (key (i))).ToList ();
             }
 
         private PageableContainer<IECInstance> QueryRepository (RepositoryConnection connection, string queryName, bool includeRelationships)
