@@ -127,10 +127,15 @@ namespace Bentley.ECExchange
                 return instances;
             entryPoint = parent.FindChildQueryEntryPoints (context).FirstOrDefault (e => e.RelatedClassSpecifier.RelationshipClass.Name == query.RelatedQueryRelationship &&
                                                                                          e.RelatedClassSpecifier.RelatedDirection == query.RelatedQueryDirection);
-            Func<IECInstance, string> key = i => i.ClassDefinition.Name + ":" + i.InstanceId;
             HashSet<string> related = new HashSet<string> (Select (connection, parent, depth + 1, entryPoint).SelectMany (p => p.GetRelationshipInstances ()
-                .Where (r => r.ClassDefinition.Name == query.RelatedQueryRelationship).Select (r => key (r.Source) == key (p) ? r.Target : r.Source)).Select (key));
-            return instances.Where (i => related.Contains (key (i))).ToList ();
+                .Where (r => r.ClassDefinition.Name == query.RelatedQueryRelationship).Select (r => Key (r.Source) == Key (p) ? r.Target : r.Source)).Select (Key));
+            return instances.Where (i => related.Contains (Key (i))).ToList ();
+            }
+
+        /// <summary>An instance's class and id: the same item whichever query or provider gave the object.</summary>
+        private static string Key (IECInstance instance)
+            {
+            return instance.ClassDefinition.Name + ":" + instance.InstanceId;
             }
 
         private PageableContainer<IECInstance> QueryRepository (RepositoryConnection connection, string queryName, bool includeRelationships)
@@ -179,7 +184,7 @@ namespace Bentley.ECExchange
                 HashSet<string> done = new HashSet<string> ();
                 controller.ExecutionResultAvailable += delegate (object sender, ExecutionResultAvailableEventArgs<IECInstance> args)
                     {
-                    bool first = done.Add (args.Result.Item.ClassDefinition.Name + ":" + args.Result.Item.InstanceId);
+                    bool first = done.Add (Key (args.Result.Item));
                     if (args.Result.IsSuccess)
                         result.Written += first ? 1 : 0;
                     else
