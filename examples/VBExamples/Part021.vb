@@ -10,8 +10,7 @@ Imports RulesHost
 ''' makes each one that is missing with two contaminants at eight boreholes; hands them to the host
 ''' stand-in, and starts the named procedure
 ''' through clsStats.StartClass; prints the host's Success and ErrorMessage. The host's licence level
-''' is refused, so the licensed procedures stop at the licence check. --behind-check instead runs the
-''' calculation that CLEA_FromAddIn runs after its check, and prints what it wrote. --auto closes each
+''' is refused, so the licensed procedures stop at the licence check. --auto closes each
 ''' dialog the procedure opens (printing its text) instead of waiting for a click.
 ''' </summary>
 Public Class Part021
@@ -25,18 +24,7 @@ Public Class Part021
         If args.Contains("--auto") Then CloseDialogs(AddressOf Console.WriteLine)
 
         Dim stats As New clsStats
-        If args.Contains("--behind-check") Then
-            CommonProcedures.goBelleliaRulesData = host
-            Calculate(stats)
-            PrintTable(host.CurrentProject, "SELECT CLEA_CNMT, CLEA_LOCA, CLEA_N, CLEA_AX, CLEA_S, CLEA_MAXX, CLEA_MINX, CLEA_SGV, CLEA_USzz, CLEA_T0, CLEA_P1, " &
-                       "CLEA_PFMAX, CLEA_NOUTR, CLEA_OUT_EXCL, CLEA_NDT_EXCL, CAN_REJECT_NULL, CLEA_BASIS FROM CLEA")
-            PrintTable(host.CurrentProject, "SELECT ItemKey, TotalPopulation, Count, PCT_POP, [Minimum Detection Limit], [Maximum Detection Limit], Remark FROM CNDT")
-            PrintTable(host.CurrentProject, "SELECT ItemKey, Method, W, SampleSize, PP05, UCL95, LCL95, tZero, IsNormal FROM CDIST")
-            PrintTable(host.CurrentProject, "SELECT ItemKey, Method, SampleSize, Maximum, T, TCrit, Outlier FROM COUT")
-            PrintTable(host.CurrentProject, "SELECT PointID, ItemKey, CNMT_RESL, CNMT_RESD, CNMT_EXCD, CNMT_OUTR, CNMT_EXOUT FROM CNMT WHERE CNMT_OUTR <> 'No'")
-        Else
-            stats.StartClass(host)
-        End If
+        stats.StartClass(host)
         Console.WriteLine("{0}: Success = {1}, ErrorMessage = '{2}'", procedure, host.Success, host.ErrorMessage)
         For Each script As String In host.Scripts
             Console.WriteLine("Script handed to the host:" & script)
@@ -44,26 +32,6 @@ Public Class Part021
         host.CurrentProject.Close()
         Return 0
     End Function
-
-    ''' <summary>The steps CLEA_FromAddIn takes after its licence check, with outlier detection on.</summary>
-    Public Shared Sub Calculate(ByVal stats As clsStats)
-        Dim run As Action(Of String) = Sub(name) GetType(clsStats).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).
-            Invoke(stats, If(name = "StatsCount", New Object() {False, 0}, Nothing))
-        If Not Validation.IsValidProject(CommonProcedures.goBelleliaRulesData.CurrentProject) Then Exit Sub
-        If Not Contaminant.HasData(False, 0) OrElse Not SGVL.CheckSGVMatch() Then Exit Sub
-        CommonProcedures.Settings.NumberOfCalculationsPerformed = 0
-        Contaminant.IncludeOutliers(False, 0)
-        NonDetect.Populate()
-        Do
-            Contaminant.ExcludeOutliers(False, 0)
-            Outlier.Populate(False)
-            Distribution.Populate()
-            run("CLEA_Statistics")
-            Contaminant.MaxMinOutlier(False, 0)
-            CommonProcedures.Settings.NumberOfCalculationsPerformed += 1
-        Loop While Contaminant.OutlierCount(False, 0) > 0
-        run("StatsCount")
-    End Sub
 
     ''' <summary>
     ''' Project database and library of the folder, each made where it is missing with two contaminants
@@ -125,17 +93,6 @@ Public Class Part021
         For Each line As String In IO.File.ReadAllLines(file)
             If line.StartsWith("CREATE") Then db.Execute(line.TrimEnd(";"c))
         Next
-    End Sub
-
-    Private Shared Sub PrintTable(ByVal db As Database, ByVal sql As String)
-        Dim rs As Recordset = db.OpenRecordset(sql, RecordsetTypeEnum.dbOpenSnapshot)
-        Console.WriteLine(String.Join(" | ", Enumerable.Range(0, rs.Fields.Count).Select(Function(i) rs.Fields(i).Name)))
-        Do While Not rs.EOF
-            Console.WriteLine(String.Join(" | ", Enumerable.Range(0, rs.Fields.Count).Select(
-                Function(i) If(TypeOf rs.Fields(i).Value Is Double, CDbl(rs.Fields(i).Value).ToString("0.####"), rs.Fields(i).Value.ToString()))))
-            rs.MoveNext()
-        Loop
-        Console.WriteLine()
     End Sub
 
     ''' <summary>Reports and closes every dialog the procedure opens, as a user clicking it away would.</summary>

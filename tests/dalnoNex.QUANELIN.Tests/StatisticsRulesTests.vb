@@ -56,6 +56,26 @@ Public Class StatisticsRulesTests
         CommonProcedures.Settings.NumberOfCalculationsPerformed += 1
     End Sub
 
+    ''' <summary>The steps CLEA_FromAddIn takes after its licence check, with outlier detection on.</summary>
+    Private Shared Sub Calculate(ByVal stats As clsStats)
+        Dim run As Action(Of String) = Sub(name) GetType(clsStats).GetMethod(name, BindingFlags.NonPublic Or BindingFlags.Instance Or BindingFlags.Public).
+            Invoke(stats, If(name = "StatsCount", New Object() {False, 0}, Nothing))
+        If Not Validation.IsValidProject(CommonProcedures.goBelleliaRulesData.CurrentProject) Then Exit Sub
+        If Not Contaminant.HasData(False, 0) OrElse Not SGVL.CheckSGVMatch() Then Exit Sub
+        CommonProcedures.Settings.NumberOfCalculationsPerformed = 0
+        Contaminant.IncludeOutliers(False, 0)
+        NonDetect.Populate()
+        Do
+            Contaminant.ExcludeOutliers(False, 0)
+            Outlier.Populate(False)
+            Distribution.Populate()
+            run("CLEA_Statistics")
+            Contaminant.MaxMinOutlier(False, 0)
+            CommonProcedures.Settings.NumberOfCalculationsPerformed += 1
+        Loop While Contaminant.OutlierCount(False, 0) > 0
+        run("StatsCount")
+    End Sub
+
     <Fact>
     Public Sub LicensedProceduresStopAtTheLicenceCheck()
         Assert.False(Licensing.IsLicensed())
@@ -71,7 +91,7 @@ Public Class StatisticsRulesTests
 
     <Fact>
     Public Sub CleaCalculationExcludesTheOutlierAndWritesTheStatistics()
-        Part021.Calculate(stats)
+        Calculate(stats)
         ' Arsenic: 12, 15, 9, 11, <5 (as 2.5, half the limit), 14, 10, 13 against 37 mg/kg.
         Assert.Equal(8L, Value("SELECT CLEA_N FROM CLEA WHERE CLEA_CNMT = 'As'"))
         Assert.Equal(10.8125, CDbl(Value("SELECT CLEA_AX FROM CLEA WHERE CLEA_CNMT = 'As'")), 6)
@@ -96,7 +116,7 @@ Public Class StatisticsRulesTests
     <Fact>
     Public Sub ChebychevGroupAfterATTestGroupGetsNoT0OfTheFirst()
         ' As (t-test) is written first, then Pb (Chebychev), which computes no t0.
-        Part021.Calculate(stats)
+        Calculate(stats)
         Assert.Equal("Chebychev", Value("SELECT Method FROM CDIST WHERE ItemKey = 'Pb'"))
         Assert.NotEqual(0.0, CDbl(Value("SELECT tZero FROM CDIST WHERE ItemKey = 'As'")))
         Assert.Equal(0.0, CDbl(Value("SELECT tZero FROM CDIST WHERE ItemKey = 'Pb'")))
@@ -131,7 +151,7 @@ Public Class StatisticsRulesTests
 
     <Fact>
     Public Sub CrossTabFormOffersTheCalculatedGroupsAndTheLibraryReports()
-        Part021.Calculate(stats)
+        Calculate(stats)
         Using form As New frmCrossTab
             form.Show()
             Assert.Contains("SITE-A", form.cbLoca.Items.Cast(Of Object).Select(Function(o) o.ToString()))
@@ -142,7 +162,7 @@ Public Class StatisticsRulesTests
 
     <Fact>
     Public Sub ClearAllTablesEmptiesTheResultsAndResetsTheCount()
-        Part021.Calculate(stats)
+        Calculate(stats)
         host.ProcedureName = "ClearAllTables"
         stats.StartClass(host)
         For Each table As String In {"CLEA", "CNDT", "CDIST", "COUT"}
