@@ -88,6 +88,15 @@ namespace Examples
             Console.WriteLine("2a opened {0} at {1}: {2}", connection.RepositoryIdentifier.ECPluginID, connection.RepositoryIdentifier.Location, provider.GetState(connection, null));
             PersistenceService service = PersistenceServiceFactory.GetService();
             IECSchema schema = service.GetSchema(connection, generator.Schema.FullName);
+            ECQuery count = new ECQuery(StandardClassesHelper.InstanceCountClass);
+            if (schema == null)
+            {
+                // Another mapping was chosen in the dialog: what it opened (its classes and their instance counts), then close.
+                Print("2b opened " + info.GetFieldValue("Schema") + ", instance counts", service.ExecuteQuery(connection, count, -1, null));
+                provider.Close(connection, null);
+                Console.WriteLine("2a closed: {0}", provider.GetState(connection, null));
+                return 0;
+            }
             IECClass customer = schema.GetClass("CUSTOMER");
             IECClass orders = schema.GetClass("ORDERS");
             IECRelationshipClass placed = Array.Find(schema.GetClasses(), c => c is IECRelationshipClass) as IECRelationshipClass;
@@ -101,7 +110,6 @@ namespace Examples
             Print("2b customers in Leeds with their orders", service.ExecuteQuery(connection, query, -1, null));
             ECQuery all = new ECQuery(orders) { MaxResults = 2 };
             Print("2b at most 2 orders", service.ExecuteQuery(connection, all, -1, null));
-            ECQuery count = new ECQuery(StandardClassesHelper.InstanceCountClass);
             Print("2b instance counts", service.ExecuteQuery(connection, count, -1, null));
 
             BatchExecutionController<IECInstance> controller = new BatchExecutionController<IECInstance>();
