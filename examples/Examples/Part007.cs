@@ -36,11 +36,17 @@ namespace Examples
             if (structure == null)
                 return 1;
             DBSchemaGenerator generator = new DBSchemaGenerator(structure, "Demo");
-            foreach (IECClass ecClass in generator.Schema.GetClasses())
-                Console.WriteLine("{0} {1}: {2}", ecClass is IECRelationshipClass ? "relationship" : "class", ecClass.Name,
-                    string.Join(", ", new List<IECProperty>(ecClass).ConvertAll(p => p.Name + ":" + p.Type.Name)));
-            generator.SaveSchemaByDefaultPath();
-            generator.SaveMappingByDefaultPath();
+            // A given file's mapping saved by an earlier run is loaded as it is, so the changes made to the database since show.
+            if (!sample && MappingManager.Instance.MappingExists(generator.SchemaMap.ECSchemaFullName, generator.SchemaMap.Application, generator.SchemaMap.Version))
+                Console.WriteLine("mapping {0} exists: loaded, not generated", generator.SchemaMap.FullName);
+            else
+            {
+                foreach (IECClass ecClass in generator.Schema.GetClasses())
+                    Console.WriteLine("{0} {1}: {2}", ecClass is IECRelationshipClass ? "relationship" : "class", ecClass.Name,
+                        string.Join(", ", new List<IECProperty>(ecClass).ConvertAll(p => p.Name + ":" + p.Type.Name)));
+                generator.SaveSchemaByDefaultPath();
+                generator.SaveMappingByDefaultPath();
+            }
             Bentley.ECObjects.ECObjects.AddSchemaLocater(new Bentley.ECObjects.XML.SchemaFileLocater());
             IECSchema readBack = Bentley.ECObjects.ECObjects.LocateSchema("Demo.01.00", Bentley.ECObjects.SchemaMatchType.Identical, null, null);
             foreach (IECClass ecClass in readBack.GetClasses())
@@ -98,6 +104,11 @@ namespace Examples
                 Console.WriteLine("class map {0} ({1}) on {2}: {3}", classMap.ECClassName, classMap.State, string.Join(", ", ToArray(classMap.Tables)),
                     string.Join(", ", classMap.PropertyMaps.Cast<ECPropertyMap>().Select(p => p.ECPropertyName + "=" + string.Join(" ", p.Columns))));
             errors = Validate("validation errors of the fixed mapping", loadedDatabases, loaded);
+            if (!sample)
+            {
+                manager.SaveMapping(loaded, loadedDatabases);
+                Console.WriteLine("saved mapping {0} in {1}", loaded.FullName, manager.GetMappingDirectory(loaded.FullName));
+            }
 
             OpenMappingControl picker = new OpenMappingControl();
             Console.WriteLine("picker: schema {0}, application {1}, mappings {2}", picker.SelectedSchemaName, picker.SelectedTargetApplication,
