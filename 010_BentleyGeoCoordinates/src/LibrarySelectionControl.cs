@@ -1088,6 +1088,10 @@ namespace Bentley.GeoCoordinates
                     Point point = new Point (eventArgs.X-halfWidth, eventArgs.Y-halfHeight);
                     Rectangle rect = new Rectangle (point, dragSize);
                     m_dragRectangle = rect;
+                    // Under Mono the context menu pops up before NodeMouseClick, so a right press
+                    // selects the node here for the menu to act on it.
+                    if (MouseButtons.Right == eventArgs.Button)
+                        m_treeView.SelectedNode = node;
                     }
                 else
                     {
