@@ -269,6 +269,7 @@ namespace BackEnd.Tests
                 Assert.Equal(DiffStatus.New, status("BH2"));
                 Assert.Equal(DiffStatus.Deleted, status("BH9"));
                 Assert.Equal(DiffStatus.Equal, status("BH3"));
+                Assert.True(manager.PolicyProvider.IsCommitable(manager.Comparer.GetAllInstanceKeys().Single(k => k.InstanceId == "BH1")));
 
                 List<ECKey> chosen = manager.Comparer.GetAllInstanceKeys().Where(k => k.InstanceId == "BH1" || k.InstanceId == "BH9").ToList();
                 List<string> committed = new List<string>();

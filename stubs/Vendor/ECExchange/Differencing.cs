@@ -21,7 +21,7 @@ namespace Bentley.ECExchange.Differencing
         New = 1, Inserted = New,
         Deleted = 2, Removed = Deleted,
         Modified = 4, Changed = Modified,
-        ModifiedInTarget = 8,
+        ModifiedInTarget = Modified,
         Conflicted = 16,
         DeleteOriginal = 32,
         }
