@@ -241,6 +241,7 @@ namespace Bentley.ECExchangeApplication.Controls
         /// </summary>
         private void FillQueryList ()
             {
+            treeView.SelectedNode = null;
             treeView.Nodes.Clear ();
 
             if (null == Queries)
