@@ -189,7 +189,7 @@ namespace Bentley.ECExchange
                         result.Written += first ? 1 : 0;
                     else
                         {
-                        result.Errors.Add (args.Result.Item.InstanceId + ": " + args.Result.Error.ErrorMessage);
+                        if (first) result.Errors.Add (args.Result.Item.InstanceId + ": " + args.Result.Error.ErrorMessage);
                         if (Definition.Options.FailOnError)
                             throw args.Result.Error.InnerException;
                         }
