@@ -35,6 +35,26 @@ namespace BackEnd.Tests
         public override string[] GetLocalSchemaNames(RepositoryConnection connection) { return new string[0]; }
     }
 
+    /// <summary>An in-memory plug-in that refuses every write and reports each refused item twice (as the SQL plug-in reports a relationship).</summary>
+    public class RefusingConnectionProvider : MemoryConnectionProvider
+    {
+        public const string ID = "Tests.Refusing";
+        public override ECPluginIdentifier GetECPluginIdentifier(ECSession session) { return new ECPluginIdentifier(ID, "Refusing"); }
+        public override RepositoryIdentifier GetIdentifier(ECSession session, string location, IExtendedParameters p) { return new RepositoryIdentifier(ID, location, location, "", null); }
+    }
+
+    public class RefusingPersistenceProvider : MemoryPersistenceProvider
+    {
+        public override ECPluginIdentifier GetECPluginIdentifier(ECSession session) { return new ECPluginIdentifier(RefusingConnectionProvider.ID, "Refusing"); }
+        public override void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<Bentley.ECSystem.Operations.ECOperation> operationSequence,
+            LoadModifiers loadModifiers, WriteModifiers writeModifiers, Bentley.ECSystem.Operations.BatchExecutionController<IECInstance> controller, IExtendedParameters extendedParameters)
+        {
+            foreach (IECInstance instance in container.ElementsInAllPages)
+                for (int report = 0; report < 2; report++)
+                    controller.RaiseExecutionResultAvailable(new Bentley.EC.Persistence.Operations.ExecutionResult<IECInstance>(operationSequence, instance, new Bentley.EC.Persistence.Operations.ExecutionError(0, new InvalidOperationException("refused")), RefusingConnectionProvider.ID));
+        }
+    }
+
     [Collection("WinForms")]
     public class ExchangeApplicationTests : IDisposable
     {
@@ -226,6 +246,15 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void ExchangeListsEachRefusedItemsErrorOnce()
+        {
+            ECPluginRegistry.Register(typeof(RefusingConnectionProvider).AssemblyQualifiedName, typeof(RefusingPersistenceProvider).AssemblyQualifiedName);
+            ExchangeResult result = new Engine(NewDefinition("Refused", Unique("sample"), Unique("target"), RefusingConnectionProvider.ID)).Execute();
+            Assert.Equal(7, result.Errors.Count); // a project, three boreholes and their three relationships
+            Assert.Equal(7, result.Errors.Distinct().Count());
+        }
+
+        [Fact]
         public void AnalyzerFindsTheCommonSchemaAndRejectsAnIncompatiblePair()
         {
             using (RepositoryCompatibilityAnalyzerControl control = new RepositoryCompatibilityAnalyzerControl())
@@ -269,6 +298,7 @@ namespace BackEnd.Tests
                 Assert.Equal(DiffStatus.New, status("BH2"));
                 Assert.Equal(DiffStatus.Deleted, status("BH9"));
                 Assert.Equal(DiffStatus.Equal, status("BH3"));
+                Assert.True(manager.PolicyProvider.IsCommitable(manager.Comparer.GetAllInstanceKeys().Single(k => k.InstanceId == "BH1")));
 
                 List<ECKey> chosen = manager.Comparer.GetAllInstanceKeys().Where(k => k.InstanceId == "BH1" || k.InstanceId == "BH9").ToList();
                 List<string> committed = new List<string>();
