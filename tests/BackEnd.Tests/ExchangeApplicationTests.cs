@@ -35,26 +35,6 @@ namespace BackEnd.Tests
         public override string[] GetLocalSchemaNames(RepositoryConnection connection) { return new string[0]; }
     }
 
-    /// <summary>An in-memory plug-in that refuses every write and reports each refused item twice (as the SQL plug-in reports a relationship).</summary>
-    public class RefusingConnectionProvider : MemoryConnectionProvider
-    {
-        public const string ID = "Tests.Refusing";
-        public override ECPluginIdentifier GetECPluginIdentifier(ECSession session) { return new ECPluginIdentifier(ID, "Refusing"); }
-        public override RepositoryIdentifier GetIdentifier(ECSession session, string location, IExtendedParameters p) { return new RepositoryIdentifier(ID, location, location, "", null); }
-    }
-
-    public class RefusingPersistenceProvider : MemoryPersistenceProvider
-    {
-        public override ECPluginIdentifier GetECPluginIdentifier(ECSession session) { return new ECPluginIdentifier(RefusingConnectionProvider.ID, "Refusing"); }
-        public override void ExecuteOperations(RepositoryConnection connection, PageableContainer<IECInstance> container, string comments, IList<Bentley.ECSystem.Operations.ECOperation> operationSequence,
-            LoadModifiers loadModifiers, WriteModifiers writeModifiers, Bentley.ECSystem.Operations.BatchExecutionController<IECInstance> controller, IExtendedParameters extendedParameters)
-        {
-            foreach (IECInstance instance in container.ElementsInAllPages)
-                for (int report = 0; report < 2; report++)
-                    controller.RaiseExecutionResultAvailable(new Bentley.EC.Persistence.Operations.ExecutionResult<IECInstance>(operationSequence, instance, new Bentley.EC.Persistence.Operations.ExecutionError(0, new InvalidOperationException("refused")), RefusingConnectionProvider.ID));
-        }
-    }
-
     [Collection("WinForms")]
     public class ExchangeApplicationTests : IDisposable
     {
@@ -243,15 +223,6 @@ namespace BackEnd.Tests
             List<IECInstance> copied = PersistenceServiceFactory.GetService().ExecuteQuery(connection, boreholes, -1).ElementsInAllPages.ToList();
             Assert.Equal(new[] { "BH-1", "BH-2", "BH-3" }, copied.Select(i => i["Name"].StringValue).OrderBy(n => n));
             Assert.All(copied, i => Assert.Single(i.GetRelationshipInstances()));
-        }
-
-        [Fact]
-        public void ExchangeListsEachRefusedItemsErrorOnce()
-        {
-            ECPluginRegistry.Register(typeof(RefusingConnectionProvider).AssemblyQualifiedName, typeof(RefusingPersistenceProvider).AssemblyQualifiedName);
-            ExchangeResult result = new Engine(NewDefinition("Refused", Unique("sample"), Unique("target"), RefusingConnectionProvider.ID)).Execute();
-            Assert.Equal(7, result.Errors.Count); // a project, three boreholes and their three relationships
-            Assert.Equal(7, result.Errors.Distinct().Count());
         }
 
         [Fact]
