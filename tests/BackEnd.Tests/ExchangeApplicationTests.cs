@@ -66,6 +66,18 @@ namespace BackEnd.Tests
             return definition;
         }
 
+        /// <summary>A new definition saved through the main control, as its Save command does.</summary>
+        Definition SavedDefinition(string name)
+        {
+            Definition definition = NewDefinition(name, Unique("sample"), Unique("target"));
+            using (ExchangeMainControl control = new ExchangeMainControl(_session))
+            {
+                control.SelectedDefinition = definition;
+                control.SaveDefinition();
+            }
+            return definition;
+        }
+
         RepositoryConnection Open(string location, string plugin = MemoryECPlugin.PluginID)
         {
             return RepositoryConnectionServiceFactory.GetService().Open(_session, new RepositoryIdentifier(plugin, location, location, "", null), new ConnectionInfo(), null);
@@ -119,12 +131,7 @@ namespace BackEnd.Tests
         [Fact]
         public void DefinitionIsSavedCopiedAndDeleted()
         {
-            Definition definition = NewDefinition("Nightly", Unique("sample"), Unique("target"));
-            using (ExchangeMainControl control = new ExchangeMainControl(_session))
-            {
-                control.SelectedDefinition = definition;
-                control.SaveDefinition();
-            }
+            Definition definition = SavedDefinition("Nightly");
             Assert.True(DefinitionManager.Instance.Contains("Nightly"));
             Definition saved = DefinitionManager.Instance[definition.Id];
             Assert.Equal(definition.Source.RepositoryIdentifier.Location, saved.Source.RepositoryIdentifier.Location);
@@ -156,12 +163,7 @@ namespace BackEnd.Tests
         [Fact]
         public void ClosingWithUnsavedChangesAsksFirst()
         {
-            Definition definition = NewDefinition("Unsaved", Unique("sample"), Unique("target"));
-            using (ExchangeMainControl saver = new ExchangeMainControl(_session))
-            {
-                saver.SelectedDefinition = definition;
-                saver.SaveDefinition();
-            }
+            Definition definition = SavedDefinition("Unsaved");
             using (MainForm form = new MainForm())
             {
                 form.Show();
