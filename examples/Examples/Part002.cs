@@ -33,7 +33,8 @@ namespace Examples
         {
             string folder = Path.Combine(Path.GetTempPath(), "Part002");
             Directory.CreateDirectory(folder);
-            Environment.SetEnvironmentVariable("ECSCHEMA_PATH", folder);
+            string given = Environment.GetEnvironmentVariable("ECSCHEMA_PATH");
+            Environment.SetEnvironmentVariable("ECSCHEMA_PATH", string.IsNullOrEmpty(given) ? folder : given + ";" + folder);
             string file = Path.Combine(folder, "shop.sqlite");
             File.Delete(file);
             using (SqliteConnection db = new SqliteConnection("Data Source=" + file))

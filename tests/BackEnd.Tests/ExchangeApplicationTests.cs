@@ -286,6 +286,9 @@ namespace BackEnd.Tests
         public void DifferencingNamesAnItemThatIsOnlyInTheSource()
         {
             Definition definition = NewDefinition("Names", Unique("sample"), Unique("empty"));
+            // Boreholes alone: each one's relationship reaches a project that the query does not select.
+            definition.Queries.Remove("Boreholes");
+            definition.Queries.Add(new Query("Boreholes", "", QueryHelper.CreateQuery(MemoryECPlugin.CreateSampleSchema(), false, "Borehole")));
             using (DiffManager manager = new DiffManager())
             {
                 manager.SetConnections(Open(definition.Source.RepositoryIdentifier.Location), Open(definition.Target.RepositoryIdentifier.Location));
@@ -293,6 +296,7 @@ namespace BackEnd.Tests
                 manager.DataSource.RenewSource();
                 manager.DataSource.RenewTarget();
                 Assert.Equal("BH-1", manager.NamingProvider.GetName(manager.Comparer.GetAllInstanceKeys().Single(k => k.InstanceId == "BH1")));
+                Assert.Equal("Harbour extension-BH-1", manager.NamingProvider.GetName(manager.Comparer.GetAllRelationshipKeys().OrderBy(k => k.ToString()).First()));
             }
         }
 

@@ -143,7 +143,13 @@ namespace Bentley.ECExchange.Differencing
                 {
                 Add (instance);
                 foreach (IECRelationshipInstance relationship in instance.GetRelationshipInstances ())
+                    {
                     Relationships.Add (relationship);
+                    // Each instance that a relationship reaches is known to the set, as the navigator names both ends.
+                    foreach (IECInstance end in new[] { relationship.Source, relationship.Target })
+                        if (null != end && !m_instances.ContainsKey (new ECKey (end)))
+                            Add (end);
+                    }
                 }
             }
 

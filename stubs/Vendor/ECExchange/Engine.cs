@@ -193,7 +193,7 @@ namespace Bentley.ECExchange
                         if (Definition.Options.FailOnError)
                             throw args.Result.Error.InnerException;
                         }
-                    Raise (ExchangeStep.PreCommit, 30 + 60 * done.Count / Math.Max (1, all.Count), args.Result.Item.InstanceId);
+                    if (first) Raise (ExchangeStep.PreCommit, 30 + 60 * done.Count / Math.Max (1, all.Count), args.Result.Item.InstanceId);
                     };
                 controller.ContinuingBatch += delegate (object sender, ContinuingBatchEventArgs args) { args.Cancel = m_abort; };
                 PersistenceServiceFactory.GetService ().ExecuteOperations (TargetConnection, new PageableContainer<IECInstance> (TargetConnection, all.Count, -1, all), Definition.Name, OperationSequenceHelper.CreateSequence (operation),
