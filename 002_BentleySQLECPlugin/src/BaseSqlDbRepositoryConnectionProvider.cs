@@ -471,7 +471,7 @@ namespace Bentley.SQLECPlugin
                 {
                 return;
                 }
-            base.GetProviderPolicy (policy, policyAssertions, extendedParameters);
+            GetProviderPolicy (policy, policyAssertions, extendedParameters);
             }
 
         public override void GetRepositoryConnectionPolicy (RepositoryConnectionServicePolicy policy, RepositoryConnection repositoryConnection,
