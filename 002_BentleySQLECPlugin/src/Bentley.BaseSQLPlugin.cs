@@ -725,10 +725,11 @@ namespace Bentley.SQLECPlugin
             relationshipInstancesToDelete = new Dictionary<string, IECRelationshipInstance> ();
 
             IECRelationshipInstance hasECRelInstance;
-            // Here keys are the instance id alone, and Dictionary.Add throws on a duplicate id
-            // within the same state, unlike the class-qualified keys of the container path.
+            // Here keys combine class name and instance id, as in the container path, and
+            // Dictionary.Add throws on a duplicate key within the same state.
             foreach (IECInstance instance in changeSet)
                 {
+                string key = instance.ClassDefinition.Name + ":" + instance.InstanceId;
                 hasECRelInstance = instance as IECRelationshipInstance;
                 if (null != hasECRelInstance)
                     {
@@ -738,17 +739,17 @@ namespace Bentley.SQLECPlugin
                         {
                         case ChangeSetElementState.Added:
                             {
-                            relationshipInstancesToInsert.Add (instance.InstanceId, hasECRelInstance);
+                            relationshipInstancesToInsert.Add (key, hasECRelInstance);
                             break;
                             }
                         case ChangeSetElementState.Changed:
                             {
-                            relationshipInstancesToUpdate.Add (instance.InstanceId, hasECRelInstance);
+                            relationshipInstancesToUpdate.Add (key, hasECRelInstance);
                             break;
                             }
                         case ChangeSetElementState.Deleted:
                             {
-                            relationshipInstancesToDelete.Add (instance.InstanceId, hasECRelInstance);
+                            relationshipInstancesToDelete.Add (key, hasECRelInstance);
                             break;
                             }
                         }
@@ -759,17 +760,17 @@ namespace Bentley.SQLECPlugin
                         {
                         case ChangeSetElementState.Added:
                             {
-                            instancesToInsert.Add (instance.InstanceId, instance);
+                            instancesToInsert.Add (key, instance);
                             break;
                             }
                         case ChangeSetElementState.Changed:
                             {
-                            instancesToUpdate.Add (instance.InstanceId, instance);
+                            instancesToUpdate.Add (key, instance);
                             break;
                             }
                         case ChangeSetElementState.Deleted:
                             {
-                            instancesToDelete.Add (instance.InstanceId, instance);
+                            instancesToDelete.Add (key, instance);
                             break;
                             }
                         }
