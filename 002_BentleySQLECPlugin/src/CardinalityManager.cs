@@ -46,8 +46,8 @@ namespace Bentley.SQLECPlugin
 
             // The check runs before recording, so the first relationship of a one-limited end
             // passes and the second one throws.
-            if ((sourceCardinality.UpperLimit == 1) && m_loadedDescriptors.ContainsKey(sourceDescriptorKey)
-                || (targetCardinality.UpperLimit == 1) && m_loadedDescriptors.ContainsKey(targetDescriptorKey))
+            if ((sourceCardinality.UpperLimit == 1) && m_loadedDescriptors.ContainsKey(targetDescriptorKey)
+                || (targetCardinality.UpperLimit == 1) && m_loadedDescriptors.ContainsKey(sourceDescriptorKey))
             {
                 throw new Exception(string.Format(CultureInfo.InvariantCulture, LocalizedStrings.CardinalityCheckFailureRelationship0HasCardinalityConstraint1OnSourceClassWhileThereAreMoreThanOneRelationshipInstanceInDatabase,
                                                   relationshipClass.Name));
