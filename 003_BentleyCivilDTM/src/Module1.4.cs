@@ -327,10 +327,10 @@ internal unsafe partial class Module1
     public static extern int ScanForFalseLowsHighs(IBcDTM* p0, double p1);
 
     /// <summary>
-    /// Bound without the leading question mark the other decorated names carry, so the export must
+    /// Bound with the leading question mark the other decorated names carry, so the export must
     /// carry exactly this name.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "setElevationsForDtmModification@@YAHPAUDtmObject@@NNHNN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?setElevationsForDtmModification@@YAHPAUDtmObject@@NNHNN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int SetModificationElevations(IBcDTM* p0, double p1, double p2, double p3, double p4, double p5);
 
@@ -608,7 +608,7 @@ internal unsafe partial class Module1
     /// <summary>
     /// Runtime dynamic cast; returns null when the object is not of the target type.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("ucrtbased.dll", EntryPoint = "__RTDynamicCast", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("vcruntime140.dll", EntryPoint = "__RTDynamicCast", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern void* __RTDynamicCast(void* p0, int p1, void* p2, void* p3, int p4);
 
