@@ -71,7 +71,7 @@ namespace Bentley.EC.DBStructure
                         }
                         // Whole-number columns are narrowed to the smallest integral type whose
                         // digit count holds the precision; for example precision 4 and scale 0
-                        // give short, and precision 15 gives long. Precision above 20 or any
+                        // give short, and precision 15 gives long. Precision above 18 or any
                         // nonzero scale falls through to decimal.
                         if (Scale == 0)
                         {
@@ -81,19 +81,19 @@ namespace Bentley.EC.DBStructure
                             {
                                 return typeof(bool);
                             }
-                            if (Precision <= 3)
+                            if (Precision <= 2)
                             {
                                 return typeof(byte);
                             }
-                            if (Precision <= 5)
+                            if (Precision <= 4)
                             {
                                 return typeof(short);
                             }
-                            if (Precision <= 10)
+                            if (Precision <= 9)
                             {
                                 return typeof(int);
                             }
-                            if (Precision <= 20)
+                            if (Precision <= 18)
                             {
                                 return typeof(long);
                             }
