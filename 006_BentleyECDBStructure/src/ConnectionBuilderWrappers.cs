@@ -74,12 +74,14 @@ namespace Bentley.EC.DBStructure
         private void RebuildPropertyDescriptors()
         {
             // Descriptors are looked up again on each rebuild. The indexer returns null for a name
-            // the builder no longer reports, and that null is added as it is.
+            // the builder no longer reports, and that name is skipped.
             PropertyDescriptorCollection origPropertyDescriptors = TypeDescriptor.GetProperties(m_connectionStringBuilder);
             m_propertyDescriptors.Clear();
             foreach (string name in m_browseableProperties)
             {
-                m_propertyDescriptors.Add(origPropertyDescriptors[name]);
+                PropertyDescriptor descriptor = origPropertyDescriptors[name];
+                if (descriptor != null)
+                    m_propertyDescriptors.Add(descriptor);
             }
         }
 
@@ -412,7 +414,7 @@ namespace Bentley.EC.DBStructure
         /// <returns>A <see cref="T:System.ComponentModel.PropertyDescriptorCollection"></see> that represents the property descriptors for this object.</returns>
         public PropertyDescriptorCollection GetProperties()
         {
-            return TypeDescriptor.GetProperties(this);
+            return TypeDescriptor.GetProperties(this, true);
         }
 
         /// <summary>
