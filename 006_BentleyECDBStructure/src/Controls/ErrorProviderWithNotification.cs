@@ -58,7 +58,27 @@ namespace Bentley.EC.DBStructure.Controls
                 return;
             }
             if (!_errors.Contains(ep))
+            {
                 _errors.Add(ep);
+                ep.Disposed += OnPictureDisposed;
+            }
+            UpdateErrorState();
+        }
+
+        private void OnPictureDisposed(object sender, EventArgs args)
+        {
+            ErrorPicture ep = (ErrorPicture)sender;
+            ep.Disposed -= OnPictureDisposed;
+            int idx = _errors.IndexOf(ep);
+            if (idx < 0)
+                return;
+            _errors.RemoveAt(idx);
+            // Keep the stored index pointing at the same picture; if that picture was removed,
+            // force the next comparison to see a change.
+            if (idx < _errIdx)
+                --_errIdx;
+            else if (idx == _errIdx)
+                _errIdx = -2;
             UpdateErrorState();
         }
 
