@@ -115,6 +115,7 @@ namespace Bentley.EC.DBStructure.Controls
           MessageBoxButtons.OK,
           MessageBoxIcon.Error
           );
+        DialogResult = DialogResult.None;
       }
       else
       {
