@@ -77,7 +77,7 @@ namespace Bentley.EC.DBStructure.Controls
             errorNotificationHandler = new ErrorProviderNotificationHandler(ErrorNotificationHandler);
 
             // The shared error provider keeps a reference to this control through this handler.
-            // Here it is removed only by setting SelfDisableOnExternalErrors to false.
+            // It is removed by setting SelfDisableOnExternalErrors to false or by disposing the control.
             ErrorProviderWithNotification.Instance.ErrorNotification += errorNotificationHandler;
         }
 
@@ -105,6 +105,7 @@ namespace Bentley.EC.DBStructure.Controls
                     // The current error state is applied at once, instead of waiting for the next
                     // notification.
                     Enabled = !ErrorProviderWithNotification.Instance.GotErrors();
+                    ErrorProviderWithNotification.Instance.ErrorNotification -= errorNotificationHandler;
                     ErrorProviderWithNotification.Instance.ErrorNotification += errorNotificationHandler;
                 }
                 else
@@ -140,6 +141,7 @@ namespace Bentley.EC.DBStructure.Controls
         {
             if (disposing)
             {
+                ErrorProviderWithNotification.Instance.ErrorNotification -= errorNotificationHandler;
                 if (components != null)
                 {
                     components.Dispose();
@@ -244,7 +246,7 @@ namespace Bentley.EC.DBStructure.Controls
         public void ClearSelection()
         {
             listView.SelectedItems.Clear();
-            if (_items.Count == 0)
+            if (_items == null || _items.Count == 0)
             {
                 if (m_selectedItemsUpdatedHandler != null)
                 {
