@@ -179,9 +179,10 @@ namespace Bentley.EC.DBStructure.Controls
 
                 if (!e.Node.Checked)
                 {
+                    bool propagate = _propagateToColumns;
                     _propagateToColumns = false;
                     _reg[col.Table].Checked = false;
-                    _propagateToColumns = true;
+                    _propagateToColumns = propagate;
                 }
             }
         }
