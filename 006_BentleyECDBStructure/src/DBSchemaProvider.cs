@@ -395,6 +395,8 @@ namespace Bentley.EC.DBStructure
 			}
 
 			// fill the structure
+			if (constraints == null)
+				return;
 			if (OnGotForeignKeysCount != null) OnGotForeignKeysCount(this, constraints.Rows.Count);
 
 			// The sort keeps the rows of one constraint together and in column order. Columns[i]
@@ -484,6 +486,8 @@ namespace Bentley.EC.DBStructure
 		{
 			// load indexes of table
 			DataTable dt = GetDatabaseSchema("Indexes", new String[3] { null, null, table.Name });
+			if (dt == null)
+				return;
 
 			// and fill the structure
 			dt.DefaultView.Sort = "INDEX_NAME, ORDINAL_POSITION";
@@ -930,8 +934,7 @@ namespace Bentley.EC.DBStructure
 					try
 					{
 						// With OLE DB, a provider error gives null instead of an exception.
-						// LoadTable checks for null. LoadFKs and LoadTableIndexes go straight to
-						// Rows and DefaultView, so a null result would throw there.
+						// LoadTable, LoadFKs and LoadTableIndexes check for null.
 						return (_con as OleDbConnection).GetOleDbSchemaTable(schemaGuid, restrictions);
 					}
 					catch (OleDbException)
