@@ -102,7 +102,9 @@ namespace Bentley.EC.DBStructure
         public void ShiftDown(NamedObject[] objects)
         {
             int index;
-            foreach (NamedObject namedObject in objects)
+            NamedObject[] ordered = (NamedObject[])objects.Clone();
+            Array.Sort(ordered, delegate(NamedObject a, NamedObject b) { return IndexOf(b.Name).CompareTo(IndexOf(a.Name)); });
+            foreach (NamedObject namedObject in ordered)
             {
                 index = IndexOf(namedObject.Name);
                 // The last item stays in place, and an object not in the collection (index -1) is
@@ -179,9 +181,16 @@ namespace Bentley.EC.DBStructure
         void OnNameChanged(object sender, NameChangedEventArgs args)
         {
             // Only names this collection indexes are re-keyed. If the new name is already in use,
-            // Add throws after the old key has been removed, leaving the object out of the index.
+            // the old name is restored and an exception is thrown.
             if (_itemHash.ContainsKey(args.OldName))
             {
+                if (_itemHash.ContainsKey(args.NewName) && _itemHash[args.NewName] != args.NamedObject)
+                {
+                    args.NamedObject.NameChanged -= nameChanged;
+                    args.NamedObject.Name = args.OldName;
+                    args.NamedObject.NameChanged += nameChanged;
+                    throw new ArgumentException(string.Format(LocalizedStrings.ThisObjectIsAlreadyStored01, args.NewName, args.NamedObject.GetType().Name));
+                }
                 _itemHash.Remove(args.OldName);
                 _itemHash.Add(args.NewName, args.NamedObject);
             }
@@ -203,10 +212,10 @@ namespace Bentley.EC.DBStructure
 
             namedObject.Name = namedObject.Name.ToUpper();  // make all names uniform - upper
 
-            _itemList.Add(namedObject);
-            // The item is inserted into the list before the dictionary, so a duplicate name throws
-            // here while the object is already in the list.
+            // The item is inserted into the dictionary before the list, so a duplicate name throws
+            // here before the object is added to the list.
             _itemHash.Add(namedObject.Name, namedObject);
+            _itemList.Add(namedObject);
             namedObject.NameChanged += nameChanged;
             RaiseAdded(namedObject);
         }
