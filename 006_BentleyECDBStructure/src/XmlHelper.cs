@@ -132,7 +132,10 @@ namespace Bentley.EC.DBStructure
 			// instead of calling ReadEndTag.
 			if (isEmpty)
 			{
-				XmlHelper.GoToNextTag(reader);
+				if (willReadAttributes)
+				{
+					XmlHelper.GoToNextTag(reader);
+				}
 			}
 			else
 			{
