@@ -211,10 +211,9 @@ namespace Bentley.EC.SchemaMapping
                     {
                     foreach (ForeignKey fk in table.ForeignKeys)
                         {
-                        // Lookup uses the raw table names, so a table whose name had to be encoded
-                        // gets no relationship.
-                        sourceECClass = ecSchema.GetClass(fk.ParentTable.Name);
-                        targetECClass = ecSchema.GetClass(fk.Table.Name);
+                        // Lookup uses the class names generated from the table names.
+                        sourceECClass = ecSchema.GetClass(DBSchemaGenerator.NameValidation(fk.ParentTable.Name));
+                        targetECClass = ecSchema.GetClass(DBSchemaGenerator.NameValidation(fk.Table.Name));
                         // Keys whose tables have no generated class are skipped silently.
                         if (null != targetECClass && null != sourceECClass)
                             {
