@@ -368,14 +368,14 @@ namespace Bentley.EC.SchemaMapping
                 // dropped.
                 if (comboBoxSchemas.Items.Count == 0)
                     comboBoxApps.Items.Clear();
+                listViewMappings.Items.Clear();
                 // While the control is disabled the combos also report Enabled as false, so
                 // FixedSchema and FixedTargetApplication read true.
                 this.Enabled = false;
 
                 if (this.OnMappingSelectionChanged != null)
                 {
-                    // Tells the host the selection is now whatever is left in the list, which can
-                    // be empty.
+                    // Tells the host the selection is now empty, since the list was cleared.
                     this.OnMappingSelectionChanged(this, new SelectionChangedArgs(this.SelectedMapping));
                 }
             }
