@@ -151,7 +151,7 @@ namespace Bentley.EC.SchemaMapping
         {
             TableColumn other = o as TableColumn;
             // Compares by full name only, so any two empty columns are equal.
-            return (other != null && other.GetHashCode() == GetHashCode());
+            return (other != null && string.Equals(other._fullName, _fullName));
         }
 		
         /// <summary>
