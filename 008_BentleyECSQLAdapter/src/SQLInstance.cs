@@ -76,12 +76,12 @@ namespace Bentley.EC.SQLAdapter
 
                 try
                     {
-                    // Only lengths 33 to 40 are tried as a Guid, which covers the 32-digit "N"
+                    // Only lengths 32 to 40 are tried as a Guid, which covers the 32-digit "N"
                     // form, the 36-character hyphenated form and the braced or parenthesized
                     // forms, so short numeric IDs are never parsed. For example,
                     // "7af5e028-0dd2-4c43-8ed6-b9ca90478cf9" has 36 characters and becomes
                     // "{7AF5E028-0DD2-4C43-8ED6-B9CA90478CF9}".
-                    if (idStr.Length >= 33 && idStr.Length <= 40)
+                    if (idStr.Length >= 32 && idStr.Length <= 40)
                         {
                         // A string of the right length that is not a Guid makes the constructor
                         // throw FormatException, which the catch below turns into returning the
