@@ -547,13 +547,13 @@ namespace Bentley.EC.SQLAdapter
 			if (!(ecInstance is SQLInstance) && _instanceConverter == null)
 				throw new SQLPersistenceProviderException(LocalizedStrings.CannotCheckExistenceOfNonSQLInstanceWithoutAnyIIsntanceConverterProvided);
 
-			SQLInstance SqlIns = _instanceConverter.ToSQLInstance(ecInstance);
+			SQLInstance SqlIns = (_instanceConverter != null) ? _instanceConverter.ToSQLInstance(ecInstance) : (SQLInstance)ecInstance;
 			ECClassMap classMap = GetClassMap(SqlIns.FullName);
 			// Relationships stored as foreign keys are reported as not existing here.
 			if (classMap is ECRelationshipMap && (classMap as ECRelationshipMap).IsFKRelationship)
 				return false;
 			// The instance exists when at least one row matches its ID.
-			return InstancesCount(BuildInstanceIdWhereClause(classMap, new object[] { _instanceConverter.FromSQLInstanceID(SqlIns.ID) }), SqlIns.FullName) > 0;
+			return InstancesCount(BuildInstanceIdWhereClause(classMap, new object[] { SqlIns.ID }), SqlIns.FullName) > 0;
 		}
 
 		/// <summary>
@@ -668,10 +668,16 @@ namespace Bentley.EC.SQLAdapter
 			{
 				// The instance ID condition is ANDed onto the caller's property condition, and the
 				// combined condition is then resolved against this class map.
+				TokenSequence classWhereClause = propertyWhereClause;
 				if (instanceIDs != null && instanceIDs.Length > 0)
-					// Append InstanceID Condition to the Where Clause
-					propertyWhereClause = AppendInstanceIdWhereClause(classMap, propertyWhereClause, instanceIDs);
-				TokenSequence actualizedWhereTokenSequence = ActualizeWhereTokenSequence(classMap, propertyWhereClause);
+				{
+					// Append InstanceID Condition to a copy of the Where Clause
+					TokenSequence whereCopy = new TokenSequence();
+					if (propertyWhereClause != null)
+						whereCopy.AppendSequence(propertyWhereClause);
+					classWhereClause = AppendInstanceIdWhereClause(classMap, whereCopy, instanceIDs);
+				}
+				TokenSequence actualizedWhereTokenSequence = ActualizeWhereTokenSequence(classMap, classWhereClause);
 				IInstanceReader instanceReader = GetInstanceReader(classMap, actualizedWhereTokenSequence);
 				ret.Add(instanceReader);
 			}
