@@ -91,6 +91,7 @@ namespace Bentley.ECExchangeApplication.Controls
             buttonCancel.DialogResult = DialogResult.Cancel;
             resources.ApplyResources(buttonCancel, "buttonCancel");
             buttonCancel.Name = "buttonCancel";
+            buttonCancel.CausesValidation = false;
             this.AcceptButton = this.buttonOK;
             resources.ApplyResources(this, "$this");
             this.CancelButton = this.buttonCancel;
