@@ -442,14 +442,16 @@ namespace Bentley.ECExchangeApplication.Controls
 
         private void connectionInfoSource_ECPluginChanged (object sender, EventArgs e)
             {
-            connectionInfoTarget.AllowedECPluginIDs = AllowedTargetIDs;
+            if (Definition != null)
+                connectionInfoTarget.AllowedECPluginIDs = AllowedTargetIDs;
             queryList.ECPluginID = (connectionInfoSource.ECPluginInfo != null) ? connectionInfoSource.ECPluginInfo.ID : null;
             HandlePolicies ();
             }
 
         private void connectionInfoTarget_ECPluginChanged (object sender, EventArgs e)
             {
-            connectionInfoSource.AllowedECPluginIDs = AllowedSourceIDs;
+            if (Definition != null)
+                connectionInfoSource.AllowedECPluginIDs = AllowedSourceIDs;
             HandlePolicies ();
             }
 
@@ -489,11 +491,11 @@ namespace Bentley.ECExchangeApplication.Controls
         /// </summary>
         protected override void Dispose (bool disposing)
             {
-            // Connections are closed whether or not disposing is true, so they are released on
-            // every dispose path.
-            CloseConnections ();
+            // Connections are closed only when disposing is true, because closing them goes
+            // through child controls that must not be touched from the finalizer.
             if (disposing)
                 {
+                CloseConnections ();
                 if (components != null)
                         components.Dispose ();
                 }
