@@ -102,7 +102,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             IECInstance source = pair.Source != null ? pair.Source : pair.Target;
             RtfStyles.Bold.WriteLine(rtf, _manager.NamingProvider.GetName(source.ClassDefinition));
             RtfStyles.Normal.WriteLine(rtf, LocalizedStrings.SchemaTab + cc.Schema);
-            RtfStyles.Normal.WriteLine("");
+            RtfStyles.Normal.WriteLine(rtf, "");
 
             int countNew = 0;
             int countModified = 0;
