@@ -654,12 +654,18 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
                 // Each pass is wrapped in its own start/finish pair, so the control is not busy
                 // while a resolution dialog is open.
                 this.RaiseProcessStarted();
-                this.RaiseProcessInProgress(LocalizedStrings.Validating, 0);
-                checkedKeys = this.innerDiffControl.DiffTree.GetCheckedECKeys();
-                this.RaiseProcessInProgress(LocalizedStrings.Validating, 30);
-                hangingRelationshipsValidationResults = commitAssistant.ValidateHangingRelationships(checkedKeys);
-                this.RaiseProcessInProgress(LocalizedStrings.Validating, 90);
-                this.RaiseProcessFinished();
+                try
+                    {
+                    this.RaiseProcessInProgress(LocalizedStrings.Validating, 0);
+                    checkedKeys = this.innerDiffControl.DiffTree.GetCheckedECKeys();
+                    this.RaiseProcessInProgress(LocalizedStrings.Validating, 30);
+                    hangingRelationshipsValidationResults = commitAssistant.ValidateHangingRelationships(checkedKeys);
+                    this.RaiseProcessInProgress(LocalizedStrings.Validating, 90);
+                    }
+                finally
+                    {
+                    this.RaiseProcessFinished();
+                    }
                 }
 
             if (hangingRelationshipsValidationResults.HasErrors)
@@ -777,13 +783,19 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             using (new WaitCursor())
                 {
                 this.RaiseProcessStarted();
-                this.RaiseProcessInProgress(LocalizedStrings.DiscoveringDeletedItems, 10);
-                // Keys are split against the source connection into deleted and non-deleted ones.
-                // The list assigned back here is the one counted, confirmed and committed;
-                // nonDeletedKeys is not used afterwards.
-                checkedKeys = commitAssistant.FilterOutNonDeleted(this.SourceConnection, checkedKeys, out nonDeletedKeys);
-                this.RaiseProcessInProgress(LocalizedStrings.DiscoveringDeletedItems, 100);
-                this.RaiseProcessFinished();
+                try
+                    {
+                    this.RaiseProcessInProgress(LocalizedStrings.DiscoveringDeletedItems, 10);
+                    // Keys are split against the source connection into deleted and non-deleted ones.
+                    // The list assigned back here is the one counted, confirmed and committed;
+                    // nonDeletedKeys is not used afterwards.
+                    checkedKeys = commitAssistant.FilterOutNonDeleted(this.SourceConnection, checkedKeys, out nonDeletedKeys);
+                    this.RaiseProcessInProgress(LocalizedStrings.DiscoveringDeletedItems, 100);
+                    }
+                finally
+                    {
+                    this.RaiseProcessFinished();
+                    }
                 }
 
             // If filtering leaves nothing, the user is not asked and the target is not reloaded.
