@@ -188,6 +188,8 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
                     }
                 catch (Exception)
                     {
+                    _view = null;
+                    ClearContent();
                     }
                 }
             }
@@ -772,7 +774,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
                 // Columns are built from the first node's instances only, so every node in the
                 // collection is expected to share that node's class; an empty collection throws
                 // here, and UpdateDetails swallows the exception.
-                ECKey nodeKey = ((ECKeyContext)_nodes[0].Tag).Key;
+                ECKey nodeKey = ((ECKeyContext)_allNodes[0].Tag).Key;
                 IECInstance sourceInstance = _manager.SourceSet.GetInstance(nodeKey);
                 IECInstance targetInstance = _manager.TargetSet.GetInstance(nodeKey);
 
