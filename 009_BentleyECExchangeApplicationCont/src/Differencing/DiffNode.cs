@@ -131,6 +131,10 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
                     {
                     _backedKeys = new List<ECKey>();
                     }
+                else
+                    {
+                    _backedKeys = value;
+                    }
                 }
             }
 
