@@ -117,11 +117,10 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
 			{
 				if (this.ShowOnlyDifferent != value)
 				{
-					_showOnlyDifferences = value;
-					// The field is set before the index, so the SelectedIndexChanged handler sees
-					// no change and does not filter again; callers setting this property get no
-					// filtering.
+					// The index is set before the field, so the SelectedIndexChanged handler sees
+					// the change and filters.
 					this.tscbShow.SelectedIndex = value ? 1 : 0;
+					_showOnlyDifferences = value;
 				}
 			}
 		}
@@ -500,8 +499,9 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
 					this._builder.PopulateChildNodes(node, 1);
 				PopulateTreeNodes(treeNode.Nodes, node.Nodes);
 			}
-			catch (Exception)
+			catch (Exception e)
 			{
+				UIHelper.ShowError(e.Message);
 			}
 		}
 
