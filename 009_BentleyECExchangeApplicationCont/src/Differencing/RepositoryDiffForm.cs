@@ -188,7 +188,7 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
         /// </summary>
         private void UpdateControlsState ()
             {
-            buttonCommit.Enabled = diffControl.HasCheckedNodes;
+            buttonCommit.Enabled = !_someProcessIsInProgress && diffControl.HasCheckedNodes;
             }
 
         private void ValidateTarget ()
