@@ -164,6 +164,9 @@ namespace Bentley.ECExchangeApplication.Controls
         private static extern IntPtr SHGetFileInfo (string pszPath, uint dwFileAttributes, ref SHFILEINFO psfi, uint cbSizeFileInfo,
                                                     uint uFlags);
 
+        [DllImport ("user32.dll", EntryPoint = "DestroyIcon")]
+        private static extern bool DestroyIcon (IntPtr hIcon);
+
         #region ... Images ...
 
         /// <summary>
@@ -266,8 +269,10 @@ namespace Bentley.ECExchangeApplication.Controls
                 SHGetFileInfo (fileName, 0,
                                ref sfi, (uint) Marshal.SizeOf (sfi), SHGFI_ICON);
 
-                // The icon wraps the native handle; any exception yields null.
-                return Icon.FromHandle (sfi.hIcon);
+                // The icon is a copy of the native handle, which is then destroyed; any exception yields null.
+                Icon icon = (Icon) Icon.FromHandle (sfi.hIcon).Clone ();
+                DestroyIcon (sfi.hIcon);
+                return icon;
                 }
             catch (Exception)
                 {
