@@ -796,7 +796,7 @@ namespace Bentley.ECExchangeApplication.Controls
         /// <param name="e"></param>
         private void comboBox_SelectedIndexChanged(object sender, EventArgs e)
         {
-            if (null == this.RepositoryConnectionInfo)
+            if (null == this.RepositoryConnectionInfo || _suspendEvents)
             {
                 return;
             }
