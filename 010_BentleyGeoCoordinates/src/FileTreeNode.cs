@@ -114,8 +114,7 @@ namespace Bentley.GeoCoordinates
             // again.
             if (m_organizationChanged && (null != m_orgFileName))
                 {
-                // Any failure here is swallowed, so the organization changes are lost without
-                // notice.
+                // Any failure here is passed on to the caller.
                 try
                     {                    
                     IECInstance instance = organizationClass.CreateInstance();
@@ -135,6 +134,7 @@ namespace Bentley.GeoCoordinates
                     }
                 catch (System.Exception)
                     {
+                    throw;
                     }
                 }
             }
