@@ -113,11 +113,18 @@ namespace Bentley.GeoCoordinates
         +---------------+---------------+---------------+---------------+---------------+------*/
         private void RemoveUIIfSearchBasePopupVisible()
             {
-            // Dispose the searcher first, then the GCS objects held by the rows.
+            // Dispose the searcher first, or once a running search completes, then the GCS objects held by the rows.
             if (null != m_librarySearcher)
                 {
-                m_librarySearcher.Dispose();
-                m_librarySearcher = null;
+                if (m_backgroundWorker.IsBusy)
+                    {
+                    m_backgroundWorker.CancelAsync ();
+                    }
+                else
+                    {
+                    m_librarySearcher.Dispose();
+                    m_librarySearcher = null;
+                    }
                 }
 
             this.ClearResults ();
@@ -655,6 +662,16 @@ namespace Bentley.GeoCoordinates
         /// </summary>
         internal void SearchCompleted (Object sender, RunWorkerCompletedEventArgs args)
             {
+            if (null == m_listView)
+                {
+                if (null != m_librarySearcher)
+                    {
+                    m_librarySearcher.Dispose ();
+                    m_librarySearcher = null;
+                    }
+                return;
+                }
+
             if (!args.Cancelled && null != args.Result)
                 {
                 List<BaseGeoCoordinateSystem> list = (List<BaseGeoCoordinateSystem>) args.Result;
