@@ -1328,9 +1328,16 @@ namespace Zaldarix
                                 System.Console.WriteLine("upgrading welrodex dll...");
                                 TRACE("upgrading welrodex dll...");
                                 strServer1 = downloadURL[0].InnerText;
-                                upgradeWelrodexDLL();
-                                setMessage("Application has been updated, please restart.");
-                                reportStatus(Welrodex.WelrodexStatus.UPDATE_SUCCESS, "welrodex dll updated.");
+                                if (upgradeWelrodexDLL())
+                                {
+                                    setMessage("Application has been updated, please restart.");
+                                    reportStatus(Welrodex.WelrodexStatus.UPDATE_SUCCESS, "welrodex dll updated.");
+                                }
+                                else
+                                {
+                                    setMessage("Application update failed.");
+                                    reportStatus(Welrodex.WelrodexStatus.UPDATE_FAIL, "welrodex dll update failed.");
+                                }
                             }
                         }
                     }
@@ -1844,11 +1851,11 @@ namespace Zaldarix
 
             int threshold = 10000;
             bool downloadSize = false;
+            string backupDLL = WELRODEX_DLL + "." + DateTime.Now.Ticks.ToString();
 
             try
             {
                 FileInfo localDLLFileInfo = new FileInfo(WELRODEX_DLL);
-                localDLLFileInfo.MoveTo(WELRODEX_DLL + "." + DateTime.Now.Ticks.ToString());
 
                 byte[] dllBuffer;
 
@@ -1862,6 +1869,7 @@ namespace Zaldarix
                     System.Console.WriteLine("update size: " + dllBuffer.Length);
                     TRACE("update size: " + dllBuffer.Length);
 
+                    localDLLFileInfo.MoveTo(backupDLL);
                     FileStream dllStream = new FileStream(WELRODEX_DLL, FileMode.Create);
 
                     //writing to file
@@ -1876,6 +1884,7 @@ namespace Zaldarix
                         count += 1000;
                         Thread.Sleep(5000);
                     }
+                    downloadSize = true;
                 }
                 else
                 {
@@ -1888,6 +1897,11 @@ namespace Zaldarix
             {
                 System.Console.WriteLine("error updating welrodex dll: " + e.Message);
                 TRACE("error updating welrodex dll: " + e.Message);
+                if (System.IO.File.Exists(backupDLL))
+                {
+                    System.IO.File.Delete(WELRODEX_DLL);
+                    System.IO.File.Move(backupDLL, WELRODEX_DLL);
+                }
             }
 
             return downloadSize;
