@@ -41,6 +41,7 @@ namespace DTMGenerator
 
             Bentley.Civil.LandXml.LandXml landXml = null;
             Bentley.Civil.DTM.DTM dtm = null;
+            DateTime startTimeUtc = DateTime.UtcNow;
 
             try
             {
@@ -56,9 +57,10 @@ namespace DTMGenerator
             catch(Exception ex)
             {
                 System.Console.WriteLine(ex.StackTrace);
-                // Success is judged by the output file existing, not by which step failed, so a
-                // file left from an earlier run also yields true.
-                if(System.IO.File.Exists(LandXmlFilePath))
+                // Success is judged by the output file having been written during this call, not
+                // by which step failed, so a file left from an earlier run yields false.
+                if(System.IO.File.Exists(LandXmlFilePath) &&
+                   System.IO.File.GetLastWriteTimeUtc(LandXmlFilePath) >= startTimeUtc)
                 {
                     result = true;
                 }
