@@ -159,6 +159,12 @@ namespace Bentley.EC.Reporting.CrystalReports
                 components.Dispose ();
                 }
             base.Dispose (disposing);
+            if (disposing && (rpt != null))
+                {
+                rpt.Close ();
+                rpt.Dispose ();
+                rpt = null;
+                }
             }
         #endregion
         }

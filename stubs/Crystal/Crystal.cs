@@ -88,6 +88,13 @@ namespace CrystalDecisions.CrystalReports.Engine
             DataSource = dataSet;
         }
 
+        /// <summary>Drops the loaded tables and data.</summary>
+        public void Close()
+        {
+            m_database = new Database();
+            DataSource = null;
+        }
+
         public void Dispose() { }
     }
 }
