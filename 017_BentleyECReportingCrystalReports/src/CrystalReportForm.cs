@@ -71,6 +71,10 @@ namespace Bentley.EC.Reporting.CrystalReports
         #region cleanup methods
         protected override void Dispose (bool disposing)
             {
+            if (disposing)
+                {
+                EventHookManager.UnregisterEventHook (this);
+                }
             if (disposing && (components != null))
                 {
                 components.Dispose ();

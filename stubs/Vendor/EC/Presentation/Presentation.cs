@@ -214,6 +214,11 @@ namespace Bentley.ECSystem.Extensibility
                 s_handlers.Add(handler);
         }
 
+        public static void UnregisterEventHook(IEventHookHandler handler)
+        {
+            s_handlers.Remove(handler);
+        }
+
         /// <summary>Calls each handler registered for the application until one answers true.</summary>
         public static bool RaiseEvent(string application, int hookCode, object args)
         {
