@@ -193,7 +193,8 @@ namespace Bentley.EC.Reporting.CrystalReports
 		    return false;
 		    }
 
-		ReportDocument crystalReport = new ReportDocument();
+		using (ReportDocument crystalReport = new ReportDocument())
+		{
 	    crystalReport.Load(templatePath);
 
 		Dictionary<string, string> crystalTables = new Dictionary<string, string>();
@@ -272,6 +273,7 @@ namespace Bentley.EC.Reporting.CrystalReports
 		    return false;
 		    }
 		return true;
+		}
 		}
 
 	    public IECReportTemplate EditTemplate(IECReportTemplate reportTemplate)
