@@ -62,9 +62,10 @@ namespace Bentley.EC.Reporting.CrystalReports
             m_propertyPane.Size = new System.Drawing.Size(this.Size.Width- 32, 100);
             m_propertyPane.GroupPanels.First.Header.Enabled = false; //Disable the category
            
-            // This handler is the only code that enables or disables OK, so OK keeps its designer
-            // state until a property is first changed.
+            // This handler enables or disables OK; it is run once here so OK reflects the initial
+            // property values, and again whenever a property changes.
             m_propertyPane.InstanceListSet[0][0].ECPropertyValueChanged += new ECPropertyValueChangedHandler(EditCrystalReportTemplateForm_ECPropertyValueChanged);
+            EditCrystalReportTemplateForm_ECPropertyValueChanged(this, null);
             Controls.Add(m_propertyPane);
             // Must run after setLocalizedStringDesignerValues, which sets a default caption that
             // this one replaces.
