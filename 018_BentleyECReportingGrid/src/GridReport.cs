@@ -138,7 +138,7 @@ namespace Bentley.EC.Reporting.Grid
 
 			// Save commits only when the loaded container accepts edits; on a read-only container
 			// the click does nothing.
-			if ("m_toolStripSaveButton" == button.Name && false == m_observer.PageableContainer.IsReadOnly)
+			if ("m_toolStripSaveButton" == button.Name && null != m_observer.PageableContainer && false == m_observer.PageableContainer.IsReadOnly)
 			{
 				m_observer.CommitChangeSet();
 				return;
