@@ -47,6 +47,11 @@ namespace Bentley.EC.Reporting.Grid
         /// <param name="disposing">true if managed resources should be disposed; otherwise, false.</param>
         protected override void Dispose(bool disposing)
         {
+            if (disposing)
+            {
+                EventHookManager.UnregisterEventHook(this);
+            }
+
             if (disposing && (components != null))
             {
                 components.Dispose();
