@@ -185,11 +185,14 @@ namespace Bentley.EC.ReportingServices
         /// </summary>
         private void createRelationshipClassList()
         {
-            // Rebuilt from the query's related-instance selections. It depends on Query being
-            // valid, since a failed parse leaves Query null.
+            // Rebuilt from the query's related-instance selections. When Query is null after a
+            // failed parse, the list is left empty.
             m_relatedClassesName.Clear();
 
-            IList<RelatedInstanceSelectCriteria> reportRelationshipInstancesList = Query.SelectClause.SelectedRelatedInstances;
+            ECQuery query = Query;
+            if (null == query)
+                return;
+            IList<RelatedInstanceSelectCriteria> reportRelationshipInstancesList = query.SelectClause.SelectedRelatedInstances;
             foreach (RelatedInstanceSelectCriteria relatedInstance in reportRelationshipInstancesList)
             {
                 m_relatedClassesName.Add(relatedInstance.RelatedClassSpecifier.RelationshipClass.Name);
