@@ -242,17 +242,18 @@ namespace Bentley.EC.ReportingServices
                         IECRelationshipInstance possibleRelationship = possiblyRelated as IECRelationshipInstance;
                         if (null != possibleRelationship)
                         {
-                            // A relationship qualifies when its source has the same class name as
-                            // inst and its class is the wanted one, or derives from it for a
+                            // A relationship qualifies when its source is inst itself and its
+                            // class is the wanted one, or derives from it for a
                             // polymorphic criterion.
-                            if (possibleRelationship.Source.ClassDefinition.Name == inst.ClassDefinition.Name)
+                            if (possibleRelationship.Source.InstanceId == inst.InstanceId)
                             {
                                 if (//The rel class name is the same as the queried rel, or it is some other poly rel class
                                     wantedRelationshipClass.Name == possibleRelationship.ClassDefinition.Name ||
                                     (isRelationshipPolyMorphic && possibleRelationship.ClassDefinition.Is(wantedRelationshipClass))
                                     )
                                 {
-                                    relatedInstances.Add(possibleRelationship);
+                                    if (!HasRelationship(relatedInstances, possibleRelationship))
+                                        relatedInstances.Add(possibleRelationship);
                                 }
                             }
                         }
@@ -287,7 +288,7 @@ namespace Bentley.EC.ReportingServices
                     if (possiblyRelated.ClassDefinition is IECRelationshipClass)
                     {
                         IECRelationshipInstance possibleRelationship = (IECRelationshipInstance)possiblyRelated;
-                        if (possibleRelationship.Source.ClassDefinition.Name == inst.ClassDefinition.Name)
+                        if (possibleRelationship.Source.InstanceId == inst.InstanceId || possibleRelationship.Target.InstanceId == inst.InstanceId)
                         {
                             if (//The rel class name is the same as the queried rel, or it is some other poly rel class
                                 wantedRelationshipClass.Name == possibleRelationship.ClassDefinition.Name ||
@@ -307,19 +308,35 @@ namespace Bentley.EC.ReportingServices
                                 {
                                     relationshipInstance.Source = relatedInstances.Owner;
                                     relationshipInstance.Target = ECReportServer.Instance.getInstanceFromId(possibleRelationship.Target.InstanceId);
-                                    relatedInstances.Add(relationshipInstance);
+                                    if (!HasRelationship(relatedInstances, relationshipInstance))
+                                        relatedInstances.Add(relationshipInstance);
                                 }
                                 else if (wantedDirection == RelatedInstanceDirection.Backward && possibleRelationship.Target.InstanceId == inst.InstanceId)
                                 {
                                     relationshipInstance.Source = ECReportServer.Instance.getInstanceFromId(possibleRelationship.Source.InstanceId);
                                     relationshipInstance.Target = relatedInstances.Owner;
-                                    relatedInstances.Add(relationshipInstance);
+                                    if (!HasRelationship(relatedInstances, relationshipInstance))
+                                        relatedInstances.Add(relationshipInstance);
                                 }
                             }
                         }
                     }
                 }
             }
+        }
+
+        private static bool HasRelationship(IECRelationshipInstanceCollection relationships, IECRelationshipInstance wanted)
+        {
+            foreach (IECRelationshipInstance existing in relationships)
+            {
+                if (existing.ClassDefinition.Name == wanted.ClassDefinition.Name
+                    && null != existing.Source && null != wanted.Source && existing.Source.InstanceId == wanted.Source.InstanceId
+                    && null != existing.Target && null != wanted.Target && existing.Target.InstanceId == wanted.Target.InstanceId)
+                {
+                    return true;
+                }
+            }
+            return false;
         }
 
         /// <summary>
