@@ -232,7 +232,7 @@ namespace Bentley.EC.ReportingServices
                 // Add the form to the docking parent...
                 this.DockingParent.Controls.Add(formToDock);
                 // And visible it if needed...
-                if (!this.DockingParent.Visible)
+                if (this.DockingParent.Visible)
                     formToDock.Show();
                 }
             }
