@@ -426,7 +426,7 @@ namespace Bentley.EC.ReportingServices.UI
                     var report = m_clipboardManager.ClipboardCut as IECReport;
 
                     // If the category contains the report and the user tries to paste an id through the cut
-                    if (report.Category == ECReportUI.LastSelectedCategory)
+                    if (report.Category != null && report.Category.Instance.InstanceId == ECReportUI.LastSelectedCategory.Instance.InstanceId)
                         {
                         message = string.Format(CultureInfo.CurrentCulture, LocalizedStrings.CannotMoveReport, report.Name);
                         title = LocalizedStrings.ErrorMovingReport;
@@ -497,7 +497,7 @@ namespace Bentley.EC.ReportingServices.UI
 
                     // If the category is being pasted within itself or the category contains the category with the same name. Yikes.
                     if (category.BaseCategory != null && category.BaseCategory.Instance.InstanceId == ECReportUI.LastSelectedCategory.Instance.InstanceId
-                        || category.Instance.InstanceId == ECReportUI.LastSelectedCategory.Instance.InstanceId)
+                        || isSameOrDescendantCategory(ECReportUI.LastSelectedCategory, category))
                         {
                         message = string.Format(CultureInfo.CurrentCulture, LocalizedStrings.CannotMoveCategory, category.Name);
                         title = LocalizedStrings.ErrorMovingCategory;
@@ -594,9 +594,8 @@ namespace Bentley.EC.ReportingServices.UI
                         return;
                         }
 
-                    // Copying a category into itself is refused. Only the category itself is
-                    // checked here, not its descendants.
-                    if (category.Instance.InstanceId == ECReportUI.LastSelectedCategory.Instance.InstanceId)
+                    // Copying a category into itself or into any of its descendants is refused.
+                    if (isSameOrDescendantCategory(ECReportUI.LastSelectedCategory, category))
                         {
                         message = string.Format(CultureInfo.CurrentCulture, LocalizedStrings.CopyingCategoryErrorMsg2, category.Name);
                         title = LocalizedStrings.ErrorCopyingCategory;
@@ -769,13 +768,18 @@ namespace Bentley.EC.ReportingServices.UI
                     }
                 }
 
-            // Each report listed under the source category is re-parented to newCategory and
-            // passed to addReport. Each call refreshes the tree and changes the selection.
+            // Each report listed under the source category is cloned under newCategory and the
+            // clone passed to addReport. Each call refreshes the tree and changes the selection.
             foreach (IECReport report in copiedCategory.Reports)
                 {
-                report.Category = newCategory;
+                IECInstance reportInstance = (IECInstance)((ICloneable)report.Instance).Clone();
+                reportInstance.InstanceId = "";
+                IECReport newReport = new ECReport(reportInstance);
+                newReport.SetSupportedTemplates(report.SupportedTemplates);
+                newReport.DefaultTemplate = report.DefaultTemplate;
+                newReport.Category = newCategory;
 
-                addReport(report);
+                addReport(newReport);
                 }
 
             IList<IECReportCategory> subCategories = copiedCategory.Subcategories;
@@ -872,6 +876,21 @@ namespace Bentley.EC.ReportingServices.UI
         private static bool isReportUniqueForCategory(string reportName, IECReportCategory category)
             {
             return (category.FindReportByName(reportName, false) == null);
+            }
+
+        /// <summary>
+        /// True when candidate is the ancestor category itself or lies anywhere beneath it.
+        /// </summary>
+        private static bool isSameOrDescendantCategory(IECReportCategory candidate, IECReportCategory ancestor)
+            {
+            for (IECReportCategory current = candidate; current != null; current = current.BaseCategory)
+                {
+                if (current.Instance.InstanceId == ancestor.Instance.InstanceId)
+                    {
+                    return true;
+                    }
+                }
+            return false;
             }
 
         // Only use when copying and dragging, not cutting, since the cut's parent is deleted upon pasting
