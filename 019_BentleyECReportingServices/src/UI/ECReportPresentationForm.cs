@@ -239,7 +239,7 @@ namespace Bentley.EC.ReportingServices.UI
                 NavNode navNode = selEvent.DisplayItem as NavNode;
                 
                 // Save the selected report or category so that it can be accessed by the context menu at a later point
-                if (navNode.ExtendedData.ContainsKey("ECInstanceObject"))
+                if (null != navNode && navNode.ExtendedData.ContainsKey("ECInstanceObject"))
                     {
                     // Check report first...
                     IECReport report = navNode.ExtendedData["ECInstanceObject"] as IECReport;
@@ -468,6 +468,10 @@ namespace Bentley.EC.ReportingServices.UI
         /// <param name="disposing">true if managed resources should be disposed; otherwise, false.</param>
         protected override void Dispose(bool disposing)
             {
+            if (disposing)
+                {
+                EventHookManager.UnregisterEventHook(this);
+                }
             if (disposing && (components != null))
                 {
                 components.Dispose();
