@@ -116,7 +116,6 @@ namespace Bentley.EC.ReportingServices.UI
                 DialogResult = DialogResult.None;
                 return;
                 }
-            m_ecCategory.Instance ["CATEGORY_NAME"].StringValue = v.StringValue;
 
             v = instance ["DISPLAY_LABEL"];
             if (v.IsNull || 0 == v.StringValue.Length)
@@ -126,6 +125,7 @@ namespace Bentley.EC.ReportingServices.UI
                 DialogResult = DialogResult.None;
                 return;
                 }
+            m_ecCategory.Instance ["CATEGORY_NAME"].StringValue = instance ["CATEGORY_NAME"].StringValue;
             m_ecCategory.Instance ["DISPLAY_LABEL"].StringValue = v.StringValue;
 
             okClicked = true;
