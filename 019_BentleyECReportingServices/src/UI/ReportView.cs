@@ -67,8 +67,7 @@ namespace Bentley.EC.ReportingServices.UI
                 }
             else
                 {
-                // ShowExistingReport matches only this "name - image" form, so a tab added with no
-                // image is never found and gets added again.
+                // ShowExistingReport matches the same name forms that are set here.
                 newTab.Name = reportName + " - " + tabImage;
                 }
 				
@@ -87,7 +86,7 @@ namespace Bentley.EC.ReportingServices.UI
             {
             foreach (TabPage page in tabReports.TabPages)
                 {
-                if (page.Name == reportName + " - " + tabImage)
+                if (page.Name == (string.IsNullOrEmpty (tabImage) ? reportName : reportName + " - " + tabImage))
                     {
                     tabReports.Visible = true;
                     tabReports.SelectedTab = page;
@@ -150,6 +149,10 @@ namespace Bentley.EC.ReportingServices.UI
 
         protected override void Dispose (bool disposing)
             {
+            if (disposing)
+                {
+                EventHookManager.UnregisterEventHook (this);
+                }
             if (disposing && (components != null))
                 {
                 components.Dispose();
