@@ -322,7 +322,11 @@ namespace Bentley.EC.ReportingServices.UI
                 {
                 return;
                 }
-            int rowIndex = templatesGrid.SelectedCells[0].RowIndex;
+            int rowIndex = getCurrentBoldRowIndex(templatesGrid);
+            if (rowIndex == -1)
+                {
+                return;
+                }
             m_defaultTemplate = ((IECReportTemplate)templatesGrid.Rows[rowIndex].Tag);
             }
 
