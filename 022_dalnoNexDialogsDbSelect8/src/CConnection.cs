@@ -70,7 +70,7 @@ namespace dalnoNex.Dialogs.DbSelect8
 					{
 						if (Strings.Len(lsaParameters[k]) > 0)
 						{
-							string[] lsaKeyValue = Strings.Split(lsaParameters[k], "=");
+							string[] lsaKeyValue = Strings.Split(lsaParameters[k], "=", 2);
 							// Adding a key that is already present throws, and a segment with no
 							// '=' has no index 1; both surface as the wrapped exception.
 							lTempCollection.Add(Strings.Trim(lsaKeyValue[1]), Strings.UCase(Strings.Trim(lsaKeyValue[0])), null, null);
