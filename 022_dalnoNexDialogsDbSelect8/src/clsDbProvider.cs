@@ -98,16 +98,16 @@ namespace dalnoNex.Dialogs.DbSelect8
                     }
 					else
 					{
-						// The native path passes the server without the port, and Windows login
+						// The native path passes the server with any port, and Windows login
 						// appends Trusted_Connection to whatever ConnectString returns.
 						if (pvbUseWindowsAuthentication)
 						{
-							lConnectionStringFnS = DAL.Constants.ConnectString(this._ProviderType, pvsServer, pvsDatabase);
+							lConnectionStringFnS = DAL.Constants.ConnectString(this._ProviderType, lsServer, pvsDatabase);
 							lConnectionStringFnS = lConnectionStringFnS + "Trusted_Connection=yes;";
 						}
 						else
 						{
-							lConnectionStringFnS = DAL.Constants.ConnectString(this._ProviderType, pvsServer, pvsDatabase, pvsUsername, pvsPassword);
+							lConnectionStringFnS = DAL.Constants.ConnectString(this._ProviderType, lsServer, pvsDatabase, pvsUsername, pvsPassword);
 						}
 					}
 				}
