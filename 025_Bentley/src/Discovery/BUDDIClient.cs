@@ -103,11 +103,11 @@ namespace Bentley.Discovery
                 if(el != null)
                 {
                     List<BUDDIRegion> list = new List<BUDDIRegion>();
-                    // One instance is created before the loop and added on every pass, so all list
-                    // entries share the values of the last element read.
-                    BUDDIRegion rg = new BUDDIRegion();
+                    // A new instance is created on every pass, so each list entry keeps the values
+                    // of its own element.
                     foreach(XmlElement item in el)
                     {
+                        BUDDIRegion rg = new BUDDIRegion();
                         // An item without a "name" or "id" attribute, or with a non-numeric id,
                         // throws here and the whole method returns null.
                         rg.DisplayName = item.Attributes["name"].Value;
@@ -149,6 +149,15 @@ namespace Bentley.Discovery
                 // An https address needs transport security, or the binding cannot talk to that
                 // endpoint.
                 b.Security.Mode = BasicHttpSecurityMode.Transport;
+            }
+            else if(this.Proxy != null && !this.Proxy.UseDefaultCredentials)
+            {
+                // A plain http address needs credential-only mode so the proxy receives credentials.
+                b.Security.Mode = BasicHttpSecurityMode.TransportCredentialOnly;
+            }
+            if(this.Proxy != null && !this.Proxy.UseDefaultCredentials)
+            {
+                b.Security.Transport.ProxyCredentialType = HttpProxyCredentialType.Basic;
             }
             EndpointAddress e = new EndpointAddress(u);
             DiscoverySoapClient dc = new DiscoverySoapClient(b, e);
