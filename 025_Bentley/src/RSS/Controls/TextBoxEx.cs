@@ -178,6 +178,7 @@ namespace Bentley.RSS.Controls
 
                     //dispose of the pen.
                     borderPen.Dispose();
+                    gph.Dispose();
                 }
 
                 // Zero is returned for both message types once the border has been drawn.
