@@ -323,7 +323,7 @@ namespace Bentley.RSS
         {
             string pattern = @"(<[^>]+>)";
             Regex regex = new Regex(pattern);
-            string result = regex.Replace(rawString, @" ");
+            string result = regex.Replace(rawString ?? string.Empty, @" ");
             result = Regex.Replace(result, @"\s+", " ", RegexOptions.Multiline);
             // Over-long text is cut at the first space, comma, period, colon, semicolon or line
             // break at or after the limit, then "..." is appended. The result can exceed the limit
