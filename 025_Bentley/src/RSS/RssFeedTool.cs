@@ -355,11 +355,10 @@ namespace Bentley.RSS
                 }
                 else
                 {
-                    arrItems = strCategoryFromFeed.Split('$');
+                    arrItems = strCategoryFromFeed.Split('$', '%');
                     r_strCategory = arrItems[0].Trim();
-                    // Throws IndexOutOfRangeException when no '$' is present, since the split then
-                    // has one element; this branch only runs when marker positions differ, so at
-                    // least one marker exists.
+                    // Splits on either marker; this branch only runs when marker positions differ,
+                    // so at least one marker exists and the split has a second element.
                     string str = String.Format("R{0}", arrItems[1].Trim());
                     if (!regionList.Contains(str))
                     {
@@ -735,9 +734,6 @@ namespace Bentley.RSS
                 return true;
             }
 
-            // The checks run in this order, so "GE" and "LE" never reach their own branches: "GE"
-            // ends with E and not G, so it falls through to the exact-equality test, and "LE"
-            // likewise.
             if (compareMarker.EndsWith("G"))
             {
                 return VersionCompareMarker.VG == CompareVersionNumber(RssFeedTool.SystemVersion, versNum);
@@ -750,7 +746,7 @@ namespace Bentley.RSS
 
             if (compareMarker.EndsWith("GE"))
             {
-                return VersionCompareMarker.VN == CompareVersionNumber(RssFeedTool.SystemVersion, versNum) ||
+                return VersionCompareMarker.VG == CompareVersionNumber(RssFeedTool.SystemVersion, versNum) ||
                        VersionCompareMarker.VE == CompareVersionNumber(RssFeedTool.SystemVersion, versNum);
             }
 
