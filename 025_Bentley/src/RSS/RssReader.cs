@@ -74,6 +74,8 @@ namespace Bentley.RSS
 
         private BackgroundWorker m_backgroundWorker = null;
         private bool m_isOnline = true;
+        // Guards the RSS item collections shared between the worker and the UI thread.
+        private readonly object m_itemsLock = new object();
 
         private System.ComponentModel.IContainer components;
         #endregion
@@ -329,14 +331,17 @@ namespace Bentley.RSS
 
         private void ShowRssFeeds()
         {
-            this.InitializeRegionFilter();
-            this.InitializeCategoryFilter();
-            this.SetDisplayingText(m_rssItems.Count);
+            lock (m_itemsLock)
+            {
+                this.InitializeRegionFilter();
+                this.InitializeCategoryFilter();
+                this.SetDisplayingText(m_rssItems.Count);
 
-            m_isFilterActive = false;
-            this.SetFilterButtonImage(m_isFilterActive);
-            m_sortByDateAscending = false;
-            this.SortByDate_Click(null, null);
+                m_isFilterActive = false;
+                this.SetFilterButtonImage(m_isFilterActive);
+                m_sortByDateAscending = false;
+                this.SortByDate_Click(null, null);
+            }
         }
 
         private void ShowRssFeedsCrossThread()
@@ -658,7 +663,7 @@ namespace Bentley.RSS
 
             htmlBody.Append("<div class=\"article-container\">");
             htmlBody.AppendFormat("<div class=\"article-thumb\"><img src=\"{0}\" /></div>", imgUrl);
-            htmlBody.AppendFormat("<div class=\"article-content\"><p class=\"article-title\"><a target=\"_blank\" href=\"{0}\">", item.link);
+            htmlBody.AppendFormat("<div class=\"article-content\"><p class=\"article-title\"><a target=\"_blank\" href=\"{0}\">", System.Net.WebUtility.HtmlEncode(item.link));
 
             if (false == string.IsNullOrEmpty(itemTitle))
             {
@@ -666,12 +671,12 @@ namespace Bentley.RSS
             }
             else
             {
-                htmlBody.AppendFormat("{0}</a></p>", item.title);
+                htmlBody.AppendFormat("{0}</a></p>", System.Net.WebUtility.HtmlEncode(item.title));
             }
 
             if (false == string.IsNullOrEmpty(item.author))
             {
-                htmlBody.AppendFormat("<p class=\"article-date\">{0} | {1}</p>", item.pubDateString, item.author);
+                htmlBody.AppendFormat("<p class=\"article-date\">{0} | {1}</p>", item.pubDateString, System.Net.WebUtility.HtmlEncode(item.author));
             }
             else
             {
@@ -684,7 +689,7 @@ namespace Bentley.RSS
             }
             else
             {
-                htmlBody.AppendFormat("<p>{0}</p>", item.description);
+                htmlBody.AppendFormat("<p>{0}</p>", System.Net.WebUtility.HtmlEncode(item.description));
             }
 
             htmlBody.Append("</div></div>");
@@ -816,7 +821,7 @@ namespace Bentley.RSS
                 {
                     if (item.title.ToLower().Contains(keyword))
                     {
-                        titleHighlightStr = this.SetHighlightFoundText(searchBox.Text, item.title, item.title.Length + 100);
+                        titleHighlightStr = this.SetHighlightFoundText(searchBox.Text, System.Net.WebUtility.HtmlEncode(item.title), item.title.Length + 100);
                     }
                 }
 
@@ -824,7 +829,7 @@ namespace Bentley.RSS
                 {
                     if (item.description.ToLower().Contains(keyword))
                     {
-                        descriptionHighlightStr = this.SetHighlightFoundText(searchBox.Text, item.description, item.description.Length + 100);
+                        descriptionHighlightStr = this.SetHighlightFoundText(searchBox.Text, System.Net.WebUtility.HtmlEncode(item.description), item.description.Length + 100);
                     }
                 }
 
@@ -1092,7 +1097,10 @@ namespace Bentley.RSS
 
             if (!worker.CancellationPending && !e.Cancel)
             {
-                this.Reset();
+                lock (m_itemsLock)
+                {
+                    this.Reset();
+                }
 
                 if (!m_isOnline)
                 {
@@ -1101,7 +1109,8 @@ namespace Bentley.RSS
 
                     // Add text
                     string quickstartFile = BentleyRSSResourceManager.GetLocalizedString("NoConnectInfo");
-                    this.WriteDynamicHtmlDoc(quickstartFile);
+                    if (this.IsHandleCreated)
+                        this.BeginInvoke((MethodInvoker)delegate() { this.WriteDynamicHtmlDoc(quickstartFile); });
                     return;
                 }
 
@@ -1118,13 +1127,16 @@ namespace Bentley.RSS
 
                     feedUrl = Utilities.GetOutlineUrl(outline);
 
-                    RssFeedReader.Instance.LoadRSSUrlDirectly(feedUrl,
-                                                        outline.Category,
-                                                        outline.Region,
-                                                        m_regionRssItems,
-                                                        m_categoryRssItems,
-                                                        m_itemsCategory,
-                                                        m_rssItems);
+                    lock (m_itemsLock)
+                    {
+                        RssFeedReader.Instance.LoadRSSUrlDirectly(feedUrl,
+                                                            outline.Category,
+                                                            outline.Region,
+                                                            m_regionRssItems,
+                                                            m_categoryRssItems,
+                                                            m_itemsCategory,
+                                                            m_rssItems);
+                    }
                     worker.ReportProgress(++totalItemsCount * 100 / subscribedFeeds.Outlines.Count);
                 }
             }
