@@ -201,21 +201,23 @@ namespace Bentley.RSS
                     return t;
                 }
                 XmlSerializer Xs = (XmlSerializer)SerializerHelper.GetSerializerByType(typeof(T)); 
-                TextReader Tr = new StreamReader(path);
-                if (Tr == null)
-                    return t;
-                else
+                using (TextReader Tr = new StreamReader(path))
                 {
-                    // Peek returns -1 for an empty file, so a zero-length file yields default(T)
-                    // instead of a serializer exception.
-                    if (Tr.Peek() > 0)
+                    if (Tr == null)
+                        return t;
+                    else
                     {
-                        t = (T)Xs.Deserialize(Tr);
+                        // Peek returns -1 for an empty file, so a zero-length file yields default(T)
+                        // instead of a serializer exception.
+                        if (Tr.Peek() > 0)
+                        {
+                            t = (T)Xs.Deserialize(Tr);
+                        }
                     }
-                }
                
-                // close the reader.
-                Tr.Close();
+                    // close the reader.
+                    Tr.Close();
+                }
             }
             catch (Exception)
             {
