@@ -187,6 +187,12 @@ namespace Bentley.Geotechnical.IModelBridge
                     connectProjectNameTextBlock.Text = localImodelName;
                     okButton.IsEnabled = true;
                 }
+                else
+                {
+                    okButton.IsEnabled = false;
+                    System.Windows.MessageBox.Show(errorMsg, LocalizableStrings.Error_Title,
+                                                   MessageBoxButton.OK, MessageBoxImage.Error);
+                }
             }
         }
         private void okButton_Click(object sender, RoutedEventArgs e)
@@ -276,6 +282,8 @@ namespace Bentley.Geotechnical.IModelBridge
                     {
                         string upgradeErrorMessage = null;
                         bool upgradeSucceeded = IModelBridgeNET.ConnectAndUpgradeIModel(ref upgradeErrorMessage, CONNECTProjectGuid, selectedIModel.Id);
+                        m_isConnectedtoImodel = upgradeSucceeded;
+                        okButton.IsEnabled = upgradeSucceeded;
                         if (!upgradeSucceeded)
                         {
                             System.Windows.MessageBox.Show(upgradeErrorMessage, LocalizableStrings.Error_Title, MessageBoxButton.OK, MessageBoxImage.Error);
