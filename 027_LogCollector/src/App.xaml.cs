@@ -68,8 +68,15 @@ namespace LogCollector
                 {
                 var lang = args2[1];
                 var langSplit = lang.Split(new char[] {Convert.ToChar(":")});
-                var langValue = langSplit[1];
-                SetUICulture(langValue, Thread.CurrentThread);
+                if (langSplit.Length > 1)
+                    {
+                    var langValue = langSplit[1];
+                    SetUICulture(langValue, Thread.CurrentThread);
+                    }
+                else
+                    {
+                    SetInstalledUICulture();
+                    }
                 }
             else
                 {
