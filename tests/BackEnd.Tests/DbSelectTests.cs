@@ -16,6 +16,9 @@ namespace BackEnd.Tests
             Assert.Equal("{SQL Server}", CConnection.PropertyCollectionValue(ref properties, CConnection.CONNECTION_DRIVER));
             Assert.Equal(string.Empty, CConnection.PropertyCollectionValue(ref properties, "PORT"));
             Assert.Equal(Constants.ProviderTypes.ptSQLClient, CConnection.TranslateDriverToProviderType("SQL Server"));
+            // A value keeps the equals signs after the first one.
+            properties = CConnection.PropertyCollectionFromConnection("ODBC;Driver={SQL Server};Server=db1;Database=Site;UID=sa;PWD=se=cret;");
+            Assert.Equal("se=cret", CConnection.PropertyCollectionValue(ref properties, CConnection.CONNECTION_PWD));
         }
 
         [Fact]
