@@ -219,6 +219,26 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void ChangeSetAddsInstancesOfTwoClassesThatShareAnId()
+        {
+            Open();
+            IECInstance order = Class("ORDERS").CreateInstance();
+            order.InstanceId = "3";
+            order["ID"].StringValue = "3";
+            order["AMOUNT"].StringValue = "4.5";
+            ChangeSet changes = new ChangeSet();
+            changes.Add(Customer("3", "Brown", "Hull"), ChangeSetElementState.Added);
+            changes.Add(order, ChangeSetElementState.Added);
+            BatchExecutionController<IECInstance> controller;
+            List<ExecutionResult<IECInstance>> results = Results(out controller);
+            m_service.CommitChangeSet(m_connection, changes, null, null, controller);
+
+            Assert.Equal(new[] { true, true }, results.ConvertAll(r => r.Succeeded).ToArray());
+            Assert.Equal("Hull", Sql("select CITY from CUSTOMER where ID = 3"));
+            Assert.Equal(4.5, Sql("select AMOUNT from ORDERS where ID = 3"));
+        }
+
+        [Fact]
         public void OperationsInsertUpdateDeleteAndInsertOrUpdate()
         {
             Open();
