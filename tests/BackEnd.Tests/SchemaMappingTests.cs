@@ -82,6 +82,22 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void GeneratorRelatesATableWhoseNameHadToBeEncoded()
+        {
+            DatabaseCollection databases = Structure();
+            Table lines = databases["SHOP"].Tables.Add("ORDER LINES");
+            lines.Columns.Add("CUSTOMER_ID").Type.DbTypeStr = "Int32";
+            ForeignKey fk = lines.ForeignKeys.Add("LINES_CUSTOMER", "CUSTOMER");
+            fk.Columns.Add(lines.Columns["CUSTOMER_ID"]);
+            fk.ParentColumns.Add(databases["SHOP"].Tables["CUSTOMER"].Columns["ID"]);
+
+            IECSchema schema = new DBSchemaGenerator(databases, "Shop").Schema;
+            IECRelationshipClass relationship = (IECRelationshipClass)schema["LINES_CUSTOMER"];
+            Assert.Same(schema["CUSTOMER"], relationship.Source.Classes[0]);
+            Assert.NotEqual("ORDER LINES", relationship.Target.Classes[0].Name);
+        }
+
+        [Fact]
         public void MappingIsSavedListedLoadedEqualAndRemoved()
         {
             DatabaseCollection structure = Structure();
