@@ -17,6 +17,7 @@ namespace BackEnd.Tests
     {
         const string NewsUrl = "http://www.news.example/website/rss/rssnewsfeed.aspx";
         const string EmptyUrl = "http://www.news.example/website/rss/empty.aspx";
+        const string VersionsUrl = "http://www.news.example/website/rss/versions.aspx";
 
         static readonly string NewsFeed =
             "<rss version=\"2.0\"><channel><title>News</title>" +
@@ -28,7 +29,11 @@ namespace BackEnd.Tests
             "</channel></rss>";
 
         readonly StandInServer m_server = new StandInServer(
-            new Dictionary<string, string> { { NewsUrl, NewsFeed }, { EmptyUrl, "<rss version=\"2.0\"><channel><title>Empty</title></channel></rss>" } },
+            new Dictionary<string, string> { { NewsUrl, NewsFeed }, { EmptyUrl, "<rss version=\"2.0\"><channel><title>Empty</title></channel></rss>" },
+                { VersionsUrl, "<rss version=\"2.0\"><channel><title>Versions</title>" +
+                    "<item><title>From 10.1</title><link>http://www.news.example/e</link><category>VGE10.1</category><description>Shown</description></item>" +
+                    "<item><title>From 10.3</title><link>http://www.news.example/f</link><category>VGE10.3</category><description>Hidden</description></item>" +
+                    "</channel></rss>" } },
             new Dictionary<string, string> { { "RSS.News", NewsUrl } });
         readonly IWebProxy m_proxy = WebRequest.DefaultWebProxy;
         readonly string m_folder = Path.Combine(Path.GetTempPath(), "FeedReaderTests-" + Guid.NewGuid().ToString("N"));
@@ -89,6 +94,14 @@ namespace BackEnd.Tests
             List<List<RSSItem>> raised = Process(new Outline { Text = "News", XmlUrl = NewsUrl, Category = "ED" });
 
             Assert.Equal(new[] { "Logging course", "Holidays" }, Titles(raised.Last()));
+        }
+
+        [Fact]
+        public void AnItemForThisVersionAndLaterIsShown()
+        {
+            List<List<RSSItem>> raised = Process(new Outline { Text = "Versions", XmlUrl = VersionsUrl });
+
+            Assert.Equal(new[] { "From 10.1" }, Titles(raised.Last()));
         }
 
         [Fact]
