@@ -101,6 +101,17 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void WholeNumberDecimalsConvertToATypeThatHoldsTheirPrecision()
+        {
+            ColumnType type = new DatabaseCollection().Add("D").Tables.Add("T").Columns.Add("C").Type;
+            type.DbTypeStr = "Decimal";
+            type.Precision = 3;
+            Assert.Equal((short)500, type.ConvertValue(500));
+            type.Precision = 10;
+            Assert.Equal(9999999999L, type.ConvertValue(9999999999m));
+        }
+
+        [Fact]
         public void LiveSqliteDatabaseLoadsTablesAndKeys()
         {
             string file = Path.Combine(Path.GetTempPath(), "dbstructure-" + Guid.NewGuid().ToString("N") + ".sqlite");
