@@ -1,4 +1,4 @@
-// Stand-in ADO.NET provider for job 6b: opens a real SQLite file through Mono.Data.Sqlite and answers
+// Stand-in ADO.NET provider for the structure loader: opens a real SQLite file through Mono.Data.Sqlite and answers
 // the schema collections it asks for (Tables, Columns, Indexes, ForeignKeys) in the OLE DB
 // shape that DBSchemaProvider's generic path reads, from SQLite's own catalog. Registered by name in
 // the <system.data><DbProviderFactories> section of the program's app.config.
