@@ -327,7 +327,7 @@ internal unsafe partial class Module1
     public static extern int ScanForFalseLowsHighs(IBcDTM* p0, double p1);
 
     /// <summary>
-    /// Bound with the leading question mark the other decorated names carry, so the export must
+    /// Bound by its decorated name, with the leading question mark, so the export must
     /// carry exactly this name.
     /// </summary>
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?setElevationsForDtmModification@@YAHPAUDtmObject@@NNHNN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]

@@ -36,8 +36,7 @@ internal unsafe partial class Module1
     public static extern void delete(void* p0);
 
     /// <summary>
-    /// ThisCall is declared here as for the other vector members, but the calling
-    /// convention of each import has to be checked on its own.
+    /// ThisCall, as for the other vector members: the decorated name marks a member function.
     /// </summary>
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?_Tidy_deallocate@?$vector@PAVDtmObject@@V?$allocator@PAVDtmObject@@@std@@@std@@IAEXXZ", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
