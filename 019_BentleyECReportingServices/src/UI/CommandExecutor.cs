@@ -768,18 +768,11 @@ namespace Bentley.EC.ReportingServices.UI
                     }
                 }
 
-            // Each report listed under the source category is cloned under newCategory and the
-            // clone passed to addReport. Each call refreshes the tree and changes the selection.
+            // Each report listed under the source category is cloned under newCategory as a pasted
+            // report is. Each call refreshes the tree and changes the selection.
             foreach (IECReport report in copiedCategory.Reports)
                 {
-                IECInstance reportInstance = (IECInstance)((ICloneable)report.Instance).Clone();
-                reportInstance.InstanceId = "";
-                IECReport newReport = new ECReport(reportInstance);
-                newReport.SetSupportedTemplates(report.SupportedTemplates);
-                newReport.DefaultTemplate = report.DefaultTemplate;
-                newReport.Category = newCategory;
-
-                addReport(newReport);
+                pasteCopiedReportToCategory(report, newCategory);
                 }
 
             IList<IECReportCategory> subCategories = copiedCategory.Subcategories;
