@@ -225,6 +225,25 @@ namespace BackEnd.Tests
         }
 
         [Fact]
+        public void CopyingACategoryClonesItsReportsAndKeepsTheOriginals()
+        {
+            string pumps = AddCategory("Pumps");
+            string archive = AddCategory("Archive");
+            string report = AddReport(pumps, "PumpList", s_plant.QueryXml("NAME"), AddGridTemplate());
+            ECReportUI.CurrentECReportPresentationForm.Refresh();
+
+            Select("REPORT_CATEGORY", pumps);
+            AUICommandExecutor.GetInstance().ExecuteCommand(m_server.Connection, "Copy", null);
+            Select("REPORT_CATEGORY", archive);
+            AUICommandExecutor.GetInstance().ExecuteCommand(m_server.Connection, "Paste", null);
+
+            Assert.Equal(report, m_server.GetCategoryById(pumps).Reports.Single().Instance.InstanceId);
+            IECReport copy = m_server.GetCategoryById(archive).Subcategories.Single(c => c.Name == "Pumps").Reports.Single();
+            Assert.Equal("PumpList", copy.Name);
+            Assert.NotEqual(report, copy.Instance.InstanceId);
+        }
+
+        [Fact]
         public void CommandsAddACategoryMoveAReportAndDeleteIt()
         {
             string pumps = AddCategory("Pumps");
