@@ -380,7 +380,7 @@ Public Class CSettings
     ''' </summary>
     Friend Sub GetSettings()
 
-        Dim rs As Recordset
+        Dim rs As Recordset = Nothing
         Dim sql As String
 
         Try
@@ -455,7 +455,7 @@ Public Class CSettings
             ' 50 was used.
             HasNdtPercent = True
 
-            ExcludeNonDetects = CBool(IIf(IsDBNull(rs.Fields(s_NDT_Exclude).Value) = False, CBool(rs.Fields(s_NDT_Exclude).Value), False))
+            ExcludeNonDetects = CBool(IIf(IsDBNull(rs.Fields(s_NDT_Exclude).Value) = False, rs.Fields(s_NDT_Exclude).Value, False))
             ' Null gives an empty string, unlike the range fields, which get Nothing.
             TestScenario = CStr(IIf(IsDBNull(rs.Fields(s_TEST_SCENARIO).Value) = False, rs.Fields(s_TEST_SCENARIO).Value, ""))
 
@@ -463,11 +463,12 @@ Public Class CSettings
             ' SaveSettings does not write it.
             _MaximumPopulation = 5000
 
-            RecordsetClose(rs)
         Catch ex As Exception
             ' Only the message is kept; the original exception type and stack trace do not
             ' survive.
             Throw New Exception("Error in Settings.GetSettings:" & ex.Message)
+        Finally
+            If rs IsNot Nothing Then RecordsetClose(rs)
         End Try
 
     End Sub
@@ -478,7 +479,7 @@ Public Class CSettings
     ''' </summary>
     Friend Sub SaveSettings()
 
-        Dim rs As Recordset
+        Dim rs As Recordset = Nothing
         Dim sql As String
 
         Try
@@ -546,9 +547,10 @@ Public Class CSettings
             ' recordset closes.
             rs.Update()
 
-            RecordsetClose(rs)
         Catch ex As Exception
             Throw New Exception("Error in Settings.SaveSettings:" & ex.Message)
+        Finally
+            If rs IsNot Nothing Then RecordsetClose(rs)
         End Try
 
     End Sub
@@ -633,9 +635,8 @@ Public Class CSettings
 
                 'BELLELIA-1616
                 If dalnoNex.QUANELIN.LandUse.LandUseDataExists() Then
-                    ' This clears gbError as a whole, including an error already raised by the
-                    ' Depth or Range checks above.
-                    gbError = False 'Reset gbError to false
+                    ' No Land Use error is raised here; an error already raised by the Depth or
+                    ' Range checks above is kept.
                 Else
                     LandUseMessage = "You must provide a Land Use on the " & GetTableCaption(s_Table_CSET) & " Table, or define " & GetFieldCaption("LOCA", "ItemKey") & " with Threshold Sets on the " & GetTableCaption("LOCA") & " Table and set a " & GetFieldCaption("POINT", "HOLE_LOCA") & " for each " & GetFieldCaption("POINT", "PointID") & " on the " & GetTableCaption("POINT") & " table."
                     If Settings.SuppressMessageBox = True Then
@@ -649,9 +650,9 @@ Public Class CSettings
 
 
         Catch ex As Exception
-            ' The exception is shown and not rethrown, so gbError keeps whatever value it had
-            ' when the error occurred.
+            ' The exception is shown and not rethrown, so gbError is set to report the failure.
             MessageBox.Show("Error in ValidateSettings: " & ex.Message, "belleLia Contaminated Land Tool", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            gbError = True
         End Try
 
     End Sub
