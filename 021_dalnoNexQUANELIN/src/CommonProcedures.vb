@@ -723,7 +723,8 @@ Friend Module CommonProcedures
         ' A trailing backslash is skipped so the search finds the one before it. For example,
         ' "c:\temp\" gives "c:\".
         If vlStart = Len(pvsFullPath) Then
-            vlStart = InStrRev(pvsFullPath, "\", vlStart - 1)
+            Dim vlPrev As Integer = InStrRev(pvsFullPath, "\", vlStart - 1)
+            If vlPrev > 0 Then vlStart = vlPrev
         End If
 
         Return Left(pvsFullPath, vlStart)
