@@ -204,9 +204,8 @@ Friend Class Distribution
                     If Len(Settings.LandUse) > 0 Then
                         vsSQL = "Select CNMT.BelleliaRecID, " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") _
                         & "ItemKey, CNMT_TTYP, CNMT_UNIT, " _
-                        & "'' As HOLE_LOCA, '" & SqlText(Settings.LandUse) & "' As LOCA_LDUS1, CLEA_GPBY, " _
-                        & "CNMT_RESL, CNMT_RESD, CNMT_EXOUT, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order" _
-                        & " FROM "
+                        & "'' As HOLE_LOCA, '" & SqlText(Settings.LandUse) & "' As LOCA_LDUS1, " _
+                        & "CNMT_RESL, CNMT_RESD, CNMT_EXOUT, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order, "
 
                         ' RangeIncludeBounds sets which interval ends are inclusive: Bottom gives
                         ' (top, bottom], Top gives [top, bottom), Both gives [top, bottom],
@@ -260,11 +259,11 @@ Friend Class Distribution
                         & " AND CNMT.CLTX = 0  AND CNMT.ItemKey= '" & SqlText(pvsContaminant) & "' AND CNMT_TTYP= '" & SqlText(pvsType) _
                         & "'  AND CNMT_UNIT= '" & SqlText(pvsUnits) & "' " & IIf(pvbIsProPlus = True, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "")
                     Else
-                        vsSQL = "Select CNMT.BelleliaRecID, " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") _
+                        vsSQL = "Select * FROM (Select CNMT.BelleliaRecID, " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") _
                         & "CNMT.ItemKey, CNMT_TTYP, CNMT_UNIT, " _
-                        & "HOLE_LOCA, LOCA_LDUS1, CLEA_GPBY, " _
+                        & "HOLE_LOCA, LOCA_LDUS1, " _
                         & "CNMT_RESL, CNMT_RESD, CNMT_EXOUT" _
-                        & ", AGSCH_Group, AGSCH_Desc, AGSCHGP_Order FROM "
+                        & ", AGSCH_Group, AGSCH_Desc, AGSCHGP_Order, "
 
                         Select Case Settings.RangeIncludeBounds
                             Case "Bottom"
@@ -311,9 +310,9 @@ Friend Class Distribution
                         & " WHERE CNMT_SGVM = -1 " & IIf(Settings.DetectOutliers = True, " AND CNMT_EXOUT = 0 ", "") _
                         & IIf(Settings.ExcludeNonDetects = True, " AND CNMT_EXNDT = 0 ", "") _
                         & " AND CNMT.CLTX = 0  AND CNMT.ItemKey= '" & SqlText(pvsContaminant) & "' AND CNMT_TTYP= '" & SqlText(pvsType) _
-                        & "'  AND CLEA_GPBY= '" & SqlText(pvsGroupBy) _
                         & "'  AND CNMT_UNIT= '" & SqlText(pvsUnits) & "' " _
-                        & " AND POINT.HOLE_LOCA = '" & SqlText(pvsLocation) & "'" & IIf(pvbIsProPlus = True, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "")
+                        & " AND POINT.HOLE_LOCA = '" & SqlText(pvsLocation) & "'" & IIf(pvbIsProPlus = True, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "") _
+                        & ") AS Q WHERE CLEA_GPBY= '" & SqlText(pvsGroupBy) & "'"
                     End If
                 Case "Depth"
                     If Len(Settings.LandUse) > 0 Then
@@ -394,6 +393,7 @@ Friend Class Distribution
         Dim vlCount2 As Integer
 
         Dim vrsProb As Recordset = Nothing
+        Dim rsCNMT As Recordset = Nothing
         Dim vsSQLCnmt As String
         Dim vsSQL As String
 
@@ -411,7 +411,7 @@ Friend Class Distribution
 
             vsSQLCnmt = CnmtSQL(pvbIsProPlus, pviProjectID, pvsContaminant, pvsLocation, pvsGroupBy, pvsType, pvsUnits)
 
-            Dim rsCNMT As Recordset = goBelleliaRulesData.CurrentProject.OpenRecordset(vsSQLCnmt, RecordsetTypeEnum.dbOpenDynaset, RecordsetOptionEnum.dbSeeChanges)
+            rsCNMT = goBelleliaRulesData.CurrentProject.OpenRecordset(vsSQLCnmt, RecordsetTypeEnum.dbOpenDynaset, RecordsetOptionEnum.dbSeeChanges)
 
             If rsCNMT.EOF = False Then
 
@@ -491,6 +491,8 @@ Exit_ProbabilityX:
             Return adX
 
         Catch ex As Exception
+            RecordsetClose(vrsProb)
+            RecordsetClose(rsCNMT)
             Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod().Name & ":" & ex.Message)
         End Try
     End Function
@@ -684,6 +686,7 @@ Exit_ProbabilityX:
                             If aiX(aiX.Length - 1) - aiX(0) < 0.0000000000000000001 Then
                                 vsRemark = "Max(x) - Min(x) close to zero"
                                 vdPP05 = 0
+                                If vdN > 50 Then vsMethod = METHOD_CHEBYCHEV
                             Else
                                 vdPP05 = Analysis.ShapiroFranciaPercentagePoints05(vdN, vSF)
                                 If vdN > 50 Then
@@ -811,6 +814,8 @@ Exit_ProbabilityX:
             StatsCalcDistFnB = False
 
         Catch ex As Exception
+            RecordsetClose(vrsCnmt)
+            RecordsetClose(vrsAGBY)
             MessageBox.Show("Error in StatsCalcDistFnB: " & ex.Message, "belleLia Contaminated Land Tool", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
