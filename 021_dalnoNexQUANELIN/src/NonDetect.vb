@@ -311,12 +311,11 @@ Friend Class NonDetect
 
                 Case "Range"
                     If Len(Settings.LandUse) > 0 Then
-                        ' This branch filters on contaminant, type and unit but not on the group
-                        ' value passed in.
-                        lsGRPBY_TABLE = "Select " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") & "ItemKey, CNMT_TTYP" _
-                                                & ", CNMT_UNIT, '' As HOLE_LOCA, '" & SqlText(Settings.LandUse) & "' As LOCA_LDUS1, CLEA_GPBY, CNMT_RESL" _
-                                                & ", CNMT_RESD, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order" _
-                                                & " FROM "
+                        ' This branch filters on contaminant, type, unit and the group value
+                        ' passed in.
+                        lsGRPBY_TABLE = "Select * FROM (Select " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") & "ItemKey, CNMT_TTYP" _
+                                                & ", CNMT_UNIT, '' As HOLE_LOCA, '" & SqlText(Settings.LandUse) & "' As LOCA_LDUS1, CNMT_RESL" _
+                                                & ", CNMT_RESD, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order, "
                         ' This correlated subquery picks the range row whose depth interval holds
                         ' the sample depth. "Bottom" means (top, bottom], "Top" means [top,
                         ' bottom), "Both" is inclusive at both ends, "Neither" is exclusive at
@@ -356,12 +355,12 @@ Friend Class NonDetect
                                          & " AND CNMT.ItemKey= '" & SqlText(pvsContaminant) & "' AND CNMT_TTYP= '" _
                                          & SqlText(pvsType) & "' " & " AND CNMT_UNIT= '" & SqlText(pvsUnits) & "' " & " AND CNMT.CLTX = 0 " _
                                          & " AND CNMT_RESL LIKE '<*' " _
-                                         & IIf(pvbIsProPlus, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "")
+                                         & IIf(pvbIsProPlus, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "") _
+                                         & ") AS Q WHERE CLEA_GPBY = '" & SqlText(pvsGroupBy) & "'"
                     Else
-                        lsGRPBY_TABLE = "Select " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") & "CNMT.ItemKey, CNMT_TTYP" _
-                                                & ", CNMT_UNIT, HOLE_LOCA, LOCA_LDUS1, CLEA_GPBY, CNMT_RESL" _
-                                                & ", CNMT_RESD, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order" _
-                                                & " FROM "
+                        lsGRPBY_TABLE = "Select * FROM (Select " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") & "CNMT.ItemKey, CNMT_TTYP" _
+                                                & ", CNMT_UNIT, HOLE_LOCA, LOCA_LDUS1, CNMT_RESL" _
+                                                & ", CNMT_RESD, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order, "
                         Select Case Settings.RangeIncludeBounds
                             Case "Bottom"
                                 lsGRPBY_TABLE = lsGRPBY_TABLE & "(Select " & Settings.RangeGroupByTable & "." & Settings.RangeGroupByDataField _
@@ -390,14 +389,15 @@ Friend Class NonDetect
                                               & " And " & Settings.RangeGroupByTable & ".PointID = CNMT.PointID) AS CLEA_GPBY"
                         End Select
                         lsGRPBY_TABLE = lsGRPBY_TABLE & " FROM ((CNMT INNER Join POINT On CNMT.PointID = POINT.PointID" & IIf(IsProPlusDatabase, " and CNMT.belleLiaProjectID = POINT.belleLiaProjectID", "") & ")" _
-                                                & " INNER Join LOCA On POINT.HOLE_LOCA = LOCA.ItemKey)" _
-                                                & IIf(IsProPlusDatabase, " and POINT.belleLiaProjectID = LOCA.belleLiaProjectID ", "") & " WHERE " _
+                                                & " INNER Join LOCA On POINT.HOLE_LOCA = LOCA.ItemKey" _
+                                                & IIf(IsProPlusDatabase, " and POINT.belleLiaProjectID = LOCA.belleLiaProjectID ", "") & ") WHERE " _
                                                 & "CNMT_SGVM<> 0 " _
                                                 & " AND CNMT.ItemKey= '" & SqlText(pvsContaminant) & "' AND CNMT_TTYP = '" & SqlText(pvsType) & "' " _
-                                                & " AND CLEA_GPBY = '" & SqlText(pvsGroupBy) & "' " & " AND CNMT_UNIT = '" & SqlText(pvsUnits) & "' " & " AND " _
+                                                & " AND CNMT_UNIT = '" & SqlText(pvsUnits) & "' " & " AND " _
                                                 & "POINT.HOLE_LOCA = '" & SqlText(pvsLocation) & "' AND CNMT.CLTX = 0 " _
                                                 & " AND CNMT_RESL LIKE '<*' " _
-                                                & IIf(pvbIsProPlus, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "")
+                                                & IIf(pvbIsProPlus, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "") _
+                                                & ") AS Q WHERE CLEA_GPBY = '" & SqlText(pvsGroupBy) & "'"
                     End If
 
                 Case "Depth"
@@ -637,9 +637,9 @@ Friend Class NonDetect
                     "ItemKey,CLEA_LOCA,CLEA_GPBY,CLEA_CHGP,CLEA_TTYP,CNMT_UNIT," & _
                     s_TotalPopulation & "," & s_Count & "," & s_PCT_POP & "," & s_Min_Pop & "," & s_Max_Pop & "," & s_ExcludeNonDetects & "," & s_NDT_PCT & ",Remark," & s_NDT_SGV & " ) VALUES ( " & IIf(pvbIsProPlus, pviProjectID.ToString & ",", "") & _
                     "'" & SqlText(pvsContaminant) & "','" & SqlText(pvsLocation) & "','" & SqlText(pvsGroupBy) & "','" & SqlText(pvsChemGroup) & "', '" & SqlText(pvsType) & "','" & SqlText(pvsUnits) & "'," & _
-                    pviTotalPopulation.ToString & "," & pviCount.ToString & "," & pviPercentOfPopulation.ToString & "," & pvdMinimumDetectionLimit.ToString & "," & pvdMaximumDetectionLimit.ToString _
+                    pviTotalPopulation.ToString & "," & pviCount.ToString & "," & pviPercentOfPopulation.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & pvdMinimumDetectionLimit.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & pvdMaximumDetectionLimit.ToString(System.Globalization.CultureInfo.InvariantCulture) _
                     & "," & pvbExcludeNonDetects.ToString & "," & pviNonDetectPercent.ToString & ",'" & SqlText(pvsRemark.Trim) & "', " _
-                    & pvdSGV.ToString & " )"
+                    & pvdSGV.ToString(System.Globalization.CultureInfo.InvariantCulture) & " )"
             goBelleliaRulesData.CurrentProject.Execute(lsSQL, RecordsetOptionEnum.dbSeeChanges)
 
         Catch ex As Exception
@@ -676,10 +676,10 @@ Friend Class NonDetect
             ' Exclude Non Detects flag and NDT_PCT keep the values written when the row was
             ' inserted.
             lsSQL = "UPDATE " & s_Table_CNDT & " SET " & s_TotalPopulation & " = " & pviTotalPopulation.ToString & "," & s_Count & " = " & pviCount.ToString _
-                    & "," & s_Min_Pop & " = " & pvdMinimumDetectionLimit.ToString & "," & s_Max_Pop & " = " & pvdMaximumDetectionLimit.ToString _
-                    & "," & s_PCT_POP & " = " & pviPercentOfPopulation.ToString _
+                    & "," & s_Min_Pop & " = " & pvdMinimumDetectionLimit.ToString(System.Globalization.CultureInfo.InvariantCulture) & "," & s_Max_Pop & " = " & pvdMaximumDetectionLimit.ToString(System.Globalization.CultureInfo.InvariantCulture) _
+                    & "," & s_PCT_POP & " = " & pviPercentOfPopulation.ToString(System.Globalization.CultureInfo.InvariantCulture) _
                     & ",Remark = '" & SqlText(pvsRemark.Trim) & "', " _
-                    & s_NDT_SGV & " = " & pvdSGV.ToString() _
+                    & s_NDT_SGV & " = " & pvdSGV.ToString(System.Globalization.CultureInfo.InvariantCulture) _
                     & " WHERE ItemKey = '" & SqlText(pvsContaminant) & "'" _
                     & " AND CLEA_LOCA = '" & SqlText(pvsLocation) & "'" _
                     & " AND CLEA_GPBY = '" & SqlText(pvsGroupBy) & "'" _
@@ -783,6 +783,8 @@ Friend Class NonDetect
                 StatsCalcNDTFnB = True
                 Exit Function
             End If
+            rsCNMT.MoveLast()
+            rsCNMT.MoveFirst()
             liTotalPOPcnt = rsCNMT.RecordCount
 
             ' The loop count is fixed from RecordCount before the first row. Each pass must call
@@ -854,6 +856,7 @@ Friend Class NonDetect
             Return False
 
         Catch ex As Exception
+            If rsCNMT IsNot Nothing Then RecordsetClose(rsCNMT)
             MessageBox.Show("Error in StatCalcNDTFnB: " & ex.Message, "belleLia Contaminated Land Tool", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         End Try
