@@ -31,7 +31,7 @@ Public Class Point
         Try
             oArray = New ArrayList
 
-            sSQL = "SELECT PointID FROM POINT WHERE HOLE_LOCA = '' "
+            sSQL = "SELECT PointID FROM POINT WHERE HOLE_LOCA = '' OR HOLE_LOCA IS NULL "
 
             ' A snapshot is a static read-only copy, enough to read the PointIDs once.
             rsData = goBelleliaRulesData.CurrentProject.OpenRecordset(sSQL, Microsoft.Office.Interop.Access.Dao.RecordsetTypeEnum.dbOpenSnapshot)
@@ -63,6 +63,7 @@ Public Class Point
                 Next
 
                 oResult = oMessagesDialog.ShowDialog()
+                oMessagesDialog.Dispose()
             End If
 
             RecordsetClose(rsData)
