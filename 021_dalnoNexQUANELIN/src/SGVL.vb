@@ -40,6 +40,7 @@ Friend Class SGVL
     ''' </summary>
     Friend Shared Function SGV(ByVal pvbIsProPlus As Boolean, ByVal pviProjectID As Integer, ByVal pvsContaminant As String, ByVal pvsLandUse As String, ByVal pvsType As String, ByVal pvsUnit As String, ByRef prsMeanType As String, ByRef prsREM As String, ByVal prsAGBY As String) As Double
         'returns SGV, MeanType (via ByRef), REM (Via ByRef)
+        Dim lrs As DAO.Recordset = Nothing
         Try
             Dim lbCond As Boolean
             Dim lsSign1, lsSign2, lsSign3 As String
@@ -50,7 +51,6 @@ Friend Class SGVL
             Dim ldPH1, ldPH2, ldPH3, ldSGV1, ldSGV2, ldSGV3 As Double
             Dim ldSGV As Double
             Dim ldNSGV As Double
-            Dim lrs As DAO.Recordset
             Dim sSQL As String
             ' In ProPlus databases the lookup is also limited to the given project, so the same
             ' key can hold different values per project.
@@ -138,6 +138,7 @@ Friend Class SGVL
             SGV = ldSGV
 
         Catch ex As Exception
+            If lrs IsNot Nothing Then CommonProcedures.RecordsetClose(lrs)
             ' Rethrows with the function name prefixed; the caller sees only the message text.
             Throw New Exception("Error in SGV:" & ex.Message)
         End Try
@@ -147,7 +148,7 @@ Friend Class SGVL
     ''' <summary>
     ''' Fills derived columns on every CNMT row, flags exceedances and collects
     ''' contaminant/type/unit combinations with no SGVL row. Any error shows a message and the
-    ''' function returns the True set at the start.
+    ''' function returns False.
     ''' </summary>
     Friend Shared Function CheckSGVMatch() As Boolean
         Dim lbOK As Boolean
@@ -179,7 +180,7 @@ Friend Class SGVL
             QUANELIN.Contaminant.ClearData()
             ' A work-setting land use overrides each point's own land use for every row.
             If Len(CommonProcedures.Settings.LandUse) > 0 Then ' if we have a "work setting" land use, use it when data is imported
-                lsSQL = "SELECT CNMT.PointID, CNMT.ItemKey, CNMT_TTYP, Depth, CNMT_RESL, CNMT_RESD, CLEA_SGV," &
+                lsSQL = "SELECT " & If(CommonProcedures.IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") & "CNMT.PointID, CNMT.ItemKey, CNMT_TTYP, Depth, CNMT_RESL, CNMT_RESD, CLEA_SGV," &
                     " CNMT_EXCD, CNMT_EXCDN, CNMT_OUTR, CNMT_OUTRN, CNMT_SGVM, CNMT_UNIT, CNMT_EXNDT, '' As CLEA_GPBY," &
                     " '' As HOLE_LOCA, '" & SqlText(CommonProcedures.Settings.LandUse) & "' As LOCA_LDUS1, AGSCH_Group,AGSCH_Desc,AGSCHGP_Order,CNMT.CLTX" &
                     " FROM CNMT"
@@ -193,7 +194,7 @@ Friend Class SGVL
             If Not lrs.EOF Then
                 ' Column 0 of the second dimension is a placeholder; real entries start at 1, so
                 ' an upper bound above 0 means at least one combination lacks a guideline.
-                ReDim laRows(4, 0)
+                ReDim laRows(6, 0)
                 Do While Not lrs.EOF
                     'Check on the SGVL table; insert a needed row via laRows if needed for msg to user
                     'CNMT row needs:  pointID, landuse, contaminant, type, and unit. Look "backwards" to get the landuse
@@ -280,12 +281,14 @@ Friend Class SGVL
                             End If
                         Next liRow
                         If lsThresholdOnList <> "M" Then ' append array
-                            ReDim Preserve laRows(4, UBound(laRows, 2) + 1)
+                            ReDim Preserve laRows(6, UBound(laRows, 2) + 1)
                             laRows(0, UBound(laRows, 2)) = lsListStr
                             laRows(1, UBound(laRows, 2)) = lrs.Fields(s_SGVL_ItemKey).Value.ToString
                             laRows(2, UBound(laRows, 2)) = lrs.Fields("CNMT_TTYP").Value.ToString
                             laRows(3, UBound(laRows, 2)) = lrs.Fields("CNMT_UNIT").Value.ToString
                             laRows(4, UBound(laRows, 2)) = lsPointID
+                            laRows(5, UBound(laRows, 2)) = lsLDUS
+                            laRows(6, UBound(laRows, 2)) = liProjectID.ToString
                         End If
                         lrs.Fields("CNMT_SGVM").Value = False
                     Else
@@ -330,15 +333,20 @@ Friend Class SGVL
                         Case DialogResult.Ignore
                             lbOK = True
                             lfrmThresholdMatch.Dispose()
+                            CommonProcedures.RecordsetClose(lrs)
                             CheckSGVMatch = True
                             Exit Function
                     End Select
                     lfrmThresholdMatch.Dispose()
+                    Dim lsInserted As String = "|"
                     For liRow = 1 To UBound(laRows, 2)
                         ' Inserted rows carry only the key columns; guideline values stay null
                         ' until filled in.
-                        lsSQL = "INSERT INTO SGVL (" & IIf(CommonProcedures.IsProPlusDatabase, "belleLiaProjectID,", "") & "ItemKey, SGVL_TTYP, SGVL_UNIT, SGVL_LDUS) VALUES (" & IIf(CommonProcedures.IsProPlusDatabase, liProjectID.ToString & ",", "") & "'" & SqlText(laRows(1, liRow)) & "','" & SqlText(laRows(2, liRow)) & "','" & SqlText(laRows(3, liRow)) & "','" & SqlText(laRows(4, liRow)) & "')"
-                        CommonProcedures.goBelleliaRulesData.CurrentProject.Execute(lsSQL)
+                        lsSQL = "INSERT INTO SGVL (" & IIf(CommonProcedures.IsProPlusDatabase, "belleLiaProjectID,", "") & "ItemKey, SGVL_TTYP, SGVL_UNIT, SGVL_LDUS) VALUES (" & IIf(CommonProcedures.IsProPlusDatabase, laRows(6, liRow) & ",", "") & "'" & SqlText(laRows(1, liRow)) & "','" & SqlText(laRows(2, liRow)) & "','" & SqlText(laRows(3, liRow)) & "','" & SqlText(laRows(5, liRow)) & "')"
+                        If InStr(lsInserted, "|" & lsSQL & "|") = 0 Then
+                            CommonProcedures.goBelleliaRulesData.CurrentProject.Execute(lsSQL)
+                            lsInserted = lsInserted & lsSQL & "|"
+                        End If
                     Next
 
                     ' Refresh so the grid shows the newly inserted SGVL rows.
@@ -354,7 +362,10 @@ Friend Class SGVL
             CheckSGVMatch = lbOK
 
         Catch ex As Exception
+            CommonProcedures.RecordsetClose(lrsSGV)
+            CommonProcedures.RecordsetClose(lrs)
             MessageBox.Show("Error in CheckSGVMatch: " & ex.Message, "belleLia Contaminated Land Tool", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            CheckSGVMatch = False
         End Try
     End Function
 End Class
