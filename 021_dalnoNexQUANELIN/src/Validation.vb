@@ -160,6 +160,7 @@ Friend Class Validation
                             fmMessages.Messages.Items.Add(sb)
                         Next
                         DialogResult = fmMessages.ShowDialog
+                        fmMessages.Dispose()
                     End If
                 End If
             End With
@@ -234,6 +235,7 @@ TryExit:
                         fmMessages.Messages.Items.Add(sbMessages)
                     Next
                     fmMessages.ShowDialog()
+                    fmMessages.Dispose()
                 End If
                 ' Returning here skips Settings.Validate and Validata, so neither runs against an
                 ' incomplete project.
@@ -288,22 +290,32 @@ TryExit:
                     End If
                     ' Every missing field is collected first, then shown in a single dialog.
                     If bFailed Then
-                        fmMessages.ShowDialog()
+                        ShowRangeGroupMessages(fmMessages)
                         Return False
                     End If
                 Else
                     ' When the table is missing, its fields are not checked, because none could
                     ' exist.
                     fmMessages.Messages.Items.Add("Range Group By Table '" & Settings.RangeGroupByTable & "' does not exist in the current project.")
-                    fmMessages.ShowDialog()
+                    ShowRangeGroupMessages(fmMessages)
                     Return False
                 End If
             End If
+            fmMessages.Dispose()
             Return True
         Catch ex As Exception
             Throw New Exception("Error in Validation.IsValidRangeGroup:" & ex.Message)
         End Try
     End Function
+
+    Private Shared Sub ShowRangeGroupMessages(ByVal fmMessages As Dialogs.frmMessages)
+        If Settings.SuppressMessageBox Then
+            goBelleliaRulesData.ErrorMessage = "Range Group By validation failed."
+        Else
+            fmMessages.ShowDialog()
+        End If
+        fmMessages.Dispose()
+    End Sub
 
     Friend Shared Sub Validata()
 
