@@ -60,12 +60,13 @@ Imports dalnoNex.DAL
             CallByName(Me, goBelleliaRulesData.ProcedureName, CallType.Method)
 
             ' The called routines report through goBelleliaRulesData, so their outcome is copied
-            ' back to the caller's object. An exception skips this copy because the Catch is
-            ' empty.
+            ' back to the caller's object. An exception skips this copy, and the Catch reports
+            ' the failure instead.
             pgINTRules.Success = goBelleliaRulesData.Success
             pgINTRules.ErrorMessage = goBelleliaRulesData.ErrorMessage
         Catch ex As Exception
-
+            pgINTRules.Success = False
+            pgINTRules.ErrorMessage = ex.Message
         End Try
     End Sub
 
@@ -773,9 +774,9 @@ Imports dalnoNex.DAL
                 goBelleliaRulesData.CurrentProject.Execute(strSQLString, RecordsetOptionEnum.dbSeeChanges)
 
                 ' A row is deleted when it fails any chosen filter, so the rows kept match all of
-                ' them. The Exclude condition is added only inside this block, so it takes effect
-                ' only when at least one filter is set.
-                If Len(.Loca) <> 0 Or Len(.DetermGroup) <> 0 Or Len(.GroupBy) <> 0 Then
+                ' them. The Exclude condition is added only inside this block, which also runs
+                ' when Exclude is set without any filter.
+                If Len(.Loca) <> 0 Or Len(.DetermGroup) <> 0 Or Len(.GroupBy) <> 0 Or .Exclude Then
                     strSQLString = "DELETE * FROM TEMPTAB " &
                     " WHERE " &
                     IIf(Len(.Loca) <> 0, "HOLE_LOCA <> '" & SqlQuote(.Loca) & "'", "") &
@@ -966,8 +967,12 @@ Imports dalnoNex.DAL
 
                         Catch p_err As Exception
                             MsgBox(p_err.ToString & vbCrLf & p_err.Message, MsgBoxStyle.Critical, "belleLia Contaminated Land Tool")
+                            RecordsetClose(rsi)
+                            Exit Sub
                         End Try
 
+                    Else
+                        RecordsetClose(rsi)
                     End If
 
                 Next j
@@ -1073,9 +1078,9 @@ Imports dalnoNex.DAL
                                 ' (excluded outlier) outermost. Each pair is added only when that
                                 ' table's cell holds exactly "-1". For example, with CTE and CTO
                                 ' both -1, the cell becomes OutOn & ExOn & "12" & ExOff & OutOff.
-                                vFormData = CStr(IIf(Not IsDBNull(rsCTE.Fields(strFieldName).Value), CStr(IIf(rsCTE.Fields(strFieldName).Value.ToString = "-1", strExFormatCode_On, "")) & vFormData & CStr(IIf(rsCTE.Fields(strFieldName).Value.ToString = "-1", strExFormatCode_Off, "")), strExFormatCode_On))
-                                vFormData = CStr(IIf(Not IsDBNull(rsCTO.Fields(strFieldName).Value), CStr(IIf(rsCTO.Fields(strFieldName).Value.ToString = "-1", strOutFormatCode_On, "")) & vFormData & CStr(IIf(rsCTO.Fields(strFieldName).Value.ToString = "-1", strOutFormatCode_Off, "")), strExFormatCode_On))
-                                vFormData = CStr(IIf(Not IsDBNull(rsCTX.Fields(strFieldName).Value), CStr(IIf(rsCTX.Fields(strFieldName).Value.ToString = "-1", strExOFormatCode_On, "")) & vFormData & CStr(IIf(rsCTX.Fields(strFieldName).Value.ToString = "-1", strExOFormatCode_Off, "")), strExFormatCode_On))
+                                vFormData = CStr(IIf(Not IsDBNull(rsCTE.Fields(strFieldName).Value), CStr(IIf(rsCTE.Fields(strFieldName).Value.ToString = "-1", strExFormatCode_On, "")) & vFormData & CStr(IIf(rsCTE.Fields(strFieldName).Value.ToString = "-1", strExFormatCode_Off, "")), vFormData))
+                                vFormData = CStr(IIf(Not IsDBNull(rsCTO.Fields(strFieldName).Value), CStr(IIf(rsCTO.Fields(strFieldName).Value.ToString = "-1", strOutFormatCode_On, "")) & vFormData & CStr(IIf(rsCTO.Fields(strFieldName).Value.ToString = "-1", strOutFormatCode_Off, "")), vFormData))
+                                vFormData = CStr(IIf(Not IsDBNull(rsCTX.Fields(strFieldName).Value), CStr(IIf(rsCTX.Fields(strFieldName).Value.ToString = "-1", strExOFormatCode_On, "")) & vFormData & CStr(IIf(rsCTX.Fields(strFieldName).Value.ToString = "-1", strExOFormatCode_Off, "")), vFormData))
                                 rsCTF.Fields(strFieldName).Value = "" & vFormData
                             End If
 
@@ -1102,7 +1107,7 @@ Imports dalnoNex.DAL
                 ' columns. For example, 27 fields gives iRowCount 26, which becomes 20 result
                 ' columns. The value left here is from the last of the four crosstabs that
                 ' returned rows.
-                iRowCount = iRowCount - 6 ' Reduce by 6 for the non-result fields
+                iRowCount = iRowCount - lngGridSectionOverlap ' Reduce by the overlap for the non-result fields
 
                 ' get num col and num row
                 strSQLString = "SELECT NumCol , NumRow FROM QUANELIN_CROSSTAB_RPTS In '" & goBelleliaRulesData.BelleliaConfig.LibraryFile & "'" &
@@ -1390,6 +1395,8 @@ Imports dalnoNex.DAL
             Settings.SuppressMessageBox = SavedMessage
 
         Catch ex As Exception
+            Settings.SuppressMessageBox = SavedMessage
+            MessageBox.Show("Error in Validate: " & ex.Message, "belleLia Contaminated Land Tool", MessageBoxButtons.OK, MessageBoxIcon.Error)
         End Try
 
     End Sub
@@ -1536,6 +1543,8 @@ Imports dalnoNex.DAL
             rsi = goBelleliaRulesData.CurrentProject.OpenRecordset(pvsCleaSql, RecordsetTypeEnum.dbOpenDynaset, RecordsetOptionEnum.dbSeeChanges)
 
             'Count the number of records in table
+            rsCNMT.MoveLast(0)
+            rsCNMT.MoveFirst()
             iIRec = rsCNMT.RecordCount
 
             For iIPass = 1 To iIRec
@@ -2037,8 +2046,8 @@ Imports dalnoNex.DAL
                     If Len(Settings.LandUse) > 0 Then
                         sTempTab = "Select " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") &
                             "ItemKey, CNMT_TTYP, CNMT_UNIT, " &
-                            "'' As HOLE_LOCA, CLEA_GPBY, " &
-                            "COUNT(<<CF>>) As n, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order"
+                            "'' As HOLE_LOCA, " &
+                            "COUNT(<<CF>>) As n, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order, "
                         'Now for the Range Group By part of the SQL Statement
                         Select Case Settings.RangeIncludeBounds
                             ' The bounds setting decides which ends of the interval count. Bottom
@@ -2094,7 +2103,7 @@ Imports dalnoNex.DAL
                     Else 'this is for when landuse is not provided by the user.
                         sTempTab = "Select " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") &
                             "CNMT.ItemKey, CNMT_TTYP, CNMT_UNIT, HOLE_LOCA, LOCA_LDUS1, " &
-                            "CLEA_GPBY, COUNT(<<CF>>) As n, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order"
+                            "COUNT(<<CF>>) As n, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order, "
                         'Now for the Range Group By part of the SQL Statement
 
                         Select Case Settings.RangeIncludeBounds
@@ -2132,11 +2141,11 @@ Imports dalnoNex.DAL
                         End Select
                         'finish off the sql directive
                         sTempTab = sTempTab &
-                            " FROM ((CNMT INNER Join POINT On CNMT.PointID = POINT.PointID" &
+                            " FROM (CNMT INNER Join POINT On CNMT.PointID = POINT.PointID" &
                             IIf(IsProPlusDatabase, " AND CNMT.belleLiaProjectID = POINT.belleLiaProjectID", "") &
-                            ") INNER Join LOCA On POINT.HOLE_LOCA = LOCA.ItemKey)" &
+                            ") INNER Join LOCA On POINT.HOLE_LOCA = LOCA.ItemKey" &
                             IIf(IsProPlusDatabase, " AND POINT.belleLiaProjectID = LOCA.belleLiaProjectID ", "") &
-                            ")) WHERE CNMT_SGVM <> 0 " &
+                            " WHERE CNMT_SGVM <> 0 " &
                             IIf(Settings.DetectOutliers, " AND CNMT_EXOUT = 0 ", "") &
                             IIf(Settings.ExcludeNonDetects, " AND CNMT_EXNDT = 0 ", "") &
                             " AND CNMT.CLTX = 0 <<WI>>" &
@@ -2171,6 +2180,7 @@ Imports dalnoNex.DAL
                            "COUNT(<<CF>>) As n, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order FROM (CNMT " &
                            "INNER Join POINT On CNMT.PointID = POINT.PointID" & IIf(IsProPlusDatabase, " AND CNMT.belleLiaProjectID = POINT.belleLiaProjectID", "") & ") INNER Join LOCA On POINT.HOLE_LOCA = LOCA.ItemKey" & IIf(IsProPlusDatabase, " AND POINT.belleLiaProjectID = LOCA.belleLiaProjectID ", "") & " WHERE CNMT_SGVM <> 0  AND Depth " &
                            Settings.DepthGroupBySign & Settings.DepthGroupByDepth &
+                           IIf(Settings.DetectOutliers, " AND CNMT_EXOUT = 0 ", "") &
                            IIf(Settings.ExcludeNonDetects, " AND CNMT_EXNDT = 0", "") & " AND CNMT.CLTX = 0 <<WI>> Group BY " &
                            "HOLE_LOCA, LOCA_LDUS1, AGSCHGP_Order, AGSCH_Group, AGSCH_Desc, " &
                            IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID,", "") & "CNMT.ItemKey, " &
