@@ -213,9 +213,9 @@ Public Class frmSettings
             MySettings.SuppressCalcOnSave = cbSuppressCalcOnSave.Checked
 
             '--Test Scenario
-            If MySettings.TestScenario <> cboTestScenario.Text Then
-                ' The compare uses untrimmed text but the stored value is trimmed. So "Planning "
-                ' counts as a change from "Planning" even though "Planning" is stored.
+            If MySettings.TestScenario <> cboTestScenario.Text.Trim Then
+                ' The compare and the stored value both use trimmed text, so "Planning "
+                ' is no change from "Planning".
                 MySettings.TestScenario = cboTestScenario.Text.Trim
                 _Changed = True
             End If
@@ -260,6 +260,20 @@ Public Class frmSettings
     End Sub
 
     Private Sub cmdOK_Click(sender As Object, e As EventArgs) Handles cmdOK.Click
+        '--Check the numeric boxes convert before any setting is written
+        Dim chkUpper As Int16
+        Dim chkPopulation As Int32
+        Dim chkLevel As Int16
+        Dim chkDepth As Double
+        Try
+            chkDepth = CType(txtDepth.Text, Double)
+            chkUpper = CType(txtUpperPercentileBound.Text, Int16)
+            chkPopulation = CType(txtMinimumPopulation.Text, Int32)
+            chkLevel = CType(txtLevelOfSignificance.Text, Int16)
+        Catch ex As Exception
+            MessageBox.Show("Please enter numbers for the depth and statistical settings.", Me.Text)
+            Exit Sub
+        End Try
         Try
             MapFormToSettings()
             ' The form is hidden, not disposed, so the caller can still read MySettings and
