@@ -37,7 +37,7 @@ Public Class frmThresholdMatch
     End Sub
 
     Private Sub ListboxToFile(ByRef prListBox As System.Windows.Forms.ListBox, ByVal FileName As String)
-        Dim lr_TextFile As CTextFile
+        Dim lr_TextFile As CTextFile = Nothing
         Dim lsLine As String
 
         Try
@@ -47,9 +47,10 @@ Public Class frmThresholdMatch
             For Each lsLine In prListBox.Items
                 lr_TextFile.Write(lsLine)
             Next
-            lr_TextFile.Close()
         Catch ex As Exception
             Throw New Exception("Error in ListboxToFile():" & ex.Message)
+        Finally
+            If lr_TextFile IsNot Nothing Then lr_TextFile.Close()
         End Try
 
     End Sub
