@@ -46,6 +46,7 @@ Friend Class AceField
 		Me.New
 		Try
 			_Field = pField
+			_IsInitialized = True
 		Catch ex As Exception
 			Throw New Exception("Error in New(): " & ex.Message)
 		End Try
@@ -79,6 +80,7 @@ Friend Class AceField
 		Set(ByVal value As Boolean)
 			Try
 				_Field.AllowZeroLength = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in AllowZeroLength() set: " & ex.Message)
 			End Try
@@ -101,6 +103,7 @@ Friend Class AceField
 		Set(ByVal value As Integer)
 			Try
 				_Field.Attributes = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in Attributes() set: " & ex.Message)
 			End Try
@@ -118,6 +121,7 @@ Friend Class AceField
 		Set(ByVal value As String)
 			Try
 				_Caption = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in Caption() set: " & ex.Message)
 			End Try
@@ -135,6 +139,7 @@ Friend Class AceField
 		Set(ByVal value As Boolean)
 			Try
 				_CaptionIsVertical = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in CaptionIsVertical() set: " & ex.Message)
 			End Try
@@ -180,6 +185,7 @@ Friend Class AceField
 		Set(ByVal value As String)
 			Try
 				_Field.DefaultValue = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in DefaultValue() set: " & ex.Message)
 			End Try
@@ -197,6 +203,7 @@ Friend Class AceField
 		Set(ByVal value As String)
 			Try
 				_Description = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in Description() set: " & ex.Message)
 			End Try
@@ -224,6 +231,7 @@ Friend Class AceField
 		Set(ByVal value As String)
 			Try
 				_Field.ForeignName = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in ForeignName() set: " & ex.Message)
 			End Try
@@ -251,6 +259,7 @@ Friend Class AceField
 		Set(ByVal value As String)
 			Try
 				_Field.Name = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in Name() set: " & ex.Message)
 			End Try
@@ -273,6 +282,7 @@ Friend Class AceField
 				' For example, 40000 raises the wrapped set error and the field keeps its
 				' position.
 				_Field.OrdinalPosition = CShort(value)
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in OrdinalPosition() set: " & ex.Message)
 			End Try
@@ -309,6 +319,7 @@ Friend Class AceField
 		Set(ByVal value As Boolean)
 			Try
 				_Field.Required = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in Required() set: " & ex.Message)
 			End Try
@@ -326,6 +337,7 @@ Friend Class AceField
 		Set(ByVal value As Integer)
 			Try
 				_Field.Size = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in Size() set: " & ex.Message)
 			End Try
@@ -367,6 +379,7 @@ Friend Class AceField
 				' Narrowed to Short for DAO; an enum value above 32767 overflows and raises the
 				' wrapped set error.
 				_Field.Type = CShort(value)
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in Type() set: " & ex.Message)
 			End Try
@@ -384,6 +397,7 @@ Friend Class AceField
 		Set(ByVal value As Boolean)
 			Try
 				_Field.ValidateOnSet = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in ValidateOnSet() set: " & ex.Message)
 			End Try
@@ -401,6 +415,7 @@ Friend Class AceField
 		Set(ByVal value As String)
 			Try
 				_Field.ValidationRule = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in ValidationRule() set: " & ex.Message)
 			End Try
@@ -418,6 +433,7 @@ Friend Class AceField
 		Set(value As String)
 			Try
 				_Field.ValidationText = value
+				_IsModified = True
 			Catch ex As Exception
 				Throw New Exception("Error in ValidationText() set: " & ex.Message)
 			End Try
@@ -440,6 +456,7 @@ Friend Class AceField
 				If value Is Nothing Then
 				Else
 					_Field.Value = value
+					_IsModified = True
 				End If
 			Catch ex As Exception
 				Throw New Exception("Error in Value() set: " & ex.Message)
@@ -451,6 +468,7 @@ Friend Class AceField
 		' No Nothing check and no wrapping: the value goes straight to DAO, and any DAO error
 		' reaches the caller unchanged.
 		_Field.Value = pvoValue
+		_IsModified = True
 	End Sub
 
 #End Region
