@@ -366,12 +366,10 @@ namespace Microsoft.Office.Interop.Access.Dao
         }
     }
 
-    /// <summary>The fields of an index, by name or by position counted from 1; a field's Attributes 1
+    /// <summary>The fields of an index, by name or by position counted from 0; a field's Attributes 1
     /// (dbDescending) orders it descending.</summary>
     public class IndexFields : Fields
     {
-        public new Field this[object Item] { get { return Item is string ? base[Item] : base[Convert.ToInt32(Item) - 1]; } }
-
         internal IndexFields(List<Field> list) : base(list) { }
     }
 

@@ -75,8 +75,8 @@ Namespace ACE
         Friend Event Field_Rename(pvoFields As IFields, pvsOldName As String, pvsNewName As String) Implements IFields.Field_Rename
 
         ''' <summary>
-        ''' A String key looks up by name. Short and Integer keys are positions counted from 0, so 0
-        ''' asks DAO for 1. Any other type, including Long, is rejected.
+        ''' A String key looks up by name. Short and Integer keys are positions counted from 0, as
+        ''' DAO counts them. Any other type, including Long, is rejected.
         ''' </summary>
         Public ReadOnly Default Property Item(pvoIndex As Object) As IField Implements IFields.Item
             Get
@@ -84,10 +84,10 @@ Namespace ACE
                     Dim oField As AccessDao.Field
                     If TypeOf pvoIndex Is String Then
                         oField = _Fields(CStr(pvoIndex))
-                    ElseIf TypeOf pvoIndex Is Short Then 'change to 1-based index
-                        oField = _Fields(CInt(pvoIndex) + 1)
+                    ElseIf TypeOf pvoIndex Is Short Then 'DAO index is 0-based
+                        oField = _Fields(CInt(pvoIndex))
                     ElseIf TypeOf pvoIndex Is Integer Then
-                        oField = _Fields(CInt(pvoIndex) + 1)
+                        oField = _Fields(CInt(pvoIndex))
                     Else
                         ' The Catch below catches this message and wraps it again, so callers see
                         ' it after "Error in Item() get: ".
