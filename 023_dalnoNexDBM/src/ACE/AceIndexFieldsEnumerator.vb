@@ -30,9 +30,9 @@ Namespace ACE
             Get
                 Dim oField As AccessDao.Field
                 Try
-                    ' As with the integer key in AceIndexFields.Item, the position is shifted by
-                    ' one before the DAO lookup, so position 0 reads item 1.
-                    oField = _Items(_Position + 1)
+                    ' The DAO collection is zero-based, so the position is used directly
+                    ' for the lookup, and position 0 reads item 0.
+                    oField = _Items(_Position)
                     Return New AceField(oField) 'field object
                 Catch ex As Exception
                     Throw New Exception("Error in Current() get: " & ex.Message)
