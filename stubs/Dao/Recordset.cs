@@ -251,10 +251,12 @@ namespace Microsoft.Office.Interop.Access.Dao
         /// <summary>0 none, 1 Edit, 2 AddNew (dbEditNone, dbEditInProgress, dbEditAdd).</summary>
         public short EditMode { get { return (short)_mode; } }
 
-        /// <summary>A bookmark is the record's position in the set.</summary>
-        public object Bookmark { get { return _pos; } set { _mode = 0; _pos = Convert.ToInt32(value); } }
+        /// <summary>A bookmark is the record's position in the set, given as a byte array as DAO gives it.</summary>
+        public object Bookmark { get { return BitConverter.GetBytes(_pos); } set { _mode = 0; _pos = Position(value); } }
 
-        public object LastModified { get { return _lastModified; } }
+        public object LastModified { get { return BitConverter.GetBytes(_lastModified); } }
+
+        private static int Position(object bookmark) { return BitConverter.ToInt32((byte[])bookmark, 0); }
 
         public bool NoMatch { get; private set; }
 
@@ -264,7 +266,7 @@ namespace Microsoft.Office.Interop.Access.Dao
         public void Move(int Rows, object StartBookmark = null)
         {
             _mode = 0;
-            _pos = Math.Max(-1, Math.Min(_rows.Count, (StartBookmark == null ? _pos : Convert.ToInt32(StartBookmark)) + Rows));
+            _pos = Math.Max(-1, Math.Min(_rows.Count, (StartBookmark == null ? _pos : Position(StartBookmark)) + Rows));
         }
 
         public Recordset Clone()

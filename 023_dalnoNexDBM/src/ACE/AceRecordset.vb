@@ -104,9 +104,9 @@ Friend Class AceRecordset
         Get
             Try
 
-                ' Converted with ToString, so callers get text rather than the bookmark value DAO
-                ' returns.
-                Return _RecordSet.Bookmark.ToString
+                ' Converted to Base64 text, so callers get a String that Move turns back into the
+                ' bookmark value DAO returns.
+                Return Convert.ToBase64String(DirectCast(_RecordSet.Bookmark, Byte()))
 
             Catch ex As Exception
 
@@ -169,6 +169,7 @@ Friend Class AceRecordset
         Try
 
             _RecordSet.Close()
+            RaiseEvent Recordset_Close()
 
         Catch ex As Exception
 
@@ -415,7 +416,7 @@ Friend Class AceRecordset
         Get
             Try
 
-                Return _RecordSet.LastModified.ToString
+                Return Convert.ToBase64String(DirectCast(_RecordSet.LastModified, Byte()))
 
             Catch ex As Exception
 
@@ -456,7 +457,7 @@ Friend Class AceRecordset
 
         Try
 
-            _RecordSet.Move(pviRows, pvoBookmark)
+            _RecordSet.Move(pviRows, Convert.FromBase64String(pvoBookmark))
 
         Catch ex As Exception
 
