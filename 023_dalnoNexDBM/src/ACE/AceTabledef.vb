@@ -130,7 +130,7 @@ Friend Class AceTabledef
         Try
             ' The value reaches DAO as its ToString text, not as the original object, so a
             ' non-text property receives a string form of the value.
-            Return New AceProperty(_Tabledef.CreateProperty(pvsName, pveType, pvoValue.ToString, pvbDDL))
+            Return New AceProperty(_Tabledef.CreateProperty(pvsName, pveType, If(pvoValue Is Nothing, Nothing, pvoValue.ToString), pvbDDL))
         Catch ex As Exception
             Throw New Exception("Error in CreateProperty(): " & ex.Message)
         End Try
