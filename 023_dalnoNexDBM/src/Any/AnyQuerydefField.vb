@@ -42,7 +42,7 @@ Namespace Any
     '------------------------------------------------------------------------------------
     Public Property DefaultValue As String Implements IField.DefaultValue
         Get
-            Return _DefaultValue.ToString
+            Return Convert.ToString(_DefaultValue)
         End Get
         Set(value As String)
             _DefaultValue = value
