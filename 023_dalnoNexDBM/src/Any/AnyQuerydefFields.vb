@@ -74,7 +74,14 @@ Namespace Any
     '------------------------------------------------------------------------------------
     Public Sub Delete(pvsName As String) Implements IFields.Delete
         Try
-            ' VBA.Collection.Remove treats a string argument as the item key.
+            ' Items have no keys, so the first item whose Name matches is removed by its
+            ' 1-based position. With no match, Remove is given the string and throws.
+            For i As Integer = 1 To _Items.Count
+                If DirectCast(_Items.Item(i), AnyQuerydefField).Name = pvsName Then
+                    _Items.Remove(i)
+                    Exit Sub
+                End If
+            Next
             _Items.Remove(pvsName)
         Catch ex As Exception
             Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod().Name & " : " & ex.Message)
@@ -106,6 +113,11 @@ Namespace Any
         Get
             Try
                 If TypeOf (pvoIndex) Is String Then
+                    For Each Field As AnyQuerydefField In _Items
+                        If Field.Name = CStr(pvoIndex) Then
+                            Return Field
+                        End If
+                    Next
                     Return DirectCast(_Items.Item(CStr(pvoIndex)), AnyQuerydefField)
                 ElseIf TypeOf (pvoIndex) Is Short Or TypeOf (pvoIndex) Is Integer Then
                     ' Maps a 0-based index to the 1-based collection, so Item(0) reads position 1.
