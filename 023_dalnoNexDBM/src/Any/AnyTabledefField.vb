@@ -110,10 +110,9 @@ Friend Class AnyTabledefField
 
    Public Property DefaultValue As String Implements IField.DefaultValue
       Get
-         ' Read through ToString, so the stored value must not be Nothing. The initial empty
-         ' string keeps a new column readable, and after the setter is given Nothing the next read
-         ' throws NullReferenceException.
-         Return _DefaultValue.ToString()
+         ' Read through CStr, so a stored Nothing is returned as Nothing. The initial empty
+         ' string keeps a new column readable as an empty default.
+         Return CStr(_DefaultValue)
       End Get
       Set(value As String)
          _DefaultValue = value
