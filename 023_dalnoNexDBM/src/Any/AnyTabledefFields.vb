@@ -17,10 +17,10 @@ Friend Class AnyTabledefFields
 
     Public Sub Append(pvoField As IField) Implements IFields.Append
         Try
-            ' Fields are added without a key, so Item(String) and Delete cannot find them by name;
-            ' only index access and Exists reach them. A field that is not an AnyTabledefField
-            ' fails the cast.
+            ' Fields are added without a key; Item(String), Delete and Exists find them by their
+            ' current Name. A field that is not an AnyTabledefField fails the cast.
             _Items.Add(CType(pvoField, AnyTabledefField))
+            RaiseEvent Field_Append(pvoField)
         Catch ex As Exception
             Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
         End Try
@@ -37,7 +37,15 @@ Friend Class AnyTabledefFields
     Friend Event Field_Delete(pvsName As String) Implements IFields.Field_Delete
     Public Sub Delete(pvsName As String) Implements IFields.Delete
         Try
-            ' Removes by collection key; a name with no matching key raises and is rethrown.
+            ' Removes the first field whose Name matches; with no match, Remove is given the
+            ' string, raises, and the error is rethrown.
+            For I As Integer = 1 To _Items.Count
+                If CType(_Items.Item(I), AnyTabledefField).Name = pvsName Then
+                    _Items.Remove(I)
+                    RaiseEvent Field_Delete(pvsName)
+                    Exit Sub
+                End If
+            Next
             _Items.Remove(pvsName)
         Catch ex As Exception
             Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
@@ -77,6 +85,9 @@ Friend Class AnyTabledefFields
         Get
             Try
                 If TypeOf pvoIndex Is String Then
+                    For Each lvoField As AnyTabledefField In _Items
+                        If lvoField.Name = CType(pvoIndex, String) Then Return lvoField
+                    Next
                     Return CType(_Items.Item(CType(pvoIndex, String)), AnyTabledefField)
                 ElseIf TypeOf pvoIndex Is Short Or TypeOf pvoIndex Is Integer Then
                     ' Callers index from zero and the VBA Collection from one: index 0 reads item
