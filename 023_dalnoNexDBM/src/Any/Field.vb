@@ -55,6 +55,7 @@ Friend Class Field : Implements IField
     Public Function CreateProperty(Optional pvsName As String = Nothing, Optional pveType As DataTypeEnum = DataTypeEnum.dbTypeNotSet, Optional pvsValue As String = Nothing, Optional pvbDDL As Boolean = False) As IProperty Implements IDAO.IField.CreateProperty
         Try
             Dim proProp As New [Property](pvsName, pveType, pvbDDL)
+            If pvsValue IsNot Nothing Then proProp.Value = pvsValue
             Return proProp
         Catch ex As Exception
             ' The method name is taken at run time, so the message reads "Error in
