@@ -78,6 +78,9 @@ Friend Class Fields
     Friend Event Field_Delete(pvsName As String) Implements IDAO.IFields.Field_Delete
     Public Sub Delete(pvsName As String) Implements IDAO.IFields.Delete
         Try
+            For I As Integer = 1 To _Items.Count
+                If CType(_Items.Item(I), [Field]).Name = pvsName Then _Items.Remove(I) : Exit Sub
+            Next
             _Items.Remove(pvsName)
         Catch ex As Exception
             Throw New Exception("Error in " & MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
@@ -104,6 +107,9 @@ Friend Class Fields
                 ' Short and Integer are taken as 0-based positions; any other type, Long included,
                 ' returns Nothing rather than throwing.
                 If TypeOf pvoIndex Is String Then
+                    For Each loField As [Field] In _Items
+                        If loField.Name = CStr(pvoIndex) Then Item = loField : Exit Property
+                    Next
                     Item = CType(_Items.Item(CStr(pvoIndex)), [Field])
                 ElseIf TypeOf pvoIndex Is Short Or _
                     TypeOf pvoIndex Is Integer Then
