@@ -112,9 +112,14 @@ Friend Class IndexFields
 
         Try
 
-            ' Remove looks the name up as a collection key. The event below is raised only if
-            ' removal succeeds.
-            Me._Items.Remove(pvsName)
+            ' Items have no keys, so the first field whose Name matches is removed by its
+            ' position. With no match, Remove is given the name as a key and raises, and the event
+            ' below is not raised.
+            Dim loPosition As Object = pvsName
+            For I As Integer = 1 To Me._Items.Count
+                If DirectCast(Me._Items.Item(I), DAO.IField).Name = pvsName Then loPosition = I : Exit For
+            Next
+            Me._Items.Remove(loPosition)
 
             RaiseEvent Field_Delete(pvsName)
 
@@ -149,10 +154,13 @@ Friend Class IndexFields
     Public ReadOnly Property Item(ByVal pvoIndex As Object) As DAO.IField Implements DAO.IFields.Item
         Get
             Try
-                ' A string is a key lookup. Int16 or Int32 positions are zero-based and shifted by
-                ' one, so 0 reads VBA item 1. Any other index type, such as Long, returns Nothing
-                ' instead of failing.
+                ' A string is matched against each field's Name. Int16 or Int32 positions are
+                ' zero-based and shifted by one, so 0 reads VBA item 1. Any other index type, such
+                ' as Long, returns Nothing instead of failing.
                 If TypeOf pvoIndex Is String Then
+                    For Each oField As DAO.IField In Me._Items
+                        If oField.Name = CStr(pvoIndex) Then Return oField
+                    Next
                     Return DirectCast(Me._Items.Item(CStr(pvoIndex)), IndexField)
                 ElseIf TypeOf pvoIndex Is Int16 Or TypeOf pvoIndex Is Int32 Then
                     Return DirectCast(Me._Items.Item(CInt(pvoIndex) + 1), IndexField)
