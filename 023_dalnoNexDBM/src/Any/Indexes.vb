@@ -44,6 +44,9 @@ Friend Class Indexes
 
     Public Sub Delete(pvsName As String) Implements IDAO.IIndexes.Delete
         Try
+            For I As Integer = 1 To _Items.Count
+                If CType(_Items.Item(I), Index).Name = pvsName Then _Items.Remove(I) : Exit Sub
+            Next
             _Items.Remove(pvsName)
         Catch ex As Exception
             Throw New Exception("Error in " & MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
@@ -71,6 +74,9 @@ Friend Class Indexes
         Get
             Try
                 If TypeOf pvoIndex Is String Then
+                    For Each loIndex As Index In _Items
+                        If loIndex.Name = CStr(pvoIndex) Then Return loIndex
+                    Next
                     Item = _Items.Item(CStr(pvoIndex))
                 ElseIf TypeOf pvoIndex Is Short Or _
                     TypeOf pvoIndex Is Integer Then
