@@ -51,14 +51,20 @@ Friend Class Properties
     Friend Event Property_Delete(pvsPropertyname As String) Implements DAO.IProperties.Property_Delete
 
     ''' <summary>
-    ''' The name is matched as a collection key. A name that is not found is rethrown as a plain
+    ''' The name is matched against each property's Name. A name that is not found is rethrown as a plain
     ''' Exception carrying this method's name.
     ''' </summary>
     Public Sub Delete(ByRef pvsName As String) Implements DAO.IProperties.Delete
 
         Try
 
-            Me._Items.Remove(pvsName)
+            For i As Integer = 1 To Me._Items.Count
+                If DirectCast(Me._Items.Item(i), [Property]).Name = pvsName Then
+                    Me._Items.Remove(i)
+                    Return
+                End If
+            Next
+            Throw New ArgumentException(pvsName)
 
         Catch ex As Exception
             Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
@@ -103,7 +109,12 @@ Friend Class Properties
                 ' Same index rule as IndexFields.Item: Int16 or Int32 position 0 reads VBA item 1.
                 ' Other index types return Nothing.
                 If TypeOf pvoIndex Is String Then
-                    Return DirectCast(Me._Items.Item(CStr(pvoIndex)), [Property])
+                    For Each oProp As [Property] In Me._Items
+                        If oProp.Name = CStr(pvoIndex) Then
+                            Return oProp
+                        End If
+                    Next
+                    Throw New ArgumentException(CStr(pvoIndex))
                 ElseIf TypeOf pvoIndex Is Int16 Or TypeOf pvoIndex Is Int32 Then
                     Return DirectCast(Me._Items.Item(CInt(pvoIndex) + 1), [Property])
                 Else
