@@ -61,7 +61,13 @@ Namespace Any
 
         Public Sub Delete(pvsName As String) Implements IFields.Delete
             Try
-                _Items.Remove(pvsName)
+                ' The first entry whose Name matches is removed by its position; with no match,
+                ' Remove is given the name as a key and raises.
+                Dim loPosition As Object = pvsName
+                For intField As Integer = 1 To _Items.Count
+                    If CType(_Items.Item(intField), IField).Name = pvsName Then loPosition = intField : Exit For
+                Next
+                _Items.Remove(loPosition)
             Catch ex As Exception
                 Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
             End Try
@@ -85,10 +91,13 @@ Namespace Any
         Default Public ReadOnly Property Item(pvoIndex As Object) As IField Implements IFields.Item
             Get
                 Try
-                    ' A String is used as a collection key and an Int16 or Integer as a zero-based
-                    ' position. Any other type, Long included, returns Nothing instead of
-                    ' throwing.
+                    ' A String is matched against each entry's Name and an Int16 or Integer is a
+                    ' zero-based position. Any other type, Long included, returns Nothing instead
+                    ' of throwing.
                     If TypeOf pvoIndex Is String Then
+                        For Each oField As IField In _Items
+                            If oField.Name = CStr(pvoIndex) Then Return oField
+                        Next
                         Return CType(_Items.Item(CStr(pvoIndex)), RelationField)
                     ElseIf TypeOf pvoIndex Is Int16 Or TypeOf pvoIndex Is Integer Then
                         ' The collection is one-based, so position 0 reads item 1 and position
