@@ -55,11 +55,16 @@ Namespace Any
             ' Every exception here is swallowed. An unknown name leaves the collection unchanged
             ' and raises no event, and an exception from a handler after removal is also lost.
             Try
-                ' The table name is read before removal because the entry is gone afterwards and
-                ' the event needs it.
-                Dim voIRelation As dalnoNex.IDAO.IRelation = _Items.Item(pvsRelationName.ToString)
+                ' Entries have no keys, so the relation is found by its Name and removed by its
+                ' position. The table name is read before removal because the entry is gone
+                ' afterwards and the event needs it.
+                Dim loPosition As Object = pvsRelationName
+                For I As Integer = 1 To _Items.Count
+                    If CType(_Items.Item(I), Relation).Name = pvsRelationName Then loPosition = I : Exit For
+                Next
+                Dim voIRelation As dalnoNex.IDAO.IRelation = _Items.Item(loPosition)
                 Dim vsTable As String = voIRelation.Table
-                _Items.Remove(pvsRelationName)
+                _Items.Remove(loPosition)
                 RaiseEvent Relation_Delete(vsTable, pvsRelationName)
                 ' As in Append, queued UI messages may run before Delete returns.
                 System.Windows.Forms.Application.DoEvents()
@@ -93,9 +98,12 @@ Namespace Any
         Default Public ReadOnly Property Item(ByVal pvoIndex As Object) As dalnoNex.IDAO.IRelation Implements dalnoNex.IDAO.IRelations.Item
             Get
                 Try
-                    ' A String is used as a collection key and an Int16 or Integer as a zero-based
-                    ' position. Any other type, Long included, returns Nothing.
+                    ' A String is matched against each relation's Name and an Int16 or Integer is
+                    ' a zero-based position. Any other type, Long included, returns Nothing.
                     If TypeOf pvoIndex Is String Then
+                        For Each oRelation As Relation In _Items
+                            If oRelation.Name = CStr(pvoIndex) Then Return oRelation
+                        Next
                         Return CType(_Items.Item(CStr(pvoIndex)), Relation)
                     ElseIf TypeOf pvoIndex Is Int16 Or TypeOf pvoIndex Is Integer Then
                         ' The collection is one-based, so position 0 reads item 1.
@@ -148,7 +156,7 @@ Namespace Any
             Get
                 Try
                     ' Converts the zero-based position to the one-based collection index.
-                    Return CType(_Items.Item(_Position + 1), Index)
+                    Return CType(_Items.Item(_Position + 1), Relation)
                 Catch ex As Exception
                     Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
                 End Try
