@@ -123,10 +123,10 @@ Friend Class NetProperties
     ''' <remarks></remarks>
     Public Function Exists(ByVal pvsPropertyName As String) As Boolean Implements IDAO.IProperties.Exists
         Try
-            ' This comparison is case-sensitive, unlike key lookup. Exists("abc") can return False
-            ' while Item("abc") still finds a property named "ABC".
+            ' This comparison ignores case, like key lookup. Exists("abc") returns True
+            ' when Item("abc") finds a property named "ABC".
             For Each l_oProp As NetProperty In _Items
-                If l_oProp.Name = pvsPropertyName Then
+                If String.Equals(l_oProp.Name, pvsPropertyName, StringComparison.OrdinalIgnoreCase) Then
                     Return True
                 End If
             Next
