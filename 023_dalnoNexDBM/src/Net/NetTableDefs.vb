@@ -28,6 +28,10 @@ Friend Class NetTableDefs
     ''' </summary>
     Private Sub ehTableRename(ByVal pvsOldTableName As String, ByVal pvsNewTableName As String)
         Try
+            If UCase(pvsOldTableName) <> UCase(pvsNewTableName) Then
+                _Items.Add(_Items.Item(pvsOldTableName), pvsNewTableName, , pvsOldTableName)
+                _Items.Remove(pvsOldTableName)
+            End If
             RaiseEvent Table_Rename(pvsOldTableName, pvsNewTableName)
             Application.DoEvents()
         Catch ex As Exception
@@ -158,8 +162,9 @@ Friend Class NetTableDefs
     Public Sub Append(ByVal proTableDef As dalnoNex.IDAO.ITabledef) Implements dalnoNex.IDAO.ITabledefs.Append
         'belleLia-4 -- Add additional events.
         Try
-            ' Handlers are attached before the item is added. If _Append throws, for example on a
-            ' duplicate name, the table keeps these handlers although it is not in the collection.
+            ' Handlers are attached only after the item is added. If _Append throws, for example on
+            ' a duplicate name, no handlers are attached to the table.
+            _Append(proTableDef)
             AddHandler CType(proTableDef, NetTableDef).Table_Field_Append, AddressOf ehTableFieldAppend
             AddHandler CType(proTableDef, NetTableDef).Table_Field_Delete, AddressOf ehTableFieldDelete
             AddHandler CType(proTableDef, NetTableDef).Table_Field_Rename, AddressOf ehTableFieldRename
@@ -176,7 +181,6 @@ Friend Class NetTableDefs
             AddHandler CType(proTableDef, NetTableDef).Table_Rename, AddressOf ehTableRename
             ' Table_Append is raised only after the add succeeds, so a listener already sees the
             ' table in Count, Exists and Item.
-            _Append(proTableDef)
             RaiseEvent Table_Append(CType(proTableDef, NetTableDef))
             Application.DoEvents()
         Catch ex As Exception
@@ -205,8 +209,8 @@ Friend Class NetTableDefs
     End Property
     Friend Event Table_Delete(ByVal pvsName As String) Implements dalnoNex.IDAO.ITabledefs.Table_Delete
     ''' <summary>
-    ''' Deleting by name. The collection key decides which item is removed, and that key is the name
-    ''' used when the table was appended.
+    ''' Deleting by name. The collection key decides which item is removed, and that key is the
+    ''' table's current name, moved by ehTableRename when the table is renamed.
     ''' </summary>
     Public Sub Delete(ByVal pvsName As String) Implements dalnoNex.IDAO.ITabledefs.Delete
         Try
@@ -217,10 +221,12 @@ Friend Class NetTableDefs
                 lNetTableDef = _Items.Item(pvsName)
                 RemoveHandler lNetTableDef.Table_Field_Append, AddressOf ehTableFieldAppend
                 RemoveHandler lNetTableDef.Table_Field_Delete, AddressOf ehTableFieldDelete
+                RemoveHandler lNetTableDef.Table_Field_Rename, AddressOf ehTableFieldRename
                 RemoveHandler lNetTableDef.Table_Field_Property_Append, AddressOf ehTableFieldPropertyAppend
                 RemoveHandler lNetTableDef.Table_Field_Property_Delete, AddressOf ehTableFieldPropertyDelete
                 RemoveHandler lNetTableDef.Table_Index_Append, AddressOf ehTableIndexAppend
                 RemoveHandler lNetTableDef.Table_Index_Delete, AddressOf ehTableIndexDelete
+                RemoveHandler lNetTableDef.Table_Index_Rename, AddressOf ehTableIndexRename
                 RemoveHandler lNetTableDef.Table_Property_Append, AddressOf ehTablePropertyAppend
                 RemoveHandler lNetTableDef.Table_Property_Delete, AddressOf ehTablePropertyDelete
                 RemoveHandler lNetTableDef.Table_Index_Field_Append, AddressOf ehTableIndexFieldAppend
