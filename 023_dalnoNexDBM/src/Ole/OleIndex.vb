@@ -218,10 +218,10 @@ Namespace Ole
         '''	<param name="Index">An Index object to append to the Indexes collection.</param>
         Public Overloads Sub Append(ByVal pvoIndex As dalnoNex.IDAO.IIndex) Implements dalnoNex.IDAO.IIndexes.Append
             Try
-                ' Indexes are added without a key, so the collection holds them only by position.
+                ' Indexes are added with their Name as key, so they can be found by name or position.
                 ' Exists and the enumerator cast each item to OleIndex, so an appended item must
                 ' be an OleIndex.
-                _Items.Add(pvoIndex)
+                _Items.Add(pvoIndex, pvoIndex.Name)
 
             Catch ex As Exception
                 ' Callers only ever get a plain Exception whose message is "Error in <member> :
@@ -260,7 +260,7 @@ Namespace Ole
                 ' This is a linear scan over Name, so it finds an index whatever key it was stored
                 ' under.
                 For Each loIndex As OleIndex In _Items
-                    If loIndex.Name = pvsIndexName Then
+                    If UCase(loIndex.Name) = UCase(pvsIndexName) Then
                         Return True
                     End If
                 Next
