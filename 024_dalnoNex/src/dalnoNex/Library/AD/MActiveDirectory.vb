@@ -12,13 +12,17 @@ Namespace dalnoNex.Library.AD
       'Return arraylist of all computers in domain
       Try
         Dim locComputerNames As New ArrayList
-        Dim locDirEntry As New DirectoryEntry("LDAP://DC=" & MyDomainName() & ",DC=local")
-        Dim locSearch As New DirectorySearcher(locDirEntry)
+        Using locDirEntry As New DirectoryEntry("LDAP://DC=" & MyDomainName() & ",DC=local")
+        Using locSearch As New DirectorySearcher(locDirEntry)
         locSearch.Filter = "(objectClass=computer)"
-        For Each Row As SearchResult In locSearch.FindAll
+        Using locResults As SearchResultCollection = locSearch.FindAll
+        For Each Row As SearchResult In locResults
           ' Entry names look like CN=PC01, and dropping the first three characters leaves PC01.
           locComputerNames.Add(Row.GetDirectoryEntry().Name.Substring(3))
         Next
+        End Using
+        End Using
+        End Using
         Return locComputerNames
       Catch locEx As Exception
         Throw New Exception("Error in " & MethodInfo.GetCurrentMethod().Name & ":" & locEx.Message)
@@ -68,9 +72,10 @@ Namespace dalnoNex.Library.AD
       Try
         Const sc_LDAP_object_user_sAMAccountName As String = "sAMAccountName"
         'Search for this user's properties
-        Dim locDirEntry As New DirectoryEntry("LDAP://DC=" & MyDomainName() & ",DC=com")
+        Using locDirEntry As New DirectoryEntry("LDAP://DC=" & MyDomainName() & ",DC=local")
         Dim locSearcher As DirectorySearcher
         locSearcher = New DirectorySearcher(locDirEntry)
+        Using locSearcher
         ' Escapes LDAP filter special characters in the account name. Backslash must be replaced
         ' first, or the backslashes added by the later replacements would be escaped again.
         Dim locUserName As String = MyUserName().Replace("\", "\5c").Replace("*", "\2a").Replace("(", "\28").Replace(")", "\29")
@@ -92,6 +97,8 @@ Namespace dalnoNex.Library.AD
         Else
           Return ""
         End If
+        End Using
+        End Using
 
       Catch locEx As Exception
         ' Every error maps to an empty string, so callers cannot tell a failed lookup from an
