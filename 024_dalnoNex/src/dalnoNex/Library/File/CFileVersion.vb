@@ -2,6 +2,10 @@ Namespace dalnoNex.Library.File
     <System.Runtime.InteropServices.ClassInterface(System.Runtime.InteropServices.ClassInterfaceType.AutoDual)>
     Public Class CFileVersion
 
+        Private Shared Function ToInt16Bits(ByVal value As Integer) As Int16
+            Return CShort(If(value > Int16.MaxValue, value - 65536, value))
+        End Function
+
         Private Sub FileVersion(ByVal pvsSourceFileName As String, _
                                 ByRef Major As Int16, _
                                 ByRef Minor As Int16, _
@@ -12,10 +16,10 @@ Namespace dalnoNex.Library.File
                 Dim myFileVersionInfo As FileVersionInfo = _
                     FileVersionInfo.GetVersionInfo(pvsSourceFileName)
 
-                Major = myFileVersionInfo.FileMajorPart
-                Minor = myFileVersionInfo.FileMinorPart
-                Build = myFileVersionInfo.FileBuildPart
-                PrivatePart = myFileVersionInfo.FilePrivatePart
+                Major = ToInt16Bits(myFileVersionInfo.FileMajorPart)
+                Minor = ToInt16Bits(myFileVersionInfo.FileMinorPart)
+                Build = ToInt16Bits(myFileVersionInfo.FileBuildPart)
+                PrivatePart = ToInt16Bits(myFileVersionInfo.FilePrivatePart)
 
             Catch ex As Exception
                 Major = 0
@@ -49,10 +53,10 @@ Namespace dalnoNex.Library.File
                 Dim myFileVersionInfo As FileVersionInfo = _
                     FileVersionInfo.GetVersionInfo(pvsSourceFileName)
 
-                Major = myFileVersionInfo.ProductMajorPart
-                Minor = myFileVersionInfo.ProductMinorPart
-                Build = myFileVersionInfo.ProductBuildPart
-                PrivatePart = myFileVersionInfo.ProductPrivatePart
+                Major = ToInt16Bits(myFileVersionInfo.ProductMajorPart)
+                Minor = ToInt16Bits(myFileVersionInfo.ProductMinorPart)
+                Build = ToInt16Bits(myFileVersionInfo.ProductBuildPart)
+                PrivatePart = ToInt16Bits(myFileVersionInfo.ProductPrivatePart)
 
             Catch ex As Exception
                 Major = 0
