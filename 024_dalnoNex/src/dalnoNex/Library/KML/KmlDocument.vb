@@ -98,19 +98,20 @@ Public Class KmlDocument
         Try
             ' The new folder becomes the target of later AddPoint, AddLine and AddGroundOverlay
             ' calls.
-            _Folder = New KFolder(pvsFolderName)
+            Dim vcNewFolder As New KFolder(pvsFolderName)
             If pvsParentName = "" Then
-                _Document.Features.Add(_Folder)
+                _Document.Features.Add(vcNewFolder)
             ElseIf _Document.Features.Exists(pvsParentName) Then
                 Dim vcParent As Object = _Document.Features(pvsParentName)
                 If TypeOf vcParent Is KFolder Then
-                    DirectCast(vcParent, KFolder).Features.Add(_Folder)
+                    DirectCast(vcParent, KFolder).Features.Add(vcNewFolder)
                 Else
                     Throw New ArgumentException("Feature " & pvsParentName & " must be a folder.", "pvsParentName")
                 End If
             Else
                 Throw New ArgumentException("Feature " & pvsParentName & " not found.", "pvsParentName")
             End If
+            _Folder = vcNewFolder
         Catch ex As Exception
             Throw New Exception("Error in AddFolder :" & ex.Message)
         End Try
@@ -215,10 +216,9 @@ Public Class KmlDocument
 
             Dim vcPoint As New KPoint(vcCoordinates)
             vcPoint.altitudeMode = CKML.AltitudeModeToString(_AltitudeMode)
-            ' vbNewLine is CR+LF, so a lone LF is not matched. The text is replaced only when the
-            ' first CR+LF sits after index 0; one at the very start leaves the description
-            ' unchanged.
-            If pvsLabelDescription.IndexOf(vbNewLine, StringComparison.InvariantCulture) > 0 Then
+            ' vbNewLine is CR+LF, so a lone LF is not matched. The text is replaced whenever it
+            ' contains a CR+LF.
+            If pvsLabelDescription.IndexOf(vbNewLine, StringComparison.InvariantCulture) >= 0 Then
                 Dim vsBreakFixDescription As String = pvsLabelDescription.Replace(vbNewLine, "<br>")
                 pvsLabelDescription = vsBreakFixDescription
             End If
@@ -296,6 +296,7 @@ Public Class KmlDocument
                 Dim voIcon As New KIcon
                 voIcon.href = pvsIconUri
                 vcNormalIconStyle.Icon = voIcon
+                vcHighlightIconStyle.Icon = voIcon
 
                 If vcNormalStyle Is Nothing Then
                     vcNormalStyle = New KStyle(vsNormalStyleId, vcNormalIconStyle)
