@@ -156,8 +156,11 @@ Partial Public Class UserSettings
     Public Sub Save()
         Try
             Dim xXmlTextWriter As New Xml.TextWriter.CXmlTextWriter(Me._filename)
-            Me.ToXML(xXmlTextWriter)
-            xXmlTextWriter.Close()
+            Try
+                Me.ToXML(xXmlTextWriter)
+            Finally
+                xXmlTextWriter.Close()
+            End Try
 
         Catch ex As Exception
         End Try
@@ -192,11 +195,8 @@ Partial Public Class UserSettings
                         Dim oReader As New IO.StreamReader(pvsFilename, System.Text.Encoding.UTF8)
                         Dim sData As String = oReader.ReadToEnd
                         oReader.Close()
-                        ' The file is deleted and recreated before the closing tag is searched
-                        ' for, so when no "</doc>" is found the file is left empty on disk.
-                        IO.File.Delete(pvsFilename)
-
-                        Dim oWriter As New IO.StreamWriter(pvsFilename, False, System.Text.Encoding.UTF8)
+                        ' The file is deleted and recreated only after the closing tag is found,
+                        ' so when no "</doc>" is found the file is left untouched on disk.
                         Dim index As Integer = sData.IndexOf("</doc>")
 
                         ' An index of 0 also counts as not found; the load then stops with
@@ -205,10 +205,12 @@ Partial Public Class UserSettings
                             ' Six is the length of "</doc>", so the kept text ends with the
                             ' closing root tag; for "<doc>..</doc>xyz" the "xyz" is dropped.
                             sData = sData.Substring(0, index + 6)
+                            IO.File.Delete(pvsFilename)
+
+                            Dim oWriter As New IO.StreamWriter(pvsFilename, False, System.Text.Encoding.UTF8)
                             oWriter.Write(sData)
                             oWriter.Close()
                         Else
-                            oWriter.Close()
                             Exit Sub
                         End If
 
