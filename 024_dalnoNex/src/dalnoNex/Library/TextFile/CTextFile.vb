@@ -44,6 +44,11 @@ Namespace dalnoNex.Library.TextFile
         Public Sub Create()
 
             Try
+                If _tw IsNot Nothing Then
+                    _tw.Close()
+                    _tw = Nothing
+                End If
+
                 If System.IO.File.Exists(FileName) Then
                     System.IO.File.Delete(FileName)
                 End If
