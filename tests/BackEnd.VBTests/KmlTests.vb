@@ -54,10 +54,11 @@ Public Class KmlTests
         kml.AddPoint(51.5, -0.12)
         Dim failure As Exception = Assert.Throws(Of Exception)(Sub() kml.AddFolder("Trial pits", "Nowhere"))
         Assert.Contains("Nowhere not found", failure.Message)
+        kml.AddPoint(51.6, -0.13)
         kml.ToKml()
 
         Dim names As System.Xml.XmlNamespaceManager = Nothing
-        Assert.Equal(1, Load(names).SelectNodes("//k:Folder[k:name='Site']/k:Folder[k:name='Boreholes']/k:Placemark", names).Count)
+        Assert.Equal(2, Load(names).SelectNodes("//k:Folder[k:name='Site']/k:Folder[k:name='Boreholes']/k:Placemark", names).Count)
     End Sub
 
     <Fact>
