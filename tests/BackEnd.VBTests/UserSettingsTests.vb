@@ -45,6 +45,15 @@ Public Class UserSettingsTests
     End Sub
 
     <Fact>
+    Public Sub AFileCutShortBeforeItsRootClosesIsLeftAsItIs()
+        Dim cutShort As String = "<doc><belleLia_10_0><Registry><ann><win_position><Logs>10,20,300,400</Logs>"
+        IO.File.WriteAllText(_File, cutShort)
+        Dim settings As New UserSettings
+        settings.Load(_File)
+        Assert.Equal(cutShort, IO.File.ReadAllText(_File))
+    End Sub
+
+    <Fact>
     Public Sub ClearingTheLastColumnDropsItsTable()
         Dim settings As New UserSettings
         settings.Load(_File)
