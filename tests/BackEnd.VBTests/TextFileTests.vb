@@ -32,6 +32,14 @@ Public Class TextFileTests
     End Sub
 
     <Fact>
+    Public Sub ConcatenatingLinesStopsAtTheEndOfTheFile()
+        IO.File.WriteAllLines(_File, {"BH1", "BH2"})
+        Dim lines As New CTextFileUTF8(_File)
+        Assert.Equal(";BH1;BH2", lines.ConcatenateLineInputFnS(";"))
+        lines.FileClose()
+    End Sub
+
+    <Fact>
     Public Sub AMissingFileCannotBeReadOrAppended()
         Dim reader As New CTextFileUTF8
         Assert.StartsWith("Error in FileOpen:", Assert.Throws(Of Exception)(Function() reader.FileOpen(_File)).Message)
