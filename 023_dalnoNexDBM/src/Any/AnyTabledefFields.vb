@@ -157,7 +157,7 @@ Friend Class AnyTabledefFieldsEnumerator
         Get
             Try
                 ' _Position starts at -1, so after the first MoveNext it is 0 and reads item 1.
-                Return CType(_Items.Item(_Position + 1), Field)
+                Return CType(_Items.Item(_Position + 1), AnyTabledefField)
             Catch ex As Exception
                 Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
             End Try
