@@ -137,7 +137,7 @@ Friend Class IndexFields
             Try
 
                 ' Linear scan that stops at the first field whose Name equals the argument.
-                For Each oField As Field In Me._Items
+                For Each oField As DAO.IField In Me._Items
                     If oField.Name = pvsFieldName Then
                         Return True
                     End If
