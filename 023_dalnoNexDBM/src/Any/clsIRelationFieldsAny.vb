@@ -77,7 +77,7 @@ Namespace Any
             Get
                 Try
                     ' This is a linear scan by Name, and an empty collection returns False.
-                    For Each oField As Field In _Items
+                    For Each oField As IField In _Items
                         If oField.Name = pvsFieldName Then Return True
                     Next
                     Return False
