@@ -98,7 +98,7 @@ Namespace Ole
                     ' Exists compares Name on each item instead of looking up the key. Each item
                     ' must be an OleField, which Append ensures.
                     For Each loField As OleField In _Items
-                        If loField.Name = pvsFieldName Then
+                        If UCase(loField.Name) = UCase(pvsFieldName) Then
                             Return True
                         End If
                     Next
