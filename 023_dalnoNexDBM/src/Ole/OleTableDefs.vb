@@ -77,7 +77,7 @@ Namespace Ole
                 ' than raising. The loop variable is OleTableDef, which Append's cast guarantees
                 ' for every item.
                 For Each loTabledef In _Items
-                    If loTabledef.Name = pvsName Then
+                    If UCase(loTabledef.Name) = UCase(pvsName) Then
                         Return True
                     End If
                 Next
