@@ -141,7 +141,7 @@ Namespace Net
         Public Function Exists(pvsName As String) As Boolean Implements IDAO.IRelations.Exists
             Try
                 For Each loItem As NetRelation In _Items
-                    If loItem.Name = pvsName Then Return True
+                    If UCase(loItem.Name) = UCase(pvsName) Then Return True
                 Next
                 Return False
             Catch ex As Exception
