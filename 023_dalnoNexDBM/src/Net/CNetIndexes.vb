@@ -75,6 +75,10 @@ Friend Class NetIndexes
     Friend Event Index_Rename(ByVal pvsOldIndexName As String, ByVal pvsNewIndexName As String) Implements IDAO.IIndexes.Index_Rename
     Private Sub ehIndexRename(ByVal pvsOldIndexName As String, ByVal pvsNewIndexName As String)
         Try
+            If UCase(pvsOldIndexName) <> UCase(pvsNewIndexName) Then
+                _Items.Add(_Items.Item(pvsOldIndexName), pvsNewIndexName, , pvsOldIndexName)
+                _Items.Remove(pvsOldIndexName)
+            End If
             RaiseEvent Index_Rename(pvsOldIndexName, pvsNewIndexName)
             System.Windows.Forms.Application.DoEvents()
         Catch ex As Exception
@@ -122,8 +126,8 @@ Friend Class NetIndexes
     ''' <remarks></remarks>
     Friend Sub _Append(ByVal PvoIndex As dalnoNex.IDAO.IIndex)
         Try
-            ' The key is the index name at this moment. VBA.Collection cannot change a key
-            ' afterwards, so lookups by name use the name as it was when appended.
+            ' The key is the index name at this moment; ehIndexRename moves the index to its new
+            ' name when it is renamed.
             _Items.Add(PvoIndex, PvoIndex.Name)
         Catch ex As Exception
             Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
