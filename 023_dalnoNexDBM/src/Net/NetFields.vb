@@ -71,6 +71,10 @@ Friend Class NetFields
     End Sub
     Private Sub ehFieldRename(ByVal pvsOldFieldName As String, ByVal pvsNewFieldName As String)
         Try
+            If UCase(pvsOldFieldName) <> UCase(pvsNewFieldName) Then
+                _Items.Add(_Items.Item(pvsOldFieldName), pvsNewFieldName, , pvsOldFieldName)
+                _Items.Remove(pvsOldFieldName)
+            End If
             RaiseEvent Field_Rename(pvsOldFieldName, pvsNewFieldName)
             System.Windows.Forms.Application.DoEvents()
         Catch ex As Exception
