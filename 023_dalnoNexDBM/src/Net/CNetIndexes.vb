@@ -103,15 +103,15 @@ Friend Class NetIndexes
     ''' </summary>
     Public Sub Append(ByVal PvoIndex As dalnoNex.IDAO.IIndex) Implements IDAO.IIndexes.Append
         Try
+            ' Handlers are attached only after storing. If a duplicate name makes the add fail,
+            ' no handlers are attached and Index_Append is not raised.
+            _Append(PvoIndex)
             With CType(PvoIndex, NetIndex)
                 AddHandler .Index_Field_Append, AddressOf ehIndexFieldAppend
                 AddHandler .Index_Field_Delete, AddressOf ehIndexFieldDelete
                 AddHandler .Index_Rename, AddressOf ehIndexRename
                 AddHandler .Index_Field_Rename, AddressOf ehIndexFieldRename
             End With
-            ' Handlers are attached before storing. If a duplicate name makes the add fail,
-            ' Index_Append is not raised.
-            _Append(PvoIndex)
             RaiseEvent Index_Append(CType(PvoIndex, NetIndex))
             Application.DoEvents()
         Catch ex As Exception
