@@ -67,14 +67,14 @@ Namespace Net
         Public Sub Append(pvoRelation As IDAO.IRelation) Implements IDAO.IRelations.Append
 
             Try
-                ' Only NetRelation instances are accepted; any other IRelation fails this cast
-                ' before anything is stored. Field events are hooked before storing so none are
-                ' missed.
+                ' Only NetRelation instances are accepted; any other IRelation fails the cast in
+                ' _Append before anything is stored. Field events are hooked only after storing,
+                ' so a relation that is rejected as a duplicate keeps no handlers.
+                _Append(pvoRelation)
+
                 AddHandler CType(pvoRelation, NetRelation).Relation_Field_Append, AddressOf ehRelationFieldAppend
                 AddHandler CType(pvoRelation, NetRelation).Relation_Field_Delete, AddressOf ehRelationFieldDelete
                 AddHandler CType(pvoRelation, NetRelation).Relation_Field_Rename, AddressOf ehRelationFieldRename
-
-                _Append(pvoRelation)
 
                 ' Raised only after _Append succeeds, so listeners can already look the relation
                 ' up by name.
