@@ -15,6 +15,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As Boolean)
             _AllowZeroLength = value
+            _IsModified = True
         End Set
     End Property
     Public Sub AppendChunk(psSource As Object) Implements IDAO.IField.AppendChunk
@@ -27,6 +28,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As Integer)
             _Attributes = value
+            _IsModified = True
         End Set
     End Property
     Private _Caption As String = ""
@@ -36,6 +38,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As String)
             _Caption = value
+            _IsModified = True
         End Set
     End Property
     Private _CaptionIsVertical As Boolean = False
@@ -45,6 +48,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As Boolean)
             _CaptionIsVertical = value
+            _IsModified = True
         End Set
     End Property
 
@@ -76,6 +80,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As String)
             _DefaultValue = value
+            _IsModified = True
         End Set
     End Property
     Private _Description As String = ""
@@ -85,6 +90,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As String)
             _Description = value
+            _IsModified = True
         End Set
     End Property
     Private _FieldSize As Integer = 0
@@ -110,6 +116,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As String)
             _ForeignName = value
+            _IsModified = True
         End Set
     End Property
     Default Public ReadOnly Property GetChunk(pvlOffset As Integer, pvlNumBytes As Integer) As Object Implements IDAO.IField.GetChunk
@@ -130,6 +137,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As String)
             _Name = value
+            _IsModified = True
         End Set
     End Property
     Private _OrdinalPosition As Integer = 0
@@ -139,6 +147,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As Integer)
             _OrdinalPosition = value
+            _IsModified = True
         End Set
     End Property
 
@@ -162,6 +171,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As Boolean)
             _Required = value
+            _IsModified = True
         End Set
     End Property
     Private _Size As Integer = 0
@@ -171,6 +181,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As Integer)
             _Size = value
+            _IsModified = True
         End Set
     End Property
     Private _SourceField As String = ""
@@ -192,6 +203,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As DataTypeEnum)
             _Type = value
+            _IsModified = True
         End Set
     End Property
     Private _ValidateOnSet As Boolean = False
@@ -201,6 +213,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As Boolean)
             _ValidateOnSet = value
+            _IsModified = True
         End Set
     End Property
     Private _ValidationRule As String = ""
@@ -210,6 +223,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As String)
             _ValidationRule = value
+            _IsModified = True
         End Set
     End Property
     Private _ValidationText As String = ""
@@ -219,6 +233,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As String)
             _ValidationText = value
+            _IsModified = True
         End Set
     End Property
     Private _Value As Object = Nothing
@@ -232,6 +247,7 @@ Friend Class Field : Implements IField
         End Get
         Set(value As Object)
             _Value = value
+            _IsModified = True
         End Set
     End Property
     ''' <summary>
@@ -239,6 +255,7 @@ Friend Class Field : Implements IField
     ''' </summary>
     Public Sub SetValueObject(pvoValue As Object) Implements IField.SetValueObject
         _Value = pvoValue
+        _IsModified = True
     End Sub
     Public Sub New()
     End Sub
@@ -252,6 +269,7 @@ Friend Class Field : Implements IField
             Me.Name = pvsName
             Me.Type = pveType
             Me.Size = pviSize
+            _IsModified = False
         Catch ex As Exception
             ' Inside a constructor the current method name is ".ctor", so the message reads "Error
             ' in .ctor : " followed by the original message.
