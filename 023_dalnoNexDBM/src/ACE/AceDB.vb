@@ -83,7 +83,7 @@ Namespace ACE
             Try
                 ' The enum is boxed to Object to pass it as a COM Variant argument, and the value
                 ' is handed over in string form.
-                Dim oProp As Microsoft.Office.Interop.Access.Dao.Property = _Database.CreateProperty(pvsName, CType(pveType, Object), pvoValue.ToString, pvbDDL)
+                Dim oProp As Microsoft.Office.Interop.Access.Dao.Property = _Database.CreateProperty(pvsName, CType(pveType, Object), If(pvoValue Is Nothing, Nothing, pvoValue.ToString), pvbDDL)
                 Dim oPropWrap As IProperty = New AceProperty(oProp)
                 Return oPropWrap
             Catch ex As Exception
