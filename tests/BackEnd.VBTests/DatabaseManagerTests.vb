@@ -114,4 +114,41 @@ Public Class DatabaseManagerTests
         db.Close()
     End Sub
 
+    <Fact>
+    Public Sub RecordsetBookmarksReturnToTheirRowsAndCloseIsAnnounced()
+        Dim db As IDatabase = New DatabaseManager().OpenDatabase(_File)
+        Dim rs As IRecordset = db.OpenRecordset("CUSTOMER")
+        rs.AddNew()
+        rs.Fields("CustomerID").Value = 2
+        rs.Fields("Name").Value = "Bea"
+        rs.Update()
+        Dim added As String = rs.LastModified
+        rs.MoveFirst()
+        Dim first As String = rs.Bookmark
+        rs.MoveNext()
+        Assert.NotEqual(first, rs.Bookmark)
+        rs.Move(0, first)
+        Assert.Equal("Ada", rs.Fields("Name").Value)
+        rs.Move(0, added)
+        Assert.Equal("Bea", rs.Fields("Name").Value)
+        Dim closed As Integer = 0
+        AddHandler rs.Recordset_Close, Sub() closed += 1
+        rs.Close()
+        Assert.Equal(1, closed)
+        db.Close()
+    End Sub
+
+    <Fact>
+    Public Sub ChangedFieldsReportIsModifiedAndPropertiesNeedNoValue()
+        Dim db As IDatabase = New DatabaseManager().OpenDatabase(_File)
+        Dim customer As ITabledef = db.TableDefs("CUSTOMER")
+        Dim name As IField = customer.Fields("Name")
+        Assert.False(name.IsModified)
+        name.Required = False
+        Assert.True(name.IsModified)
+        Assert.Equal("Note", customer.CreateProperty("Note", IDAO_Constants.DataTypeEnum.dbText).Name)
+        Assert.Equal("Note", db.CreateProperty("Note", IDAO_Constants.DataTypeEnum.dbText).Name)
+        db.Close()
+    End Sub
+
 End Class
