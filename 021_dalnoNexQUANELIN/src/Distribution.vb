@@ -202,7 +202,7 @@ Friend Class Distribution
                     End If
                 Case "Range"
                     If Len(Settings.LandUse) > 0 Then
-                        vsSQL = "Select CNMT.BelleliaRecID, " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") _
+                        vsSQL = "Select * FROM (Select CNMT.BelleliaRecID, " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") _
                         & "ItemKey, CNMT_TTYP, CNMT_UNIT, " _
                         & "'' As HOLE_LOCA, '" & SqlText(Settings.LandUse) & "' As LOCA_LDUS1, " _
                         & "CNMT_RESL, CNMT_RESD, CNMT_EXOUT, AGSCH_Group, AGSCH_Desc, AGSCHGP_Order, "
@@ -257,7 +257,8 @@ Friend Class Distribution
                         & IIf(Settings.DetectOutliers = True, " AND CNMT_EXOUT = 0 ", "") _
                         & IIf(Settings.ExcludeNonDetects = True, " AND CNMT_EXNDT = 0 ", "") _
                         & " AND CNMT.CLTX = 0  AND CNMT.ItemKey= '" & SqlText(pvsContaminant) & "' AND CNMT_TTYP= '" & SqlText(pvsType) _
-                        & "'  AND CNMT_UNIT= '" & SqlText(pvsUnits) & "' " & IIf(pvbIsProPlus = True, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "")
+                        & "'  AND CNMT_UNIT= '" & SqlText(pvsUnits) & "' " & IIf(pvbIsProPlus = True, " AND CNMT.belleLiaProjectID = " & pviProjectID.ToString & " ", "") _
+                        & ") AS Q WHERE CLEA_GPBY= '" & SqlText(pvsGroupBy) & "'"
                     Else
                         vsSQL = "Select * FROM (Select CNMT.BelleliaRecID, " & IIf(IsProPlusDatabase, "CNMT.belleLiaProjectID, ", "") _
                         & "CNMT.ItemKey, CNMT_TTYP, CNMT_UNIT, " _
