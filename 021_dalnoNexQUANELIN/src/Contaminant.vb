@@ -106,6 +106,7 @@ Friend Class Contaminant
                     Dim result As DialogResult
                     ' The dialog is modal and its result is not inspected.
                     result = m.ShowDialog()
+                    m.Dispose()
                 End If
             End If
             RecordsetClose(rs)
@@ -170,6 +171,7 @@ Friend Class Contaminant
                         Next
                         Dim result As DialogResult
                         result = m.ShowDialog()
+                        m.Dispose()
                         Return True
                     End If
                 End If
