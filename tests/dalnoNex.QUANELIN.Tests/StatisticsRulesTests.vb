@@ -214,6 +214,28 @@ Public Class StatisticsRulesTests
         Assert.Equal(1L, Value("SELECT COUNT(*) FROM CNMT WHERE CNMT_EXCD = -1"))
     End Sub
 
+    <Theory>
+    <InlineData("")>
+    <InlineData("Residential")>
+    Public Sub RangeGroupingCountsEachLayerOnItsOwn(ByVal landUse As String)
+        ' BH01-BH06 sampled at 2 m (CLAY, 1-3 m), BH07 and BH08 at 0.5 m (MADE, 0-1 m); "<5" is at BH05.
+        host.CurrentProject.Execute("CREATE TABLE GEOL (PointID TEXT, GEOL_TOP DOUBLE, GEOL_BASE DOUBLE, GEOL_CODE TEXT)")
+        For i As Integer = 1 To 8
+            host.CurrentProject.Execute("INSERT INTO GEOL VALUES ('BH0" & i & "', 0, 1, 'MADE')")
+            host.CurrentProject.Execute("INSERT INTO GEOL VALUES ('BH0" & i & "', 1, 3, 'CLAY')")
+        Next
+        host.CurrentProject.Execute("UPDATE CNMT SET Depth = 2 WHERE PointID NOT IN ('BH07', 'BH08')")
+        host.CurrentProject.Execute("UPDATE CSET SET PROJ_STGPBYTY = 'Range', PROJ_RGGBT = 'GEOL', PROJ_RGGBF = 'GEOL_CODE', PROJ_RGGBD = 'GEOL_TOP', " &
+                                    "PROJ_RGGBB = 'GEOL_BASE', INCLUDE_BOUNDS = 'Bottom', PROJ_MINN = 2, PROJ_LDUS1 = " & If(landUse = "", "Null", "'" & landUse & "'"))
+        Calculate(stats)
+        Assert.Equal(6L, Value("SELECT SampleSize FROM CDIST WHERE ItemKey = 'As' AND CLEA_GPBY = 'CLAY'"))
+        Assert.Equal(2L, Value("SELECT SampleSize FROM CDIST WHERE ItemKey = 'As' AND CLEA_GPBY = 'MADE'"))
+        Assert.Equal(1L, Value("SELECT Count FROM CNDT WHERE ItemKey = 'As' AND CLEA_GPBY = 'CLAY'"))
+        Assert.Equal(0L, Value("SELECT Count FROM CNDT WHERE ItemKey = 'As' AND CLEA_GPBY = 'MADE'"))
+        Assert.Equal(1L, Value("SELECT CLEA_NEXCD FROM CLEA WHERE CLEA_CNMT = 'Pb' AND CLEA_GPBY = 'MADE'"))
+        Assert.Empty(dialogs)
+    End Sub
+
     <Fact>
     Public Sub OutlierAndNormalityTestsMatchPublishedValues()
         ' Grubbs' one-sided 5 % critical values: 2.032 for n = 8, 2.176 for n = 10 (published table).
