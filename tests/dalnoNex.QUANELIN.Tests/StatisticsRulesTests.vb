@@ -237,6 +237,16 @@ Public Class StatisticsRulesTests
     End Sub
 
     <Fact>
+    Public Sub AcceptedMissingThresholdIsAddedForTheLandUseAndItsEmptyValueStopsTheNextCheck()
+        host.CurrentProject.Execute("DELETE FROM SGVL WHERE ItemKey = 'As'")
+        CommonProcedures.Settings.GetSettings()
+        ' The threshold match dialog is closed without Ignore, so the missing rows are added.
+        Assert.True(SGVL.CheckSGVMatch())
+        Assert.Equal("Residential", Value("SELECT SGVL_LDUS FROM SGVL WHERE ItemKey = 'As'"))
+        Assert.False(SGVL.CheckSGVMatch())
+    End Sub
+
+    <Fact>
     Public Sub OutlierAndNormalityTestsMatchPublishedValues()
         ' Grubbs' one-sided 5 % critical values: 2.032 for n = 8, 2.176 for n = 10 (published table).
         Assert.Equal(2.032, Outlier.GrubbsCritical(8, 0.05), 3)
