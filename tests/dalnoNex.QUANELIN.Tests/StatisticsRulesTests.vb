@@ -247,6 +247,15 @@ Public Class StatisticsRulesTests
     End Sub
 
     <Fact>
+    Public Sub SettingsWithANullExcludeNonDetectsLoadAndIncompleteRangeFailsValidation()
+        host.CurrentProject.Execute("UPDATE CSET SET ExcludeNonDetects = Null, PROJ_STGPBYTY = 'Range', PROJ_SPMB = -1")
+        CommonProcedures.Settings.Validate()
+        Assert.False(CommonProcedures.Settings.ExcludeNonDetects)
+        Assert.True(CommonProcedures.gbError)
+        Assert.Contains("'Range Group By'", host.ErrorMessage)
+    End Sub
+
+    <Fact>
     Public Sub OutlierAndNormalityTestsMatchPublishedValues()
         ' Grubbs' one-sided 5 % critical values: 2.032 for n = 8, 2.176 for n = 10 (published table).
         Assert.Equal(2.032, Outlier.GrubbsCritical(8, 0.05), 3)
