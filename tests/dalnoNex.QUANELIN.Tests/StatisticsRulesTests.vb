@@ -256,6 +256,21 @@ Public Class StatisticsRulesTests
     End Sub
 
     <Fact>
+    Public Sub SettingsFormRefusesABlankNumberWithoutChangingTheSettings()
+        CommonProcedures.Settings.GetSettings()
+        Using form As New frmSettings
+            form.MySettings = CommonProcedures.Settings
+            form.Show()
+            form.rbDepth.Checked = True
+            form.txtLevelOfSignificance.Text = ""
+            form.cmdOK.PerformClick()
+            Assert.False(form.Changed)
+            Assert.Equal("Standard", form.MySettings.GroupByType)
+        End Using
+        Assert.Contains(dialogs, Function(d) d.Contains("Please enter numbers"))
+    End Sub
+
+    <Fact>
     Public Sub OutlierAndNormalityTestsMatchPublishedValues()
         ' Grubbs' one-sided 5 % critical values: 2.032 for n = 8, 2.176 for n = 10 (published table).
         Assert.Equal(2.032, Outlier.GrubbsCritical(8, 0.05), 3)
