@@ -9,7 +9,7 @@ Public Class CSettings
 
 #Region "Declarations"
 
-    'BELLELIA-1590 - Constants to save custom test scenario in CSET table.
+    'Constants to save custom test scenario in CSET table.
     Friend Const s_TEST_SCENARIO As String = "QUANELIN_TEST_SCENARIO"
     ''' <summary>
     ''' Values stored in QUANELIN_TEST_SCENARIO.
@@ -17,7 +17,7 @@ Public Class CSettings
     Friend Const TEST_SCENARIO_PLANNING As String = "Planning"
     Friend Const TEST_SCENARIO_PART2A As String = "Part 2A"
 
-    'BELLELIA-1972 - Constants for adding Statistical Methodology to CSET Table.
+    'Constants for adding Statistical Methodology to CSET Table.
     Friend Const s_KEY_QUESTION As String = "KEY_QUESTION"
     Friend Const s_NULL_HYPOTHESIS As String = "NULL_HYPOTHESIS"
     Friend Const s_ALTERNATIVE_HYPOTHESIS As String = "ALTERNATIVE_HYPOTHESIS"
@@ -36,7 +36,7 @@ Public Class CSettings
                                                   , s_PROJ_MINN, CSettings.s_PROJ_EXOUT _
                                                   , CSettings.s_CSET_AUTO_EXCLUDE, CSettings.s_NDT_Exclude _
                                                   , s_NDT_PCT, s_PROJ_SPMB _
-                                                  , s_PROJ_SPCALC, s_TEST_SCENARIO} 'BELLELIA-1590 - QUANELIN_TEST_SCENARIO in the list.
+                                                  , s_PROJ_SPCALC, s_TEST_SCENARIO} 'QUANELIN_TEST_SCENARIO in the list.
 
 #End Region
 
@@ -128,7 +128,7 @@ Public Class CSettings
     Private _SuppressCalcOnSave As Boolean = False
     Private _SuppressMessageBox As Boolean = False
     Private _UpperPercentileBound As Short = DEFAULT_UpperPercentileBound
-    'BELLELIA-1590 - String for saving custom test scenario in CSET table.
+    'String for saving custom test scenario in CSET table.
     Private _TestScenario As String = ""
 
 
@@ -225,7 +225,7 @@ Public Class CSettings
         End Set
     End Property
 
-    'BELLELIA-2057 - MaximumPopulation.
+    'MaximumPopulation.
     Public Property MaximumPopulation() As Integer
         Get
             Return _MaximumPopulation
@@ -345,7 +345,7 @@ Public Class CSettings
         End Set
     End Property
 
-    'BELLELIA-1590 - Property for test scenario.
+    'Property for test scenario.
     Public Property TestScenario() As String
         Get
             Return _TestScenario
@@ -442,7 +442,7 @@ Public Class CSettings
 
             SuppressMessageBox = CBool(IIf(IsDBNull(rs.Fields(CSettings.s_PROJ_SPMB).Value) = False, rs.Fields(CSettings.s_PROJ_SPMB).Value, False))
             DetectOutliers = CBool(IIf(IsDBNull(rs.Fields(s_PROJ_EXOUT).Value) = False, rs.Fields(s_PROJ_EXOUT).Value, False))
-            'BELLELIA-2204 - Default value is True.
+            'Default value is True.
             AutomaticallyExcludeOutliers = CBool(IIf(IsDBNull(rs.Fields(s_CSET_AUTO_EXCLUDE).Value) = False, rs.Fields(s_CSET_AUTO_EXCLUDE).Value, True))
             UpperPercentileBound = CShort(IIf(IsDBNull(rs.Fields(s_PROJ_USNO).Value) = False, rs.Fields(s_PROJ_USNO).Value, DEFAULT_UpperPercentileBound))
             LevelOfSignificance = CShort(IIf(IsDBNull(rs.Fields(s_PROJ_CRA).Value) = False, rs.Fields(s_PROJ_CRA).Value, DEFAULT_CriticalA))
@@ -523,7 +523,7 @@ Public Class CSettings
             rs.Fields(CSettings.s_PROJ_RGGBF).Value = RangeGroupByDataField
             rs.Fields(CSettings.s_PROJ_RGGBD).Value = RangeGroupByDepthField
             rs.Fields(CSettings.s_PROJ_RGGBB).Value = RangeGroupByBottomField
-            'BELLELIA-2095 - Save the changes made on the user interface
+            'Save the changes made on the user interface
             'to the CSET table.
             rs.Fields(CSettings.s_INCLUDE_BOUNDS).Value = RangeIncludeBounds
 
@@ -539,7 +539,7 @@ Public Class CSettings
             rs.Fields(CSettings.s_NDT_Exclude).Value = ExcludeNonDetects
             rs.Fields(CSettings.s_PROJ_SPCALC).Value = SuppressCalcOnSave
             rs.Fields(CSettings.s_PROJ_SPMB).Value = SuppressMessageBox
-            'BELLELIA-1590 - Save the test scenario in the CSET table.
+            'Save the test scenario in the CSET table.
             rs.Fields(CSettings.s_TEST_SCENARIO).Value = TestScenario
 
 
@@ -633,7 +633,6 @@ Public Class CSettings
 
             If Len(LandUse) = 0 Then
 
-                'BELLELIA-1616
                 If dalnoNex.QUANELIN.LandUse.LandUseDataExists() Then
                     ' No Land Use error is raised here; an error already raised by the Depth or
                     ' Range checks above is kept.

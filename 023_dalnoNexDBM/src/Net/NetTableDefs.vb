@@ -160,7 +160,7 @@ Friend Class NetTableDefs
     ''' rethrown with "Append" as the method name.
     ''' </summary>
     Public Sub Append(ByVal proTableDef As dalnoNex.IDAO.ITabledef) Implements dalnoNex.IDAO.ITabledefs.Append
-        'belleLia-4 -- Add additional events.
+        'Add additional events.
         Try
             ' Handlers are attached only after the item is added. If _Append throws, for example on
             ' a duplicate name, no handlers are attached to the table.
