@@ -128,7 +128,7 @@ namespace Examples
             Console.WriteLine("report file: " + reportFile);
             Console.WriteLine("template factories: " + string.Join(", ", server.TemplateFactories.Select(f => f.GetType().Name)));
 
-            // 19a: a category under the root, the two templates, a report.
+            // A category under the root, the two templates, a report.
             IECReportCategory root = server.Categories.First(c => c.BaseCategory == null);
             string pumpsId = AddCategory(server, "Pumps", root);
             string archiveId = AddCategory(server, "Archive", root);
@@ -154,12 +154,12 @@ namespace Examples
             server.AddReport(report);
             string reportId = reportInstance.InstanceId;
 
-            // 19b: edit the report (description).
+            // Edit the report (description).
             IECReport stored = server.GetReportById(reportId);
             stored.Instance["DESCRIPTION"].StringValue = "Pumps with their flow";
             server.UpdateReport(stored);
 
-            // 19a: copy the report from the tree and paste it into Archive, as the tool bar does.
+            // Copy the report from the tree and paste it into Archive, as the tool bar does.
             ECReportPresentationForm form = ECReportUI.CurrentECReportPresentationForm;
             form.Refresh();
             Select(form, "REPORT", reportId);
@@ -168,7 +168,7 @@ namespace Examples
             AUICommandExecutor.GetInstance().ExecuteCommand(server.Connection, "Paste", null);
             PrintTree(server, root, "");
 
-            // 19c: run the report through each of its templates' factories.
+            // Run the report through each of its templates' factories.
             stored = server.GetReportById(reportId);
             foreach (IECReportTemplate template in stored.SupportedTemplates)
             {
@@ -193,7 +193,7 @@ namespace Examples
                 Application.DoEvents();
                 Thread.Sleep(50);
             }
-            // 19a: delete the pasted copy; the file keeps the rest.
+            // Delete the pasted copy; the file keeps the rest.
             IECReportCategory archive = server.GetCategoryById(archiveId);
             foreach (IECReport copy in archive.Reports.ToList())
                 server.DeleteReport(copy);

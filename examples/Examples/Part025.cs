@@ -57,7 +57,7 @@ namespace Examples
                 Utilities.SetPaths(SettingsFolder, SettingsFolder);
                 WriteSettings();
 
-                // 25a: process the subscribed feeds.
+                // Process the subscribed feeds.
                 List<RSSItem> items = new List<RSSItem>();
                 RssFeedReader.Instance.OnRSSFeedProcessEventHandler += (sender, e) => items = e.ItemList;
                 RssFeedReader.Instance.ProcessRSSFeeds();
@@ -67,13 +67,13 @@ namespace Examples
                     Console.WriteLine("  {0} | {1} | {2} | {3}", item.pubDateString, item.title, string.Join(",", item.Categories), item.description);
                 }
 
-                // 25d: discovery.
+                // Discovery.
                 using (BUDDIClient client = new BUDDIClient())
                 {
                     Console.WriteLine("discovery {0}: {1}", DiscoveryName, client.GetUrl(DiscoveryName));
                 }
 
-                // 25b, 25c: the reader and the settings control.
+                // The reader and the settings control.
                 ShowControls(seconds);
             }
             return 0;

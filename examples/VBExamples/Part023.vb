@@ -25,7 +25,7 @@ Public Class Part023
             sample.Close()
         End If
 
-        ' 23a: open and read the definitions.
+        ' Open and read the definitions.
         Dim manager As New DatabaseManager
         Dim db As IDatabase = manager.OpenDatabase(path)
         Console.WriteLine("Opened {0}", db.Name)
@@ -36,7 +36,7 @@ Public Class Part023
             Return 0
         End If
 
-        ' 23b: a new table with fields and a primary key, an index on it, a relation and a property.
+        ' A new table with fields and a primary key, an index on it, a relation and a property.
         Dim table As ITabledef = db.CreateTableDef("SHIPMENT")
         table.Fields.Append(table.CreateField("ShipID", IDAO_Constants.DataTypeEnum.dbLong))
         table.Fields.Append(table.CreateField("OrderID", IDAO_Constants.DataTypeEnum.dbLong))

@@ -20,7 +20,7 @@ Public Class Part024
         Dim folder As String = If(args.Length > 0, args(0), IO.Path.Combine(IO.Path.GetTempPath(), "part024"))
         IO.Directory.CreateDirectory(folder)
 
-        ' 24a: licence start, information and a feature.
+        ' Licence start, information and a feature.
         Dim agent As New CLicenseAgent
         Dim status As Integer = agent.StartDesktopLicense(1000, "10.0", "", IntPtr.Zero)
         Console.WriteLine("Licence: {0} (status {1}), type {2}, organisation '{3}', user '{4}', days until disabled {5}",
@@ -33,21 +33,21 @@ Public Class Part024
         AddHandler events.ccLogon, Sub() Console.WriteLine("Desktop client: user signed in")
         Console.WriteLine("Desktop client events: listening (no user signs in here)")
 
-        ' 24b: directory look-ups.
+        ' Directory look-ups.
         Dim directory As New CActiveDirectory
         For Each name As String In {CActiveDirectory.gs_AD_UserProperty_user, CActiveDirectory.gs_AD_UserProperty_computer,
                                     CActiveDirectory.gs_AD_UserProperty_domain, CActiveDirectory.gs_AD_UserProperty_department}
             Console.WriteLine("Directory {0}: '{1}'", name, directory.UserProperty(name))
         Next
 
-        ' 24c: this library's file version (permissions: below, on the text file); 24g: a GUID.
+        ' This library's file version (permissions: below, on the text file); a GUID.
         Dim major, minor, build, privatePart As Int16
         Dim library As String = GetType(CFileVersion).Assembly.Location
         Call New CFileVersion().FileVersionCOM(library, major, minor, build, privatePart)
         Console.WriteLine("File version of {0}: {1}.{2}.{3}.{4}", IO.Path.GetFileName(library), major, minor, build, privatePart)
         Console.WriteLine("GUID: " & cGUID.GetGUID())
 
-        ' 24d: a KML document with a folder, two points and a line between them.
+        ' A KML document with a folder, two points and a line between them.
         Dim kmlFile As String = IO.Path.Combine(folder, "boreholes.kml")
         Dim kml As New KmlDocument
         kml.Start(kmlFile, "Boreholes")
@@ -65,7 +65,7 @@ Public Class Part024
             Console.WriteLine("  {0}: {1}", placemark("name").InnerText, placemark.SelectSingleNode(".//k:coordinates", names).InnerText)
         Next
 
-        ' 24e: a column width saved as the user's setting and read back from the file.
+        ' A column width saved as the user's setting and read back from the file.
         Dim settingsFile As String = IO.Path.Combine(folder, "settings.xml")
         Dim user As String = Environment.UserName
         Dim settings As New UserSettings
@@ -76,7 +76,7 @@ Public Class Part024
         reloaded.Load(settingsFile)
         Console.WriteLine("Setting saved to {0}, read back: Boreholes.Depth width = {1}", settingsFile, reloaded.ColumnSettingValueByName(user, "Boreholes", "Depth", "width"))
 
-        ' 24f: a plain text file and a UTF-8 one, read back line by line.
+        ' A plain text file and a UTF-8 one, read back line by line.
         Dim plainFile As String = IO.Path.Combine(folder, "plain.txt")
         Dim plain As New CTextFile(plainFile)
         plain.Write("' borehole list")

@@ -2,7 +2,7 @@ Imports dalnoNex.Library.AD
 Imports Xunit
 
 ''' <summary>
-''' 24b: the session's own properties, and the LDAP look-ups, which reach no directory under Mono
+''' The session's own properties, and the LDAP look-ups, which reach no directory under Mono
 ''' (it takes the path's "DC=..." as a host name).
 ''' </summary>
 Public Class ActiveDirectoryTests

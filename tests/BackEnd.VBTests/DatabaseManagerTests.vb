@@ -2,7 +2,7 @@ Imports dalnoNex.IDAO
 Imports Xunit
 Imports Dao = Microsoft.Office.Interop.Access.Dao
 
-''' <summary>23a and 23b: databases opened through DatabaseManager (the DAO path) and their definitions.</summary>
+''' <summary>Databases opened through DatabaseManager (the DAO path) and their definitions.</summary>
 Public Class DatabaseManagerTests
 
     Private ReadOnly _File As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".sqlite")

@@ -2,7 +2,7 @@ Imports dalnoNex.Library.File
 Imports dalnoNex.Library.UUID
 Imports Xunit
 
-''' <summary>24c: a file's version parts; 24g: GUIDs.</summary>
+''' <summary>A file's version parts; GUIDs.</summary>
 Public Class FileVersionTests
 
     <Fact>

@@ -2,7 +2,7 @@ Imports dalnoNex.Library.KML
 Imports dalnoNex.Xml.KML
 Imports Xunit
 
-''' <summary>24d: KML documents, built in memory (KmlDocument) or written as called (CKML).</summary>
+''' <summary>KML documents, built in memory (KmlDocument) or written as called (CKML).</summary>
 Public Class KmlTests
 
     Private ReadOnly _File As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".kml")

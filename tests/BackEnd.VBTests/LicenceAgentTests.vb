@@ -1,7 +1,7 @@
 Imports belleLia.Now.Licensing
 Imports Xunit
 
-''' <summary>24a: the licence agent over the licensing client, which refuses every start here.</summary>
+''' <summary>The licence agent over the licensing client, which refuses every start here.</summary>
 Public Class LicenceAgentTests
 
     <Fact>

@@ -1,7 +1,7 @@
 Imports dalnoNex.Library.TextFile
 Imports Xunit
 
-''' <summary>24f: plain and UTF-8 text files.</summary>
+''' <summary>Plain and UTF-8 text files.</summary>
 Public Class TextFileTests
 
     Private ReadOnly _File As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".txt")

@@ -1,7 +1,7 @@
 Imports dalnoNex.Library.Settings
 Imports Xunit
 
-''' <summary>24e: per-user settings kept as an XML file.</summary>
+''' <summary>Per-user settings kept as an XML file.</summary>
 Public Class UserSettingsTests
 
     Private ReadOnly _File As String = IO.Path.Combine(IO.Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".xml")

@@ -7,7 +7,7 @@ Imports VBExamples
 Imports Xunit
 
 ''' <summary>
-''' 21a-21g on the example's project (lead at eight boreholes, 980 among them; arsenic with one
+''' The statistics rules on the example's project (lead at eight boreholes, 980 among them; arsenic with one
 ''' "&lt;5"). The host refuses the licence, so the licensed jobs are run from the code behind the check.
 ''' </summary>
 Public Class StatisticsRulesTests
