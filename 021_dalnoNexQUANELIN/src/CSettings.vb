@@ -468,7 +468,7 @@ Public Class CSettings
             ' survive.
             Throw New Exception("Error in Settings.GetSettings:" & ex.Message)
         Finally
-            If rs IsNot Nothing Then RecordsetClose(rs)
+            RecordsetClose(rs)
         End Try
 
     End Sub
@@ -550,7 +550,7 @@ Public Class CSettings
         Catch ex As Exception
             Throw New Exception("Error in Settings.SaveSettings:" & ex.Message)
         Finally
-            If rs IsNot Nothing Then RecordsetClose(rs)
+            RecordsetClose(rs)
         End Try
 
     End Sub

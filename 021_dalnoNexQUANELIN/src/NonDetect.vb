@@ -856,7 +856,7 @@ Friend Class NonDetect
             Return False
 
         Catch ex As Exception
-            If rsCNMT IsNot Nothing Then RecordsetClose(rsCNMT)
+            RecordsetClose(rsCNMT)
             MessageBox.Show("Error in StatCalcNDTFnB: " & ex.Message, "belleLia Contaminated Land Tool", MessageBoxButtons.OK, MessageBoxIcon.Error)
 
         End Try
