@@ -517,7 +517,7 @@ Exit_ProbabilityX:
         Dim vlCalcCount As Integer = 0
 
         Dim vlCount2 As Integer = 0
-        Dim vlPointID As Integer
+        Dim vlProjectID As Integer
 
         Dim vsLocation As String
         Dim vsUnits As String = ""
@@ -610,12 +610,11 @@ Exit_ProbabilityX:
                 vsRemark = ""
                 vsCnmtLocaDepth = ""
 
-                ' vlPointID receives belleLiaProjectID in a ProPlus database and 0 otherwise. It is
-                ' passed on as the project ID.
+                ' vlProjectID receives belleLiaProjectID in a ProPlus database and 0 otherwise.
                 If IsProPlusDatabase = True Then
-                    vlPointID = vrsCnmt.Fields("belleLiaProjectID").Value
+                    vlProjectID = vrsCnmt.Fields("belleLiaProjectID").Value
                 Else
-                    vlPointID = 0
+                    vlProjectID = 0
                 End If
 
                 'Get LDUS1 info from assigned land use value else get from LOCA table via CNMT LOCA_PTID
@@ -638,7 +637,7 @@ Exit_ProbabilityX:
 
                 vsMethod = ""
 
-                vdSGV = SGVL.SGV(IsProPlusDatabase, vlPointID, vsContam, vsLanduse, vsCLEA_TTYP, _
+                vdSGV = SGVL.SGV(IsProPlusDatabase, vlProjectID, vsContam, vsLanduse, vsCLEA_TTYP, _
                                  vsUnits, vdSelectSGVUsed, vsCnmtLocaDepth, _
                                  vrsCnmt.Fields(prsAGBY).Value.ToString)
 
@@ -648,11 +647,11 @@ Exit_ProbabilityX:
 
                     vlCalcCount = vlCalcCount + 1
 
-                    aiX = Analysis.LoadX(IsProPlusDatabase, vlPointID, vsContam, vsLocation, vsAGBYVal, vsAGSC_Group, vsCLEA_TTYP, vsUnits)
+                    aiX = Analysis.LoadX(IsProPlusDatabase, vlProjectID, vsContam, vsLocation, vsAGBYVal, vsAGSC_Group, vsCLEA_TTYP, vsUnits)
 
                     ' ProbabilityX runs its own sample query, so vdN can differ from n. It returns
                     ' an empty array when its count falls outside the population limits.
-                    aiX = ProbabilityX(IsProPlusDatabase, vlPointID, vsContam, vsLocation, vsAGBYVal, vsAGSC_Group, vsCLEA_TTYP, vsUnits)
+                    aiX = ProbabilityX(IsProPlusDatabase, vlProjectID, vsContam, vsLocation, vsAGBYVal, vsAGSC_Group, vsCLEA_TTYP, vsUnits)
 
                     vdN = aiX.Length
 
@@ -730,7 +729,7 @@ Exit_ProbabilityX:
                         ' Reusing the stored method keeps the confidence-limit approach fixed
                         ' across runs, even if a new normality test would now choose the other
                         ' one.
-                        vsMethod = Method(IsProPlusDatabase, vlPointID, vsContam, vsLocation, vsAGBYVal, vsAGSC_Group, vsCLEA_TTYP, vsUnits)
+                        vsMethod = Method(IsProPlusDatabase, vlProjectID, vsContam, vsLocation, vsAGBYVal, vsAGSC_Group, vsCLEA_TTYP, vsUnits)
 
                         Select Case vsMethod
                             Case METHOD_CHEBYCHEV
@@ -801,7 +800,7 @@ Exit_ProbabilityX:
 
                 If Double.IsNaN(vdT) Or Double.IsInfinity(vdT) Then vdT = 0
 
-                Update(IsProPlusDatabase, vlPointID, vsContam, vsLocation, vsAGBYVal, vsAGSC_Group, _
+                Update(IsProPlusDatabase, vlProjectID, vsContam, vsLocation, vsAGBYVal, vsAGSC_Group, _
                               vsCLEA_TTYP, vsUnits, vdSW, vSF, vdN, vdPP01, vdUCL99, vdLCL99, _
                               vdPP05, vdUCL95, vdLCL95, vdT, vtCrit, vdKZero, vdKCrit, vdP1, vbuse_t_method, vsMethod, vsRemark)
 

@@ -158,7 +158,7 @@ Friend Class SGVL
         Dim laRows(,) As String
         Dim liRow As Integer
         Dim ldSGV As Double
-        Dim lsPointID As String
+        Dim lsLocation As String
         Dim lsThresholdOnList As String
         Dim lfrmThresholdMatch As frmThresholdMatch
         Dim lsDialogResult As DialogResult
@@ -173,7 +173,7 @@ Friend Class SGVL
             laRows = Nothing
             lsThresholdOnList = ""
             liRow = 0
-            lsPointID = ""
+            lsLocation = ""
             lrsSGV = Nothing
             lsAGSCH_Group = ""
             CheckSGVMatch = True
@@ -198,11 +198,11 @@ Friend Class SGVL
                 Do While Not lrs.EOF
                     'Check on the SGVL table; insert a needed row via laRows if needed for msg to user
                     'CNMT row needs:  pointID, landuse, contaminant, type, and unit. Look "backwards" to get the landuse
-                    lsPointID = Point.LookupLOCA(lrs.Fields("PointID").Value.ToString)
+                    lsLocation = Point.LookupLOCA(lrs.Fields("PointID").Value.ToString)
                     If Len(CommonProcedures.Settings.LandUse) > 0 Then ' if we have a "work setting" land use, use it when data is imported
                         lsLDUS = CommonProcedures.Settings.LandUse
                     Else
-                        lsLDUS = LandUse.LookupLDUS1(lsPointID)
+                        lsLDUS = LandUse.LookupLDUS1(lsLocation)
                     End If
                     If CommonProcedures.IsProPlusDatabase Then
                         liProjectID = lrs.Fields("belleLiaProjectID").Value
@@ -240,7 +240,7 @@ Friend Class SGVL
                                     ' e.g. 0.5 * 0.5 = 0.25.
                                     lrs.Fields("CNMT_RESD").Value = Trim(Mid(lrs.Fields("CNMT_RESL").Value.ToString, 2))
                                     If CommonProcedures.Settings.HasNdtPercent = True Then
-                                        ldNDF = NonDetect.SubstitutePercent(CommonProcedures.IsProPlusDatabase, liProjectID, lrs.Fields(s_SGVL_ItemKey).Value.ToString, lsPointID, lrs.Fields("CLEA_GPBY").Value.ToString, lsAGSCH_Group, lrs.Fields("CNMT_TTYP").Value.ToString, lrs.Fields("CNMT_UNIT").Value.ToString)
+                                        ldNDF = NonDetect.SubstitutePercent(CommonProcedures.IsProPlusDatabase, liProjectID, lrs.Fields(s_SGVL_ItemKey).Value.ToString, lsLocation, lrs.Fields("CLEA_GPBY").Value.ToString, lsAGSCH_Group, lrs.Fields("CNMT_TTYP").Value.ToString, lrs.Fields("CNMT_UNIT").Value.ToString)
                                         If ldNDF > 0 Then
                                             lrs.Fields("CNMT_RESD").Value = CDbl(lrs.Fields("CNMT_RESD").Value) * ldNDF
                                         Else
@@ -253,7 +253,7 @@ Friend Class SGVL
                                     If CommonProcedures.Settings.ExcludeNonDetects = True Then
                                         lrs.Fields("CNMT_EXNDT").Value = True
                                     End If
-                                    If NonDetect.ExcludeNonDetects(CommonProcedures.IsProPlusDatabase, liProjectID, lrs.Fields(s_SGVL_ItemKey).Value.ToString, lsPointID, lrs.Fields("CLEA_GPBY").Value.ToString, lsAGSCH_Group, lrs.Fields("CNMT_TTYP").Value.ToString, lrs.Fields("CNMT_UNIT").Value.ToString) Then
+                                    If NonDetect.ExcludeNonDetects(CommonProcedures.IsProPlusDatabase, liProjectID, lrs.Fields(s_SGVL_ItemKey).Value.ToString, lsLocation, lrs.Fields("CLEA_GPBY").Value.ToString, lsAGSCH_Group, lrs.Fields("CNMT_TTYP").Value.ToString, lrs.Fields("CNMT_UNIT").Value.ToString) Then
                                         lrs.Fields("CNMT_EXNDT").Value = True
                                     End If
                                     If CDbl(lrs.Fields("CNMT_RESD").Value) = 0.0# Then lrs.Fields("CLTX").Value = True
@@ -273,7 +273,7 @@ Friend Class SGVL
                     If lrsSGV.EOF Then
                         ' The duplicate key joins item, type, unit and point, so the same
                         ' combination at another point is listed again.
-                        lsListStr = lrs.Fields(s_SGVL_ItemKey).Value.ToString & ", " & lrs.Fields("CNMT_TTYP").Value.ToString & ", " & lrs.Fields("CNMT_UNIT").Value.ToString & ", " & lsPointID
+                        lsListStr = lrs.Fields(s_SGVL_ItemKey).Value.ToString & ", " & lrs.Fields("CNMT_TTYP").Value.ToString & ", " & lrs.Fields("CNMT_UNIT").Value.ToString & ", " & lsLocation
                         lsThresholdOnList = Nothing
                         For liRow = LBound(laRows, 2) To UBound(laRows, 2)
                             If laRows(0, liRow) = lsListStr Then
@@ -286,7 +286,7 @@ Friend Class SGVL
                             laRows(1, UBound(laRows, 2)) = lrs.Fields(s_SGVL_ItemKey).Value.ToString
                             laRows(2, UBound(laRows, 2)) = lrs.Fields("CNMT_TTYP").Value.ToString
                             laRows(3, UBound(laRows, 2)) = lrs.Fields("CNMT_UNIT").Value.ToString
-                            laRows(4, UBound(laRows, 2)) = lsPointID
+                            laRows(4, UBound(laRows, 2)) = lsLocation
                             laRows(5, UBound(laRows, 2)) = lsLDUS
                             laRows(6, UBound(laRows, 2)) = liProjectID.ToString
                         End If
