@@ -138,7 +138,7 @@ Friend Class SGVL
             SGV = ldSGV
 
         Catch ex As Exception
-            If lrs IsNot Nothing Then CommonProcedures.RecordsetClose(lrs)
+            CommonProcedures.RecordsetClose(lrs)
             ' Rethrows with the function name prefixed; the caller sees only the message text.
             Throw New Exception("Error in SGV:" & ex.Message)
         End Try
@@ -338,14 +338,14 @@ Friend Class SGVL
                             Exit Function
                     End Select
                     lfrmThresholdMatch.Dispose()
-                    Dim lsInserted As String = "|"
+                    Dim lsInserted As New List(Of String)
                     For liRow = 1 To UBound(laRows, 2)
                         ' Inserted rows carry only the key columns; guideline values stay null
                         ' until filled in.
                         lsSQL = "INSERT INTO SGVL (" & IIf(CommonProcedures.IsProPlusDatabase, "belleLiaProjectID,", "") & "ItemKey, SGVL_TTYP, SGVL_UNIT, SGVL_LDUS) VALUES (" & IIf(CommonProcedures.IsProPlusDatabase, laRows(6, liRow) & ",", "") & "'" & SqlText(laRows(1, liRow)) & "','" & SqlText(laRows(2, liRow)) & "','" & SqlText(laRows(3, liRow)) & "','" & SqlText(laRows(5, liRow)) & "')"
-                        If InStr(lsInserted, "|" & lsSQL & "|") = 0 Then
+                        If Not lsInserted.Contains(lsSQL) Then
                             CommonProcedures.goBelleliaRulesData.CurrentProject.Execute(lsSQL)
-                            lsInserted = lsInserted & lsSQL & "|"
+                            lsInserted.Add(lsSQL)
                         End If
                     Next
 
