@@ -74,7 +74,7 @@ namespace Bentley.Civil.Geospatial
 			outValue = DEMConst.MissingDataValue;		// default automatically
 
 			// check for buffer boundary exceeded
-			if (startPosition + width - 1 > inBuffer.Length)
+			if (startPosition + width > inBuffer.Length)
 			{
 				return false;
 			}

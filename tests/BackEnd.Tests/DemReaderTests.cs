@@ -56,6 +56,8 @@ namespace BackEnd.Tests
             Assert.Equal(0.1, header.SpatialResolutionZ, 9);
             Assert.Equal(6, reader.Load(dem));
             Assert.Null(reader.GetHeader(dem + ".missing"));
+            File.WriteAllText(dem, File.ReadAllText(dem).Substring(0, 6 * 1024 + 144 + 6 * 5));     // ends with the last elevation, read one character short
+            Assert.Equal(6, new DEMRead().Load(dem));
         }
 
         [Fact]
