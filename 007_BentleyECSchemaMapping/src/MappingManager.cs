@@ -127,11 +127,8 @@ namespace Bentley.EC.SchemaMapping
                 {
                 throw new Exception(String.Format(CultureInfo.InvariantCulture, LocalizedStrings.FailedToLoadMapping01, mappingFileName, exception.Message));
                 }
-            finally
-                {
-                // Runs after the catch as well as after success.
-                CheckSchemaMapVersion(schemaMap, mappingInfo.Version);
-                }
+            // Reached only after success, as the catch throws.
+            CheckSchemaMapVersion(schemaMap, mappingInfo.Version);
             }
 
         /// <summary>

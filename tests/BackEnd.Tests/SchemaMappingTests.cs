@@ -123,6 +123,10 @@ namespace BackEnd.Tests
             manager.GetRecommendedMappingVersions("Shop.01.00", "SampleApplication", out verMajor, out verMinor);
             Assert.Equal("1.1", verMajor + "." + verMinor);
 
+            string file = Path.Combine(manager.GetMappingDirectory(name), name + ".mapping.xml");
+            File.WriteAllText(file, "not a mapping");
+            Assert.StartsWith("Failed to load mapping", Assert.Throws<Exception>(() => manager.LoadMapping(name, out loaded, new DatabaseCollection())).Message);
+
             manager.RemoveMapping(name);
             Assert.Empty(manager.GetMappings("Shop.01.00", "SampleApplication"));
             Assert.Throws<Exception>(() => manager.LoadMapping(name, out loaded, new DatabaseCollection()));
