@@ -184,7 +184,7 @@ namespace Bentley.EC.DBStructure
         /// <returns></returns>
         public bool HavePrecision()
         {
-            return DbType == System.Data.DbType.Decimal || DbType == System.Data.DbType.Currency;
+            return DbType == System.Data.DbType.Decimal || DbType == System.Data.DbType.VarNumeric || DbType == System.Data.DbType.Currency;
         }
 
         /// <summary>
@@ -239,7 +239,7 @@ namespace Bentley.EC.DBStructure
             {
                 writer.WriteAttributeString(_MaxLengthAttr, MaxLength.ToString());
             }
-            // Precision and scale are written only for Decimal and Currency. Values set on other
+            // Precision and scale are written only for Decimal, VarNumeric and Currency. Values set on other
             // types are dropped, so they do not survive a save and reload and do not affect
             // Compare.
             if (HavePrecision())

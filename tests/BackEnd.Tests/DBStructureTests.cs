@@ -103,12 +103,15 @@ namespace BackEnd.Tests
         [Fact]
         public void WholeNumberDecimalsConvertToATypeThatHoldsTheirPrecision()
         {
-            ColumnType type = new DatabaseCollection().Add("D").Tables.Add("T").Columns.Add("C").Type;
+            Database db = new DatabaseCollection().Add("D");
+            ColumnType type = db.Tables.Add("T").Columns.Add("C").Type;
             type.DbTypeStr = "Decimal";
             type.Precision = 3;
             Assert.Equal((short)500, type.ConvertValue(500));
             type.Precision = 10;
             Assert.Equal(9999999999L, type.ConvertValue(9999999999m));
+            type.DbType = DbType.VarNumeric;
+            Assert.Equal(typeof(long), Read(Xml(db)).Tables["T"].Columns["C"].Type.Type);
         }
 
         [Fact]
