@@ -6,26 +6,25 @@ using std;
 internal unsafe partial class Module1
 {
     /// <summary>
-    /// Every engine import below is bound by decorated name, so the export string decides which
-    /// native overload runs whatever the managed parameters look like.
+    /// Every engine import below is bound by decorated name, and its parameters and calling
+    /// convention are those that the name gives: YA marks a global cdecl function.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?destroyMemoryOnBentleyDtmForPoints@@YAHPAPAU_dPoint3d@@HH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?destroyMemoryOnBentleyDtmForPoints@@YAHPAPAU_dPoint3d@@HH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int DestroyPointsMemory(IBcDTM* p0);
+    public static extern int DestroyPointsMemory(_dPoint3d** p0, int p1, int p2);
 
     /// <summary>
-    /// The index is a 32-bit long in the decorated name but a 64-bit C# long here, so values passed
-    /// must fit in 32 bits.
+    /// The index is a 32-bit long in the decorated name (J), so it is an int here.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtm@@YAHPAUDtmObject@@JPAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtm@@YAHPAUDtmObject@@JPAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int AddPointToDtm(IBcDTM* p0, long p1, _dPoint3d* p2, int p3);
+    public static extern int AddPointToDtm(IBcDTM* p0, int p1, _dPoint3d* p2, int p3);
 
     /// <summary>
     /// Point arrays and counts are passed by pointer; the feature-cache output is written through
     /// the double pointer and is owned by the engine afterwards.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addStringToDtmFeatureCache@@YAHPAHNNNNNNPAN1PAUDTMFeatureCache@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addStringToDtmFeatureCache@@YAHPAHNNNNNNPAN1PAUDTMFeatureCache@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int AddStringToFeatureCache(IBcDTM* p0, int* p1, double p2, double p3, double p4, double p5, double p6, double p7, double p8, double p9, double p10, DTMDynamicFeature** p11, int* p12);
 
@@ -33,7 +32,7 @@ internal unsafe partial class Module1
     /// The flag pointer is an output that the native side writes; the doubles are passed by value
     /// in the order the decorated name lists them.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getPointFromDTM@@YAXPAUDtmObject@@NNNAAN1PAU_dPoint3d@@PAH2@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getPointFromDTM@@YAXPAUDtmObject@@NNNAAN1PAU_dPoint3d@@PAH2@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetPointFromDtm(IBcDTM* p0, bool* p1, double p2, double p3, double p4, double p5, double p6, double p7);
 
@@ -41,14 +40,14 @@ internal unsafe partial class Module1
     /// Shares its export name with the string overload above; only the decorated parameter list
     /// tells them apart.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addStringToDtmFeatureCache@@YAHPAHNNPAN2PAUDTMFeatureCache@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addStringToDtmFeatureCache@@YAHPAHNNPAN2PAUDTMFeatureCache@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int AddPointStringToFeatureCache(IBcDTM* p0, double p1, double p2, double p3, DTMDynamicFeature** p4, int* p5);
 
     /// <summary>
     /// All double pointers are outputs, so each must point at writable storage for the whole call.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?queryDtmSlopeAndAspect@@YAXPAUDtmObject@@NNAANPA_NAAN33333PAPAUDTMFeatureCache@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?queryDtmSlopeAndAspect@@YAXPAUDtmObject@@NNAANPA_NAAN33333PAPAUDTMFeatureCache@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int QuerySlopeAndAspect(IBcDTM* p0, double p1, double p2, bool* p3, double* p4, double* p5, double* p6, double* p7, DTMDynamicFeature** p8, int* p9);
 
@@ -56,7 +55,7 @@ internal unsafe partial class Module1
     /// The two model pointers are outputs for the pieces of the split, and the int pointers receive
     /// results from the engine.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?splitDtm@@YAHPAUDtmObject@@HNPAU1@1PAH3@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?splitDtm@@YAHPAUDtmObject@@HNPAU1@1PAH3@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int SplitDtm(IBcDTM* p0, int p1, double p2, IBcDTM* p3, IBcDTM* p4, int* p5, int* p6);
 
@@ -64,7 +63,7 @@ internal unsafe partial class Module1
     /// Point indices are positions within the model's point array, so they are only valid until
     /// points are added or deleted.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addDtmFeatureByPointIndicesToDtmObject@@YAHPAUDtmObject@@HH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addDtmFeatureByPointIndicesToDtmObject@@YAHPAUDtmObject@@HH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int AddFeatureByPointIndices(IBcDTM* p0, int p1, int p2);
 
@@ -72,14 +71,14 @@ internal unsafe partial class Module1
     /// The int result is the engine's return code; the model must hold its input points and
     /// features before this is called.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMTriangulateDtmObject@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMTriangulateDtmObject@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int TriangulateDtm(IBcDTM* p0);
 
     /// <summary>
     /// The int pointer receives the triangle count and must point at writable storage.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTriangles@@YAHPAUDtmObject@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTriangles@@YAHPAUDtmObject@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetTriangles(IBcDTM* p0, int* p1);
 
@@ -87,7 +86,7 @@ internal unsafe partial class Module1
     /// The caller supplies the buffer; the two ints bound the range copied, so the buffer must hold
     /// at least that many points.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectPointsArray@@YAHPAUDtmObject@@PAU_dPoint3d@@HH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectPointsArray@@YAHPAUDtmObject@@PAU_dPoint3d@@HH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetPointsArray(IBcDTM* p0, _dPoint3d* p1, int p2, int p3);
 
@@ -95,43 +94,43 @@ internal unsafe partial class Module1
     /// The buffer must be large enough for the number of boundary points requested by the int
     /// argument.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectBoundaryPntsArray@@YAHPAUDtmObject@@HPAU_dPoint3d@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectBoundaryPntsArray@@YAHPAUDtmObject@@HPAU_dPoint3d@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetBoundaryPointsArray(IBcDTM* p0, int p1, _dPoint3d* p2);
 
     /// <summary>
-    /// This overload takes the count argument by value, while the next one takes a pointer to it.
+    /// This overload writes the count through the pointer, while the next one takes a second pointer.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectPointsCount@@YAHPAUDtmObject@@PAK@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectPointsCount@@YAHPAUDtmObject@@PAK@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int GetPointsCount(IBcDTM* p0, uint p1);
+    public static extern int GetPointsCount(IBcDTM* p0, uint* p1);
 
     /// <summary>
     /// The count is written through the pointer, so pass the address of a local, not a value.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectPointsCount@@YAHPAUDtmObject@@PAK1@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectPointsCount@@YAHPAUDtmObject@@PAK1@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int GetPointsCounts(IBcDTM* p0, uint* p1);
+    public static extern int GetPointsCounts(IBcDTM* p0, uint* p1, uint* p2);
 
     /// <summary>
     /// The getDtmMinimumMaximumZ overloads are told apart only by their decorated names; the int
     /// pointers and the double pointer are outputs.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMinimumMaximumZ@@YAHPAUDtmObject@@HHNNAH00AN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMinimumMaximumZ@@YAHPAUDtmObject@@HHNNAH00AN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetMinMaxZInRange(IBcDTM* p0, int p1, int p2, double p3, double p4, int* p5, int* p6, double* p7);
 
     /// <summary>
     /// Same export family as above, selecting the overload that works on a count.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMinimumMaximumZ@@YAHPAUDtmObject@@HHHDAH0AN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMinimumMaximumZ@@YAHPAUDtmObject@@HHHDAH0AN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetMinMaxZForCount(IBcDTM* p0, int p1, int p2, double p3, int* p4, int* p5, double* p6);
 
     /// <summary>
     /// Same export family as above, selecting the overload that works on an index range.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMinimumMaximumZ@@YAHPAUDtmObject@@HJJNDAH0AN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMinimumMaximumZ@@YAHPAUDtmObject@@HJJNDAH0AN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetMinMaxZForIndexRange(IBcDTM* p0, int p1, int p2, double p3, double p4, int* p5, int* p6, double* p7);
 
@@ -139,18 +138,18 @@ internal unsafe partial class Module1
     /// Same export family, selecting the overload whose native signature includes a callback
     /// parameter.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMinimumMaximumZ@@YAHPAUDtmObject@@HPAHH1DA6AX_N@Z0AN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMinimumMaximumZ@@YAHPAUDtmObject@@HPAHH1DA6AX_N@Z0AN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetMinMaxZForIndices(IBcDTM* p0, int p1, int p2, double p3, int* p4, int* p5, double* p6);
 
     /// <summary>
     /// Fix and unfix are meant to be paired on the same model.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMFix@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMFix@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int FixDtm(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMUnFix@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMUnFix@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int UnfixDtm(IBcDTM* p0);
 
@@ -158,116 +157,116 @@ internal unsafe partial class Module1
     /// The decorated name takes a model pointer while the managed side passes an input object, so
     /// both types must share the same native layout.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTM_Release@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTM_Release@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int ReleaseInput(IBcDTMInput* p0);
 
     /// <summary>
     /// The int pointers are outputs and the last argument is passed by value.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?interpolatePointZUsingXY@@YAHPAUDtmObject@@HPAH1N@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?interpolatePointZUsingXY@@YAHPAUDtmObject@@HPAH1N@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int InterpolatePointZ(IBcDTMInput* p0, int p1, int* p2, int* p3, double p4);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmLoadedFlag@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmLoadedFlag@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetLoadedFlag(IBcDTMInput* p0, int p1);
 
     /// <summary>
     /// The point index is a 32-bit value on the native side.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?deletePointFromDtmObject@@YAHPAUDtmObject@@J@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?deletePointFromDtmObject@@YAHPAUDtmObject@@J@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int DeletePointFromInput(IBcDTMInput* p0, long p1);
+    public static extern int DeletePointFromInput(IBcDTMInput* p0, int p1);
 
     /// <summary>
     /// The last argument receives the index assigned to the first added point; the long before it
     /// is passed by value and must fit in 32 bits.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtmPtr@@YAHPAUDtmObject@@HPAU_dPoint3d@@HJPAJ@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtmPtr@@YAHPAUDtmObject@@HPAU_dPoint3d@@HJPAJ@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int AddTypedPoints(IBcDTMInput* p0, int p1, _dPoint3d* p2, int p3, long p4, long* p5);
+    public static extern int AddTypedPoints(IBcDTMInput* p0, int p1, _dPoint3d* p2, int p3, int p4, int* p5);
 
     /// <summary>
     /// Adds a block of points; the int is the number of entries read from the array.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtmPtr@@YAHPAUDtmObject@@PAU_dPoint3d@@HJPAJ@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtmPtr@@YAHPAUDtmObject@@PAU_dPoint3d@@HJPAJ@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int AddPointsToInput(IBcDTMInput* p0, _dPoint3d* p1, int p2, long p3, long* p4);
+    public static extern int AddPointsToInput(IBcDTMInput* p0, _dPoint3d* p1, int p2, int p3, int* p4);
 
     /// <summary>
     /// Passes the point by value, so the struct layout must match the native three-double point
     /// exactly.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtmPtr@@YAHPAUDtmObject@@U_dPoint3d@@PAJ@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtmPtr@@YAHPAUDtmObject@@U_dPoint3d@@PAJ@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int AddPointsToInput(IBcDTMInput* p0, _dPoint3d p1, long* p2);
+    public static extern int AddPointsToInput(IBcDTMInput* p0, _dPoint3d p1, int* p2);
 
     /// <summary>
     /// Same as above with an extra 32-bit value ahead of the output index.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtmPtr@@YAHPAUDtmObject@@U_dPoint3d@@JPAJ@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDtmPtr@@YAHPAUDtmObject@@U_dPoint3d@@JPAJ@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int AddPointsToInput(IBcDTMInput* p0, _dPoint3d p1, long p2, long* p3);
+    public static extern int AddPointsToInput(IBcDTMInput* p0, _dPoint3d p1, int p2, int* p3);
 
     /// <summary>
     /// The buffer must hold as many points as the int argument says.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTinErrorPoints@@YAHPAUDtmObject@@PAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTinErrorPoints@@YAHPAUDtmObject@@PAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetTinErrorPoints(IBcDTMInput* p0, _dPoint3d* p1, int p2);
 
     /// <summary>
     /// The point struct is copied by value onto the native stack.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addBreakLineToDtm@@YAHPAUDtmObject@@U_dPoint3d@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addBreakLineToDtm@@YAHPAUDtmObject@@U_dPoint3d@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int AddBreakLine(IBcDTMInput* p0, _dPoint3d p1);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addClipRegionToDtm@@YAHPAUDtmObject@@NN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addClipRegionToDtm@@YAHPAUDtmObject@@NN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int AddClipRegion(IBcDTM* p0, double p1, double p2);
 
     /// <summary>
     /// The transform is read through the pointer and must stay valid for the call.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?useDtmObjectUnitsFactor@@YAHPAUDtmObject@@PAUtransform@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?useDtmObjectUnitsFactor@@YAHPAUDtmObject@@PAUtransform@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int UseUnitsFactor(IBcDTM* p0, transform* p1);
 
     /// <summary>
     /// Returns a new native edges object; ownership passes to the caller.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?createBcDtmEdgeObject@@YAPAUBcDtmEdges@@PAUDtmObject@@HPAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?createBcDtmEdgeObject@@YAPAUBcDtmEdges@@PAUDtmObject@@HPAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern IBcDTMEdges* CreateEdges(IBcDTM* p0, int p1, _dPoint3d* p2, int p3);
 
     /// <summary>
     /// The three ints select the point range; the point array and its count follow.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?createMeshFromPointRange@@YAPAUBcDtmMesh@@PAUDtmObject@@HHHPAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?createMeshFromPointRange@@YAPAUBcDtmMesh@@PAUDtmObject@@HHHPAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern IBcDTMMesh* CreateMeshFromPointRange(IBcDTM* p0, int p1, int p2, int p3, _dPoint3d* p4, int p5);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?insertFeatureIntoDtmObject@@YAHPAUDtmObject@@HN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?insertFeatureIntoDtmObject@@YAHPAUDtmObject@@HN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int InsertFeature(IBcDTM* p0, int p1, double p2);
 
     /// <summary>
     /// Returns a new model, leaving both inputs in place.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?offsetDtmObject@@YAPAUDtmObject@@PAU1@PAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?offsetDtmObject@@YAPAUDtmObject@@PAU1@PAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern IBcDTM* OffsetDtm(IBcDTM* p0, IBcDTM* p1, _dPoint3d* p2, int p3);
 
     /// <summary>
     /// Returns a new model that must be released separately from the source.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?copyDtmObject@@YAPAUDtmObject@@PAU1@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?copyDtmObject@@YAPAUDtmObject@@PAU1@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern IBcDTM* CopyDtm(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTM_CopyProperties@@YAHPAUDtmObject@@0@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTM_CopyProperties@@YAHPAUDtmObject@@0@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int CopyProperties(IBcDTM* p0, IBcDTM* p1);
 
@@ -275,21 +274,21 @@ internal unsafe partial class Module1
     /// All double and int pointers receive results; the string vector receives messages and must be
     /// constructed before the call and destroyed after it.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?calculateDtmVolumes@@YAHPAUDtmObject@@0NN00PAHPA_NPAMNNPAUDTMVOLRANGETAB@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?calculateDtmVolumes@@YAHPAUDtmObject@@0NN00PAHPA_NPAMNNPAUDTMVOLRANGETAB@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int CalculateVolumesBetween(IBcDTM* p0, double* p1, double* p2, double* p3, double* p4, int* p5, double* p6, std.ab* p7, IBcDTM* p8, int p9, _dPoint3d* p10, int p11, VOLRANGETAB* p12, int p13);
 
     /// <summary>
     /// Same export as above, with a fixed elevation replacing the second model.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?calculateDtmVolumes@@YAHPAUDtmObject@@NNN00PAHPA_NPAMNNPAUDTMVOLRANGETAB@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?calculateDtmVolumes@@YAHPAUDtmObject@@NNN00PAHPA_NPAMNNPAUDTMVOLRANGETAB@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int CalculateVolumesToElevation(IBcDTM* p0, double* p1, double* p2, double* p3, double* p4, int* p5, double* p6, std.ab* p7, int p8, double p9, _dPoint3d* p10, int p11, VOLRANGETAB* p12, int p13);
 
     /// <summary>
     /// The shorter overload of calculateDtmVolumes; the string vector is again an output.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?calculateDtmVolumes@@YAHPAUDtmObject@@NN0P_N1PAU1@PAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?calculateDtmVolumes@@YAHPAUDtmObject@@NN0P_N1PAU1@PAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int CalculateVolumes(IBcDTM* p0, double* p1, double* p2, double* p3, std.ab* p4, IBcDTM* p5, _dPoint3d* p6, int p7);
 
@@ -318,11 +317,11 @@ internal unsafe partial class Module1
     /// Bound by decorated name, unlike the plain-named XY variant above, so both exports must
     /// exist.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMCalculateCutFillIncDecXY@@YAHPAUDtmObject@@NNNNN0PAU_dPoint3d@@HPAUDTMVOLRANGETAB@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMCalculateCutFillIncDecXY@@YAHPAUDtmObject@@NNNNN0PAU_dPoint3d@@HPAUDTMVOLRANGETAB@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int CalculateCutFillIncDecXYToElevation(IBcDTM* p0, double* p1, double* p2, double* p3, double* p4, double p5, _dPoint3d* p6, int p7, VOLRANGETAB* p8, int p9);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?scanFeaturesForFalseLowsHighs@@YAHPAUDtmObject@@N@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?scanFeaturesForFalseLowsHighs@@YAHPAUDtmObject@@N@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int ScanForFalseLowsHighs(IBcDTM* p0, double p1);
 
@@ -330,50 +329,50 @@ internal unsafe partial class Module1
     /// Bound by its decorated name, with the leading question mark, so the export must
     /// carry exactly this name.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?setElevationsForDtmModification@@YAHPAUDtmObject@@NNHNN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?setElevationsForDtmModification@@YAHPAUDtmObject@@NNHNN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int SetModificationElevations(IBcDTM* p0, double p1, double p2, double p3, double p4, double p5);
 
     /// <summary>
     /// The model array receives the split results written by the engine.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?splitDtmUsingPointsRange@@YAHPAUDtmObject@@PAPAU1@PAU_dPoint3d@@HH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?splitDtmUsingPointsRange@@YAHPAUDtmObject@@PAPAU1@PAU_dPoint3d@@HH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int SplitUsingPointsRange(IBcDTM* p0, IBcDTM** p1, _dPoint3d* p2, int p3, int p4);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?AdjustDtmToHaveSameBoundaryAndHullAsAnotherDtm@@YAHPAUDtmObject@@0@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?AdjustDtmToHaveSameBoundaryAndHullAsAnotherDtm@@YAHPAUDtmObject@@0@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int MatchBoundaryAndHull(IBcDTM* p0, IBcDTM* p1);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMDeletePoint@@YAHPAUDtmObject@@0@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMDeletePoint@@YAHPAUDtmObject@@0@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int DeleteMatchingPoints(IBcDTM* p0, IBcDTM* p1);
 
     /// <summary>
     /// Shares the QueryHull name with the next import but binds to a different export.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmBoundaryPointsArrayFromClip@@YAHPAUDtmObject@@PAUtransform@@PAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmBoundaryPointsArrayFromClip@@YAHPAUDtmObject@@PAUtransform@@PAU_dPoint3d@@H@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int QueryHull(IBcDTM* p0, double* p1, _dPoint3d* p2, int p3);
 
     /// <summary>
     /// Binds to the point-in-hull export despite the shared managed name.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?pointInDtmHull@@YAHPAUDtmObject@@PAU_dPoint3d@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?pointInDtmHull@@YAHPAUDtmObject@@PAU_dPoint3d@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int QueryHull(IBcDTM* p0, double* p1);
 
     /// <summary>
     /// Both pointer arguments are outputs.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?countDtmFeaturesWithString@@YAHPAUDtmObject@@PAVDtmString@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?countDtmFeaturesWithString@@YAHPAUDtmObject@@PAVDtmString@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int CountFeaturesWithString(IBcDTM* p0, IBcDTMFeature** p1, long* p2);
 
     /// <summary>
     /// Three doubles by pointer, then output buffers for triangle points and an index.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTriangle@@YAHPAUDtmObject@@NNNPAU_dPoint3d@@PAHPAU2@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTriangle@@YAHPAUDtmObject@@NNNPAU_dPoint3d@@PAHPAU2@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetTriangleAtPoint(IBcDTM* p0, double* p1, double* p2, double* p3, _dPoint3d* p4, int* p5, _dPoint3d* p6);
 
@@ -381,58 +380,58 @@ internal unsafe partial class Module1
     /// The engine allocates the point array and writes its address and count; the caller then owns
     /// that memory.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTinVoidPoints@@YAHPAUDtmObject@@PAPAU_dPoint3d@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTinVoidPoints@@YAHPAUDtmObject@@PAPAU_dPoint3d@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetTinVoidPoints(IBcDTM* p0, _dPoint3d** p1, int* p2);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?deleteAllPointsFromDtmObject@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?deleteAllPointsFromDtmObject@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int DeleteAllPoints(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmNumberOfFeatures@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmNumberOfFeatures@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetNumberOfFeatures(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectMemorySize@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectMemorySize@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetMemorySize(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?resetDtm@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?resetDtm@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int ResetDtm(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getNumberOfDTMElements@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getNumberOfDTMElements@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetNumberOfElements(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?markDtmInvalid@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?markDtmInvalid@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int MarkInvalid(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?isDtmValid@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?isDtmValid@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int IsValid(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?isDtmDataModified@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?isDtmDataModified@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int IsDataModified(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmHullAndBoundingCube@@YAHPAUDtmObject@@PAU_dPoint3d@@1@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmHullAndBoundingCube@@YAHPAUDtmObject@@PAU_dPoint3d@@1@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetHullAndBoundingCube(IBcDTM* p0, _dPoint3d* p1, _dPoint3d* p2);
 
     /// <summary>
     /// The char pointers refer to caller-provided buffers that the engine fills.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectResolution@@YAHPAUDtmObject@@PADH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectResolution@@YAHPAUDtmObject@@PADH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetResolution(IBcDTM* p0, char* p1, char* p2, char* p3);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTemplate@@YAHPAUDtmObject@@PAD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectTemplate@@YAHPAUDtmObject@@PAD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetTemplate(IBcDTM* p0, char* p1);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectOffsetIdentifier@@YAHPAUDtmObject@@PAD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectOffsetIdentifier@@YAHPAUDtmObject@@PAD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetOffsetIdentifier(IBcDTM* p0, char* p1);
 
@@ -440,23 +439,23 @@ internal unsafe partial class Module1
     /// The stream pointer must stay alive until the load returns, because the engine reads through
     /// it during the call.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMLoadFromStream@@YAHPAUDtmObject@@PAPD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMLoadFromStream@@YAHPAUDtmObject@@PAPD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int LoadFromStream(IBcDTM* p0, IBcDtmStream* p1);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?loadTinTemplateFromFile@@YAHPAUDtmObject@@PADK@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?loadTinTemplateFromFile@@YAHPAUDtmObject@@PADK@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int LoadTinTemplate(IBcDTM* p0, char* p1);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectCalculateCutFillIncDecFlag@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectCalculateCutFillIncDecFlag@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetCutFillIncDecFlag(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMUnsetQuickPointMode@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTMUnsetQuickPointMode@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int UnsetQuickPointMode(IBcDTM* p0);
 
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addGridResFromStToDtmPtr@@YAHPAUDtmObject@@NNHN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addGridResFromStToDtmPtr@@YAHPAUDtmObject@@NNHN@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int AddGridResolution(IBcDTM* p0, double p1, double p2, int p3, double p4);
 
@@ -477,7 +476,7 @@ internal unsafe partial class Module1
     /// <summary>
     /// Returns the input object associated with the model.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDTMinput@@YAHPAUDtmObject@@J@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?addPointToDTMinput@@YAHPAUDtmObject@@J@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern IBcDTMInput* GetDtmInput(IBcDTM* p0);
 
@@ -505,7 +504,7 @@ internal unsafe partial class Module1
     /// <summary>
     /// Writes a pointer into engine memory and its size; the memory stays owned by the model.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMemoryPointer@@YAHPAUDtmObject@@PAPADPAK@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmMemoryPointer@@YAHPAUDtmObject@@PAPADPAK@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern int GetMemoryPointer(IBcDTM* p0, sbyte** p1, uint* p2);
 
@@ -577,7 +576,7 @@ internal unsafe partial class Module1
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getIndex@BcDtmDrapedLinePoint@@QAEJH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern long GetDrapedPointIndex(IBcDTMDrapedLinePoint* p0, int p1);
+    public static extern int GetDrapedPointIndex(IBcDTMDrapedLinePoint* p0, int p1);
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getPointType@BcDtmDrapedLinePoint@@QAEHXZ", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
@@ -628,7 +627,7 @@ internal unsafe partial class Module1
     /// </summary>
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?bcDTM_calculateSideSlopes@@YAHPAPAUDTM_SIDE_SLOPE_TABLE@@PAHHPAUDTM_SLOPE_TABLE@@HHHNN0HJJPAPAPAUBC_DTM_OBJ@@0@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int bcDTM_calculateSideSlopes(DTM_SIDE_SLOPE_TABLE** p0, int* p1, int p2, DTM_SLOPE_TABLE* p3, int p4, int p5, int p6, double p7, double p8, _dPoint3d* p9, int p10, long p11, long p12, BC_DTM_OBJ*** p13, int* p14);
+    public static extern int bcDTM_calculateSideSlopes(DTM_SIDE_SLOPE_TABLE** p0, int* p1, int p2, DTM_SLOPE_TABLE* p3, int p4, int p5, int p6, double p7, double p8, _dPoint3d* p9, int p10, int p11, int p12, BC_DTM_OBJ*** p13, int* p14);
 
     /// <summary>
     /// Returns the engine's internal object for the model.

@@ -21,26 +21,25 @@ internal unsafe partial class Module1
     public static extern void DestructException(std.exception* p0);
 
     /// <summary>
-    /// The exception overloads differ only in their decorated names, so the entry point string, not
-    /// the managed signature, selects the native constructor.
+    /// Builds the exception from a reference to its message and an int, as the decorated name
+    /// gives them.
     /// </summary>
     [global::System.Runtime.InteropServices.DllImportAttribute("stdc++-6d.dll", EntryPoint = "??0exception@std@@QAE@ABQBDH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern std.exception* ConstructException(std.exception* p0, sbyte** p1);
+    public static extern std.exception* ConstructException(std.exception* p0, sbyte** p1, int p2);
 
     /// <summary>
     /// Builds a string in the caller's buffer from a null-terminated byte string, so the buffer
     /// must be at least the size of the native string object.
     /// </summary>
-    [global::System.Runtime.InteropServices.DllImportAttribute("stdc++-6d.dll", EntryPoint = "??0?$basic_string@DU?$char_traits@D@std@@V?$allocator@D@2@@std@@QAE@ABV01@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
+    [global::System.Runtime.InteropServices.DllImportAttribute("stdc++-6d.dll", EntryPoint = "??0?$basic_string@DU?$char_traits@D@std@@V?$allocator@D@2@@std@@QAE@PBD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
     public static extern std.f* ConstructString(std.f* p0, sbyte* p1);
 
     /// <summary>
-    /// Binds to the constructor whose decorated name takes a message argument, while the managed
-    /// signature passes only the target object.
+    /// Builds the exception from a reference to its message.
     /// </summary>
     [global::System.Runtime.InteropServices.DllImportAttribute("stdc++-6d.dll", EntryPoint = "??0exception@std@@QAE@ABQBD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern std.exception* ConstructException(std.exception* p0);
+    public static extern std.exception* ConstructException(std.exception* p0, sbyte** p1);
 }
