@@ -300,6 +300,29 @@ namespace BackEnd.Tests
             }
         }
 
+        /// <summary>A diff tree that is one chain of nodes, five levels deep.</summary>
+        class ChainTreeBuilder : DiffTreeBuilder
+        {
+            protected override void DoPopulateChildNodes(DiffNode node)
+            {
+                DiffNode child = new DiffNode { Tag = node == null ? 0 : (int)node.Tag + 1 };
+                child.HasChildren = (int)child.Tag < 5;
+                (node == null ? RootNodes : node.Nodes).Add(child);
+            }
+
+            protected override void SetNodeImage(DiffNode dn) { }
+        }
+
+        [Fact]
+        public void PopulatingOneExtraLevelStopsBelowTheChildren()
+        {
+            ChainTreeBuilder builder = new ChainTreeBuilder();
+            DiffNode root = builder.RootNodes[0];
+            builder.PopulateChildNodes(root, 1);
+            Assert.Single(root.Nodes[0].Nodes);
+            Assert.Empty(root.Nodes[0].Nodes[0].Nodes);
+        }
+
         [Fact]
         public void ChildQueryFollowsAnEntryPointOfItsParent()
         {

@@ -80,13 +80,13 @@ namespace Bentley.ECExchangeApplication.Controls.Differencing
             // them.
             this.UpdateParentNodesStatuses(node);
 
-            // Zero populates only this node; any other value is passed down to the children
-            // unchanged.
+            // Zero populates only this node; a positive count is passed down to the children one
+            // less, and a negative one unchanged.
             if (levelsCount < 0 || levelsCount > 0)
                 {
                 foreach (DiffNode child in node.Nodes)
                     {
-                    this.PopulateChildNodes(child, levelsCount);
+                    this.PopulateChildNodes(child, levelsCount < 0 ? levelsCount : levelsCount - 1);
                     }
                 }
             }
