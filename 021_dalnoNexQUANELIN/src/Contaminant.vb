@@ -379,7 +379,7 @@ Friend Class Contaminant
                                 Else
                                     rsCNMT.Fields(s_CNMT_OUTR).Value = "No"
                                 End If
-                            ElseIf Settings.DetectOutliers And CBool(rsCNMT.Fields(s_CNMT_EXOUT).Value) And dCNMT_RESD >= CDbl(rsCLEA.Fields("CLEA_MAXX").Value) Then
+                            ElseIf Settings.DetectOutliers AndAlso CBool(rsCNMT.Fields(s_CNMT_EXOUT).Value) AndAlso IsDBNull(rsCLEA.Fields("CLEA_MAXX").Value) = False AndAlso dCNMT_RESD >= CDbl(rsCLEA.Fields("CLEA_MAXX").Value) Then
                                 rsCNMT.Fields(s_CNMT_OUTR).Value = "Yes"
                             Else
                                 rsCNMT.Fields(s_CNMT_OUTR).Value = "No"

@@ -114,6 +114,17 @@ Public Class StatisticsRulesTests
     End Sub
 
     <Fact>
+    Public Sub OutlierPassGoesOnPastAStatisticsRowWithABlankMaximum()
+        Calculate(stats)
+        ' Lead's 980 at BH07 is an excluded outlier; with no maximum to compare, every result reads "No".
+        host.CurrentProject.Execute("UPDATE CLEA SET CLEA_MAXX = Null")
+        host.CurrentProject.Execute("UPDATE CNMT SET CNMT_OUTR = Null")
+        Contaminant.MaxMinOutlier(False, 0)
+        Assert.Empty(dialogs)
+        Assert.Equal(16L, Value("SELECT COUNT(*) FROM CNMT WHERE CNMT_OUTR = 'No'"))
+    End Sub
+
+    <Fact>
     Public Sub ChebychevGroupAfterATTestGroupGetsNoT0OfTheFirst()
         ' As (t-test) is written first, then Pb (Chebychev), which computes no t0.
         Calculate(stats)
