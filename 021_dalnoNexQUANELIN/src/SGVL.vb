@@ -47,7 +47,8 @@ Friend Class SGVL
             lsSign1 = ""
             lsSign2 = ""
             lsSign3 = ""
-            Dim ldVal As Double
+            ' The bands are read against the pH of the group, which is its group-by value.
+            Dim ldVal As Double = Val(prsAGBY)
             Dim ldPH1, ldPH2, ldPH3, ldSGV1, ldSGV2, ldSGV3 As Double
             Dim ldSGV As Double
             Dim ldNSGV As Double

@@ -1593,7 +1593,7 @@ Imports dalnoNex.DAL
 
                 dCriticalConcentration = SGVL.SGV(IsProPlusDatabase, lProjectId,
                     sSamplingExpressionTableCol, sLanduse, sAgschemDesc, sAGBYOrder,
-                    sSGVSource, sSGVRemark, prsAGBY)
+                    sSGVSource, sSGVRemark, If(Len(prsAGBY) > 0, "" & rsCNMT.Fields(prsAGBY).Value.ToString, ""))
 
                 ' The degrees of freedom are n - 1, so n = 10 gives 9.
                 dPopulation = CDbl(rsCNMT.Fields("n").Value) - 1

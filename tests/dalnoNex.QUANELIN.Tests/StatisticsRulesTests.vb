@@ -248,6 +248,26 @@ Public Class StatisticsRulesTests
     End Sub
 
     <Fact>
+    Public Sub PhDependentThresholdTakesTheBandThatHoldsTheGroupsPh()
+        host.CurrentProject.Execute("UPDATE SGVL SET SGVL_COND = -1, SGVL_SIGN1 = '<', SGVL_PH1 = 6, SGVL_SGV1 = 100, " &
+                                    "SGVL_SIGN2 = '>=', SGVL_PH2 = 6, SGVL_SGV2 = 300 WHERE ItemKey = 'Pb'")
+        Assert.Equal(300.0, SGVL.SGV(False, 0, "Pb", "Residential", "Total", "mg/kg", "", "", "7.5"))
+        Assert.Equal(100.0, SGVL.SGV(False, 0, "Pb", "Residential", "Total", "mg/kg", "", "", "5.5"))
+        ' Grouped by a pH layer: BH07 and BH08 at 0.5 m in pH 5.5, the others at 2 m in pH 7.5.
+        host.CurrentProject.Execute("CREATE TABLE PHLY (PointID TEXT, PHLY_TOP DOUBLE, PHLY_BASE DOUBLE, PHLY_PH TEXT)")
+        For i As Integer = 1 To 8
+            host.CurrentProject.Execute("INSERT INTO PHLY VALUES ('BH0" & i & "', 0, 1, '5.5')")
+            host.CurrentProject.Execute("INSERT INTO PHLY VALUES ('BH0" & i & "', 1, 3, '7.5')")
+        Next
+        host.CurrentProject.Execute("UPDATE CNMT SET Depth = 2 WHERE PointID NOT IN ('BH07', 'BH08')")
+        host.CurrentProject.Execute("UPDATE CSET SET PROJ_STGPBYTY = 'Range', PROJ_RGGBT = 'PHLY', PROJ_RGGBF = 'PHLY_PH', PROJ_RGGBD = 'PHLY_TOP', " &
+                                    "PROJ_RGGBB = 'PHLY_BASE', INCLUDE_BOUNDS = 'Bottom', PROJ_MINN = 2, PROJ_LDUS1 = 'Residential'")
+        Calculate(stats)
+        Assert.Equal(300.0, Value("SELECT CLEA_SGV FROM CLEA WHERE CLEA_CNMT = 'Pb' AND CLEA_GPBY = '7.5'"))
+        Assert.Equal(100.0, Value("SELECT CLEA_SGV FROM CLEA WHERE CLEA_CNMT = 'Pb' AND CLEA_GPBY = '5.5'"))
+    End Sub
+
+    <Fact>
     Public Sub AcceptedMissingThresholdIsAddedForTheLandUseAndItsEmptyValueStopsTheNextCheck()
         host.CurrentProject.Execute("DELETE FROM SGVL WHERE ItemKey = 'As'")
         CommonProcedures.Settings.GetSettings()
