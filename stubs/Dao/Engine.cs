@@ -33,9 +33,10 @@ namespace Microsoft.Office.Interop.Access.Dao
             return _workspace.Add(db);
         }
 
-        /// <summary>Makes a new, empty database file; an existing file is not overwritten.</summary>
+        /// <summary>Makes a new, empty database file; an existing file is not overwritten, and a locale given must be a collating order (";LANGID=...").</summary>
         public Database CreateDatabase(string Name, string Locale, object Option = null)
         {
+            if (!string.IsNullOrEmpty(Locale) && !Locale.StartsWith(";LANGID=", StringComparison.OrdinalIgnoreCase)) throw new ArgumentException("Invalid argument.");
             if (File.Exists(Name)) throw new IOException("Database '" + Name + "' already exists.");
             return _workspace.Add(new Database(Name));
         }

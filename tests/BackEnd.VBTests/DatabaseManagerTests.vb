@@ -47,6 +47,15 @@ Public Class DatabaseManagerTests
     End Sub
 
     <Fact>
+    Public Sub CreateDatabaseGivesTheEngineTheLanguagesCollatingOrder()
+        Dim manager As New DatabaseManager
+        manager.OpenDatabase(_File).Close()
+        Dim created As IDatabase = manager.CreateDatabase(_File & ".new", LanguageConstants.ABX_DB_LANGUAGE_ENUM.dbLangGeneral)
+        Assert.Equal(0, created.TableDefs.Count)
+        created.Close()
+    End Sub
+
+    <Fact>
     Public Sub OdbcConnectStringGoesToTheDaoPath()
         Dim db As IDatabase = New DatabaseManager().OpenDatabase("", False, False, " odbc;DBQ=" & _File)
         Assert.Equal(2, db.TableDefs.Count)

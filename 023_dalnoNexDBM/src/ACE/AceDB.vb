@@ -346,7 +346,7 @@ Namespace ACE
         Public ReadOnly Property CreateDatabase(pvsName As String, pveLocale As LanguageConstants.ABX_DB_LANGUAGE_ENUM, Optional pveOptions As DatabaseTypeEnum = DatabaseTypeEnum.dbVersion30) As IDatabase Implements IDatabaseManager.CreateDatabase
             Get
                 Try
-                    Dim oNewDB As Microsoft.Office.Interop.Access.Dao.Database = _DaoDBM.CreateDatabase(pvsName, pveLocale.ToString, pveOptions)
+                    Dim oNewDB As Microsoft.Office.Interop.Access.Dao.Database = _DaoDBM.CreateDatabase(pvsName, LanguageConstants.EnumToString(pveLocale), pveOptions)
                     Dim oNewDBWrap As New AceDatabase(oNewDB)
                     Return oNewDBWrap
                 Catch ex As Exception
