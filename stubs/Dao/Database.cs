@@ -6,13 +6,14 @@ using System.Collections;
 using System.Collections.Generic;
 using System.Data;
 using System.Reflection;
+using System.Text.RegularExpressions;
 using Mono.Data.Sqlite;
 
 namespace Microsoft.Office.Interop.Access.Dao
 {
     public enum RecordsetTypeEnum { dbOpenTable = 1, dbOpenDynaset = 2, dbOpenSnapshot = 4, dbOpenForwardOnly = 8, dbOpenDynamic = 16 }
 
-    public enum RecordsetOptionEnum { dbSeeChanges = 512 }
+    public enum RecordsetOptionEnum { dbFailOnError = 128, dbSeeChanges = 512 }
 
     public enum UpdateCriteriaEnum { dbUpdateRegular = 1 }
 
@@ -48,9 +49,13 @@ namespace Microsoft.Office.Interop.Access.Dao
 
         internal SqliteConnection Connection { get { return _connection; } }
 
+        /// <summary>Without dbFailOnError the rows that fail are skipped and the others changed, with no error, as in DAO.</summary>
         public void Execute(string Query, object Options = null)
         {
-            using (SqliteCommand cmd = Command(JetSql.ToSqlite(Query, this)))
+            string sql = JetSql.ToSqlite(Query, this);
+            if (!(Options is IConvertible) || (Convert.ToInt32(Options) & (int)RecordsetOptionEnum.dbFailOnError) == 0)
+                sql = Regex.Replace(sql, @"^\s*(INSERT|UPDATE)\b", "$1 OR IGNORE", RegexOptions.IgnoreCase);
+            using (SqliteCommand cmd = Command(sql))
                 cmd.ExecuteNonQuery();
         }
 

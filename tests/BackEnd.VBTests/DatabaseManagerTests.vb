@@ -56,6 +56,17 @@ Public Class DatabaseManagerTests
     End Sub
 
     <Fact>
+    Public Sub ExecuteWithFailOnErrorChangesNothingWhenARowFails()
+        Dim db As IDatabase = New DatabaseManager().OpenDatabase(_File)
+        db.Execute("INSERT INTO CUSTOMER VALUES (2, 'Bea')")
+        Assert.Throws(Of Exception)(Sub() db.Execute("UPDATE CUSTOMER SET Name = 'Cy', CustomerID = 1", CType(128, IDAO_Constants.RecordsetOptionEnum)))
+        Dim rs As IRecordset = db.OpenRecordset("SELECT Name FROM CUSTOMER WHERE CustomerID = 1")
+        Assert.Equal("Ada", rs.Fields("Name").Value)
+        rs.Close()
+        db.Close()
+    End Sub
+
+    <Fact>
     Public Sub OdbcConnectStringGoesToTheDaoPath()
         Dim db As IDatabase = New DatabaseManager().OpenDatabase("", False, False, " odbc;DBQ=" & _File)
         Assert.Equal(2, db.TableDefs.Count)

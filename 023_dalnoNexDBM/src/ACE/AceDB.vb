@@ -147,7 +147,7 @@ Namespace ACE
 
         Public Sub Execute(pvsSource As String, Optional pveOptions As RecordsetOptionEnum = RecordsetOptionEnum.dbNotSet) Implements IDAO.IDatabase.Execute
             Try
-                _Database.Execute(pvsSource, Type.Missing)
+                _Database.Execute(pvsSource, CType(pveOptions, Object))
             Catch ex As Exception
                 Throw New Exception("Error in Execute(): " & ex.Message)
             End Try
