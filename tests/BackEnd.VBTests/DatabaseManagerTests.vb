@@ -47,6 +47,14 @@ Public Class DatabaseManagerTests
     End Sub
 
     <Fact>
+    Public Sub QueryTypeIsTheQueryDefTypeCode()
+        Dim db As IDatabase = New DatabaseManager().OpenDatabase(_File)
+        Assert.IsType(Of Short)(db.QueryDefs("BigOrders").Type)
+        Assert.Equal(0S, db.QueryDefs("BigOrders").Type)
+        db.Close()
+    End Sub
+
+    <Fact>
     Public Sub CreateDatabaseGivesTheEngineTheLanguagesCollatingOrder()
         Dim manager As New DatabaseManager
         manager.OpenDatabase(_File).Close()

@@ -267,12 +267,11 @@ Namespace ACE
         ''' <value></value>
         ''' <returns></returns>
         ''' <remarks></remarks>
-        Public ReadOnly Property Type As DAL.Constants.DataTypeEnum Implements IQuerydef.Type
+        Public ReadOnly Property Type As Short Implements IQuerydef.Type
             Get
                 Try
-                    ' The engine's type code is cast to DAL.Constants.DataTypeEnum without
-                    ' checking that it is a defined member of that enumeration.
-                    Return CType(_Querydef.Type, DAL.Constants.DataTypeEnum)
+                    ' The engine's query type code (DAO's QueryDefTypeEnum: 0 a select query).
+                    Return _Querydef.Type
                 Catch ex As Exception
                     Throw New Exception("Error in Type() get: " & ex.Message)
                 End Try

@@ -18,7 +18,7 @@ Namespace Global.dalnoNex.IDAO
         Property Name As String
         Property Properties As IProperties
         Property SQL As String
-        ReadOnly Property Type As DAL.Constants.DataTypeEnum
+        ReadOnly Property Type As Short
         ReadOnly Property Updatable As Boolean
         Sub Close()
         Function CreateProperty(Optional pvsName As String = "", Optional pveType As IDAO_Constants.DataTypeEnum = IDAO_Constants.DataTypeEnum.dbTypeNotSet, Optional pvoValue As Object = "", Optional pvbDDL As Boolean = False) As IProperty
