@@ -68,10 +68,11 @@ Namespace Net
 
             Try
                 ' Only NetRelation instances are accepted; any other IRelation fails the cast in
-                ' _Append before anything is stored. Field events are hooked only after storing,
-                ' so a relation that is rejected as a duplicate keeps no handlers.
+                ' _Append before anything is stored. Rename and field events are hooked only after
+                ' storing, so a relation that is rejected as a duplicate keeps no handlers.
                 _Append(pvoRelation)
 
+                AddHandler CType(pvoRelation, NetRelation).Relation_Rename, AddressOf ehRelationRename
                 AddHandler CType(pvoRelation, NetRelation).Relation_Field_Append, AddressOf ehRelationFieldAppend
                 AddHandler CType(pvoRelation, NetRelation).Relation_Field_Delete, AddressOf ehRelationFieldDelete
                 AddHandler CType(pvoRelation, NetRelation).Relation_Field_Rename, AddressOf ehRelationFieldRename
@@ -111,6 +112,7 @@ Namespace Net
                 ' Read before removal so the table name is still available for the event.
                 lsTableName = loNetRelation.Table
 
+                RemoveHandler loNetRelation.Relation_Rename, AddressOf ehRelationRename
                 RemoveHandler loNetRelation.Relation_Field_Append, AddressOf ehRelationFieldAppend
                 RemoveHandler loNetRelation.Relation_Field_Delete, AddressOf ehRelationFieldDelete
                 RemoveHandler loNetRelation.Relation_Field_Rename, AddressOf ehRelationFieldRename
