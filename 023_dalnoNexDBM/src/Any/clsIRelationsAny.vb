@@ -52,8 +52,8 @@ Namespace Any
         End Property
 
         Public Sub Delete(ByVal pvsRelationName As String) Implements dalnoNex.IDAO.IRelations.Delete
-            ' Every exception here is swallowed. An unknown name leaves the collection unchanged
-            ' and raises no event, and an exception from a handler after removal is also lost.
+            ' An unknown name fails and leaves the collection unchanged. Every error, a handler's
+            ' after removal too, is rethrown as in Append.
             Try
                 ' Entries have no keys, so the relation is found by its Name and removed by its
                 ' position. The table name is read before removal because the entry is gone
@@ -69,6 +69,7 @@ Namespace Any
                 ' As in Append, queued UI messages may run before Delete returns.
                 System.Windows.Forms.Application.DoEvents()
             Catch ex As Exception
+                Throw New Exception("Error in " & System.Reflection.MethodBase.GetCurrentMethod.Name & " : " & ex.Message)
             End Try
         End Sub
 
