@@ -62,6 +62,17 @@ Public Class KmlTests
     End Sub
 
     <Fact>
+    Public Sub ScreenOverlayIsWrittenWithItsRotation()
+        Dim kml As New KmlDocument
+        kml.Start(_File, "Site")
+        kml.AddScreenOverlay("Legend", "", "legend.png", 0, "fraction", 1, "fraction", 0, "fraction", 1, "fraction", pvdRotation:=30)
+        kml.ToKml()
+
+        Dim names As System.Xml.XmlNamespaceManager = Nothing
+        Assert.Equal("30", Load(names).SelectSingleNode("//k:ScreenOverlay/k:rotation", names).InnerText)
+    End Sub
+
+    <Fact>
     Public Sub CkmlWritesElementsInCallOrder()
         Dim kml As New CKML(_File, "Sites")
         kml.LookAtAdd(-0.12, 51.5, pvlRange:=500)

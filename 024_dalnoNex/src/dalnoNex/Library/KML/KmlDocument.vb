@@ -356,7 +356,7 @@ Public Class KmlDocument
             Dim vcScreenXY As New KVec2(pvdScreenX, pvsScreenXUnits, pvdScreenY, pvsScreenYUnits)
             Dim vcRotationXY As New KVec2(pvdRotationX, pvsRotationXUnits, pvdRotationY, pvsRotationYUnits)
             Dim vcSizeXY As New KVec2(pvdSizeX, pvsSizeXUnits, pvdSizeY, pvsSizeYUnits)
-            Dim vcScreenOverlay As New KScreenOverlay(pvsName, pvsDescription, vcIcon, vcOverlayXY, vcScreenXY, vcRotationXY, vcSizeXY)
+            Dim vcScreenOverlay As New KScreenOverlay(pvsName, pvsDescription, vcIcon, vcOverlayXY, vcScreenXY, vcRotationXY, vcSizeXY, pvdRotation)
             ' Screen overlays go to the document top level, not the current folder.
             _Document.Features.Add(vcScreenOverlay)
         Catch ex As Exception

@@ -161,9 +161,11 @@ Public Class KScreenOverlay
 
     Private ReadOnly _Icon As KIcon
     Private ReadOnly _OverlayXY, _ScreenXY, _RotationXY, _SizeXY As KVec2
+    Private ReadOnly _Rotation As Double
 
     Public Sub New(ByVal pvsName As String, ByVal pvsDescription As String, ByVal pvcIcon As KIcon, _
-                   ByVal pvcOverlayXY As KVec2, ByVal pvcScreenXY As KVec2, ByVal pvcRotationXY As KVec2, ByVal pvcSizeXY As KVec2)
+                   ByVal pvcOverlayXY As KVec2, ByVal pvcScreenXY As KVec2, ByVal pvcRotationXY As KVec2, ByVal pvcSizeXY As KVec2, _
+                   ByVal pvdRotation As Double)
         name = pvsName
         description = pvsDescription
         _Icon = pvcIcon
@@ -171,6 +173,7 @@ Public Class KScreenOverlay
         _ScreenXY = pvcScreenXY
         _RotationXY = pvcRotationXY
         _SizeXY = pvcSizeXY
+        _Rotation = pvdRotation
     End Sub
 
     Public Overrides Sub ToKml(ByVal proXmlTextWriter As CXmlTextWriter)
@@ -180,6 +183,7 @@ Public Class KScreenOverlay
         _ScreenXY.ToKml(proXmlTextWriter, "screenXY")
         _RotationXY.ToKml(proXmlTextWriter, "rotationXY")
         _SizeXY.ToKml(proXmlTextWriter, "size")
+        proXmlTextWriter.ElementString("rotation", KmlNumber(_Rotation))
         proXmlTextWriter.ElementEnd()
     End Sub
 
