@@ -225,19 +225,24 @@ Public Class StatisticsRulesTests
         Assert.Equal(1L, Value("SELECT COUNT(*) FROM CNMT WHERE CNMT_EXCD = -1"))
     End Sub
 
-    <Theory>
-    <InlineData("")>
-    <InlineData("Residential")>
-    Public Sub RangeGroupingCountsEachLayerOnItsOwn(ByVal landUse As String)
-        ' BH01-BH06 sampled at 2 m (CLAY, 1-3 m), BH07 and BH08 at 0.5 m (MADE, 0-1 m); "<5" is at BH05.
+    ''' <summary>Range grouping on GEOL: BH01-BH06 sampled at 2 m in the lower layer (1-3 m), BH07 and BH08 at 0.5 m in the upper (0-1 m).</summary>
+    Private Sub GroupByLayers(ByVal upper As String, ByVal lower As String, ByVal landUse As String)
         host.CurrentProject.Execute("CREATE TABLE GEOL (PointID TEXT, GEOL_TOP DOUBLE, GEOL_BASE DOUBLE, GEOL_CODE TEXT)")
         For i As Integer = 1 To 8
-            host.CurrentProject.Execute("INSERT INTO GEOL VALUES ('BH0" & i & "', 0, 1, 'MADE')")
-            host.CurrentProject.Execute("INSERT INTO GEOL VALUES ('BH0" & i & "', 1, 3, 'CLAY')")
+            host.CurrentProject.Execute("INSERT INTO GEOL VALUES ('BH0" & i & "', 0, 1, '" & upper & "')")
+            host.CurrentProject.Execute("INSERT INTO GEOL VALUES ('BH0" & i & "', 1, 3, '" & lower & "')")
         Next
         host.CurrentProject.Execute("UPDATE CNMT SET Depth = 2 WHERE PointID NOT IN ('BH07', 'BH08')")
         host.CurrentProject.Execute("UPDATE CSET SET PROJ_STGPBYTY = 'Range', PROJ_RGGBT = 'GEOL', PROJ_RGGBF = 'GEOL_CODE', PROJ_RGGBD = 'GEOL_TOP', " &
                                     "PROJ_RGGBB = 'GEOL_BASE', INCLUDE_BOUNDS = 'Bottom', PROJ_MINN = 2, PROJ_LDUS1 = " & If(landUse = "", "Null", "'" & landUse & "'"))
+    End Sub
+
+    <Theory>
+    <InlineData("")>
+    <InlineData("Residential")>
+    Public Sub RangeGroupingCountsEachLayerOnItsOwn(ByVal landUse As String)
+        ' "<5" is at BH05.
+        GroupByLayers("MADE", "CLAY", landUse)
         Calculate(stats)
         Assert.Equal(6L, Value("SELECT SampleSize FROM CDIST WHERE ItemKey = 'As' AND CLEA_GPBY = 'CLAY'"))
         Assert.Equal(2L, Value("SELECT SampleSize FROM CDIST WHERE ItemKey = 'As' AND CLEA_GPBY = 'MADE'"))
@@ -253,15 +258,8 @@ Public Class StatisticsRulesTests
                                     "SGVL_SIGN2 = '>=', SGVL_PH2 = 6, SGVL_SGV2 = 300 WHERE ItemKey = 'Pb'")
         Assert.Equal(300.0, SGVL.SGV(False, 0, "Pb", "Residential", "Total", "mg/kg", "", "", "7.5"))
         Assert.Equal(100.0, SGVL.SGV(False, 0, "Pb", "Residential", "Total", "mg/kg", "", "", "5.5"))
-        ' Grouped by a pH layer: BH07 and BH08 at 0.5 m in pH 5.5, the others at 2 m in pH 7.5.
-        host.CurrentProject.Execute("CREATE TABLE PHLY (PointID TEXT, PHLY_TOP DOUBLE, PHLY_BASE DOUBLE, PHLY_PH TEXT)")
-        For i As Integer = 1 To 8
-            host.CurrentProject.Execute("INSERT INTO PHLY VALUES ('BH0" & i & "', 0, 1, '5.5')")
-            host.CurrentProject.Execute("INSERT INTO PHLY VALUES ('BH0" & i & "', 1, 3, '7.5')")
-        Next
-        host.CurrentProject.Execute("UPDATE CNMT SET Depth = 2 WHERE PointID NOT IN ('BH07', 'BH08')")
-        host.CurrentProject.Execute("UPDATE CSET SET PROJ_STGPBYTY = 'Range', PROJ_RGGBT = 'PHLY', PROJ_RGGBF = 'PHLY_PH', PROJ_RGGBD = 'PHLY_TOP', " &
-                                    "PROJ_RGGBB = 'PHLY_BASE', INCLUDE_BOUNDS = 'Bottom', PROJ_MINN = 2, PROJ_LDUS1 = 'Residential'")
+        ' Grouped by layers of pH 5.5 and 7.5.
+        GroupByLayers("5.5", "7.5", "Residential")
         Calculate(stats)
         Assert.Equal(300.0, Value("SELECT CLEA_SGV FROM CLEA WHERE CLEA_CNMT = 'Pb' AND CLEA_GPBY = '7.5'"))
         Assert.Equal(100.0, Value("SELECT CLEA_SGV FROM CLEA WHERE CLEA_CNMT = 'Pb' AND CLEA_GPBY = '5.5'"))
