@@ -445,7 +445,7 @@ internal unsafe partial class Module1
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?loadTinTemplateFromFile@@YAHPAUDtmObject@@PADK@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int LoadTinTemplate(IBcDTM* p0, char* p1);
+    public static extern int LoadTinTemplate(IBcDTM* p0, sbyte* p1, uint p2);
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getDtmObjectCalculateCutFillIncDecFlag@@YAHPAUDtmObject@@@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
@@ -488,18 +488,18 @@ internal unsafe partial class Module1
     public static extern IBcDTM* ImportFromHandles(void* p0, void* p1, void* p2, void* p3, void* p4, void* p5);
 
     /// <summary>
-    /// Only the first of the native parameters is passed; the rest are whatever the stack holds.
+    /// All eight native parameters are passed; the shared-data structures are untyped pointers here.
     /// </summary>
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?bcDTM_importFromMemory@@YAPAUBC_DTM_OBJ@@PAUDTMSHARED_DATA@@PAXH1PAUDTMSHARED_DATA_FLIST@@PAU4@PAPAX1@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern IBcDTM* ImportFromMemory(BC_DTM_OBJ* p0);
+    public static extern IBcDTM* ImportFromMemory(void* p0, void* p1, int p2, void* p3, void* p4, void* p5, void** p6, void* p7);
 
     /// <summary>
     /// The engine allocates the point array and writes its address and count.
     /// </summary>
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?bcDTM_importXYZFileToPointArray@@YAHPADPAPAU_dPoint3d@@PAH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int bcDTM_importXYZFileToPointArray(char* p0, _dPoint3d** p1, int* p2);
+    public static extern int bcDTM_importXYZFileToPointArray(sbyte* p0, _dPoint3d** p1, int* p2);
 
     /// <summary>
     /// Writes a pointer into engine memory and its size; the memory stays owned by the model.
@@ -517,11 +517,11 @@ internal unsafe partial class Module1
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTM_LoadFromFile@@YAPAUDtmObject@@PAD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern IBcDTM* LoadFromFile(char* p0);
+    public static extern IBcDTM* LoadFromFile(sbyte* p0);
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?loadEmptyTinFile@@YAPAUDtmObject@@PAD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern IBcDTM* LoadEmptyTin(char* p0);
+    public static extern IBcDTM* LoadEmptyTin(sbyte* p0);
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?loadDtmCreateTemplate@@YAPAUDtmObject@@PAD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
@@ -545,7 +545,7 @@ internal unsafe partial class Module1
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?DTM_Open@@YAPAUDtmObject@@PAD@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern IBcDTM* OpenDtm(char* p0);
+    public static extern IBcDTM* OpenDtm(sbyte* p0);
 
     /// <summary>
     /// Named malloc but bound to the engine allocator, so every block from it must go back to the
@@ -645,7 +645,7 @@ internal unsafe partial class Module1
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getNumPoints@BcDTM@@UAEHXZ", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int GetNumPoints(IBcDTM* p0, int* p1);
+    public static extern int GetNumPoints(IBcDTM* p0);
 
     /// <summary>
     /// The point is passed by value; the point array and its count are outputs allocated by the
@@ -657,14 +657,14 @@ internal unsafe partial class Module1
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?bcDTM_getLasFileFeatureTypes@@YAHPADPAH1@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.Cdecl, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int bcDTM_getLasFileFeatureTypes(char* p0, int* p1, int* p2);
+    public static extern int bcDTM_getLasFileFeatureTypes(sbyte* p0, int* p1, int* p2);
 
     /// <summary>
     /// The path is a narrow null-terminated string.
     /// </summary>
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?Export@BcDTM@@UAEHPADH@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
-    public static extern int ExportToFile(IBcDTM* p0, char* p1, int p2);
+    public static extern int ExportToFile(IBcDTM* p0, sbyte* p1, int p2);
 
     [global::System.Runtime.InteropServices.DllImportAttribute("MicroStationDgnDTM.dll", EntryPoint = "?getPointsOfInterestAlongBreaklines@BcDTM@@UAEHPAUTIN_ANNOTATION_NODE@@PAU_dPoint3d@@PAH2@Z", CallingConvention = global::System.Runtime.InteropServices.CallingConvention.ThisCall, SetLastError = true), global::System.Runtime.CompilerServices.MethodImplAttribute(global::System.Runtime.CompilerServices.MethodImplOptions.Unmanaged)]
     [global::System.Security.SuppressUnmanagedCodeSecurityAttribute()]
